@@ -1,0 +1,1621 @@
+Imports BD
+Imports System.Data.SqlClient
+
+Namespace WelriTix
+Partial Public Class IntegracionContable
+
+#Region "Integracion de Ajustes"
+
+    Public Function Ajustes(ByVal codEmpresa As Long, ByVal codUsuario As Long, ByVal CodModulo As Long, ByVal candecimalesimporte As Integer, ByVal codMonedaPrincipal As Long, ByVal CodSucursal As Long, ByVal CodCentroCosto As Long, ByVal condicionesAjustes As String, ByVal Tipo As Byte, ByVal fechaHasta As String) As String
+
+        dt = New DataTable
+        dt = sentFuncion.Moneda_Cotizacion(codEmpresa, codMonedaPrincipal, Now.ToShortDateString).Tables("Table")
+        cotizacion1 = dt.Rows(0).Item("Cotizacion1venta")
+        cotizacion1 = cotizacion1.Replace(".", "")
+        cotizacion1 = cotizacion1.Replace(",", ".")
+        cotizacion2 = dt.Rows(0).Item("Cotizacion2venta")
+        cotizacion2 = cotizacion2.Replace(".", "")
+        cotizacion2 = cotizacion2.Replace(",", ".")
+
+        sql = ""
+
+        If Tipo = 1 Then
+            sql = " DECLARE @CODEMPRESA NUMERIC(9) " & _
+                   " DECLARE @CODUSUARIO NUMERIC(9) " & _
+                   " DECLARE @CODSUCURSAL NUMERIC(9) " & _
+                   " DECLARE @CODASIENTO NUMERIC(25) " & _
+                   " DECLARE @CODMODULO NUMERIC(9) " & _
+                   " DECLARE @CODSISTEMAS NUMERIC(9) " & _
+                   " DECLARE @CODMONEDAPRINCIPAL NUMERIC(9) " & _
+                   " DECLARE @COTIZACION1P NUMERIC(18,5) " & _
+                   " DECLARE @COTIZACION2P NUMERIC(18,5) " & _
+                   " DECLARE @FECHAASIENTO DATETIME " & _
+                   " DECLARE @CONTADOR NUMERIC(25) " & _
+                   " DECLARE @CODCENTROCOSTO NUMERIC(9) " & _
+                   " DECLARE @CANDECIMALESIMPORTE INT " & _
+                   " DECLARE @NUMMOVIMIENTO NUMERIC(18) " & _
+                   " DECLARE @COLUMNA NUMERIC(1), @CODAJUSTE NUMERIC(18), @CODAJ NUMERIC(18,5), @NUMAJUSTE NUMERIC(18) " & _
+                   " DECLARE @FECHAAJUSTE VARCHAR(10), @CODMONEDA NUMERIC(9), @COTIZACION1 NUMERIC(18,5), @COTIZACION2 NUMERIC(18,5) " & _
+                   " DECLARE @CODSUCURSALAJUSTE NUMERIC(9), @IMPORTE NUMERIC(18,5), @CODPLANCUENTA NUMERIC(18,5) " & _
+                   " DECLARE @PRIMERO NUMERIC(1) " & _
+                   " DECLARE @CODIGO NUMERIC(18), @ORDENFECHA DATETIME " & _
+                   " DECLARE @CODDETASIENTO NUMERIC(18) " & _
+                   " DECLARE @COMENTARIOD VARCHAR(80) " & _
+                   " DECLARE @SUMADEBE AS NUMERIC(18,5), @SUMAHABER AS NUMERIC(18,5), @DIFERENCIA AS NUMERIC(18,5) " & _
+                   " DECLARE @ULTIMALINEADEBE INT, @ULTIMALINEAHABER INT " & _
+                   " SET @CONTADOR = 0 " & _
+                   " SET @CODEMPRESA =   " & codEmpresa & "  " & _
+                   " SET @CODUSUARIO =   " & codUsuario & "  " & _
+                   " SET @CODCENTROCOSTO =  " & CodCentroCosto & " " & _
+                   " DECLARE CURSORAJUSTES CURSOR STATIC FOR " & _
+                    " /*AJUSTES NEGATIVOS POR MORTANDAD*/" & _
+                   " SELECT 1 AS COLUMNA, MAX(AJ.CODAJUSTE) AS CODAJUSTE, " & _
+                   " RTRIM(MAX(AJ.NUMAJUSTE)) AS NUMAJUSTE, CONVERT(VARCHAR(10),MAX(AJ.FECHAAJUSTE),103) AS FECHAAJUSTE, " & _
+                   " MAX(AJ.CODMONEDA) AS CODMONEDA, MAX(AJ.COTIZACION1)AS COTIZACION1, MAX(AJ.COTIZACION2)AS COTIZACION2, " & _
+                   " MAX(AJ.CODSUCURSAL) AS CODSUCURSALAJUSTE, SUM(AJD.CANTIDADAJUSTE * AJD.COSTOPROMEDIO * AJ.COTIZACION1) AS IMPORTE, " & _
+                   " TC.CODPLANCUENTA AS CODPLANCUENTA, " & _
+                   " CAST(MAX(AJ.FECHAAJUSTE) AS DATETIME) AS ORDENFECHA " & _
+                   " FROM AJUSTE AJ " & _
+                   " INNER JOIN AJUSTEDETALLE AJD ON AJ.CODAJUSTE = AJD.CODAJUSTE " & _
+                   " INNER JOIN PRODUCTOS P ON AJD.CODPRODUCTO = P.CODPRODUCTO " & _
+                   " INNER JOIN SUCURSAL S ON  AJ.CODSUCURSAL = S.CODSUCURSAL " & _
+                   " INNER JOIN TIPOCOMPROBANTE TC ON  AJ.CODCOMPROBANTE = TC.CODCOMPROBANTE " & _
+                   " WHERE AJ.CODEMPRESA = @CODEMPRESA " & _
+                   " " & condicionesAjustes & " " & _
+                   " AND P.CUENTAMERCADERIA IS NOT NULL " & _
+                   " AND TC.CODPLANCUENTA IS NOT NULL " & _
+                   " AND AJ.TIPOAJUSTE = 0 " & _
+                   " AND AJ.ESTADO IS NULL AND TC.NUMTIPOCOMPRO = 'AJ-' GROUP BY AJ.CODAJUSTE, TC.CODPLANCUENTA " & _
+                   " HAVING (SELECT COUNT(M.CODAJUSTE) FROM MOVIASIENTOMOVI M WHERE M.CODAJUSTE = AJ.CODAJUSTE) = 0 " & _
+                   " AND (SELECT COUNT(PP.CODPRODUCTO) FROM AJUSTEDETALLE D INNER JOIN PRODUCTOS PP ON D.CODPRODUCTO = PP.CODPRODUCTO " & _
+                   " WHERE PP.CUENTAMERCADERIA IS NULL AND D.CODAJUSTE = AJ.CODAJUSTE) = 0  " & _
+                   "  " & _
+                   " UNION ALL /*AJUSTES POSITIVOS POR AGREGADO DE POLLITOS BB A LOTES AP+ 10/04/2012 */ " & _
+                   " SELECT 1 AS COLUMNA, MAX(AJ.CODAJUSTE) AS CODAJUSTE, " & _
+                   " RTRIM(MAX(AJ.NUMAJUSTE)) AS NUMAJUSTE, CONVERT(VARCHAR(10),MAX(AJ.FECHAAJUSTE),103) AS FECHAAJUSTE, " & _
+                   " MAX(AJ.CODMONEDA) AS CODMONEDA, MAX(AJ.COTIZACION1)AS COTIZACION1, MAX(AJ.COTIZACION2)AS COTIZACION2, " & _
+                   " MAX(AJ.CODSUCURSAL) AS CODSUCURSALAJUSTE, SUM(AJD.CANTIDADAJUSTE * AJD.COSTOPROMEDIO * AJ.COTIZACION1) AS IMPORTE, " & _
+                   " P.CUENTAMERCADERIA  AS CODPLANCUENTA, " & _
+                   " CAST(MAX(AJ.FECHAAJUSTE) AS DATETIME) AS ORDENFECHA " & _
+                   " FROM AJUSTE AJ " & _
+                   " INNER JOIN AJUSTEDETALLE AJD ON AJ.CODAJUSTE = AJD.CODAJUSTE " & _
+                   " INNER JOIN PRODUCTOS P ON AJD.CODPRODUCTO = P.CODPRODUCTO " & _
+                   " INNER JOIN SUCURSAL S ON  AJ.CODSUCURSAL = S.CODSUCURSAL " & _
+                   " INNER JOIN TIPOCOMPROBANTE TC ON  AJ.CODCOMPROBANTE = TC.CODCOMPROBANTE " & _
+                   " WHERE AJ.CODEMPRESA = @CODEMPRESA " & _
+                   " " & condicionesAjustes & " " & _
+                   " AND P.CUENTAMERCADERIA IS NOT NULL " & _
+                   " AND TC.CODPLANCUENTA IS NOT NULL " & _
+                   " AND AJ.TIPOAJUSTE = 1 " & _
+                   " AND AJ.ESTADO IS NULL AND TC.NUMTIPOCOMPRO = 'AP+'  " & _
+                   " GROUP BY AJ.CODAJUSTE, P.CUENTAMERCADERIA " & _
+                   " HAVING (SELECT COUNT(M.CODAJUSTE) FROM MOVIASIENTOMOVI M WHERE M.CODAJUSTE = AJ.CODAJUSTE) = 0 " & _
+                   " AND (SELECT COUNT(PP.CODPRODUCTO) FROM AJUSTEDETALLE D INNER JOIN PRODUCTOS PP ON D.CODPRODUCTO = PP.CODPRODUCTO " & _
+                   " WHERE PP.CUENTAMERCADERIA IS NULL AND D.CODAJUSTE = AJ.CODAJUSTE) = 0  " & _
+                   "  " & _
+                   " UNION ALL  /* DEBE..AJUSTE POR USO DE MATERIALES NEGATIVO 01/09/2012 -MARTINEZ */   " & _
+                   " SELECT 1 AS COLUMNA, MAX(AJ.CODAJUSTE) AS CODAJUSTE,     " & _
+                   " RTRIM(MAX(AJ.NUMAJUSTE)) AS NUMAJUSTE, CONVERT(VARCHAR(10),MAX(AJ.FECHAAJUSTE),103) AS FECHAAJUSTE,   " & _
+                   " MAX(AJ.CODMONEDA) AS CODMONEDA, MAX(AJ.COTIZACION1)AS COTIZACION1, MAX(AJ.COTIZACION2)AS COTIZACION2,   " & _
+                   " MAX(AJ.CODSUCURSAL) AS CODSUCURSALAJUSTE, SUM(AJD.CANTIDADAJUSTE * AJD.COSTOPROMEDIO * AJ.COTIZACION1) AS IMPORTE, " & _
+                   " CA.CODPLANCUENTA AS CODPLANCUENTA, " & _
+                   " CAST(MAX(AJ.FECHAAJUSTE) AS DATETIME) AS ORDENFECHA    " & _
+                   " FROM AJUSTE AJ    " & _
+                   " INNER JOIN AJUSTEDETALLE AJD ON AJ.CODAJUSTE = AJD.CODAJUSTE  " & _
+                   " INNER JOIN PRODUCTOS P ON AJD.CODPRODUCTO = P.CODPRODUCTO   " & _
+                   " INNER JOIN SUCURSAL S ON  AJ.CODSUCURSAL = S.CODSUCURSAL  " & _
+                   " INNER JOIN TIPOCOMPROBANTE TC ON  AJ.CODCOMPROBANTE = TC.CODCOMPROBANTE  " & _
+                   " INNER JOIN CONCEPTO CA ON CA.CODCONCEPTO = AJ.CODCONCEPTO  " & _
+                   " WHERE AJ.CODEMPRESA = @CODEMPRESA   " & _
+                   "   " & condicionesAjustes & " " & _
+                   " AND P.CUENTAMERCADERIA IS NOT NULL  " & _
+                   " AND CA.CODPLANCUENTA IS NOT NULL   " & _
+                   " AND AJ.TIPOAJUSTE = 0 " & _
+                   " AND AJ.ESTADO IS NULL AND TC.NUMTIPOCOMPRO = '906'  " & _
+                   " GROUP BY AJ.CODAJUSTE, CA.CODPLANCUENTA   " & _
+                   " HAVING (SELECT COUNT(M.CODAJUSTE) FROM MOVIASIENTOMOVI M WHERE M.CODAJUSTE = AJ.CODAJUSTE) = 0  " & _
+                   " AND (SELECT COUNT(PP.CODPRODUCTO) FROM AJUSTEDETALLE D INNER JOIN PRODUCTOS PP ON D.CODPRODUCTO = PP.CODPRODUCTO  " & _
+                   " WHERE PP.CUENTAMERCADERIA IS NULL AND D.CODAJUSTE = AJ.CODAJUSTE) = 0" & _
+                   "  " & _
+                   " UNION ALL  /* DEBE..AJUSTE POR USO DE MATERIALES POSITIVO -03/09/2012 */  " & _
+                   " SELECT 1 AS COLUMNA, MAX(AJ.CODAJUSTE) AS CODAJUSTE,     " & _
+                   " RTRIM(MAX(AJ.NUMAJUSTE)) AS NUMAJUSTE, CONVERT(VARCHAR(10),MAX(AJ.FECHAAJUSTE),103) AS FECHAAJUSTE,   " & _
+                   " MAX(AJ.CODMONEDA) AS CODMONEDA, MAX(AJ.COTIZACION1)AS COTIZACION1, MAX(AJ.COTIZACION2)AS COTIZACION2,  " & _
+                   " MAX(AJ.CODSUCURSAL) AS CODSUCURSALAJUSTE, SUM(AJD.CANTIDADAJUSTE * AJD.COSTOPROMEDIO * AJ.COTIZACION1) AS IMPORTE,  " & _
+                   " P.CUENTAMERCADERIA  AS CODPLANCUENTA, " & _
+                   " CAST(MAX(AJ.FECHAAJUSTE) AS DATETIME) AS ORDENFECHA     " & _
+                   " FROM AJUSTE AJ   " & _
+                   " INNER JOIN AJUSTEDETALLE AJD ON AJ.CODAJUSTE = AJD.CODAJUSTE  " & _
+                   " INNER JOIN PRODUCTOS P ON AJD.CODPRODUCTO = P.CODPRODUCTO    " & _
+                   " INNER JOIN SUCURSAL S ON  AJ.CODSUCURSAL = S.CODSUCURSAL  " & _
+                   " INNER JOIN TIPOCOMPROBANTE TC ON  AJ.CODCOMPROBANTE = TC.CODCOMPROBANTE  " & _
+                   " INNER JOIN CONCEPTO CA ON CA.CODCONCEPTO = AJ.CODCONCEPTO  " & _
+                   " WHERE AJ.CODEMPRESA = @CODEMPRESA   " & _
+                   "   " & condicionesAjustes & " " & _
+                   " AND P.CUENTAMERCADERIA IS NOT NULL  " & _
+                   " AND CA.CODPLANCUENTA IS NOT NULL    " & _
+                   " AND AJ.TIPOAJUSTE = 1 " & _
+                   " AND AJ.ESTADO IS NULL AND TC.NUMTIPOCOMPRO = '906'  " & _
+                   " GROUP BY AJ.CODAJUSTE, P.CUENTAMERCADERIA  " & _
+                   " HAVING (SELECT COUNT(M.CODAJUSTE) FROM MOVIASIENTOMOVI M WHERE M.CODAJUSTE = AJ.CODAJUSTE) = 0   " & _
+                   " AND (SELECT COUNT(PP.CODPRODUCTO) FROM AJUSTEDETALLE D INNER JOIN PRODUCTOS PP ON D.CODPRODUCTO = PP.CODPRODUCTO   " & _
+                   " WHERE PP.CUENTAMERCADERIA IS NULL AND D.CODAJUSTE = AJ.CODAJUSTE) = 0   " & _
+                   "  /*AJUSTES - POR INVENTARIO - NEGATIVO*/ " & _
+                   " UNION ALL " & _
+                   " SELECT 1  AS COLUMNA, MAX(AJ.CODAJUSTE) AS CODAJUSTE, " & _
+                   " RTRIM(MAX(AJ.NUMAJUSTE)) AS NUMAJUSTE, CONVERT(VARCHAR(10),MAX(AJ.FECHAAJUSTE),103) AS FECHAAJUSTE, " & _
+                   " MAX(AJ.CODMONEDA) AS CODMONEDA, MAX(AJ.COTIZACION1)AS COTIZACION1, MAX(AJ.COTIZACION2)AS COTIZACION2, " & _
+                   " MAX(AJ.CODSUCURSAL) AS CODSUCURSALAJUSTE, SUM(AJD.CANTIDADAJUSTE * AJD.COSTOPROMEDIO * AJ.COTIZACION1) AS IMPORTE, " & _
+                   " P.CUENTACOSTO AS CODPLANCUENTA, " & _
+                   " CAST(MAX(AJ.FECHAAJUSTE) AS DATETIME) AS ORDENFECHA " & _
+                   " FROM AJUSTE AJ " & _
+                   " INNER JOIN AJUSTEDETALLE AJD ON AJ.CODAJUSTE = AJD.CODAJUSTE " & _
+                   " INNER JOIN PRODUCTOS P ON AJD.CODPRODUCTO = P.CODPRODUCTO " & _
+                   " INNER JOIN SUCURSAL S ON  AJ.CODSUCURSAL = S.CODSUCURSAL " & _
+                   " INNER JOIN TIPOCOMPROBANTE TC ON  AJ.CODCOMPROBANTE = TC.CODCOMPROBANTE " & _
+                   " WHERE AJ.CODEMPRESA = @CODEMPRESA " & _
+                   " " & condicionesAjustes & " " & _
+                   " AND P.CUENTAMERCADERIA IS NOT NULL " & _
+                   " AND P.CUENTACOSTO IS NOT NULL " & _
+                   " AND AJ.TIPOAJUSTE = 0 AND AJ.ESTADO = 1 " & _
+                   " GROUP BY AJ.CODAJUSTE, P.CUENTACOSTO " & _
+                   " HAVING (SELECT COUNT(M.CODAJUSTE) FROM MOVIASIENTOMOVI M WHERE M.CODAJUSTE = AJ.CODAJUSTE) = 0 " & _
+                   " AND (SELECT COUNT(PP.CODPRODUCTO) FROM AJUSTEDETALLE D INNER JOIN PRODUCTOS PP ON D.CODPRODUCTO = PP.CODPRODUCTO " & _
+                   " WHERE (PP.CUENTAMERCADERIA IS NULL " & _
+                   " OR PP.CUENTACOSTO IS NULL) AND D.CODAJUSTE = AJ.CODAJUSTE) = 0 " & _
+                   " /*AJUSTES - POR INVENTARIO - POSITIVO*/ " & _
+                   " UNION ALL " & _
+                   " SELECT 1  AS COLUMNA, MAX(AJ.CODAJUSTE) AS CODAJUSTE, " & _
+                   " RTRIM(MAX(AJ.NUMAJUSTE)) AS NUMAJUSTE, CONVERT(VARCHAR(10),MAX(AJ.FECHAAJUSTE),103) AS FECHAAJUSTE, " & _
+                   " MAX(AJ.CODMONEDA) AS CODMONEDA, MAX(AJ.COTIZACION1)AS COTIZACION1, MAX(AJ.COTIZACION2)AS COTIZACION2, " & _
+                   " MAX(AJ.CODSUCURSAL) AS CODSUCURSALAJUSTE, SUM(AJD.CANTIDADAJUSTE * AJD.COSTOPROMEDIO * AJ.COTIZACION1) AS IMPORTE, " & _
+                   " P.CUENTAMERCADERIA AS CODPLANCUENTA, " & _
+                   " CAST(MAX(AJ.FECHAAJUSTE) AS DATETIME) AS ORDENFECHA " & _
+                   " FROM AJUSTE AJ " & _
+                   " INNER JOIN AJUSTEDETALLE AJD ON AJ.CODAJUSTE = AJD.CODAJUSTE " & _
+                   " INNER JOIN PRODUCTOS P ON AJD.CODPRODUCTO = P.CODPRODUCTO " & _
+                   " INNER JOIN SUCURSAL S ON  AJ.CODSUCURSAL = S.CODSUCURSAL " & _
+                   " INNER JOIN TIPOCOMPROBANTE TC ON  AJ.CODCOMPROBANTE = TC.CODCOMPROBANTE " & _
+                   " WHERE AJ.CODEMPRESA = @CODEMPRESA " & _
+                   " " & condicionesAjustes & " " & _
+                   " AND P.CUENTAMERCADERIA IS NOT NULL " & _
+                   " AND P.CUENTACOSTO IS NOT NULL " & _
+                   " AND AJ.TIPOAJUSTE = 1 AND AJ.ESTADO = 1 " & _
+                   " GROUP BY AJ.CODAJUSTE, P.CUENTAMERCADERIA " & _
+                   " HAVING (SELECT COUNT(M.CODAJUSTE) FROM MOVIASIENTOMOVI M WHERE M.CODAJUSTE = AJ.CODAJUSTE) = 0 " & _
+                   " AND (SELECT COUNT(PP.CODPRODUCTO) FROM AJUSTEDETALLE D INNER JOIN PRODUCTOS PP ON D.CODPRODUCTO = PP.CODPRODUCTO " & _
+                   " WHERE (PP.CUENTAMERCADERIA IS NULL " & _
+                   " OR PP.CUENTACOSTO IS NULL) AND D.CODAJUSTE = AJ.CODAJUSTE) = 0 " & _
+                   " /*AJUSTES - OTROS - NEGATIVO*/ " & _
+                   " UNION ALL " & _
+                   " SELECT 1  AS COLUMNA, MAX(AJ.CODAJUSTE) AS CODAJUSTE, " & _
+                   " RTRIM(MAX(AJ.NUMAJUSTE)) AS NUMAJUSTE, CONVERT(VARCHAR(10),MAX(AJ.FECHAAJUSTE),103) AS FECHAAJUSTE, " & _
+                   " MAX(AJ.CODMONEDA) AS CODMONEDA, MAX(AJ.COTIZACION1)AS COTIZACION1, MAX(AJ.COTIZACION2)AS COTIZACION2, " & _
+                   " MAX(AJ.CODSUCURSAL) AS CODSUCURSALAJUSTE, SUM(AJD.CANTIDADAJUSTE * AJD.COSTOPROMEDIO * AJ.COTIZACION1) AS IMPORTE, " & _
+                   " TC.CODPLANCUENTA AS CODPLANCUENTA, " & _
+                   " CAST(MAX(AJ.FECHAAJUSTE) AS DATETIME) AS ORDENFECHA " & _
+                   " FROM AJUSTE AJ " & _
+                   " INNER JOIN AJUSTEDETALLE AJD ON AJ.CODAJUSTE = AJD.CODAJUSTE " & _
+                   " INNER JOIN PRODUCTOS P ON AJD.CODPRODUCTO = P.CODPRODUCTO " & _
+                   " INNER JOIN SUCURSAL S ON  AJ.CODSUCURSAL = S.CODSUCURSAL " & _
+                   " INNER JOIN TIPOCOMPROBANTE TC ON  AJ.CODCOMPROBANTE = TC.CODCOMPROBANTE " & _
+                   " WHERE AJ.CODEMPRESA = @CODEMPRESA " & _
+                   " " & condicionesAjustes & " " & _
+                   " AND P.CUENTAMERCADERIA IS NOT NULL " & _
+                   " AND TC.CODPLANCUENTA IS NOT NULL " & _
+                   " AND AJ.TIPOAJUSTE = 0 AND AJ.ESTADO IS NULL AND TC.NUMTIPOCOMPRO <> 'AJ-' " & _
+                   " AND TC.NUMTIPOCOMPRO <> 'AP+' AND TC.NUMTIPOCOMPRO <> '906'  " & _
+                   " GROUP BY AJ.CODAJUSTE, TC.CODPLANCUENTA " & _
+                   " HAVING (SELECT COUNT(M.CODAJUSTE) FROM MOVIASIENTOMOVI M WHERE M.CODAJUSTE = AJ.CODAJUSTE) = 0 " & _
+                   " AND (SELECT COUNT(PP.CODPRODUCTO) FROM AJUSTEDETALLE D INNER JOIN PRODUCTOS PP ON D.CODPRODUCTO = PP.CODPRODUCTO " & _
+                   " WHERE (PP.CUENTAMERCADERIA IS NULL " & _
+                   " OR PP.CUENTACOSTO IS NULL) AND D.CODAJUSTE = AJ.CODAJUSTE) = 0 " & _
+                   " /*AJUSTES - OTROS - POSITIVO*/ " & _
+                   " UNION ALL " & _
+                   " SELECT 1  AS COLUMNA, MAX(AJ.CODAJUSTE) AS CODAJUSTE, " & _
+                   " RTRIM(MAX(AJ.NUMAJUSTE)) AS NUMAJUSTE, CONVERT(VARCHAR(10),MAX(AJ.FECHAAJUSTE),103) AS FECHAAJUSTE, " & _
+                   " MAX(AJ.CODMONEDA) AS CODMONEDA, MAX(AJ.COTIZACION1)AS COTIZACION1, MAX(AJ.COTIZACION2)AS COTIZACION2, " & _
+                   " MAX(AJ.CODSUCURSAL) AS CODSUCURSALAJUSTE, SUM(AJD.CANTIDADAJUSTE * AJD.COSTOPROMEDIO * AJ.COTIZACION1) AS IMPORTE, " & _
+                   " P.CUENTAMERCADERIA AS CODPLANCUENTA, " & _
+                   " CAST(MAX(AJ.FECHAAJUSTE) AS DATETIME) AS ORDENFECHA " & _
+                   " FROM AJUSTE AJ " & _
+                   " INNER JOIN AJUSTEDETALLE AJD ON AJ.CODAJUSTE = AJD.CODAJUSTE " & _
+                   " INNER JOIN PRODUCTOS P ON AJD.CODPRODUCTO = P.CODPRODUCTO " & _
+                   " INNER JOIN SUCURSAL S ON  AJ.CODSUCURSAL = S.CODSUCURSAL " & _
+                   " INNER JOIN TIPOCOMPROBANTE TC ON  AJ.CODCOMPROBANTE = TC.CODCOMPROBANTE " & _
+                   " WHERE AJ.CODEMPRESA = @CODEMPRESA " & _
+                   " " & condicionesAjustes & " " & _
+                   " AND P.CUENTAMERCADERIA IS NOT NULL " & _
+                   " AND TC.CODPLANCUENTA IS NOT NULL " & _
+                   " AND AJ.TIPOAJUSTE = 1 AND AJ.ESTADO IS NULL AND TC.NUMTIPOCOMPRO <> 'AJ-' " & _
+                   " AND TC.NUMTIPOCOMPRO <> 'AP+' AND TC.NUMTIPOCOMPRO <> '906'  " & _
+                   " GROUP BY AJ.CODAJUSTE, P.CUENTAMERCADERIA " & _
+                   " HAVING (SELECT COUNT(M.CODAJUSTE) FROM MOVIASIENTOMOVI M WHERE M.CODAJUSTE = AJ.CODAJUSTE) = 0 " & _
+                   " AND (SELECT COUNT(PP.CODPRODUCTO) FROM AJUSTEDETALLE D INNER JOIN PRODUCTOS PP ON D.CODPRODUCTO = PP.CODPRODUCTO " & _
+                   " WHERE (PP.CUENTAMERCADERIA IS NULL " & _
+                   " OR PP.CUENTACOSTO IS NULL) AND D.CODAJUSTE = AJ.CODAJUSTE) = 0 " & _
+                   " UNION ALL " & _
+                   " /* HABER....AJUSTES NEGATIVOS POR MORTANDAD*/ " & _
+                   " SELECT 2 AS COLUMNA, MAX(AJ.CODAJUSTE) AS CODAJUSTE, " & _
+                   " RTRIM(MAX(AJ.NUMAJUSTE)) AS NUMAJUSTE, CONVERT(VARCHAR(10),MAX(AJ.FECHAAJUSTE),103) AS FECHAAJUSTE, " & _
+                   " MAX(AJ.CODMONEDA) AS CODMONEDA, MAX(AJ.COTIZACION1)AS COTIZACION1, MAX(AJ.COTIZACION2)AS COTIZACION2, " & _
+                   " MAX(AJ.CODSUCURSAL) AS CODSUCURSALAJUSTE, SUM(AJD.CANTIDADAJUSTE * AJD.COSTOPROMEDIO * AJ.COTIZACION1) AS IMPORTE, " & _
+                   " P.CUENTAMERCADERIA  AS CODPLANCUENTA, " & _
+                   " CAST(MAX(AJ.FECHAAJUSTE) AS DATETIME) AS ORDENFECHA " & _
+                   " FROM AJUSTE AJ " & _
+                   " INNER JOIN AJUSTEDETALLE AJD ON AJ.CODAJUSTE = AJD.CODAJUSTE " & _
+                   " INNER JOIN PRODUCTOS P ON AJD.CODPRODUCTO = P.CODPRODUCTO " & _
+                   " INNER JOIN SUCURSAL S ON  AJ.CODSUCURSAL = S.CODSUCURSAL " & _
+                   " INNER JOIN TIPOCOMPROBANTE TC ON  AJ.CODCOMPROBANTE = TC.CODCOMPROBANTE " & _
+                   " WHERE AJ.CODEMPRESA = @CODEMPRESA " & _
+                   " " & condicionesAjustes & " " & _
+                   " AND P.CUENTAMERCADERIA IS NOT NULL " & _
+                   " AND TC.CODPLANCUENTA IS NOT NULL " & _
+                   " AND AJ.TIPOAJUSTE = 0 " & _
+                   " AND AJ.ESTADO IS NULL AND TC.NUMTIPOCOMPRO = 'AJ-'  " & _
+                   " GROUP BY AJ.CODAJUSTE, P.CUENTAMERCADERIA " & _
+                   " HAVING (SELECT COUNT(M.CODAJUSTE) FROM MOVIASIENTOMOVI M WHERE M.CODAJUSTE = AJ.CODAJUSTE) = 0 " & _
+                   " AND (SELECT COUNT(PP.CODPRODUCTO) FROM AJUSTEDETALLE D INNER JOIN PRODUCTOS PP ON D.CODPRODUCTO = PP.CODPRODUCTO " & _
+                   " WHERE PP.CUENTAMERCADERIA IS NULL AND D.CODAJUSTE = AJ.CODAJUSTE) = 0 " & _
+                   " UNION ALL " & _
+                   " /* HABER...AJUSTE POSITIVO AP+ 10/04/2012 */ " & _
+                   " SELECT 2 AS COLUMNA, MAX(AJ.CODAJUSTE) AS CODAJUSTE, " & _
+                   " RTRIM(MAX(AJ.NUMAJUSTE)) AS NUMAJUSTE, CONVERT(VARCHAR(10),MAX(AJ.FECHAAJUSTE),103) AS FECHAAJUSTE, " & _
+                   " MAX(AJ.CODMONEDA) AS CODMONEDA, MAX(AJ.COTIZACION1)AS COTIZACION1, MAX(AJ.COTIZACION2)AS COTIZACION2, " & _
+                   " MAX(AJ.CODSUCURSAL) AS CODSUCURSALAJUSTE, SUM(AJD.CANTIDADAJUSTE * AJD.COSTOPROMEDIO * AJ.COTIZACION1) AS IMPORTE, " & _
+                   " TC.CODPLANCUENTA AS CODPLANCUENTA, " & _
+                   " CAST(MAX(AJ.FECHAAJUSTE) AS DATETIME) AS ORDENFECHA " & _
+                   " FROM AJUSTE AJ " & _
+                   " INNER JOIN AJUSTEDETALLE AJD ON AJ.CODAJUSTE = AJD.CODAJUSTE " & _
+                   " INNER JOIN PRODUCTOS P ON AJD.CODPRODUCTO = P.CODPRODUCTO " & _
+                   " INNER JOIN SUCURSAL S ON  AJ.CODSUCURSAL = S.CODSUCURSAL " & _
+                   " INNER JOIN TIPOCOMPROBANTE TC ON  AJ.CODCOMPROBANTE = TC.CODCOMPROBANTE " & _
+                   " WHERE AJ.CODEMPRESA = @CODEMPRESA " & _
+                   " " & condicionesAjustes & " " & _
+                   " AND P.CUENTAMERCADERIA IS NOT NULL " & _
+                   " AND TC.CODPLANCUENTA IS NOT NULL " & _
+                   " AND AJ.TIPOAJUSTE = 1 " & _
+                   " AND AJ.ESTADO IS NULL AND TC.NUMTIPOCOMPRO = 'AP+' " & _
+                   " GROUP BY AJ.CODAJUSTE, TC.CODPLANCUENTA " & _
+                   " HAVING (SELECT COUNT(M.CODAJUSTE) FROM MOVIASIENTOMOVI M WHERE M.CODAJUSTE = AJ.CODAJUSTE) = 0 " & _
+                   " AND (SELECT COUNT(PP.CODPRODUCTO) FROM AJUSTEDETALLE D INNER JOIN PRODUCTOS PP ON D.CODPRODUCTO = PP.CODPRODUCTO " & _
+                   " WHERE PP.CUENTAMERCADERIA IS NULL AND D.CODAJUSTE = AJ.CODAJUSTE) = 0  " & _
+                   " " & _
+                   " UNION ALL /* HABER..AJUSTE POR USO DE MATERIALES NEGATIVO 03/09/2012 -MARTINEZ */  " & _
+                   " SELECT 2 AS COLUMNA, MAX(AJ.CODAJUSTE) AS CODAJUSTE,     " & _
+                   " RTRIM(MAX(AJ.NUMAJUSTE)) AS NUMAJUSTE, CONVERT(VARCHAR(10),MAX(AJ.FECHAAJUSTE),103) AS FECHAAJUSTE,   " & _
+                   " MAX(AJ.CODMONEDA) AS CODMONEDA, MAX(AJ.COTIZACION1)AS COTIZACION1, MAX(AJ.COTIZACION2)AS COTIZACION2, " & _
+                   " MAX(AJ.CODSUCURSAL) AS CODSUCURSALAJUSTE, SUM(AJD.CANTIDADAJUSTE * AJD.COSTOPROMEDIO * AJ.COTIZACION1) AS IMPORTE,     " & _
+                   " P.CUENTAMERCADERIA  AS CODPLANCUENTA, " & _
+                   " CAST(MAX(AJ.FECHAAJUSTE) AS DATETIME) AS ORDENFECHA " & _
+                   " FROM AJUSTE AJ     " & _
+                   " INNER JOIN AJUSTEDETALLE AJD ON AJ.CODAJUSTE = AJD.CODAJUSTE  " & _
+                   " INNER JOIN PRODUCTOS P ON AJD.CODPRODUCTO = P.CODPRODUCTO   " & _
+                   " INNER JOIN SUCURSAL S ON  AJ.CODSUCURSAL = S.CODSUCURSAL    " & _
+                   " INNER JOIN TIPOCOMPROBANTE TC ON  AJ.CODCOMPROBANTE = TC.CODCOMPROBANTE  INNER JOIN CONCEPTO CA ON CA.CODCONCEPTO = AJ.CODCONCEPTO   " & _
+                   " WHERE AJ.CODEMPRESA = @CODEMPRESA     " & _
+                   " " & condicionesAjustes & " " & _
+                   " AND P.CUENTAMERCADERIA IS NOT NULL  " & _
+                   " AND CA.CODPLANCUENTA IS NOT NULL    " & _
+                   " AND AJ.TIPOAJUSTE = 0 " & _
+                   " AND AJ.ESTADO IS NULL AND TC.NUMTIPOCOMPRO = '906'  " & _
+                   " GROUP BY AJ.CODAJUSTE, P.CUENTAMERCADERIA   " & _
+                   " HAVING (SELECT COUNT(M.CODAJUSTE) FROM MOVIASIENTOMOVI M WHERE M.CODAJUSTE = AJ.CODAJUSTE) = 0  " & _
+                   " AND (SELECT COUNT(PP.CODPRODUCTO) FROM AJUSTEDETALLE D INNER JOIN PRODUCTOS PP ON D.CODPRODUCTO = PP.CODPRODUCTO   " & _
+                   " WHERE PP.CUENTAMERCADERIA IS NULL AND D.CODAJUSTE = AJ.CODAJUSTE) = 0    " & _
+                   " UNION ALL " & _
+                   " /* HABER..AJUSTE POR USO DE MATERIALES POSITIVO */ " & _
+                   "  SELECT 2 AS COLUMNA, MAX(AJ.CODAJUSTE) AS CODAJUSTE,      " & _
+                   " RTRIM(MAX(AJ.NUMAJUSTE)) AS NUMAJUSTE, CONVERT(VARCHAR(10),MAX(AJ.FECHAAJUSTE),103) AS FECHAAJUSTE,    " & _
+                   " MAX(AJ.CODMONEDA) AS CODMONEDA, MAX(AJ.COTIZACION1)AS COTIZACION1, MAX(AJ.COTIZACION2)AS COTIZACION2,   " & _
+                   " MAX(AJ.CODSUCURSAL) AS CODSUCURSALAJUSTE, SUM(AJD.CANTIDADAJUSTE * AJD.COSTOPROMEDIO * AJ.COTIZACION1) AS IMPORTE,  " & _
+                   " CA.CODPLANCUENTA AS CODPLANCUENTA, " & _
+                   " CAST(MAX(AJ.FECHAAJUSTE) AS DATETIME) AS ORDENFECHA     " & _
+                   " FROM AJUSTE AJ     " & _
+                   " INNER JOIN AJUSTEDETALLE AJD ON AJ.CODAJUSTE = AJD.CODAJUSTE   " & _
+                   " INNER JOIN PRODUCTOS P ON AJD.CODPRODUCTO = P.CODPRODUCTO    " & _
+                   " INNER JOIN SUCURSAL S ON  AJ.CODSUCURSAL = S.CODSUCURSAL    " & _
+                   " INNER JOIN TIPOCOMPROBANTE TC ON  AJ.CODCOMPROBANTE = TC.CODCOMPROBANTE  " & _
+                   " INNER JOIN CONCEPTO CA ON CA.CODCONCEPTO = AJ.CODCONCEPTO    " & _
+                   " WHERE AJ.CODEMPRESA = @CODEMPRESA     " & _
+                   " " & condicionesAjustes & " " & _
+                   " AND P.CUENTAMERCADERIA IS NOT NULL  " & _
+                   " AND CA.CODPLANCUENTA IS NOT NULL    " & _
+                   " AND AJ.TIPOAJUSTE = 1 " & _
+                   " AND AJ.ESTADO IS NULL AND TC.NUMTIPOCOMPRO = '906'  " & _
+                   " GROUP BY AJ.CODAJUSTE, CA.CODPLANCUENTA     " & _
+                   " HAVING (SELECT COUNT(M.CODAJUSTE) FROM MOVIASIENTOMOVI M WHERE M.CODAJUSTE = AJ.CODAJUSTE) = 0     " & _
+                   " AND (SELECT COUNT(PP.CODPRODUCTO) FROM AJUSTEDETALLE D INNER JOIN PRODUCTOS PP ON D.CODPRODUCTO = PP.CODPRODUCTO  " & _
+                   " WHERE PP.CUENTAMERCADERIA IS NULL AND D.CODAJUSTE = AJ.CODAJUSTE) = 0       " & _
+                   " UNION ALL " & _
+                   " /*HABER.AJUSTES POR  INVENTARIO - NEGATIVO */ " & _
+                   " SELECT 2 AS COLUMNA, MAX(AJ.CODAJUSTE) AS CODAJUSTE, " & _
+                   " RTRIM(MAX(AJ.NUMAJUSTE)) AS NUMAJUSTE, CONVERT(VARCHAR(10),MAX(AJ.FECHAAJUSTE),103) AS FECHAAJUSTE, " & _
+                   " MAX(AJ.CODMONEDA) AS CODMONEDA, MAX(AJ.COTIZACION1)AS COTIZACION1, MAX(AJ.COTIZACION2)AS COTIZACION2, " & _
+                   " MAX(AJ.CODSUCURSAL) AS CODSUCURSALAJUSTE, SUM(AJD.CANTIDADAJUSTE * AJD.COSTOPROMEDIO * AJ.COTIZACION1) AS IMPORTE, " & _
+                   " P.CUENTAMERCADERIA AS CODPLANCUENTA, " & _
+                   " CAST(MAX(AJ.FECHAAJUSTE) AS DATETIME) AS ORDENFECHA " & _
+                   " FROM AJUSTE AJ " & _
+                   " INNER JOIN AJUSTEDETALLE AJD ON AJ.CODAJUSTE = AJD.CODAJUSTE " & _
+                   " INNER JOIN PRODUCTOS P ON AJD.CODPRODUCTO = P.CODPRODUCTO " & _
+                   " INNER JOIN SUCURSAL S ON  AJ.CODSUCURSAL = S.CODSUCURSAL " & _
+                   " INNER JOIN TIPOCOMPROBANTE TC ON  AJ.CODCOMPROBANTE = TC.CODCOMPROBANTE " & _
+                   " WHERE AJ.CODEMPRESA = @CODEMPRESA " & _
+                   " " & condicionesAjustes & " " & _
+                   " AND P.CUENTAMERCADERIA IS NOT NULL " & _
+                   " AND P.CUENTACOSTO IS NOT NULL " & _
+                   " AND AJ.TIPOAJUSTE = 0 " & _
+                   " AND AJ.ESTADO = 1 " & _
+                   " GROUP BY AJ.CODAJUSTE, P.CUENTAMERCADERIA " & _
+                   " HAVING (SELECT COUNT(M.CODAJUSTE) FROM MOVIASIENTOMOVI M WHERE M.CODAJUSTE = AJ.CODAJUSTE) = 0 " & _
+                   " AND (SELECT COUNT(PP.CODPRODUCTO) FROM AJUSTEDETALLE D INNER JOIN PRODUCTOS PP ON D.CODPRODUCTO = PP.CODPRODUCTO " & _
+                   " WHERE (PP.CUENTAMERCADERIA IS NULL " & _
+                   " OR PP.CUENTACOSTO IS NULL) AND D.CODAJUSTE = AJ.CODAJUSTE) = 0 " & _
+                   " UNION ALL " & _
+                   " /* HABER....AJUSTES POR  INVENTARIO - POSITIVO */ " & _
+                   " SELECT 2 AS COLUMNA, MAX(AJ.CODAJUSTE) AS CODAJUSTE, " & _
+                   " RTRIM(MAX(AJ.NUMAJUSTE)) AS NUMAJUSTE, CONVERT(VARCHAR(10),MAX(AJ.FECHAAJUSTE),103) AS FECHAAJUSTE, " & _
+                   " MAX(AJ.CODMONEDA) AS CODMONEDA, MAX(AJ.COTIZACION1)AS COTIZACION1, MAX(AJ.COTIZACION2)AS COTIZACION2, " & _
+                   " MAX(AJ.CODSUCURSAL) AS CODSUCURSALAJUSTE, SUM(AJD.CANTIDADAJUSTE * AJD.COSTOPROMEDIO * AJ.COTIZACION1) AS IMPORTE, " & _
+                   " P.CUENTACOSTO AS CODPLANCUENTA, " & _
+                   " CAST(MAX(AJ.FECHAAJUSTE) AS DATETIME) AS ORDENFECHA " & _
+                   " FROM AJUSTE AJ " & _
+                   " INNER JOIN AJUSTEDETALLE AJD ON AJ.CODAJUSTE = AJD.CODAJUSTE " & _
+                   " INNER JOIN PRODUCTOS P ON AJD.CODPRODUCTO = P.CODPRODUCTO " & _
+                   " INNER JOIN SUCURSAL S ON  AJ.CODSUCURSAL = S.CODSUCURSAL " & _
+                   " INNER JOIN TIPOCOMPROBANTE TC ON  AJ.CODCOMPROBANTE = TC.CODCOMPROBANTE " & _
+                   " WHERE AJ.CODEMPRESA = @CODEMPRESA " & _
+                   " " & condicionesAjustes & " " & _
+                   " AND P.CUENTAMERCADERIA IS NOT NULL " & _
+                   " AND P.CUENTACOSTO IS NOT NULL " & _
+                   " AND AJ.TIPOAJUSTE = 1 " & _
+                   " AND AJ.ESTADO = 1 " & _
+                   " GROUP BY AJ.CODAJUSTE, P.CUENTACOSTO " & _
+                   " HAVING (SELECT COUNT(M.CODAJUSTE) FROM MOVIASIENTOMOVI M WHERE M.CODAJUSTE = AJ.CODAJUSTE) = 0 " & _
+                   " AND (SELECT COUNT(PP.CODPRODUCTO) FROM AJUSTEDETALLE D INNER JOIN PRODUCTOS PP ON D.CODPRODUCTO = PP.CODPRODUCTO " & _
+                   " WHERE (PP.CUENTAMERCADERIA IS NULL " & _
+                   " OR PP.CUENTACOSTO IS NULL)AND D.CODAJUSTE = AJ.CODAJUSTE) = 0 " & _
+                   " UNION ALL " & _
+                   " /*HABER.. OTROS - NEGATIVO */ " & _
+                   " SELECT 2 AS COLUMNA, MAX(AJ.CODAJUSTE) AS CODAJUSTE, " & _
+                   " RTRIM(MAX(AJ.NUMAJUSTE)) AS NUMAJUSTE, CONVERT(VARCHAR(10),MAX(AJ.FECHAAJUSTE),103) AS FECHAAJUSTE, " & _
+                   " MAX(AJ.CODMONEDA) AS CODMONEDA, MAX(AJ.COTIZACION1)AS COTIZACION1, MAX(AJ.COTIZACION2)AS COTIZACION2, " & _
+                   " MAX(AJ.CODSUCURSAL) AS CODSUCURSALAJUSTE, SUM(AJD.CANTIDADAJUSTE * AJD.COSTOPROMEDIO * AJ.COTIZACION1) AS IMPORTE, " & _
+                   " P.CUENTAMERCADERIA AS CODPLANCUENTA, " & _
+                   " CAST(MAX(AJ.FECHAAJUSTE) AS DATETIME) AS ORDENFECHA " & _
+                   " FROM AJUSTE AJ " & _
+                   " INNER JOIN AJUSTEDETALLE AJD ON AJ.CODAJUSTE = AJD.CODAJUSTE " & _
+                   " INNER JOIN PRODUCTOS P ON AJD.CODPRODUCTO = P.CODPRODUCTO " & _
+                   " INNER JOIN SUCURSAL S ON  AJ.CODSUCURSAL = S.CODSUCURSAL " & _
+                   " INNER JOIN TIPOCOMPROBANTE TC ON  AJ.CODCOMPROBANTE = TC.CODCOMPROBANTE " & _
+                   " WHERE AJ.CODEMPRESA = @CODEMPRESA " & _
+                   " " & condicionesAjustes & " " & _
+                   " AND P.CUENTAMERCADERIA IS NOT NULL " & _
+                   " AND TC.CODPLANCUENTA IS NOT NULL " & _
+                   " AND AJ.TIPOAJUSTE = 0 " & _
+                   " AND AJ.ESTADO IS NULL AND TC.NUMTIPOCOMPRO <> 'AJ-' " & _
+                   " AND TC.NUMTIPOCOMPRO <> 'AP+' AND TC.NUMTIPOCOMPRO <> '906'  " & _
+                   " GROUP BY AJ.CODAJUSTE, P.CUENTAMERCADERIA " & _
+                   " HAVING (SELECT COUNT(M.CODAJUSTE) FROM MOVIASIENTOMOVI M WHERE M.CODAJUSTE = AJ.CODAJUSTE) = 0 " & _
+                   " AND (SELECT COUNT(PP.CODPRODUCTO) FROM AJUSTEDETALLE D INNER JOIN PRODUCTOS PP ON D.CODPRODUCTO = PP.CODPRODUCTO " & _
+                   " WHERE (PP.CUENTAMERCADERIA IS NULL " & _
+                   " OR PP.CUENTACOSTO IS NULL) AND D.CODAJUSTE = AJ.CODAJUSTE) = 0 " & _
+                   " UNION ALL " & _
+                   " /* HABER....OTROS - POSITIVO */ " & _
+                   " SELECT 2 AS COLUMNA, MAX(AJ.CODAJUSTE) AS CODAJUSTE, " & _
+                   " RTRIM(MAX(AJ.NUMAJUSTE)) AS NUMAJUSTE, CONVERT(VARCHAR(10),MAX(AJ.FECHAAJUSTE),103) AS FECHAAJUSTE, " & _
+                   " MAX(AJ.CODMONEDA) AS CODMONEDA, MAX(AJ.COTIZACION1)AS COTIZACION1, MAX(AJ.COTIZACION2)AS COTIZACION2, " & _
+                   " MAX(AJ.CODSUCURSAL) AS CODSUCURSALAJUSTE, SUM(AJD.CANTIDADAJUSTE * AJD.COSTOPROMEDIO * AJ.COTIZACION1) AS IMPORTE, " & _
+                   " TC.CODPLANCUENTA AS CODPLANCUENTA, " & _
+                   " CAST(MAX(AJ.FECHAAJUSTE) AS DATETIME) AS ORDENFECHA " & _
+                   " FROM AJUSTE AJ " & _
+                   " INNER JOIN AJUSTEDETALLE AJD ON AJ.CODAJUSTE = AJD.CODAJUSTE " & _
+                   " INNER JOIN PRODUCTOS P ON AJD.CODPRODUCTO = P.CODPRODUCTO " & _
+                   " INNER JOIN SUCURSAL S ON  AJ.CODSUCURSAL = S.CODSUCURSAL " & _
+                   " INNER JOIN TIPOCOMPROBANTE TC ON  AJ.CODCOMPROBANTE = TC.CODCOMPROBANTE " & _
+                   " WHERE AJ.CODEMPRESA = @CODEMPRESA " & _
+                   " " & condicionesAjustes & " " & _
+                   " AND P.CUENTAMERCADERIA IS NOT NULL " & _
+                   " AND TC.CODPLANCUENTA IS NOT NULL " & _
+                   " AND AJ.TIPOAJUSTE = 1 " & _
+                   " AND AJ.ESTADO IS NULL AND TC.NUMTIPOCOMPRO <> 'AJ-' " & _
+                   " AND TC.NUMTIPOCOMPRO <> 'AP+' AND TC.NUMTIPOCOMPRO <> '906'  " & _
+                   " GROUP BY AJ.CODAJUSTE, TC.CODPLANCUENTA " & _
+                   " HAVING (SELECT COUNT(M.CODAJUSTE) FROM MOVIASIENTOMOVI M WHERE M.CODAJUSTE = AJ.CODAJUSTE) = 0 " & _
+                   " AND (SELECT COUNT(PP.CODPRODUCTO) FROM AJUSTEDETALLE D INNER JOIN PRODUCTOS PP ON D.CODPRODUCTO = PP.CODPRODUCTO " & _
+                   " WHERE (PP.CUENTAMERCADERIA IS NULL " & _
+                   " OR PP.CUENTACOSTO IS NULL)AND D.CODAJUSTE = AJ.CODAJUSTE) = 0 " & _
+                   " ORDER BY ORDENFECHA, CODAJUSTE, NUMAJUSTE, COLUMNA, CODPLANCUENTA " & _
+                   " SET @CODASIENTO = (SELECT ISNULL(MAX(CODASIENTO),0) FROM MOVIASIENTO) " & _
+                   " SET @NUMMOVIMIENTO = (SELECT ISNULL(MAX(NUMMOVIMIENTO),0) FROM MOVIASIENTO) " & _
+                   " SET @CODSISTEMAS = (SELECT MAX(CODSISTEMAS) FROM SISTEMAS WHERE NUMSISTEMAS = '2' AND CODEMPRESA = @CODEMPRESA) " & _
+                   " SET @CODMODULO =  " & CodModulo & " " & _
+                   " OPEN CURSORAJUSTES " & _
+                   " FETCH NEXT FROM CURSORAJUSTES INTO @COLUMNA, @CODAJUSTE, @NUMAJUSTE, @FECHAAJUSTE, @CODMONEDA, " & _
+                   " @COTIZACION1, @COTIZACION2, @CODSUCURSALAJUSTE, @IMPORTE, @CODPLANCUENTA, @ORDENFECHA " & _
+                   " SET @PRIMERO = 0 " & _
+                   " SET @CODIGO = @CODAJUSTE " & _
+                   " SET @SUMADEBE = 0 " & _
+                   " SET @SUMAHABER = 0 " & _
+                   " SET @DIFERENCIA = 0 " & _
+                   " WHILE @@FETCH_STATUS = 0 " & _
+                   " BEGIN " & _
+                   " IF @CODIGO <> @CODAJUSTE " & _
+                   " BEGIN " & _
+                   " SET @PRIMERO = 0 " & _
+                   " IF @SUMADEBE > @SUMAHABER " & _
+                   " BEGIN " & _
+                   " SET @DIFERENCIA = @SUMADEBE " & _
+                   " - @SUMAHABER " & _
+                   " UPDATE MOVIASIENTODET SET IMPORTEHABER = IMPORTEHABER + @DIFERENCIA " & _
+                   " WHERE CODASIENTO = @CODASIENTO AND CODDETASIENTO = @ULTIMALINEAHABER " & _
+                   " END " & _
+                   " IF @SUMADEBE < @SUMAHABER " & _
+                   " BEGIN " & _
+                   " SET @DIFERENCIA = @SUMAHABER " & _
+                   " - @SUMADEBE " & _
+                   " UPDATE MOVIASIENTODET SET IMPORTEDEBE = IMPORTEDEBE + @DIFERENCIA " & _
+                   " WHERE CODASIENTO = @CODASIENTO AND CODDETASIENTO = @ULTIMALINEADEBE " & _
+                   " END " & _
+                   " SET @SUMADEBE = 0 " & _
+                   " SET @SUMAHABER = 0 " & _
+                   " SET @DIFERENCIA = 0 " & _
+                   " END " & _
+                   " IF @PRIMERO = 0 " & _
+                   " BEGIN " & _
+                   " SET @CODASIENTO = @CODASIENTO + 1 " & _
+                   " SET @NUMMOVIMIENTO = @NUMMOVIMIENTO + 1 " & _
+                   " INSERT INTO MOVIASIENTO(CODASIENTO, CODSUCURSAL, CODSISTEMAS, CODMODULO, CODUSUARIO, CODEMPRESA, " & _
+                   " CODCENTRO, NUMMOVIMIENTO, FECGRA, CODMONEDA, FECHAASIENTO, COTIZACION1, COTIZACION2, CODASIENTOCONTA) " & _
+                   " VALUES(@CODASIENTO, @CODSUCURSALAJUSTE, @CODSISTEMAS, @CODMODULO, @CODUSUARIO, @CODEMPRESA, " & _
+                   " @CODCENTROCOSTO, @NUMMOVIMIENTO, GETDATE(), @CODMONEDA, @FECHAAJUSTE, @COTIZACION1, @COTIZACION2, NULL) " & _
+                   " SET @CODDETASIENTO = 1 " & _
+                   " SET @COMENTARIOD = 'Ajuste Nº ' + CONVERT(VARCHAR(30),@NUMAJUSTE) " & _
+                   "  " & _
+                   " /*MOVIASIENTOMOVI*/ " & _
+                   " INSERT INTO MOVIASIENTOMOVI(CODAJUSTE, CODASIENTO) " & _
+                   " VALUES(@CODAJUSTE, @CODASIENTO) " & _
+                   "  " & _
+                   " SET @CODIGO = @CODAJUSTE " & _
+                   " END " & _
+                   " IF @COLUMNA = 1 " & _
+                   " BEGIN " & _
+                   " INSERT INTO MOVIASIENTODET(CODDETASIENTO, CODASIENTO, CODPLANCUENTA, COMENTARIO, IMPORTEDEBE, IMPORTEHABER) " & _
+                   " VALUES (@CODDETASIENTO, @CODASIENTO, @CODPLANCUENTA, @COMENTARIOD, ROUND(@IMPORTE,0), 0) " & _
+                   " SET @ULTIMALINEADEBE = @CODDETASIENTO " & _
+                   " SET @SUMADEBE = @SUMADEBE + ROUND(@IMPORTE,0) " & _
+                   " SET @CODDETASIENTO = @CODDETASIENTO + 1 " & _
+                   " END " & _
+                   " ELSE " & _
+                   " BEGIN " & _
+                   " INSERT INTO MOVIASIENTODET(CODDETASIENTO, CODASIENTO, CODPLANCUENTA, COMENTARIO, IMPORTEDEBE, IMPORTEHABER) " & _
+                   " VALUES (@CODDETASIENTO, @CODASIENTO, @CODPLANCUENTA, @COMENTARIOD, 0, ROUND(@IMPORTE,0)) " & _
+                   " SET @ULTIMALINEAHABER = @CODDETASIENTO " & _
+                   " SET @SUMAHABER = @SUMAHABER + ROUND(@IMPORTE,0) " & _
+                   " SET @CODDETASIENTO = @CODDETASIENTO + 1 " & _
+                   " END " & _
+                   " SET @PRIMERO = @PRIMERO + 1 " & _
+                   " SET @CONTADOR = @CONTADOR + 1 " & _
+                   " FETCH NEXT FROM CURSORAJUSTES INTO @COLUMNA, @CODAJUSTE, @NUMAJUSTE, @FECHAAJUSTE, @CODMONEDA, " & _
+                   " @COTIZACION1, @COTIZACION2, @CODSUCURSALAJUSTE, @IMPORTE, @CODPLANCUENTA, @ORDENFECHA " & _
+                   " END " & _
+                   " CLOSE CURSORAJUSTES " & _
+                   " DEALLOCATE CURSORAJUSTES " & _
+                   " SET @PRIMERO = 0 " & _
+                   " IF @SUMADEBE > @SUMAHABER " & _
+                   " BEGIN " & _
+                   " SET @DIFERENCIA = @SUMADEBE " & _
+                   " - @SUMAHABER " & _
+                   " UPDATE MOVIASIENTODET SET IMPORTEHABER = IMPORTEHABER + @DIFERENCIA " & _
+                   " WHERE CODASIENTO = @CODASIENTO AND CODDETASIENTO = @ULTIMALINEAHABER " & _
+                   " END " & _
+                   " IF @SUMADEBE < @SUMAHABER " & _
+                   " BEGIN " & _
+                   " SET @DIFERENCIA = @SUMAHABER " & _
+                   " - @SUMADEBE " & _
+                   " UPDATE MOVIASIENTODET SET IMPORTEDEBE = IMPORTEDEBE + @DIFERENCIA " & _
+                   " WHERE CODASIENTO = @CODASIENTO AND CODDETASIENTO = @ULTIMALINEADEBE " & _
+                   " END " & _
+                   " SET @SUMADEBE = 0 " & _
+                   " SET @SUMAHABER = 0 " & _
+                   " SET @DIFERENCIA = 0 " & _
+                   " SELECT @CONTADOR AS CONTADOR "
+        ElseIf Tipo = 2 Then
+
+            sql = " DECLARE @CODAJUSTE NUMERIC(18),@NUMAJUSTE VARCHAR(10),@CODMONEDA NUMERIC(18) " & _
+                   " DECLARE @CODSUCURSAL NUMERIC(5),@CODUSUARIO NUMERIC(5),@CODEMPRESA NUMERIC(5) " & _
+                   " DECLARE @CODCOMPROBANTE NUMERIC(18), @FECHAAJUSTE DATETIME " & _
+                   " DECLARE @COTIZACION1 NUMERIC(18,5), @COTIZACION2 NUMERIC(18,5) " & _
+                   " DECLARE @COTIZACION1P NUMERIC(18,5), @COTIZACION2P NUMERIC(18,5),@CODMONEDAP NUMERIC(18) " & _
+                   " DECLARE @CENTROCOSTO NUMERIC(18) " & _
+                   " DECLARE @EMPRESA NUMERIC(18),@USUARIO NUMERIC(18) " & _
+                   " DECLARE @CANDECIMALES INTEGER, @CANDECIMALESIMPORTE INTEGER, @DECIMALES INTEGER " & _
+                   " DECLARE @CODASIENTO NUMERIC(18), @CODASIENTOPRIMERO NUMERIC(18) " & _
+                   " DECLARE @COMENTARIOD VARCHAR(100),@COMENTARIOH VARCHAR(100) " & _
+                   " DECLARE @MONEDAPRINCIPAL NUMERIC(18) " & _
+                   " DECLARE @NUMMOVIMIENTO NUMERIC(18) " & _
+                   " DECLARE @CODSISTEMAS NUMERIC(18) " & _
+                   " DECLARE @CODMODULO NUMERIC(18) " & _
+                   " DECLARE @CODDETASIENTO NUMERIC(18) " & _
+                   " DECLARE @CUENTA NUMERIC(18) " & _
+                   " DECLARE @IMPORTE NUMERIC(18,5) " & _
+                   " DECLARE @CONTADOR NUMERIC(18) " & _
+                   " DECLARE @ORDEN INT, @MES INT, @ULTIMODIA INT, @FECHAASIENTO VARCHAR(10), @NUMSUCURSAL VARCHAR(80), @DESSUCURSALPERTENECE VARCHAR(80) " & _
+                   " DECLARE @SUMADEBE AS NUMERIC(18,5), @SUMAHABER AS NUMERIC(18,5), @DIFERENCIA AS NUMERIC(18,5) " & _
+                   " DECLARE @ULTIMALINEADEBE INT, @ULTIMALINEAHABER INT " & _
+                   " DECLARE @CUENTAPOLLOFAENADO NUMERIC(25), @CUENTAVENTAPOLLOFAENADO NUMERIC(25), @ANO INT " & _
+                   " SET @CONTADOR = 0 " & _
+                   " SET @EMPRESA =   " & codEmpresa & "  " & _
+                   " SET @USUARIO =   " & codUsuario & "  " & _
+                   " SET @CENTROCOSTO =  " & CodCentroCosto & " " & _
+                   " SET @MONEDAPRINCIPAL =  " & codMonedaPrincipal & "  " & _
+                   " SET @COTIZACION1P =  " & cotizacion1 & "  " & _
+                   " SET @COTIZACION2P =  " & cotizacion2 & "  " & _
+                   " SET @ANO = YEAR(CAST('" & Replace(fechaHasta, "'", "''") & "' AS DATETIME)) " & _
+                   " /*AJUSTE*/ " & _
+                   " DECLARE CURSORAJUSTES CURSOR STATIC FOR " & _
+                   " SELECT AJ.CODSUCURSAL AS CODSUCURSAL, " & _
+                   " CAST(MAX(AJ.FECHAAJUSTE) AS DATETIME) AS FECHAAJUSTE, " & _
+                   " MONTH(AJ.FECHAAJUSTE) AS MES, " & _
+                   " RTRIM(MAX(S.NUMSUCURSAL)) AS NUMSUCURSAL, RTRIM(MAX(S.DESSUCURSAL)) AS DESSUCURSALPERTENECE" & _
+                   " FROM AJUSTE AJ " & _
+                   " INNER JOIN AJUSTEDETALLE AJD ON AJ.CODAJUSTE = AJD.CODAJUSTE " & _
+                   " INNER JOIN PRODUCTOS P ON AJD.CODPRODUCTO = P.CODPRODUCTO " & _
+                   " INNER JOIN SUCURSAL S ON AJ.CODSUCURSAL = S.CODSUCURSAL " & _
+                   " /*INNER JOIN SUCURSAL PE ON S.CODSUCURSALPERTENECE = PE.CODSUCURSAL */INNER JOIN TIPOCOMPROBANTE TC ON AJ.CODCOMPROBANTE = TC.CODCOMPROBANTE " & _
+                   " INNER JOIN CONCEPTO CA ON CA.CODCONCEPTO = AJ.CODCONCEPTO " & _
+                   " WHERE  AJ.CODEMPRESA = @EMPRESA " & _
+                   " " & condicionesAjustes & "" & _
+                   " AND (  " & _
+                   " /* Condicion ajustes negativos x mortandad*/ " & _
+                   " (AJ.TIPOAJUSTE=0 and AJ.ESTADO IS NULL AND TC.NUMTIPOCOMPRO = 'AJ-' AND TC.CODPLANCUENTA IS NOT NULL)  " & _
+                   " OR  " & _
+                   " /* Condicion ajustes positivos x pollitos AP+*/ " & _
+                   " (AJ.TIPOAJUSTE=1 and AJ.ESTADO IS NULL AND TC.NUMTIPOCOMPRO = 'AP+' AND TC.CODPLANCUENTA IS NOT NULL)  " & _
+                   " OR  " & _
+                   " /* Condicion ajustes negativos utilizacion materiales 906 */ " & _
+                   " (AJ.TIPOAJUSTE=0 and AJ.ESTADO IS NULL AND TC.NUMTIPOCOMPRO = '906' AND CA.CODPLANCUENTA IS NOT NULL)  " & _
+                   " OR  " & _
+                   " /* Condicion ajustes positivos utilizacion materiales 906 */ " & _
+                   " (AJ.TIPOAJUSTE=1 and AJ.ESTADO IS NULL AND TC.NUMTIPOCOMPRO = '906' AND CA.CODPLANCUENTA IS NOT NULL)  " & _
+                   " OR  " & _
+                   " /* Condicion ajustes positivos x inventario*/ " & _
+                   " (AJ.TIPOAJUSTE=1 and AJ.ESTADO = 1 AND P.CUENTACOSTO IS NOT NULL)  " & _
+                   " OR  " & _
+                   " /* Condicion ajustes negativos x inventario*/ " & _
+                   " (AJ.TIPOAJUSTE=0 and AJ.ESTADO = 1 AND P.CUENTACOSTO IS NOT NULL)  " & _
+                   " OR  " & _
+                   " /* Condicion ajustes Otros Positivos*/ " & _
+                   " (AJ.TIPOAJUSTE=1 and AJ.ESTADO IS NULL AND TC.NUMTIPOCOMPRO <> 'AJ-' AND TC.NUMTIPOCOMPRO <> 'AP+' AND TC.NUMTIPOCOMPRO <> '906' AND TC.CODPLANCUENTA IS NOT NULL AND P.CUENTACOSTO IS NOT NULL)  " & _
+                   " OR  " & _
+                   " /* Condicion ajustes Otros Negativos*/ " & _
+                   " (AJ.TIPOAJUSTE=0 and AJ.ESTADO IS NULL AND TC.NUMTIPOCOMPRO <> 'AJ-' AND TC.NUMTIPOCOMPRO <> 'AP+' AND TC.NUMTIPOCOMPRO <> '906' AND TC.CODPLANCUENTA IS NOT NULL AND P.CUENTACOSTO IS NOT NULL) " & _
+                   " ) " & _
+                   " AND ISNULL((SELECT (M.CODAJUSTE) FROM MOVIASIENTOMOVI M WHERE M.CODAJUSTE = (AJ.CODAJUSTE)),0) = 0 " & _
+                   " AND (SELECT COUNT(D.CODPRODUCTO) FROM AJUSTEDETALLE D INNER JOIN PRODUCTOS PP ON D.CODPRODUCTO = PP.CODPRODUCTO " & _
+                   " WHERE (PP.CUENTAMERCADERIA IS NULL OR PP.CUENTACOSTO IS NULL) AND D.CODAJUSTE = AJ.CODAJUSTE) = 0 " & _
+                   " GROUP BY AJ.FECHAAJUSTE, AJ.CODSUCURSAL " & _
+                   " ORDER BY FECHAAJUSTE, NUMSUCURSAL  " & _
+                   "  " & _
+                   " SET @CODASIENTO = (SELECT ISNULL(MAX(CODASIENTO),0) + 1 FROM MOVIASIENTO) " & _
+                   " SET @CODASIENTOPRIMERO = @CODASIENTO " & _
+                   " SET @NUMMOVIMIENTO = (SELECT ISNULL(MAX(NUMMOVIMIENTO),0) + 1 FROM MOVIASIENTO) " & _
+                   " SET @CODSISTEMAS = (SELECT MAX(CODSISTEMAS) FROM SISTEMAS WHERE NUMSISTEMAS = '2' AND CODEMPRESA = @EMPRESA) " & _
+                   " SET @CODMODULO =  " & CodModulo & "  " & _
+                   " OPEN CURSORAJUSTES " & _
+                   " FETCH NEXT FROM CURSORAJUSTES INTO @CODSUCURSAL, @FECHAAJUSTE, @MES, @NUMSUCURSAL, @DESSUCURSALPERTENECE " & _
+                   " WHILE @@FETCH_STATUS = 0 " & _
+                   " BEGIN " & _
+                   " SET @CONTADOR = @CONTADOR + 1 " & _
+                   " SET @ULTIMODIA = DBO.FNULTIMODIAMES(MONTH(@FECHAAJUSTE),YEAR(@FECHAAJUSTE)) " & _
+                   " SET @FECHAASIENTO = CONVERT(VARCHAR(10),@FECHAAJUSTE,103) " & _
+                   " /*MOVIASIENTO*/ " & _
+                   " INSERT INTO MOVIASIENTO(CODASIENTO, CODSUCURSAL, CODSISTEMAS, CODMODULO, CODUSUARIO, CODEMPRESA, " & _
+                   " CODCENTRO, NUMMOVIMIENTO, FECGRA, CODMONEDA, FECHAASIENTO, COTIZACION1, COTIZACION2) " & _
+                   " VALUES(@CODASIENTO,@CODSUCURSAL,@CODSISTEMAS, @CODMODULO, @USUARIO,@EMPRESA, " & _
+                   " @CENTROCOSTO, @NUMMOVIMIENTO,GETDATE(),@MONEDAPRINCIPAL,@FECHAASIENTO,@COTIZACION1P,@COTIZACION2P) " & _
+                   " SET @SUMADEBE = 0 " & _
+                   " SET @SUMAHABER = 0 " & _
+                   " SET @DIFERENCIA = 0 " & _
+                   " SET @CODDETASIENTO = 0 " & _
+                   " SET @COMENTARIOD = 'Ajustes del ' + CONVERT(VARCHAR(10),@FECHAAJUSTE,103) + ' - ' + @DESSUCURSALPERTENECE " & _
+                   " SET @COMENTARIOH = 'Ajustes del ' + CONVERT(VARCHAR(10),@FECHAAJUSTE,103) + ' - ' + @DESSUCURSALPERTENECE  " & _
+                   " DECLARE @TABLA TABLE (CODAJUSTE NUMERIC(18)) " & _
+                   " DELETE FROM @TABLA " & _
+                   " /*MOVIASIENTOMOVI*/   " & _
+                   " DECLARE CURSORMOVIASIENTOMOVI CURSOR STATIC FOR " & _
+                   " SELECT DISTINCT AJ.CODAJUSTE AS CODAJUSTE " & _
+                   " FROM AJUSTE AJ " & _
+                   " INNER JOIN AJUSTEDETALLE AJD ON AJ.CODAJUSTE = AJD.CODAJUSTE " & _
+                   " INNER JOIN PRODUCTOS P ON AJD.CODPRODUCTO = P.CODPRODUCTO " & _
+                   " INNER JOIN SUCURSAL S ON AJ.CODSUCURSAL = S.CODSUCURSAL " & _
+                   " /*INNER JOIN SUCURSAL PE ON S.CODSUCURSALPERTENECE = PE.CODSUCURSAL */INNER JOIN TIPOCOMPROBANTE TC ON AJ.CODCOMPROBANTE = TC.CODCOMPROBANTE " & _
+                   " INNER JOIN CONCEPTO CA ON CA.CODCONCEPTO = AJ.CODCONCEPTO " & _
+                   " WHERE  AJ.CODEMPRESA = @EMPRESA " & _
+                   " " & condicionesAjustes & "" & _
+                   " AND (  " & _
+                   " /* Condicion ajustes negativos x mortandad*/ " & _
+                   " (AJ.TIPOAJUSTE=0 and AJ.ESTADO IS NULL AND TC.NUMTIPOCOMPRO = 'AJ-' AND TC.CODPLANCUENTA IS NOT NULL)  " & _
+                   " OR  " & _
+                   " /* Condicion ajustes AP+ positivo x pollitos*/ " & _
+                   " (AJ.TIPOAJUSTE=1 and AJ.ESTADO IS NULL AND TC.NUMTIPOCOMPRO = 'AP+' AND TC.CODPLANCUENTA IS NOT NULL)  " & _
+                   " OR  " & _
+                   " /* Condicion ajustes negativos utilizacion materiales 906 */ " & _
+                   " (AJ.TIPOAJUSTE=0 and AJ.ESTADO IS NULL AND TC.NUMTIPOCOMPRO = '906' AND CA.CODPLANCUENTA IS NOT NULL)  " & _
+                   " OR  " & _
+                   " /* Condicion ajustes positivos utilizacion materiales 906 */ " & _
+                   " (AJ.TIPOAJUSTE=1 and AJ.ESTADO IS NULL AND TC.NUMTIPOCOMPRO = '906' AND CA.CODPLANCUENTA IS NOT NULL)  " & _
+                   " OR  " & _
+                   " /* Condicion ajustes positivos x inventario*/ " & _
+                   " (AJ.TIPOAJUSTE=1 and AJ.ESTADO = 1 AND P.CUENTACOSTO IS NOT NULL)  " & _
+                   " OR  " & _
+                   " /* Condicion ajustes negativos x inventario*/ " & _
+                   " (AJ.TIPOAJUSTE=0 and AJ.ESTADO = 1 AND P.CUENTACOSTO IS NOT NULL)  " & _
+                   " OR  " & _
+                   " /* Condicion ajustes Otros Positivos*/ " & _
+                   " (AJ.TIPOAJUSTE=1 and AJ.ESTADO IS NULL AND TC.NUMTIPOCOMPRO <> 'AJ-' AND TC.NUMTIPOCOMPRO <> 'AP+' " & _
+                   " AND TC.NUMTIPOCOMPRO <> '906' AND TC.CODPLANCUENTA IS NOT NULL AND P.CUENTACOSTO IS NOT NULL)  " & _
+                   " OR  " & _
+                   " /* Condicion ajustes Otros Negativos*/ " & _
+                   " (AJ.TIPOAJUSTE=0 and AJ.ESTADO IS NULL AND TC.NUMTIPOCOMPRO <> 'AJ-' AND TC.NUMTIPOCOMPRO <> 'AP+' " & _
+                   " AND TC.NUMTIPOCOMPRO <> '906' AND TC.CODPLANCUENTA IS NOT NULL AND P.CUENTACOSTO IS NOT NULL) " & _
+                   " ) " & _
+                   " AND ISNULL((SELECT (M.CODAJUSTE) FROM MOVIASIENTOMOVI M WHERE M.CODAJUSTE = (AJ.CODAJUSTE)),0) = 0 " & _
+                   " AND (SELECT COUNT(D.CODPRODUCTO) FROM AJUSTEDETALLE D INNER JOIN PRODUCTOS PP ON D.CODPRODUCTO = PP.CODPRODUCTO " & _
+                   " WHERE (PP.CUENTAMERCADERIA IS NULL OR PP.CUENTACOSTO IS NULL) AND D.CODAJUSTE = AJ.CODAJUSTE) = 0 " & _
+                   " AND AJ.FECHAAJUSTE = @FECHAAJUSTE " & _
+                   " AND S.CODSUCURSAL = @CODSUCURSAL  " & _
+                   "   " & _
+                   " OPEN CURSORMOVIASIENTOMOVI " & _
+                   " FETCH NEXT FROM CURSORMOVIASIENTOMOVI INTO @CODAJUSTE " & _
+                   " WHILE @@FETCH_STATUS = 0 " & _
+                   " BEGIN " & _
+                   " /*TABLA*/  " & _
+                   " INSERT INTO @TABLA(CODAJUSTE) " & _
+                   " VALUES(@CODAJUSTE) " & _
+                   " /*MOVIASIENTOMOVI*/ " & _
+                   " INSERT INTO MOVIASIENTOMOVI(CODAJUSTE, CODASIENTO) " & _
+                   " VALUES(@CODAJUSTE, @CODASIENTO) " & _
+                   " FETCH NEXT FROM CURSORMOVIASIENTOMOVI INTO @CODAJUSTE " & _
+                   " END " & _
+                   " CLOSE CURSORMOVIASIENTOMOVI " & _
+                   " DEALLOCATE CURSORMOVIASIENTOMOVI " & _
+                   " /*Debe*/ " & _
+                   " DECLARE CURSORDETALLE CURSOR STATIC FOR " & _
+                   " /* DEBE... AJUSTE POR MORTANDAD - NEGATIVO*/ " & _
+                   " SELECT 1 AS ORDEN, TC.CODPLANCUENTA AS CUENTA, " & _
+                   " SUM(AJD.CANTIDADAJUSTE * AJD.COSTOPROMEDIO * AJ.COTIZACION1) AS IMPORTE, " & _
+                   " RTRIM(MAX(S.NUMSUCURSAL)) AS NUMSUCURSAL " & _
+                   " FROM AJUSTE AJ " & _
+                   " INNER JOIN AJUSTEDETALLE AJD ON AJ.CODAJUSTE = AJD.CODAJUSTE " & _
+                   " INNER JOIN PRODUCTOS P ON AJD.CODPRODUCTO = P.CODPRODUCTO " & _
+                   " INNER JOIN SUCURSAL S ON  AJ.CODSUCURSAL = S.CODSUCURSAL " & _
+                   " /*INNER JOIN SUCURSAL SS ON S.CODSUCURSALPERTENECE = SS.CODSUCURSAL */INNER JOIN TIPOCOMPROBANTE TC ON AJ.CODCOMPROBANTE = TC.CODCOMPROBANTE " & _
+                   " WHERE AJ.CODEMPRESA = @EMPRESA " & _
+                   " " & condicionesAjustes & " " & _
+                   " AND P.CUENTAMERCADERIA IS NOT NULL " & _
+                   " AND TC.CODPLANCUENTA IS NOT NULL " & _
+                   " AND AJD.CODAJUSTE IN(SELECT CODAJUSTE FROM @TABLA) " & _
+                   " AND AJ.TIPOAJUSTE = 0 " & _
+                   " AND AJ.ESTADO IS NULL AND TC.NUMTIPOCOMPRO = 'AJ-'" & _
+                   " GROUP BY AJ.FECHAAJUSTE, AJ.CODSUCURSAL, TC.CODPLANCUENTA   " & _
+                   "   " & _
+                   " UNION ALL " & _
+                   " /* AJUSTE POR DIFERENCIA EN LOTE DE POLLITOS - POSITIVO AP+*/ " & _
+                   " SELECT 1 AS ORDEN, P.CUENTAMERCADERIA AS CUENTA, " & _
+                   " SUM(AJD.CANTIDADAJUSTE * AJD.COSTOPROMEDIO * AJ.COTIZACION1) AS IMPORTE, " & _
+                   " RTRIM(MAX(S.NUMSUCURSAL)) AS NUMSUCURSAL " & _
+                   " FROM AJUSTE AJ " & _
+                   " INNER JOIN AJUSTEDETALLE AJD ON AJ.CODAJUSTE = AJD.CODAJUSTE " & _
+                   " INNER JOIN PRODUCTOS P ON AJD.CODPRODUCTO = P.CODPRODUCTO " & _
+                   " INNER JOIN SUCURSAL S ON  AJ.CODSUCURSAL = S.CODSUCURSAL /*INNER JOIN SUCURSAL SS ON  S.CODSUCURSALPERTENECE = SS.CODSUCURSAL */INNER JOIN TIPOCOMPROBANTE TC ON AJ.CODCOMPROBANTE = TC.CODCOMPROBANTE " & _
+                   " WHERE AJ.CODEMPRESA = @EMPRESA " & _
+                   " " & condicionesAjustes & " " & _
+                   " AND P.CUENTAMERCADERIA IS NOT NULL " & _
+                   " AND TC.CODPLANCUENTA IS NOT NULL " & _
+                   " AND AJD.CODAJUSTE IN(SELECT CODAJUSTE FROM @TABLA) " & _
+                   " AND AJ.TIPOAJUSTE = 1 AND AJ.ESTADO IS NULL AND TC.NUMTIPOCOMPRO = 'AP+' " & _
+                   " GROUP BY AJ.FECHAAJUSTE, AJ.CODSUCURSAL, P.CUENTAMERCADERIA   " & _
+                   "   " & _
+                   " UNION ALL " & _
+                   " /* DEBE... AJUSTE POR USO DE MATERIALES 906 - NEGATIVO*/ " & _
+                   " SELECT 1 AS ORDEN, CA.CODPLANCUENTA AS CUENTA, " & _
+                   " SUM(AJD.CANTIDADAJUSTE * AJD.COSTOPROMEDIO * AJ.COTIZACION1) AS IMPORTE, " & _
+                   " RTRIM(MAX(S.NUMSUCURSAL)) AS NUMSUCURSAL " & _
+                   " FROM AJUSTE AJ " & _
+                   " INNER JOIN AJUSTEDETALLE AJD ON AJ.CODAJUSTE = AJD.CODAJUSTE " & _
+                   " INNER JOIN PRODUCTOS P ON AJD.CODPRODUCTO = P.CODPRODUCTO " & _
+                   " INNER JOIN SUCURSAL S ON  AJ.CODSUCURSAL = S.CODSUCURSAL " & _
+                   " /*INNER JOIN SUCURSAL SS ON S.CODSUCURSALPERTENECE = SS.CODSUCURSAL */INNER JOIN TIPOCOMPROBANTE TC ON AJ.CODCOMPROBANTE = TC.CODCOMPROBANTE " & _
+                   " INNER JOIN CONCEPTO CA ON CA.CODCONCEPTO = AJ.CODCONCEPTO " & _
+                   " WHERE AJ.CODEMPRESA = @EMPRESA " & _
+                   " " & condicionesAjustes & " " & _
+                   " AND P.CUENTAMERCADERIA IS NOT NULL " & _
+                   " AND CA.CODPLANCUENTA IS NOT NULL " & _
+                   " AND AJD.CODAJUSTE IN(SELECT CODAJUSTE FROM @TABLA) " & _
+                   " AND AJ.TIPOAJUSTE = 0 " & _
+                   " AND AJ.ESTADO IS NULL AND TC.NUMTIPOCOMPRO = '906' " & _
+                   " GROUP BY AJ.FECHAAJUSTE, AJ.CODSUCURSAL, CA.CODPLANCUENTA " & _
+                   " UNION ALL " & _
+                   "  " & _
+                   " /* AJUSTE POR USO DE MATERIALES - POSITIVO 906 */ " & _
+                   " SELECT 1 AS ORDEN, P.CUENTAMERCADERIA AS CUENTA, " & _
+                   " SUM(AJD.CANTIDADAJUSTE * AJD.COSTOPROMEDIO * AJ.COTIZACION1) AS IMPORTE, " & _
+                   " RTRIM(MAX(S.NUMSUCURSAL)) AS NUMSUCURSAL " & _
+                   " FROM AJUSTE AJ " & _
+                   " INNER JOIN AJUSTEDETALLE AJD ON AJ.CODAJUSTE = AJD.CODAJUSTE " & _
+                   " INNER JOIN PRODUCTOS P ON AJD.CODPRODUCTO = P.CODPRODUCTO " & _
+                   " INNER JOIN SUCURSAL S ON  AJ.CODSUCURSAL = S.CODSUCURSAL " & _
+                   " /*INNER JOIN SUCURSAL SS ON  S.CODSUCURSALPERTENECE = SS.CODSUCURSAL */INNER JOIN TIPOCOMPROBANTE TC ON AJ.CODCOMPROBANTE = TC.CODCOMPROBANTE " & _
+                   " INNER JOIN CONCEPTO CA ON CA.CODCONCEPTO = AJ.CODCONCEPTO " & _
+                   " WHERE AJ.CODEMPRESA = @EMPRESA " & _
+                   " " & condicionesAjustes & " " & _
+                   " AND P.CUENTAMERCADERIA IS NOT NULL " & _
+                   " AND CA.CODPLANCUENTA IS NOT NULL " & _
+                   " AND AJD.CODAJUSTE IN(SELECT CODAJUSTE FROM @TABLA) " & _
+                   " AND AJ.TIPOAJUSTE = 1 AND AJ.ESTADO IS NULL AND TC.NUMTIPOCOMPRO = '906' " & _
+                   " GROUP BY AJ.FECHAAJUSTE, AJ.CODSUCURSAL, P.CUENTAMERCADERIA   " & _
+                   "   " & _
+                   " UNION ALL " & _
+                   " /*AJUSTE POR INVENTARIO - POSITIVO*/ " & _
+                   " SELECT 1 AS ORDEN, P.CUENTAMERCADERIA AS CUENTA, " & _
+                   " SUM(AJD.CANTIDADAJUSTE * AJD.COSTOPROMEDIO * AJ.COTIZACION1) AS IMPORTE, " & _
+                   " RTRIM(MAX(S.NUMSUCURSAL)) AS NUMSUCURSAL " & _
+                   " FROM AJUSTE AJ " & _
+                   " INNER JOIN AJUSTEDETALLE AJD ON AJ.CODAJUSTE = AJD.CODAJUSTE " & _
+                   " INNER JOIN PRODUCTOS P ON AJD.CODPRODUCTO = P.CODPRODUCTO " & _
+                   " INNER JOIN SUCURSAL S ON  AJ.CODSUCURSAL = S.CODSUCURSAL " & _
+                   " /*INNER JOIN SUCURSAL SS ON S.CODSUCURSALPERTENECE = SS.CODSUCURSAL */INNER JOIN TIPOCOMPROBANTE TC ON AJ.CODCOMPROBANTE = TC.CODCOMPROBANTE " & _
+                   " WHERE AJ.CODEMPRESA = @EMPRESA " & _
+                   " " & condicionesAjustes & " " & _
+                   " AND P.CUENTAMERCADERIA IS NOT NULL " & _
+                   " AND P.CUENTACOSTO IS NOT NULL " & _
+                   " AND AJ.TIPOAJUSTE = 1 " & _
+                   " AND AJ.ESTADO = 1 " & _
+                   " AND AJD.CODAJUSTE IN(SELECT CODAJUSTE FROM @TABLA) " & _
+                   " GROUP BY AJ.FECHAAJUSTE, AJ.CODSUCURSAL, P.CUENTAMERCADERIA      " & _
+                   "   " & _
+                   " UNION ALL" & _
+                   " /*AJUSTE POR INVENTARIO - NEGATIVO*/ " & _
+                   " SELECT 1 AS ORDEN, P.CUENTACOSTO AS CUENTA, " & _
+                   " SUM(AJD.CANTIDADAJUSTE * AJD.COSTOPROMEDIO * AJ.COTIZACION1) AS IMPORTE, " & _
+                   " RTRIM(MAX(S.NUMSUCURSAL)) AS NUMSUCURSAL " & _
+                   " FROM AJUSTE AJ " & _
+                   " INNER JOIN AJUSTEDETALLE AJD ON AJ.CODAJUSTE = AJD.CODAJUSTE " & _
+                   " INNER JOIN PRODUCTOS P ON AJD.CODPRODUCTO = P.CODPRODUCTO " & _
+                   " INNER JOIN SUCURSAL S ON  AJ.CODSUCURSAL = S.CODSUCURSAL " & _
+                   " /*INNER JOIN SUCURSAL SS ON S.CODSUCURSALPERTENECE = SS.CODSUCURSAL */INNER JOIN TIPOCOMPROBANTE TC ON AJ.CODCOMPROBANTE = TC.CODCOMPROBANTE " & _
+                   " WHERE AJ.CODEMPRESA = @EMPRESA " & _
+                   " " & condicionesAjustes & " " & _
+                   " AND P.CUENTAMERCADERIA IS NOT NULL " & _
+                   " AND P.CUENTACOSTO IS NOT NULL " & _
+                   " AND AJ.TIPOAJUSTE = 0 " & _
+                   " AND AJ.ESTADO = 1 " & _
+                   " AND AJD.CODAJUSTE IN(SELECT CODAJUSTE FROM @TABLA) " & _
+                   " GROUP BY AJ.FECHAAJUSTE, AJ.CODSUCURSAL, P.CUENTACOSTO      " & _
+                   "   " & _
+                   " UNION ALL " & _
+                   " /*OTROS - POSITIVO*/ " & _
+                   " SELECT 1 AS ORDEN, P.CUENTAMERCADERIA AS CUENTA, " & _
+                   " SUM(AJD.CANTIDADAJUSTE * AJD.COSTOPROMEDIO * AJ.COTIZACION1) AS IMPORTE, " & _
+                   " RTRIM(MAX(S.NUMSUCURSAL)) AS NUMSUCURSAL " & _
+                   " FROM AJUSTE AJ " & _
+                   " INNER JOIN AJUSTEDETALLE AJD ON AJ.CODAJUSTE = AJD.CODAJUSTE " & _
+                   " INNER JOIN PRODUCTOS P ON AJD.CODPRODUCTO = P.CODPRODUCTO " & _
+                   " INNER JOIN SUCURSAL S ON  AJ.CODSUCURSAL = S.CODSUCURSAL " & _
+                   " /*INNER JOIN SUCURSAL SS ON S.CODSUCURSALPERTENECE = SS.CODSUCURSAL */INNER JOIN TIPOCOMPROBANTE TC ON AJ.CODCOMPROBANTE = TC.CODCOMPROBANTE " & _
+                   " WHERE AJ.CODEMPRESA = @EMPRESA " & _
+                   " " & condicionesAjustes & " " & _
+                   " AND P.CUENTAMERCADERIA IS NOT NULL " & _
+                   " AND TC.CODPLANCUENTA IS NOT NULL " & _
+                   " AND AJD.CODAJUSTE IN(SELECT CODAJUSTE FROM @TABLA) " & _
+                   " AND AJ.TIPOAJUSTE = 1 AND AJ.ESTADO IS NULL AND TC.NUMTIPOCOMPRO <> 'AJ-' AND TC.NUMTIPOCOMPRO <> 'AP+' AND TC.NUMTIPOCOMPRO <> '906'  " & _
+                   " GROUP BY AJ.FECHAAJUSTE, AJ.CODSUCURSAL, P.CUENTAMERCADERIA      " & _
+                   "   " & _
+                   " UNION ALL" & _
+                   " /*AJUSTE OTROS - NEGATIVO*/ " & _
+                   " SELECT 1 AS ORDEN, TC.CODPLANCUENTA AS CUENTA, " & _
+                   " SUM(AJD.CANTIDADAJUSTE * AJD.COSTOPROMEDIO * AJ.COTIZACION1) AS IMPORTE, " & _
+                   " RTRIM(MAX(S.NUMSUCURSAL)) AS NUMSUCURSAL " & _
+                   " FROM AJUSTE AJ " & _
+                   " INNER JOIN AJUSTEDETALLE AJD ON AJ.CODAJUSTE = AJD.CODAJUSTE " & _
+                   " INNER JOIN PRODUCTOS P ON AJD.CODPRODUCTO = P.CODPRODUCTO " & _
+                   " INNER JOIN SUCURSAL S ON  AJ.CODSUCURSAL = S.CODSUCURSAL " & _
+                   " /*INNER JOIN SUCURSAL SS ON S.CODSUCURSALPERTENECE = SS.CODSUCURSAL */INNER JOIN TIPOCOMPROBANTE TC ON AJ.CODCOMPROBANTE = TC.CODCOMPROBANTE " & _
+                   " WHERE AJ.CODEMPRESA = @EMPRESA " & _
+                   " " & condicionesAjustes & " " & _
+                   " AND P.CUENTAMERCADERIA IS NOT NULL " & _
+                   " AND TC.CODPLANCUENTA IS NOT NULL " & _
+                   " AND AJD.CODAJUSTE IN(SELECT CODAJUSTE FROM @TABLA) " & _
+                   " AND AJ.TIPOAJUSTE = 0 AND AJ.ESTADO IS NULL AND TC.NUMTIPOCOMPRO <> 'AJ-' AND TC.NUMTIPOCOMPRO <> 'AP+' " & _
+                   " AND TC.NUMTIPOCOMPRO <> '906' " & _
+                   " GROUP BY AJ.FECHAAJUSTE, AJ.CODSUCURSAL, TC.CODPLANCUENTA   " & _
+                   "   " & _
+                   " UNION ALL   " & _
+                   " /*HABER ...AJUSTE POR MORTADAD - NEGATIVO*/ " & _
+                   " SELECT 2 AS ORDEN, P.CUENTAMERCADERIA AS CUENTA, " & _
+                   " SUM(AJD.CANTIDADAJUSTE * AJD.COSTOPROMEDIO * AJ.COTIZACION1) AS IMPORTE, " & _
+                   " RTRIM(MAX(S.NUMSUCURSAL)) AS NUMSUCURSAL " & _
+                   " FROM AJUSTE AJ " & _
+                   " INNER JOIN AJUSTEDETALLE AJD ON AJ.CODAJUSTE = AJD.CODAJUSTE " & _
+                   " INNER JOIN PRODUCTOS P ON AJD.CODPRODUCTO = P.CODPRODUCTO " & _
+                   " INNER JOIN SUCURSAL S ON  AJ.CODSUCURSAL = S.CODSUCURSAL " & _
+                   " /*INNER JOIN SUCURSAL SS ON  S.CODSUCURSALPERTENECE = SS.CODSUCURSAL */INNER JOIN TIPOCOMPROBANTE TC ON AJ.CODCOMPROBANTE = TC.CODCOMPROBANTE " & _
+                   " WHERE AJ.CODEMPRESA = @EMPRESA " & _
+                   " " & condicionesAjustes & " " & _
+                   " AND P.CUENTAMERCADERIA IS NOT NULL " & _
+                   " AND TC.CODPLANCUENTA IS NOT NULL " & _
+                   " AND AJD.CODAJUSTE IN(SELECT CODAJUSTE FROM @TABLA) " & _
+                   " AND AJ.TIPOAJUSTE = 0 AND AJ.ESTADO IS NULL AND TC.NUMTIPOCOMPRO = 'AJ-'  " & _
+                   " GROUP BY AJ.FECHAAJUSTE, AJ.CODSUCURSAL, P.CUENTAMERCADERIA    " & _
+                   "   " & _
+                   " UNION ALL " & _
+                   " /* HABER... AJUSTE POR DIFERENCIA LOTE DE POLLITOS AP+ - POSITIVO*/ " & _
+                   " SELECT 2 AS ORDEN, TC.CODPLANCUENTA AS CUENTA, " & _
+                   " SUM(AJD.CANTIDADAJUSTE * AJD.COSTOPROMEDIO * AJ.COTIZACION1) AS IMPORTE, " & _
+                   " RTRIM(MAX(S.NUMSUCURSAL)) AS NUMSUCURSAL " & _
+                   " FROM AJUSTE AJ " & _
+                   " INNER JOIN AJUSTEDETALLE AJD ON AJ.CODAJUSTE = AJD.CODAJUSTE " & _
+                   " INNER JOIN PRODUCTOS P ON AJD.CODPRODUCTO = P.CODPRODUCTO " & _
+                   " INNER JOIN SUCURSAL S ON  AJ.CODSUCURSAL = S.CODSUCURSAL " & _
+                   " /*INNER JOIN SUCURSAL SS ON S.CODSUCURSALPERTENECE = SS.CODSUCURSAL */INNER JOIN TIPOCOMPROBANTE TC ON AJ.CODCOMPROBANTE = TC.CODCOMPROBANTE " & _
+                   " WHERE AJ.CODEMPRESA = @EMPRESA " & _
+                   " " & condicionesAjustes & " " & _
+                   " AND P.CUENTAMERCADERIA IS NOT NULL " & _
+                   " AND TC.CODPLANCUENTA IS NOT NULL " & _
+                   " AND AJD.CODAJUSTE IN(SELECT CODAJUSTE FROM @TABLA) " & _
+                   " AND AJ.TIPOAJUSTE = 1 " & _
+                   " AND AJ.ESTADO IS NULL AND TC.NUMTIPOCOMPRO = 'AP+'" & _
+                   " GROUP BY AJ.FECHAAJUSTE, AJ.CODSUCURSAL, TC.CODPLANCUENTA   " & _
+                   "   " & _
+                   " UNION ALL  " & _
+                   " /*HABER ...AJUSTE POR USO DE MATERIALES 906 - NEGATIVO */ " & _
+                   " SELECT 2 AS ORDEN, P.CUENTAMERCADERIA AS CUENTA, " & _
+                   " SUM(AJD.CANTIDADAJUSTE * AJD.COSTOPROMEDIO * AJ.COTIZACION1) AS IMPORTE, " & _
+                   " RTRIM(MAX(S.NUMSUCURSAL)) AS NUMSUCURSAL " & _
+                   " FROM AJUSTE AJ " & _
+                   " INNER JOIN AJUSTEDETALLE AJD ON AJ.CODAJUSTE = AJD.CODAJUSTE " & _
+                   " INNER JOIN PRODUCTOS P ON AJD.CODPRODUCTO = P.CODPRODUCTO " & _
+                   " INNER JOIN SUCURSAL S ON  AJ.CODSUCURSAL = S.CODSUCURSAL " & _
+                   " /*INNER JOIN SUCURSAL SS ON  S.CODSUCURSALPERTENECE = SS.CODSUCURSAL */INNER JOIN TIPOCOMPROBANTE TC ON AJ.CODCOMPROBANTE = TC.CODCOMPROBANTE " & _
+                   " INNER JOIN CONCEPTO CA ON CA.CODCONCEPTO = AJ.CODCONCEPTO " & _
+                   " WHERE AJ.CODEMPRESA = @EMPRESA " & _
+                   " " & condicionesAjustes & " " & _
+                   " AND P.CUENTAMERCADERIA IS NOT NULL " & _
+                   " AND CA.CODPLANCUENTA IS NOT NULL " & _
+                   " AND AJD.CODAJUSTE IN(SELECT CODAJUSTE FROM @TABLA) " & _
+                   " AND AJ.TIPOAJUSTE = 0 AND AJ.ESTADO IS NULL AND TC.NUMTIPOCOMPRO = '906'  " & _
+                   " GROUP BY AJ.FECHAAJUSTE, AJ.CODSUCURSAL, P.CUENTAMERCADERIA   " & _
+                   " UNION ALL   " & _
+                   " /* HABER... AJUSTE POR USO DE MATERIALES 906 - POSITIVO */ " & _
+                   " SELECT 2 AS ORDEN, CA.CODPLANCUENTA AS CUENTA, " & _
+                   " SUM(AJD.CANTIDADAJUSTE * AJD.COSTOPROMEDIO * AJ.COTIZACION1) AS IMPORTE, " & _
+                   " RTRIM(MAX(S.NUMSUCURSAL)) AS NUMSUCURSAL " & _
+                   " FROM AJUSTE AJ " & _
+                   " INNER JOIN AJUSTEDETALLE AJD ON AJ.CODAJUSTE = AJD.CODAJUSTE " & _
+                   " INNER JOIN PRODUCTOS P ON AJD.CODPRODUCTO = P.CODPRODUCTO " & _
+                   " INNER JOIN SUCURSAL S ON  AJ.CODSUCURSAL = S.CODSUCURSAL " & _
+                   " /*INNER JOIN SUCURSAL SS ON S.CODSUCURSALPERTENECE = SS.CODSUCURSAL */INNER JOIN TIPOCOMPROBANTE TC ON AJ.CODCOMPROBANTE = TC.CODCOMPROBANTE " & _
+                   " INNER JOIN CONCEPTO CA ON CA.CODCONCEPTO = AJ.CODCONCEPTO " & _
+                   " WHERE AJ.CODEMPRESA = @EMPRESA " & _
+                   " " & condicionesAjustes & " " & _
+                   " AND P.CUENTAMERCADERIA IS NOT NULL " & _
+                   " AND CA.CODPLANCUENTA IS NOT NULL " & _
+                   " AND AJD.CODAJUSTE IN(SELECT CODAJUSTE FROM @TABLA) " & _
+                   " AND AJ.TIPOAJUSTE = 1  AND AJ.ESTADO IS NULL AND TC.NUMTIPOCOMPRO = '906' " & _
+                   " GROUP BY AJ.FECHAAJUSTE, AJ.CODSUCURSAL, CA.CODPLANCUENTA   " & _
+                   "   " & _
+                   " UNION ALL" & _
+                   " /*AJUSTE POR INVENTARIO - POSITIVO*/ " & _
+                   " SELECT 2 AS ORDEN, P.CUENTACOSTO AS CUENTA, " & _
+                   " SUM(AJD.CANTIDADAJUSTE * AJD.COSTOPROMEDIO * AJ.COTIZACION1) AS IMPORTE, " & _
+                   " RTRIM(MAX(S.NUMSUCURSAL)) AS NUMSUCURSAL " & _
+                   " FROM AJUSTE AJ " & _
+                   " INNER JOIN AJUSTEDETALLE AJD ON AJ.CODAJUSTE = AJD.CODAJUSTE " & _
+                   " INNER JOIN PRODUCTOS P ON AJD.CODPRODUCTO = P.CODPRODUCTO " & _
+                   " INNER JOIN SUCURSAL S ON  AJ.CODSUCURSAL = S.CODSUCURSAL " & _
+                   " /*INNER JOIN SUCURSAL SS ON S.CODSUCURSALPERTENECE = SS.CODSUCURSAL */INNER JOIN TIPOCOMPROBANTE TC ON AJ.CODCOMPROBANTE = TC.CODCOMPROBANTE " & _
+                   " WHERE AJ.CODEMPRESA = @EMPRESA " & _
+                   " " & condicionesAjustes & " " & _
+                   " AND P.CUENTAMERCADERIA IS NOT NULL " & _
+                   " AND P.CUENTACOSTO IS NOT NULL " & _
+                   " AND AJ.TIPOAJUSTE = 1 AND AJ.ESTADO = 1 " & _
+                   " AND AJD.CODAJUSTE IN(SELECT CODAJUSTE FROM @TABLA) " & _
+                   " GROUP BY AJ.FECHAAJUSTE, AJ.CODSUCURSAL, P.CUENTACOSTO" & _
+                   " UNION ALL " & _
+                   " /*AJUSTE POR INVENTARIO - NEGATIVO*/ " & _
+                   " SELECT 2 AS ORDEN, P.CUENTAMERCADERIA AS CUENTA, " & _
+                   " SUM(AJD.CANTIDADAJUSTE * AJD.COSTOPROMEDIO * AJ.COTIZACION1) AS IMPORTE, " & _
+                   " RTRIM(MAX(S.NUMSUCURSAL)) AS NUMSUCURSAL " & _
+                   " FROM AJUSTE AJ " & _
+                   " INNER JOIN AJUSTEDETALLE AJD ON AJ.CODAJUSTE = AJD.CODAJUSTE " & _
+                   " INNER JOIN PRODUCTOS P ON AJD.CODPRODUCTO = P.CODPRODUCTO " & _
+                   " INNER JOIN SUCURSAL S ON  AJ.CODSUCURSAL = S.CODSUCURSAL" & _
+                   " /*INNER JOIN SUCURSAL SS ON S.CODSUCURSALPERTENECE = SS.CODSUCURSAL*/ " & _
+                   " INNER JOIN TIPOCOMPROBANTE TC ON AJ.CODCOMPROBANTE = TC.CODCOMPROBANTE " & _
+                   " WHERE AJ.CODEMPRESA = @EMPRESA " & _
+                   " " & condicionesAjustes & " " & _
+                   " AND P.CUENTAMERCADERIA IS NOT NULL " & _
+                   " AND P.CUENTACOSTO IS NOT NULL " & _
+                   " AND AJ.TIPOAJUSTE = 0 AND AJ.ESTADO = 1 " & _
+                   " AND AJD.CODAJUSTE IN(SELECT CODAJUSTE FROM @TABLA) " & _
+                   " GROUP BY AJ.FECHAAJUSTE, AJ.CODSUCURSAL, P.CUENTAMERCADERIA      " & _
+                   "   " & _
+                   " UNION ALL " & _
+                   " /*OTROS - POSITIVO*/ " & _
+                   " SELECT 2 AS ORDEN, TC.CODPLANCUENTA AS CUENTA, " & _
+                   " SUM(AJD.CANTIDADAJUSTE * AJD.COSTOPROMEDIO * AJ.COTIZACION1) AS IMPORTE, " & _
+                   " RTRIM(MAX(S.NUMSUCURSAL)) AS NUMSUCURSAL " & _
+                   " FROM AJUSTE AJ " & _
+                   " INNER JOIN AJUSTEDETALLE AJD ON AJ.CODAJUSTE = AJD.CODAJUSTE " & _
+                   " INNER JOIN PRODUCTOS P ON AJD.CODPRODUCTO = P.CODPRODUCTO " & _
+                   " INNER JOIN SUCURSAL S ON  AJ.CODSUCURSAL = S.CODSUCURSAL" & _
+                   " /*INNER JOIN SUCURSAL SS ON S.CODSUCURSALPERTENECE = SS.CODSUCURSAL*/ " & _
+                   " INNER JOIN TIPOCOMPROBANTE TC ON AJ.CODCOMPROBANTE = TC.CODCOMPROBANTE " & _
+                   " WHERE AJ.CODEMPRESA = @EMPRESA " & _
+                   " " & condicionesAjustes & " " & _
+                   " AND P.CUENTAMERCADERIA IS NOT NULL " & _
+                   " AND TC.CODPLANCUENTA IS NOT NULL " & _
+                   " AND AJD.CODAJUSTE IN(SELECT CODAJUSTE FROM @TABLA) " & _
+                   " AND AJ.TIPOAJUSTE = 1 AND AJ.ESTADO IS NULL AND TC.NUMTIPOCOMPRO <> 'AJ-' AND TC.NUMTIPOCOMPRO <> 'AP+' AND TC.NUMTIPOCOMPRO <> '906'  " & _
+                   " GROUP BY AJ.FECHAAJUSTE, AJ.CODSUCURSAL, TC.CODPLANCUENTA   " & _
+                   "   " & _
+                   " UNION ALL" & _
+                   " /*OTROS - NEGATIVO*/ " & _
+                   " SELECT 2 AS ORDEN, P.CUENTAMERCADERIA AS CUENTA, " & _
+                   " SUM(AJD.CANTIDADAJUSTE * AJD.COSTOPROMEDIO * AJ.COTIZACION1) AS IMPORTE, " & _
+                   " RTRIM(MAX(S.NUMSUCURSAL)) AS NUMSUCURSAL " & _
+                   " FROM AJUSTE AJ " & _
+                   " INNER JOIN AJUSTEDETALLE AJD ON AJ.CODAJUSTE = AJD.CODAJUSTE " & _
+                   " INNER JOIN PRODUCTOS P ON AJD.CODPRODUCTO = P.CODPRODUCTO " & _
+                   " INNER JOIN SUCURSAL S ON  AJ.CODSUCURSAL = S.CODSUCURSAL " & _
+                   " /*INNER JOIN SUCURSAL SS ON S.CODSUCURSALPERTENECE = SS.CODSUCURSAL */INNER JOIN TIPOCOMPROBANTE TC ON AJ.CODCOMPROBANTE = TC.CODCOMPROBANTE " & _
+                   " WHERE AJ.CODEMPRESA = @EMPRESA " & _
+                   " " & condicionesAjustes & " " & _
+                   " AND P.CUENTAMERCADERIA IS NOT NULL " & _
+                   " AND TC.CODPLANCUENTA IS NOT NULL " & _
+                   " AND AJD.CODAJUSTE IN(SELECT CODAJUSTE FROM @TABLA) " & _
+                   " AND AJ.TIPOAJUSTE = 0 AND AJ.ESTADO IS NULL AND TC.NUMTIPOCOMPRO <> 'AJ-' AND TC.NUMTIPOCOMPRO <> 'AP+'  AND TC.NUMTIPOCOMPRO <> '906'  " & _
+                   " GROUP BY AJ.FECHAAJUSTE, AJ.CODSUCURSAL, P.CUENTAMERCADERIA   " & _
+                   " ORDER BY ORDEN " & _
+                   "  " & _
+                   " OPEN CURSORDETALLE " & _
+                   " FETCH NEXT FROM CURSORDETALLE INTO @ORDEN, @CUENTA, @IMPORTE, @NUMSUCURSAL " & _
+                   " WHILE @@FETCH_STATUS = 0 " & _
+                   " BEGIN " & _
+                   " IF @ORDEN = 1 " & _
+                   " BEGIN " & _
+                   " IF @IMPORTE > 0" & _
+                   " BEGIN " & _
+                   " SET @CODDETASIENTO = @CODDETASIENTO + 1 " & _
+                   " /*MoviAsientoDet Debe */ " & _
+                   " INSERT INTO MOVIASIENTODET(CODDETASIENTO, CODASIENTO, CODPLANCUENTA, COMENTARIO, IMPORTEDEBE, IMPORTEHABER) " & _
+                   " VALUES(@CODDETASIENTO, @CODASIENTO, @CUENTA, @COMENTARIOD, ROUND(@IMPORTE,0), 0) " & _
+                   " SET @ULTIMALINEADEBE = @CODDETASIENTO " & _
+                   " SET @SUMADEBE = @SUMADEBE + ROUND(@IMPORTE,0) " & _
+                   " END " & _
+                   " /*IF @IMPORTE <=0 */ " & _
+                   " /*BEGIN */ " & _
+                   " /*ELIMINA LOS MOVIMIENTOS INSERTADOS  */   " & _
+                   " /*DELETE FROM MOVIASIENTOMOVI WHERE CODASIENTO = @CODASIENTO */ " & _
+                   " /*DELETE FROM MOVIASIENTODET WHERE CODASIENTO = @CODASIENTO */ " & _
+                   " /*End */ " & _
+                   " END " & _
+                   " ELSE" & _
+                   " BEGIN" & _
+                   " IF @IMPORTE > 0" & _
+                   " BEGIN" & _
+                   " SET @CODDETASIENTO = @CODDETASIENTO + 1 " & _
+                   " /*MoviAsientoDet Haber */" & _
+                   " INSERT INTO MOVIASIENTODET(CODDETASIENTO, CODASIENTO, CODPLANCUENTA, COMENTARIO, IMPORTEDEBE, IMPORTEHABER) " & _
+                   " VALUES(@CODDETASIENTO, @CODASIENTO, @CUENTA, @COMENTARIOH + @NUMSUCURSAL,0, ROUND(@IMPORTE,0)) " & _
+                   " SET @ULTIMALINEAHABER = @CODDETASIENTO" & _
+                   " SET @SUMAHABER = @SUMAHABER + ROUND(@IMPORTE,0)" & _
+                   " END" & _
+                   " /*IF @IMPORTE <=0 */" & _
+                   " /*BEGIN */ /*ELIMINA LOS MOVIMIENTOS INSERTADOS  */   /*DELETE FROM MOVIASIENTOMOVI WHERE CODASIENTO = @CODASIENTO */ /*DELETE FROM MOVIASIENTODET WHERE CODASIENTO = @CODASIENTO */ /* End */ " & _
+                   " END" & _
+                   " FETCH NEXT FROM CURSORDETALLE INTO @ORDEN, @CUENTA, @IMPORTE, @NUMSUCURSAL" & _
+                   " END" & _
+                   " CLOSE CURSORDETALLE" & _
+                   " DEALLOCATE CURSORDETALLE" & _
+                   " IF @SUMADEBE > @SUMAHABER" & _
+                   " BEGIN" & _
+                   " SET @DIFERENCIA = @SUMADEBE " & _
+                   " - @SUMAHABER" & _
+                   " UPDATE MOVIASIENTODET SET IMPORTEHABER = IMPORTEHABER + @DIFERENCIA" & _
+                   " WHERE CODASIENTO = @CODASIENTO AND CODDETASIENTO = @ULTIMALINEAHABER" & _
+                   " END" & _
+                   " IF @SUMADEBE < @SUMAHABER" & _
+                   " BEGIN" & _
+                   " SET @DIFERENCIA = @SUMAHABER " & _
+                   " - @SUMADEBE" & _
+                   " UPDATE MOVIASIENTODET SET IMPORTEDEBE = IMPORTEDEBE + @DIFERENCIA" & _
+                   " WHERE CODASIENTO = @CODASIENTO AND CODDETASIENTO = @ULTIMALINEADEBE" & _
+                   " END" & _
+                   " /*DELETE FROM MOVIASIENTOMOVI WHERE CODASIENTO = @CODASIENTO AND CODASIENTO NOT IN " & _
+                   " (SELECT CODASIENTO FROM MOVIASIENTODET) */" & _
+                   " /*DELETE FROM MOVIASIENTODET WHERE CODASIENTO = @CODASIENTO AND CODASIENTO NOT IN " & _
+                   " (SELECT CODASIENTO FROM MOVIASIENTOMOVI) */" & _
+                   " /*DELETE FROM MOVIASIENTO WHERE CODASIENTO = @CODASIENTO " & _
+                   " AND CODASIENTO NOT IN (SELECT CODASIENTO FROM MOVIASIENTOMOVI) " & _
+                   " AND CODASIENTO NOT IN (SELECT CODASIENTO FROM MOVIASIENTODET) */" & _
+                   " SET @SUMADEBE = 0" & _
+                   " SET @SUMAHABER = 0" & _
+                   " SET @DIFERENCIA = 0" & _
+                   " SET @CODASIENTO = @CODASIENTO + 1" & _
+                   " FETCH NEXT FROM CURSORAJUSTES INTO @CODSUCURSAL, @FECHAAJUSTE, @MES, @NUMSUCURSAL, @DESSUCURSALPERTENECE" & _
+                   " SET @NUMMOVIMIENTO = @NUMMOVIMIENTO + 1" & _
+                   " END " & _
+                   " CLOSE CURSORAJUSTES " & _
+                   " DEALLOCATE CURSORAJUSTES " & _
+                   " SELECT @CONTADOR AS CONTADOR "
+
+        ElseIf Tipo = 3 Then
+            sql = " DECLARE @CODAJUSTE NUMERIC(18),@NUMAJUSTE VARCHAR(10),@CODMONEDA NUMERIC(18) " & _
+                  " DECLARE @CODSUCURSAL NUMERIC(5),@CODUSUARIO NUMERIC(5),@CODEMPRESA NUMERIC(5) " & _
+                  " DECLARE @CODCOMPROBANTE NUMERIC(18), @FECHAAJUSTE DATETIME " & _
+                  " DECLARE @COTIZACION1 NUMERIC(18,5), @COTIZACION2 NUMERIC(18,5) " & _
+                  " DECLARE @COTIZACION1P NUMERIC(18,5), @COTIZACION2P NUMERIC(18,5),@CODMONEDAP NUMERIC(18) " & _
+                  " DECLARE @CENTROCOSTO NUMERIC(18) " & _
+                  " DECLARE @EMPRESA NUMERIC(18),@USUARIO NUMERIC(18) " & _
+                  " DECLARE @CANDECIMALES INTEGER, @CANDECIMALESIMPORTE INTEGER, @DECIMALES INTEGER " & _
+                  " DECLARE @CODASIENTO NUMERIC(18) " & _
+                  " DECLARE @COMENTARIOD VARCHAR(100),@COMENTARIOH VARCHAR(100) " & _
+                  " DECLARE @MONEDAPRINCIPAL NUMERIC(18) " & _
+                  " DECLARE @NUMMOVIMIENTO NUMERIC(18) " & _
+                  " DECLARE @CODSISTEMAS NUMERIC(18) " & _
+                  " DECLARE @CODMODULO NUMERIC(18) " & _
+                  " DECLARE @CODDETASIENTO NUMERIC(18) " & _
+                  " DECLARE @CUENTA NUMERIC(18) " & _
+                  " DECLARE @IMPORTE NUMERIC(18,5) " & _
+                  " DECLARE @CONTADOR NUMERIC(18) " & _
+                  " DECLARE @ORDEN INT, @MES INT, @ULTIMODIA INT, @FECHAASIENTO VARCHAR(10), @NUMSUCURSAL VARCHAR(80), @DESSUCURSALPERTENECE VARCHAR(80) " & _
+                  " DECLARE @SUMADEBE AS NUMERIC(18,5), @SUMAHABER AS NUMERIC(18,5), @DIFERENCIA AS NUMERIC(18,5) " & _
+                  " DECLARE @ULTIMALINEADEBE INT, @ULTIMALINEAHABER INT " & _
+                  " DECLARE @CUENTAPOLLOFAENADO NUMERIC(25), @CUENTAVENTAPOLLOFAENADO NUMERIC(25), @ANO INT " & _
+                  " SET @CONTADOR = 0 " & _
+                  " SET @EMPRESA =   " & codEmpresa & "  " & _
+                  " SET @USUARIO =   " & codUsuario & "  " & _
+                  " SET @CENTROCOSTO =  " & CodCentroCosto & " " & _
+                  " SET @MONEDAPRINCIPAL =  " & codMonedaPrincipal & "  " & _
+                  " SET @COTIZACION1P =  " & cotizacion1 & "  " & _
+                  " SET @COTIZACION2P =  " & cotizacion2 & "  " & _
+                  " SET @ANO = YEAR(CAST('" & Replace(fechaHasta, "'", "''") & "' AS DATETIME)) " & _
+                  " /*AJUSTE*/ " & _
+                  " DECLARE CURSORAJUSTES CURSOR STATIC FOR " & _
+                  " SELECT AJ.CODSUCURSAL AS CODSUCURSAL, " & _
+                  " CAST(MAX(AJ.FECHAAJUSTE) AS DATETIME) AS FECHAAJUSTE, " & _
+                  " MONTH(AJ.FECHAAJUSTE) AS MES, " & _
+                  " RTRIM(MAX(S.NUMSUCURSAL)) AS NUMSUCURSAL, RTRIM(MAX(S.DESSUCURSAL)) AS DESSUCURSALPERTENECE" & _
+                  " FROM AJUSTE AJ " & _
+                  " INNER JOIN AJUSTEDETALLE AJD ON AJ.CODAJUSTE = AJD.CODAJUSTE " & _
+                  " INNER JOIN PRODUCTOS P ON AJD.CODPRODUCTO = P.CODPRODUCTO " & _
+                  " INNER JOIN SUCURSAL S ON AJ.CODSUCURSAL = S.CODSUCURSAL " & _
+                  " /*INNER JOIN SUCURSAL PE ON S.CODSUCURSALPERTENECE = PE.CODSUCURSAL */INNER JOIN TIPOCOMPROBANTE TC ON AJ.CODCOMPROBANTE = TC.CODCOMPROBANTE " & _
+                  " INNER JOIN CONCEPTO CA ON CA.CODCONCEPTO = AJ.CODCONCEPTO " & _
+                  " WHERE  AJ.CODEMPRESA = @EMPRESA " & _
+                  " " & condicionesAjustes & "" & _
+                  " AND (  " & _
+                  " /* Condicion ajustes negativos x mortandad*/ " & _
+                  " (AJ.TIPOAJUSTE=0 and AJ.ESTADO IS NULL AND TC.NUMTIPOCOMPRO = 'AJ-' AND TC.CODPLANCUENTA IS NOT NULL)  " & _
+                  " OR  " & _
+                  " /* Condicion ajustes positivos AP+ x pollitos*/ " & _
+                  " (AJ.TIPOAJUSTE=1 and AJ.ESTADO IS NULL AND TC.NUMTIPOCOMPRO = 'AP+' AND TC.CODPLANCUENTA IS NOT NULL)  " & _
+                  " OR  " & _
+                  " /* Condicion ajustes negativos utilizacion materiales 906 */ " & _
+                  " (AJ.TIPOAJUSTE=0 and AJ.ESTADO IS NULL AND TC.NUMTIPOCOMPRO = '906' AND CA.CODPLANCUENTA IS NOT NULL)  " & _
+                  " OR  " & _
+                  " /* Condicion ajustes positivos utilizacion materiales 906 */ " & _
+                  " (AJ.TIPOAJUSTE=1 and AJ.ESTADO IS NULL AND TC.NUMTIPOCOMPRO = '906' AND CA.CODPLANCUENTA IS NOT NULL)  " & _
+                  " OR  " & _
+                  " /* Condicion ajustes positivos x inventario*/ " & _
+                  " (AJ.TIPOAJUSTE=1 and AJ.ESTADO = 1 AND P.CUENTACOSTO IS NOT NULL)  " & _
+                  " OR  " & _
+                  " /* Condicion ajustes negativos x inventario*/ " & _
+                  " (AJ.TIPOAJUSTE=0 and AJ.ESTADO = 1 AND P.CUENTACOSTO IS NOT NULL)  " & _
+                  " OR  " & _
+                  " /* Condicion ajustes Otros Positivos*/ " & _
+                  " (AJ.TIPOAJUSTE=1 and AJ.ESTADO IS NULL AND TC.NUMTIPOCOMPRO <> 'AJ-' AND TC.NUMTIPOCOMPRO <> 'AP+' AND TC.NUMTIPOCOMPRO <> '906' AND TC.CODPLANCUENTA IS NOT NULL AND P.CUENTACOSTO IS NOT NULL)  " & _
+                  " OR  " & _
+                  " /* Condicion ajustes Otros Negativos*/ " & _
+                  " (AJ.TIPOAJUSTE=0 and AJ.ESTADO IS NULL AND TC.NUMTIPOCOMPRO <> 'AJ-' AND TC.NUMTIPOCOMPRO <> 'AP+' AND TC.NUMTIPOCOMPRO <> '906' AND TC.CODPLANCUENTA IS NOT NULL AND P.CUENTACOSTO IS NOT NULL) " & _
+                  " ) " & _
+                  " AND ISNULL((SELECT (M.CODAJUSTE) FROM MOVIASIENTOMOVI M WHERE M.CODAJUSTE = (AJ.CODAJUSTE)),0) = 0 " & _
+                  " AND (SELECT COUNT(D.CODPRODUCTO) FROM AJUSTEDETALLE D INNER JOIN PRODUCTOS PP ON D.CODPRODUCTO = PP.CODPRODUCTO " & _
+                  " WHERE (PP.CUENTAMERCADERIA IS NULL OR PP.CUENTACOSTO IS NULL) AND D.CODAJUSTE = AJ.CODAJUSTE) = 0 " & _
+                  " GROUP BY MONTH(AJ.FECHAAJUSTE), AJ.CODSUCURSAL " & _
+                  " ORDER BY FECHAAJUSTE, NUMSUCURSAL  " & _
+                  "  " & _
+                  " SET @CODASIENTO = (SELECT ISNULL(MAX(CODASIENTO),0) + 1 FROM MOVIASIENTO) " & _
+                  " SET @NUMMOVIMIENTO = (SELECT ISNULL(MAX(NUMMOVIMIENTO),0) + 1 FROM MOVIASIENTO) " & _
+                  " SET @CODSISTEMAS = (SELECT MAX(CODSISTEMAS) FROM SISTEMAS WHERE NUMSISTEMAS = '2' AND CODEMPRESA = @EMPRESA) " & _
+                  " SET @CODMODULO =  " & CodModulo & "  " & _
+                  " OPEN CURSORAJUSTES " & _
+                  " FETCH NEXT FROM CURSORAJUSTES INTO @CODSUCURSAL, @FECHAAJUSTE, @MES, @NUMSUCURSAL, @DESSUCURSALPERTENECE " & _
+                  " WHILE @@FETCH_STATUS = 0 " & _
+                  " BEGIN " & _
+                  " SET @CONTADOR = @CONTADOR + 1 " & _
+                  " SET @ULTIMODIA = DBO.FNULTIMODIAMES(MONTH(@FECHAAJUSTE),YEAR(@FECHAAJUSTE)) " & _
+                  " SET @FECHAASIENTO = CONVERT(VARCHAR, @ULTIMODIA) + '/' + CONVERT(VARCHAR, MONTH(@FECHAAJUSTE)) + '/' + CONVERT(VARCHAR, YEAR(@FECHAAJUSTE)) " & _
+                  "  " & _
+                  " /*MOVIASIENTO*/ " & _
+                  " INSERT INTO MOVIASIENTO(CODASIENTO, CODSUCURSAL, CODSISTEMAS, CODMODULO, CODUSUARIO, CODEMPRESA, " & _
+                  " CODCENTRO, NUMMOVIMIENTO, FECGRA, CODMONEDA, FECHAASIENTO, COTIZACION1, COTIZACION2) " & _
+                  " VALUES(@CODASIENTO,@CODSUCURSAL,@CODSISTEMAS, @CODMODULO, @USUARIO,@EMPRESA, " & _
+                  " @CENTROCOSTO, @NUMMOVIMIENTO,GETDATE(),@MONEDAPRINCIPAL,@FECHAASIENTO,@COTIZACION1P,@COTIZACION2P) " & _
+                  " SET @SUMADEBE = 0 " & _
+                  " SET @SUMAHABER = 0 " & _
+                  " SET @DIFERENCIA = 0 " & _
+                  " SET @CODDETASIENTO = 0 " & _
+                  " SET @COMENTARIOD = 'Ajustes de ' + DATENAME(MONTH, @FECHAAJUSTE) + ' - ' + @DESSUCURSALPERTENECE " & _
+                  " SET @COMENTARIOH = 'Ajustes de ' + DATENAME(MONTH, @FECHAAJUSTE) + ' - ' + @DESSUCURSALPERTENECE  " & _
+                  " DECLARE @TABLA TABLE (CODAJUSTE NUMERIC(18)) " & _
+                  " DELETE FROM @TABLA " & _
+                  " /*MOVIASIENTOMOVI*/   " & _
+                  " DECLARE CURSORMOVIASIENTOMOVI CURSOR STATIC FOR " & _
+                  " SELECT DISTINCT AJ.CODAJUSTE AS CODAJUSTE " & _
+                  " FROM AJUSTE AJ " & _
+                  " INNER JOIN AJUSTEDETALLE AJD ON AJ.CODAJUSTE = AJD.CODAJUSTE " & _
+                  " INNER JOIN PRODUCTOS P ON AJD.CODPRODUCTO = P.CODPRODUCTO " & _
+                  " INNER JOIN SUCURSAL S ON AJ.CODSUCURSAL = S.CODSUCURSAL " & _
+                  " /*INNER JOIN SUCURSAL PE ON S.CODSUCURSALPERTENECE = PE.CODSUCURSAL */INNER JOIN TIPOCOMPROBANTE TC ON AJ.CODCOMPROBANTE = TC.CODCOMPROBANTE " & _
+                  " INNER JOIN CONCEPTO CA ON CA.CODCONCEPTO = AJ.CODCONCEPTO " & _
+                  " WHERE  AJ.CODEMPRESA = @EMPRESA " & _
+                  " " & condicionesAjustes & "" & _
+                  " AND (  " & _
+                  " /* Condicion ajustes negativos x mortandad*/ " & _
+                  " (AJ.TIPOAJUSTE=0 and AJ.ESTADO IS NULL AND TC.NUMTIPOCOMPRO = 'AJ-' AND TC.CODPLANCUENTA IS NOT NULL)  " & _
+                  " OR  " & _
+                  " /* Condicion ajustes positivos AP+ x pollitos*/ " & _
+                  " (AJ.TIPOAJUSTE=1 and AJ.ESTADO IS NULL AND TC.NUMTIPOCOMPRO = 'AP+' AND TC.CODPLANCUENTA IS NOT NULL)  " & _
+                  " OR  " & _
+                  " /* Condicion ajustes negativos utilizacion materiales 906 */ " & _
+                  " (AJ.TIPOAJUSTE=0 and AJ.ESTADO IS NULL AND TC.NUMTIPOCOMPRO = '906' AND CA.CODPLANCUENTA IS NOT NULL)  " & _
+                  " OR  " & _
+                  " /* Condicion ajustes positivos utilizacion materiales 906 */ " & _
+                  " (AJ.TIPOAJUSTE=1 and AJ.ESTADO IS NULL AND TC.NUMTIPOCOMPRO = '906' AND CA.CODPLANCUENTA IS NOT NULL)  " & _
+                  " OR  " & _
+                  " /* Condicion ajustes positivos x inventario*/ " & _
+                  " (AJ.TIPOAJUSTE=1 and AJ.ESTADO = 1 AND P.CUENTACOSTO IS NOT NULL)  " & _
+                  " OR  " & _
+                  " /* Condicion ajustes negativos x inventario*/ " & _
+                  " (AJ.TIPOAJUSTE=0 and AJ.ESTADO = 1 AND P.CUENTACOSTO IS NOT NULL)  " & _
+                  " OR  " & _
+                  " /* Condicion ajustes Otros Positivos*/ " & _
+                  " (AJ.TIPOAJUSTE=1 and AJ.ESTADO IS NULL AND TC.NUMTIPOCOMPRO <> 'AJ-' AND TC.NUMTIPOCOMPRO <> 'AP+' " & _
+                  " AND TC.NUMTIPOCOMPRO <> '906' AND TC.CODPLANCUENTA IS NOT NULL AND P.CUENTACOSTO IS NOT NULL)  " & _
+                  " OR  " & _
+                  " /* Condicion ajustes Otros Negativos*/ " & _
+                  " (AJ.TIPOAJUSTE=0 and AJ.ESTADO IS NULL AND TC.NUMTIPOCOMPRO <> 'AJ-' AND TC.NUMTIPOCOMPRO <> 'AP+' " & _
+                  " AND TC.NUMTIPOCOMPRO <> '906' AND TC.CODPLANCUENTA IS NOT NULL AND P.CUENTACOSTO IS NOT NULL) " & _
+                  " ) " & _
+                  " AND ISNULL((SELECT (M.CODAJUSTE) FROM MOVIASIENTOMOVI M WHERE M.CODAJUSTE = (AJ.CODAJUSTE)),0) = 0 " & _
+                  " AND (SELECT COUNT(D.CODPRODUCTO) FROM AJUSTEDETALLE D INNER JOIN PRODUCTOS PP ON D.CODPRODUCTO = PP.CODPRODUCTO " & _
+                  " WHERE (PP.CUENTAMERCADERIA IS NULL OR PP.CUENTACOSTO IS NULL) AND D.CODAJUSTE = AJ.CODAJUSTE) = 0 " & _
+                  " AND MONTH(AJ.FECHAAJUSTE) = @MES " & _
+                  " AND YEAR(AJ.FECHAAJUSTE) = @ANO AND S.CODSUCURSAL = @CODSUCURSAL  " & _
+                  "   " & _
+                  " OPEN CURSORMOVIASIENTOMOVI " & _
+                  " FETCH NEXT FROM CURSORMOVIASIENTOMOVI INTO @CODAJUSTE " & _
+                  " WHILE @@FETCH_STATUS = 0 " & _
+                  " BEGIN " & _
+                  "  " & _
+                  " /*TABLA*/  " & _
+                  " INSERT INTO @TABLA(CODAJUSTE) " & _
+                  " VALUES(@CODAJUSTE) " & _
+                  " /*MOVIASIENTOMOVI*/ " & _
+                  " INSERT INTO MOVIASIENTOMOVI(CODAJUSTE, CODASIENTO) " & _
+                  " VALUES(@CODAJUSTE, @CODASIENTO) " & _
+                  " FETCH NEXT FROM CURSORMOVIASIENTOMOVI INTO @CODAJUSTE " & _
+                  " END " & _
+                  " CLOSE CURSORMOVIASIENTOMOVI " & _
+                  " DEALLOCATE CURSORMOVIASIENTOMOVI " & _
+                  " /*Debe*/ " & _
+                  " DECLARE CURSORDETALLE CURSOR STATIC FOR " & _
+                  " /* DEBE... AJUSTE POR MORTANDAD - NEGATIVO*/ " & _
+                  " SELECT 1 AS ORDEN, TC.CODPLANCUENTA AS CUENTA, " & _
+                  " SUM(AJD.CANTIDADAJUSTE * AJD.COSTOPROMEDIO * AJ.COTIZACION1) AS IMPORTE, " & _
+                  " RTRIM(MAX(S.NUMSUCURSAL)) AS NUMSUCURSAL " & _
+                  " FROM AJUSTE AJ " & _
+                  " INNER JOIN AJUSTEDETALLE AJD ON AJ.CODAJUSTE = AJD.CODAJUSTE " & _
+                  " INNER JOIN PRODUCTOS P ON AJD.CODPRODUCTO = P.CODPRODUCTO " & _
+                  " INNER JOIN SUCURSAL S ON  AJ.CODSUCURSAL = S.CODSUCURSAL " & _
+                  " /*INNER JOIN SUCURSAL SS ON S.CODSUCURSALPERTENECE = SS.CODSUCURSAL */INNER JOIN TIPOCOMPROBANTE TC ON AJ.CODCOMPROBANTE = TC.CODCOMPROBANTE " & _
+                  " WHERE AJ.CODEMPRESA = @EMPRESA " & _
+                  " " & condicionesAjustes & " " & _
+                  " AND P.CUENTAMERCADERIA IS NOT NULL " & _
+                  " AND TC.CODPLANCUENTA IS NOT NULL " & _
+                  " AND AJD.CODAJUSTE IN(SELECT CODAJUSTE FROM @TABLA) " & _
+                  " AND AJ.TIPOAJUSTE = 0 " & _
+                  " AND AJ.ESTADO IS NULL AND TC.NUMTIPOCOMPRO = 'AJ-'" & _
+                  " GROUP BY AJ.CODSUCURSAL, TC.CODPLANCUENTA   " & _
+                  "   " & _
+                  " UNION ALL  " & _
+                  " /* AJUSTE POR POLLITO AP+ - POSITIVO*/ " & _
+                  " SELECT 1 AS ORDEN, P.CUENTAMERCADERIA AS CUENTA, " & _
+                  " SUM(AJD.CANTIDADAJUSTE * AJD.COSTOPROMEDIO * AJ.COTIZACION1) AS IMPORTE, " & _
+                  " RTRIM(MAX(S.NUMSUCURSAL)) AS NUMSUCURSAL " & _
+                  " FROM AJUSTE AJ " & _
+                  " INNER JOIN AJUSTEDETALLE AJD ON AJ.CODAJUSTE = AJD.CODAJUSTE " & _
+                  " INNER JOIN PRODUCTOS P ON AJD.CODPRODUCTO = P.CODPRODUCTO " & _
+                  " INNER JOIN SUCURSAL S ON  AJ.CODSUCURSAL = S.CODSUCURSAL " & _
+                  " /*INNER JOIN SUCURSAL SS ON  S.CODSUCURSALPERTENECE = SS.CODSUCURSAL */INNER JOIN TIPOCOMPROBANTE TC ON AJ.CODCOMPROBANTE = TC.CODCOMPROBANTE " & _
+                  " WHERE AJ.CODEMPRESA = @EMPRESA " & _
+                  " " & condicionesAjustes & " " & _
+                  " AND P.CUENTAMERCADERIA IS NOT NULL " & _
+                  " AND TC.CODPLANCUENTA IS NOT NULL " & _
+                  " AND AJD.CODAJUSTE IN(SELECT CODAJUSTE FROM @TABLA) " & _
+                  " AND AJ.TIPOAJUSTE = 1 AND AJ.ESTADO IS NULL AND TC.NUMTIPOCOMPRO = 'AP+' " & _
+                  " GROUP BY AJ.CODSUCURSAL, P.CUENTAMERCADERIA   " & _
+                  "   " & _
+                  " UNION ALL " & _
+                  " /* DEBE... AJUSTE POR USO DE MATERIALES 906 - NEGATIVO*/ " & _
+                  " SELECT 1 AS ORDEN, CA.CODPLANCUENTA AS CUENTA, " & _
+                  " SUM(AJD.CANTIDADAJUSTE * AJD.COSTOPROMEDIO * AJ.COTIZACION1) AS IMPORTE, " & _
+                  " RTRIM(MAX(S.NUMSUCURSAL)) AS NUMSUCURSAL " & _
+                  " FROM AJUSTE AJ " & _
+                  " INNER JOIN AJUSTEDETALLE AJD ON AJ.CODAJUSTE = AJD.CODAJUSTE " & _
+                  " INNER JOIN PRODUCTOS P ON AJD.CODPRODUCTO = P.CODPRODUCTO " & _
+                  " INNER JOIN SUCURSAL S ON  AJ.CODSUCURSAL = S.CODSUCURSAL " & _
+                  " /*INNER JOIN SUCURSAL SS ON S.CODSUCURSALPERTENECE = SS.CODSUCURSAL */INNER JOIN TIPOCOMPROBANTE TC ON AJ.CODCOMPROBANTE = TC.CODCOMPROBANTE " & _
+                  " INNER JOIN CONCEPTO CA ON CA.CODCONCEPTO = AJ.CODCONCEPTO " & _
+                  " WHERE AJ.CODEMPRESA = @EMPRESA " & _
+                  " " & condicionesAjustes & " " & _
+                  " AND P.CUENTAMERCADERIA IS NOT NULL " & _
+                  " AND CA.CODPLANCUENTA IS NOT NULL " & _
+                  " AND AJD.CODAJUSTE IN(SELECT CODAJUSTE FROM @TABLA) " & _
+                  " AND AJ.TIPOAJUSTE = 0 " & _
+                  " AND AJ.ESTADO IS NULL AND TC.NUMTIPOCOMPRO = '906' " & _
+                  " GROUP BY AJ.CODSUCURSAL, CA.CODPLANCUENTA " & _
+                  " UNION ALL " & _
+                  "  " & _
+                  " /* AJUSTE POR USO DE MERCADERIA 906 - POSITIVO*/ " & _
+                  " SELECT 1 AS ORDEN, P.CUENTAMERCADERIA AS CUENTA, " & _
+                  " SUM(AJD.CANTIDADAJUSTE * AJD.COSTOPROMEDIO * AJ.COTIZACION1) AS IMPORTE, " & _
+                  " RTRIM(MAX(S.NUMSUCURSAL)) AS NUMSUCURSAL " & _
+                  " FROM AJUSTE AJ " & _
+                  " INNER JOIN AJUSTEDETALLE AJD ON AJ.CODAJUSTE = AJD.CODAJUSTE " & _
+                  " INNER JOIN PRODUCTOS P ON AJD.CODPRODUCTO = P.CODPRODUCTO " & _
+                  " INNER JOIN SUCURSAL S ON  AJ.CODSUCURSAL = S.CODSUCURSAL " & _
+                  " /*INNER JOIN SUCURSAL SS ON  S.CODSUCURSALPERTENECE = SS.CODSUCURSAL */INNER JOIN TIPOCOMPROBANTE TC ON AJ.CODCOMPROBANTE = TC.CODCOMPROBANTE " & _
+                  " INNER JOIN CONCEPTO CA ON CA.CODCONCEPTO = AJ.CODCONCEPTO " & _
+                  " WHERE AJ.CODEMPRESA = @EMPRESA " & _
+                  " " & condicionesAjustes & " " & _
+                  " AND P.CUENTAMERCADERIA IS NOT NULL " & _
+                  " AND CA.CODPLANCUENTA IS NOT NULL " & _
+                  " AND AJD.CODAJUSTE IN(SELECT CODAJUSTE FROM @TABLA) " & _
+                  " AND AJ.TIPOAJUSTE = 1 AND AJ.ESTADO IS NULL AND TC.NUMTIPOCOMPRO = '906' " & _
+                  " GROUP BY AJ.CODSUCURSAL, P.CUENTAMERCADERIA   " & _
+                  "   " & _
+                  " UNION ALL" & _
+                  " /*AJUSTE POR INVENTARIO - POSITIVO*/ " & _
+                  " SELECT 1 AS ORDEN, P.CUENTAMERCADERIA AS CUENTA, " & _
+                  " SUM(AJD.CANTIDADAJUSTE * AJD.COSTOPROMEDIO * AJ.COTIZACION1) AS IMPORTE, " & _
+                  " RTRIM(MAX(S.NUMSUCURSAL)) AS NUMSUCURSAL " & _
+                  " FROM AJUSTE AJ " & _
+                  " INNER JOIN AJUSTEDETALLE AJD ON AJ.CODAJUSTE = AJD.CODAJUSTE " & _
+                  " INNER JOIN PRODUCTOS P ON AJD.CODPRODUCTO = P.CODPRODUCTO " & _
+                  " INNER JOIN SUCURSAL S ON  AJ.CODSUCURSAL = S.CODSUCURSAL " & _
+                  " /*INNER JOIN SUCURSAL SS ON S.CODSUCURSALPERTENECE = SS.CODSUCURSAL */INNER JOIN TIPOCOMPROBANTE TC ON AJ.CODCOMPROBANTE = TC.CODCOMPROBANTE " & _
+                  " WHERE AJ.CODEMPRESA = @EMPRESA " & _
+                  " " & condicionesAjustes & " " & _
+                  " AND P.CUENTAMERCADERIA IS NOT NULL " & _
+                  " AND P.CUENTACOSTO IS NOT NULL " & _
+                  " AND AJ.TIPOAJUSTE = 1 AND AJ.ESTADO = 1 " & _
+                  " AND AJD.CODAJUSTE IN(SELECT CODAJUSTE FROM @TABLA) " & _
+                  " GROUP BY AJ.CODSUCURSAL, P.CUENTAMERCADERIA      " & _
+                  "   " & _
+                  " UNION ALL " & _
+                  " /*AJUSTE POR INVENTARIO - NEGATIVO*/ " & _
+                  " SELECT 1 AS ORDEN, P.CUENTACOSTO AS CUENTA, " & _
+                  " SUM(AJD.CANTIDADAJUSTE * AJD.COSTOPROMEDIO * AJ.COTIZACION1) AS IMPORTE, " & _
+                  " RTRIM(MAX(S.NUMSUCURSAL)) AS NUMSUCURSAL " & _
+                  " FROM AJUSTE AJ " & _
+                  " INNER JOIN AJUSTEDETALLE AJD ON AJ.CODAJUSTE = AJD.CODAJUSTE " & _
+                  " INNER JOIN PRODUCTOS P ON AJD.CODPRODUCTO = P.CODPRODUCTO " & _
+                  " INNER JOIN SUCURSAL S ON  AJ.CODSUCURSAL = S.CODSUCURSAL " & _
+                  " /*INNER JOIN SUCURSAL SS ON S.CODSUCURSALPERTENECE = SS.CODSUCURSAL */INNER JOIN TIPOCOMPROBANTE TC ON AJ.CODCOMPROBANTE = TC.CODCOMPROBANTE " & _
+                  " WHERE AJ.CODEMPRESA = @EMPRESA " & _
+                  " " & condicionesAjustes & " " & _
+                  " AND P.CUENTAMERCADERIA IS NOT NULL " & _
+                  " AND P.CUENTACOSTO IS NOT NULL " & _
+                  " AND AJ.TIPOAJUSTE = 0 AND AJ.ESTADO = 1 " & _
+                  " AND AJD.CODAJUSTE IN(SELECT CODAJUSTE FROM @TABLA) " & _
+                  " GROUP BY AJ.CODSUCURSAL, P.CUENTACOSTO      " & _
+                  "   " & _
+                  " UNION ALL " & _
+                  " /*OTROS - POSITIVO*/ " & _
+                  " SELECT 1 AS ORDEN, P.CUENTAMERCADERIA AS CUENTA, " & _
+                  " SUM(AJD.CANTIDADAJUSTE * AJD.COSTOPROMEDIO * AJ.COTIZACION1) AS IMPORTE, " & _
+                  " RTRIM(MAX(S.NUMSUCURSAL)) AS NUMSUCURSAL " & _
+                  " FROM AJUSTE AJ " & _
+                  " INNER JOIN AJUSTEDETALLE AJD ON AJ.CODAJUSTE = AJD.CODAJUSTE " & _
+                  " INNER JOIN PRODUCTOS P ON AJD.CODPRODUCTO = P.CODPRODUCTO " & _
+                  " INNER JOIN SUCURSAL S ON  AJ.CODSUCURSAL = S.CODSUCURSAL " & _
+                  " /*INNER JOIN SUCURSAL SS ON S.CODSUCURSALPERTENECE = SS.CODSUCURSAL */INNER JOIN TIPOCOMPROBANTE TC ON AJ.CODCOMPROBANTE = TC.CODCOMPROBANTE " & _
+                  " WHERE AJ.CODEMPRESA = @EMPRESA " & _
+                  " " & condicionesAjustes & " " & _
+                  " AND P.CUENTAMERCADERIA IS NOT NULL " & _
+                  " AND TC.CODPLANCUENTA IS NOT NULL " & _
+                  " AND AJD.CODAJUSTE IN(SELECT CODAJUSTE FROM @TABLA) " & _
+                  " AND AJ.TIPOAJUSTE = 1 AND AJ.ESTADO IS NULL AND TC.NUMTIPOCOMPRO <> 'AJ-' AND TC.NUMTIPOCOMPRO <> 'AP+' AND TC.NUMTIPOCOMPRO <> '906'  " & _
+                  " GROUP BY AJ.CODSUCURSAL, P.CUENTAMERCADERIA      " & _
+                  "   " & _
+                  " UNION ALL" & _
+                  " /*AJUSTE OTROS - NEGATIVO*/ " & _
+                  " SELECT 1 AS ORDEN, TC.CODPLANCUENTA AS CUENTA, " & _
+                  " SUM(AJD.CANTIDADAJUSTE * AJD.COSTOPROMEDIO * AJ.COTIZACION1) AS IMPORTE, " & _
+                  " RTRIM(MAX(S.NUMSUCURSAL)) AS NUMSUCURSAL " & _
+                  " FROM AJUSTE AJ " & _
+                  " INNER JOIN AJUSTEDETALLE AJD ON AJ.CODAJUSTE = AJD.CODAJUSTE " & _
+                  " INNER JOIN PRODUCTOS P ON AJD.CODPRODUCTO = P.CODPRODUCTO " & _
+                  " INNER JOIN SUCURSAL S ON  AJ.CODSUCURSAL = S.CODSUCURSAL " & _
+                  " /*INNER JOIN SUCURSAL SS ON S.CODSUCURSALPERTENECE = SS.CODSUCURSAL */INNER JOIN TIPOCOMPROBANTE TC ON AJ.CODCOMPROBANTE = TC.CODCOMPROBANTE " & _
+                  " WHERE AJ.CODEMPRESA = @EMPRESA " & _
+                  " " & condicionesAjustes & " " & _
+                  " AND P.CUENTAMERCADERIA IS NOT NULL " & _
+                  " AND TC.CODPLANCUENTA IS NOT NULL " & _
+                  " AND AJD.CODAJUSTE IN(SELECT CODAJUSTE FROM @TABLA) " & _
+                  " AND AJ.TIPOAJUSTE = 0 AND AJ.ESTADO IS NULL AND TC.NUMTIPOCOMPRO <> 'AJ-' AND TC.NUMTIPOCOMPRO <> 'AP+'  AND TC.NUMTIPOCOMPRO <> '906'  " & _
+                  " GROUP BY AJ.CODSUCURSAL, TC.CODPLANCUENTA   " & _
+                  "   " & _
+                  " UNION ALL   " & _
+                  " /*HABER ...AJUSTE POR MORTADAD - NEGATIVO*/ " & _
+                  " SELECT 2 AS ORDEN, P.CUENTAMERCADERIA AS CUENTA, " & _
+                  " SUM(AJD.CANTIDADAJUSTE * AJD.COSTOPROMEDIO * AJ.COTIZACION1) AS IMPORTE, " & _
+                  " RTRIM(MAX(S.NUMSUCURSAL)) AS NUMSUCURSAL " & _
+                  " FROM AJUSTE AJ " & _
+                  " INNER JOIN AJUSTEDETALLE AJD ON AJ.CODAJUSTE = AJD.CODAJUSTE " & _
+                  " INNER JOIN PRODUCTOS P ON AJD.CODPRODUCTO = P.CODPRODUCTO " & _
+                  " INNER JOIN SUCURSAL S ON  AJ.CODSUCURSAL = S.CODSUCURSAL " & _
+                  " /*INNER JOIN SUCURSAL SS ON  S.CODSUCURSALPERTENECE = SS.CODSUCURSAL */INNER JOIN TIPOCOMPROBANTE TC ON AJ.CODCOMPROBANTE = TC.CODCOMPROBANTE " & _
+                  " WHERE AJ.CODEMPRESA = @EMPRESA " & _
+                  " " & condicionesAjustes & " " & _
+                  " AND P.CUENTAMERCADERIA IS NOT NULL " & _
+                  " AND TC.CODPLANCUENTA IS NOT NULL " & _
+                  " AND AJD.CODAJUSTE IN(SELECT CODAJUSTE FROM @TABLA) " & _
+                  " AND AJ.TIPOAJUSTE = 0 AND AJ.ESTADO IS NULL AND TC.NUMTIPOCOMPRO = 'AJ-'  " & _
+                  " GROUP BY AJ.CODSUCURSAL, P.CUENTAMERCADERIA       " & _
+                  "   " & _
+                  " UNION ALL " & _
+                  " /* AJUSTE POR POLLITOS AP+ - POSITIVO */ " & _
+                  " SELECT 2 AS ORDEN, TC.CODPLANCUENTA AS CUENTA, " & _
+                  " SUM(AJD.CANTIDADAJUSTE * AJD.COSTOPROMEDIO * AJ.COTIZACION1) AS IMPORTE, " & _
+                  " RTRIM(MAX(S.NUMSUCURSAL)) AS NUMSUCURSAL " & _
+                  " FROM AJUSTE AJ " & _
+                  " INNER JOIN AJUSTEDETALLE AJD ON AJ.CODAJUSTE = AJD.CODAJUSTE " & _
+                  " INNER JOIN PRODUCTOS P ON AJD.CODPRODUCTO = P.CODPRODUCTO " & _
+                  " INNER JOIN SUCURSAL S ON  AJ.CODSUCURSAL = S.CODSUCURSAL " & _
+                  " /*INNER JOIN SUCURSAL SS ON S.CODSUCURSALPERTENECE = SS.CODSUCURSAL */INNER JOIN TIPOCOMPROBANTE TC ON AJ.CODCOMPROBANTE = TC.CODCOMPROBANTE " & _
+                  " WHERE AJ.CODEMPRESA = @EMPRESA " & _
+                  " " & condicionesAjustes & " " & _
+                  " AND P.CUENTAMERCADERIA IS NOT NULL " & _
+                  " AND TC.CODPLANCUENTA IS NOT NULL " & _
+                  " AND AJD.CODAJUSTE IN(SELECT CODAJUSTE FROM @TABLA) " & _
+                  " AND AJ.TIPOAJUSTE = 1 " & _
+                  " AND AJ.ESTADO IS NULL AND TC.NUMTIPOCOMPRO = 'AP+'" & _
+                  " GROUP BY AJ.CODSUCURSAL, TC.CODPLANCUENTA   " & _
+                  "   " & _
+                  " UNION ALL /*HABER - AJUSTE POR USO DE MATERIALES 906 - NEGATIVO*/ " & _
+                  " SELECT 2 AS ORDEN, P.CUENTAMERCADERIA AS CUENTA, " & _
+                  " SUM(AJD.CANTIDADAJUSTE * AJD.COSTOPROMEDIO * AJ.COTIZACION1) AS IMPORTE, " & _
+                  " RTRIM(MAX(S.NUMSUCURSAL)) AS NUMSUCURSAL " & _
+                  " FROM AJUSTE AJ " & _
+                  " INNER JOIN AJUSTEDETALLE AJD ON AJ.CODAJUSTE = AJD.CODAJUSTE " & _
+                  " INNER JOIN PRODUCTOS P ON AJD.CODPRODUCTO = P.CODPRODUCTO " & _
+                  " INNER JOIN SUCURSAL S ON  AJ.CODSUCURSAL = S.CODSUCURSAL " & _
+                  " /*INNER JOIN SUCURSAL SS ON  S.CODSUCURSALPERTENECE = SS.CODSUCURSAL */INNER JOIN TIPOCOMPROBANTE TC ON AJ.CODCOMPROBANTE = TC.CODCOMPROBANTE " & _
+                  " INNER JOIN CONCEPTO CA ON CA.CODCONCEPTO = AJ.CODCONCEPTO " & _
+                  " WHERE AJ.CODEMPRESA = @EMPRESA " & _
+                  " " & condicionesAjustes & " " & _
+                  " AND P.CUENTAMERCADERIA IS NOT NULL " & _
+                  " AND CA.CODPLANCUENTA IS NOT NULL " & _
+                  " AND AJD.CODAJUSTE IN(SELECT CODAJUSTE FROM @TABLA) " & _
+                  " AND AJ.TIPOAJUSTE = 0 AND AJ.ESTADO IS NULL AND TC.NUMTIPOCOMPRO = '906'  " & _
+                  " GROUP BY AJ.CODSUCURSAL, P.CUENTAMERCADERIA  " & _
+                  " UNION ALL   " & _
+                  " /*HABER - AJUSTE POR USO DE MATERIALES 906 - POSITIVO */ " & _
+                  " SELECT 2 AS ORDEN, CA.CODPLANCUENTA AS CUENTA, " & _
+                  " SUM(AJD.CANTIDADAJUSTE * AJD.COSTOPROMEDIO * AJ.COTIZACION1) AS IMPORTE, " & _
+                  " RTRIM(MAX(S.NUMSUCURSAL)) AS NUMSUCURSAL " & _
+                  " FROM AJUSTE AJ " & _
+                  " INNER JOIN AJUSTEDETALLE AJD ON AJ.CODAJUSTE = AJD.CODAJUSTE " & _
+                  " INNER JOIN PRODUCTOS P ON AJD.CODPRODUCTO = P.CODPRODUCTO " & _
+                  " INNER JOIN SUCURSAL S ON  AJ.CODSUCURSAL = S.CODSUCURSAL " & _
+                  " /*INNER JOIN SUCURSAL SS ON S.CODSUCURSALPERTENECE = SS.CODSUCURSAL */INNER JOIN TIPOCOMPROBANTE TC ON AJ.CODCOMPROBANTE = TC.CODCOMPROBANTE " & _
+                  " INNER JOIN CONCEPTO CA ON CA.CODCONCEPTO = AJ.CODCONCEPTO " & _
+                  " WHERE AJ.CODEMPRESA = @EMPRESA " & _
+                  " " & condicionesAjustes & " " & _
+                  " AND P.CUENTAMERCADERIA IS NOT NULL " & _
+                  " AND CA.CODPLANCUENTA IS NOT NULL " & _
+                  " AND AJD.CODAJUSTE IN(SELECT CODAJUSTE FROM @TABLA) " & _
+                  " AND AJ.TIPOAJUSTE = 1  AND AJ.ESTADO IS NULL AND TC.NUMTIPOCOMPRO = '906' " & _
+                  " GROUP BY AJ.CODSUCURSAL, CA.CODPLANCUENTA   " & _
+                  "   " & _
+                  " UNION ALL" & _
+                  " /*AJUSTE POR INVENTARIO - POSITIVO*/ " & _
+                  " SELECT 2 AS ORDEN, P.CUENTACOSTO AS CUENTA, " & _
+                  " SUM(AJD.CANTIDADAJUSTE * AJD.COSTOPROMEDIO * AJ.COTIZACION1) AS IMPORTE, " & _
+                  " RTRIM(MAX(S.NUMSUCURSAL)) AS NUMSUCURSAL " & _
+                  " FROM AJUSTE AJ " & _
+                  " INNER JOIN AJUSTEDETALLE AJD ON AJ.CODAJUSTE = AJD.CODAJUSTE " & _
+                  " INNER JOIN PRODUCTOS P ON AJD.CODPRODUCTO = P.CODPRODUCTO " & _
+                  " INNER JOIN SUCURSAL S ON  AJ.CODSUCURSAL = S.CODSUCURSAL " & _
+                  " /*INNER JOIN SUCURSAL SS ON S.CODSUCURSALPERTENECE = SS.CODSUCURSAL */INNER JOIN TIPOCOMPROBANTE TC ON AJ.CODCOMPROBANTE = TC.CODCOMPROBANTE " & _
+                  " WHERE AJ.CODEMPRESA = @EMPRESA " & _
+                  " " & condicionesAjustes & " " & _
+                  " AND P.CUENTAMERCADERIA IS NOT NULL " & _
+                  " AND P.CUENTACOSTO IS NOT NULL " & _
+                  " AND AJ.TIPOAJUSTE = 1 AND AJ.ESTADO = 1 " & _
+                  " AND AJD.CODAJUSTE IN(SELECT CODAJUSTE FROM @TABLA) " & _
+                  " GROUP BY AJ.CODSUCURSAL, P.CUENTACOSTO" & _
+                  " UNION ALL " & _
+                  " /*AJUSTE POR INVENTARIO - NEGATIVO*/ " & _
+                  " SELECT 2 AS ORDEN, P.CUENTAMERCADERIA AS CUENTA, " & _
+                  " SUM(AJD.CANTIDADAJUSTE * AJD.COSTOPROMEDIO * AJ.COTIZACION1) AS IMPORTE, " & _
+                  " RTRIM(MAX(S.NUMSUCURSAL)) AS NUMSUCURSAL " & _
+                  " FROM AJUSTE AJ " & _
+                  " INNER JOIN AJUSTEDETALLE AJD ON AJ.CODAJUSTE = AJD.CODAJUSTE " & _
+                  " INNER JOIN PRODUCTOS P ON AJD.CODPRODUCTO = P.CODPRODUCTO " & _
+                  " INNER JOIN SUCURSAL S ON  AJ.CODSUCURSAL = S.CODSUCURSAL" & _
+                  " /*INNER JOIN SUCURSAL SS ON S.CODSUCURSALPERTENECE = SS.CODSUCURSAL*/ " & _
+                  " INNER JOIN TIPOCOMPROBANTE TC ON AJ.CODCOMPROBANTE = TC.CODCOMPROBANTE " & _
+                  " WHERE AJ.CODEMPRESA = @EMPRESA " & _
+                  " " & condicionesAjustes & " " & _
+                  " AND P.CUENTAMERCADERIA IS NOT NULL " & _
+                  " AND P.CUENTACOSTO IS NOT NULL " & _
+                  " AND AJ.TIPOAJUSTE = 0 AND AJ.ESTADO = 1 " & _
+                  " AND AJD.CODAJUSTE IN(SELECT CODAJUSTE FROM @TABLA) " & _
+                  " GROUP BY AJ.CODSUCURSAL, P.CUENTAMERCADERIA      " & _
+                  "   " & _
+                  " UNION ALL " & _
+                  " /*OTROS - POSITIVO*/ " & _
+                  " SELECT 2 AS ORDEN, TC.CODPLANCUENTA AS CUENTA, " & _
+                  " SUM(AJD.CANTIDADAJUSTE * AJD.COSTOPROMEDIO * AJ.COTIZACION1) AS IMPORTE, " & _
+                  " RTRIM(MAX(S.NUMSUCURSAL)) AS NUMSUCURSAL " & _
+                  " FROM AJUSTE AJ " & _
+                  " INNER JOIN AJUSTEDETALLE AJD ON AJ.CODAJUSTE = AJD.CODAJUSTE " & _
+                  " INNER JOIN PRODUCTOS P ON AJD.CODPRODUCTO = P.CODPRODUCTO " & _
+                  " INNER JOIN SUCURSAL S ON  AJ.CODSUCURSAL = S.CODSUCURSAL" & _
+                  " /*INNER JOIN SUCURSAL SS ON S.CODSUCURSALPERTENECE = SS.CODSUCURSAL*/ " & _
+                  " INNER JOIN TIPOCOMPROBANTE TC ON AJ.CODCOMPROBANTE = TC.CODCOMPROBANTE " & _
+                  " WHERE AJ.CODEMPRESA = @EMPRESA " & _
+                  " " & condicionesAjustes & " " & _
+                  " AND P.CUENTAMERCADERIA IS NOT NULL " & _
+                  " AND TC.CODPLANCUENTA IS NOT NULL " & _
+                  " AND AJD.CODAJUSTE IN(SELECT CODAJUSTE FROM @TABLA) " & _
+                  " AND AJ.TIPOAJUSTE = 1 AND AJ.ESTADO IS NULL AND TC.NUMTIPOCOMPRO <> 'AJ-' AND TC.NUMTIPOCOMPRO <> 'AP+' AND TC.NUMTIPOCOMPRO <> '906'  " & _
+                  " GROUP BY AJ.CODSUCURSAL, TC.CODPLANCUENTA   " & _
+                  "   " & _
+                  " UNION ALL" & _
+                  " /*OTROS - NEGATIVO*/ " & _
+                  " SELECT 2 AS ORDEN, P.CUENTAMERCADERIA AS CUENTA, " & _
+                  " SUM(AJD.CANTIDADAJUSTE * AJD.COSTOPROMEDIO * AJ.COTIZACION1) AS IMPORTE, " & _
+                  " RTRIM(MAX(S.NUMSUCURSAL)) AS NUMSUCURSAL " & _
+                  " FROM AJUSTE AJ " & _
+                  " INNER JOIN AJUSTEDETALLE AJD ON AJ.CODAJUSTE = AJD.CODAJUSTE " & _
+                  " INNER JOIN PRODUCTOS P ON AJD.CODPRODUCTO = P.CODPRODUCTO " & _
+                  " INNER JOIN SUCURSAL S ON  AJ.CODSUCURSAL = S.CODSUCURSAL " & _
+                  " /*INNER JOIN SUCURSAL SS ON S.CODSUCURSALPERTENECE = SS.CODSUCURSAL */INNER JOIN TIPOCOMPROBANTE TC ON AJ.CODCOMPROBANTE = TC.CODCOMPROBANTE " & _
+                  " WHERE AJ.CODEMPRESA = @EMPRESA " & _
+                  " " & condicionesAjustes & " " & _
+                  " AND P.CUENTAMERCADERIA IS NOT NULL " & _
+                  " AND TC.CODPLANCUENTA IS NOT NULL " & _
+                  " AND AJD.CODAJUSTE IN(SELECT CODAJUSTE FROM @TABLA) " & _
+                  " AND AJ.TIPOAJUSTE = 0 AND AJ.ESTADO IS NULL AND TC.NUMTIPOCOMPRO <> 'AJ-' AND TC.NUMTIPOCOMPRO <> 'AP+' AND TC.NUMTIPOCOMPRO <> '906'  " & _
+                  " GROUP BY AJ.CODSUCURSAL, P.CUENTAMERCADERIA   " & _
+                  " ORDER BY ORDEN " & _
+                  "  " & _
+                  " OPEN CURSORDETALLE " & _
+                  " FETCH NEXT FROM CURSORDETALLE INTO @ORDEN, @CUENTA, @IMPORTE, @NUMSUCURSAL " & _
+                  " WHILE @@FETCH_STATUS = 0 " & _
+                  " BEGIN " & _
+                  " IF @ORDEN = 1 " & _
+                  " BEGIN " & _
+                  " IF @IMPORTE > 0" & _
+                  " BEGIN " & _
+                  " SET @CODDETASIENTO = @CODDETASIENTO + 1 " & _
+                  " /*MoviAsientoDet Debe */ " & _
+                  " INSERT INTO MOVIASIENTODET(CODDETASIENTO, CODASIENTO, CODPLANCUENTA, COMENTARIO, IMPORTEDEBE, IMPORTEHABER) " & _
+                  " VALUES(@CODDETASIENTO, @CODASIENTO, @CUENTA, @COMENTARIOD, ROUND(@IMPORTE,0), 0) " & _
+                  " SET @ULTIMALINEADEBE = @CODDETASIENTO " & _
+                  " SET @SUMADEBE = @SUMADEBE + ROUND(@IMPORTE,0) " & _
+                  " END " & _
+                  " END " & _
+                  " ELSE" & _
+                  " BEGIN" & _
+                  " IF @IMPORTE > 0" & _
+                  " BEGIN" & _
+                  " SET @CODDETASIENTO = @CODDETASIENTO + 1 " & _
+                  " /*MoviAsientoDet Haber */" & _
+                  " INSERT INTO MOVIASIENTODET(CODDETASIENTO, CODASIENTO, CODPLANCUENTA, COMENTARIO, IMPORTEDEBE, IMPORTEHABER) " & _
+                  " VALUES(@CODDETASIENTO, @CODASIENTO, @CUENTA, @COMENTARIOH + @NUMSUCURSAL,0, ROUND(@IMPORTE,0)) " & _
+                  " SET @ULTIMALINEAHABER = @CODDETASIENTO" & _
+                  " SET @SUMAHABER = @SUMAHABER + ROUND(@IMPORTE,0)" & _
+                  " END" & _
+                  " END" & _
+                  " FETCH NEXT FROM CURSORDETALLE INTO @ORDEN, @CUENTA, @IMPORTE, @NUMSUCURSAL" & _
+                  " END" & _
+                  " CLOSE CURSORDETALLE" & _
+                  " DEALLOCATE CURSORDETALLE" & _
+                  " IF @SUMADEBE > @SUMAHABER" & _
+                  " BEGIN" & _
+                  " SET @DIFERENCIA = @SUMADEBE " & _
+                  " - @SUMAHABER" & _
+                  " UPDATE MOVIASIENTODET SET IMPORTEHABER = IMPORTEHABER + @DIFERENCIA" & _
+                  " WHERE CODASIENTO = @CODASIENTO AND CODDETASIENTO = @ULTIMALINEAHABER" & _
+                  " END" & _
+                  " IF @SUMADEBE < @SUMAHABER" & _
+                  " BEGIN" & _
+                  " SET @DIFERENCIA = @SUMAHABER " & _
+                  " - @SUMADEBE" & _
+                  " UPDATE MOVIASIENTODET SET IMPORTEDEBE = IMPORTEDEBE + @DIFERENCIA" & _
+                  " WHERE CODASIENTO = @CODASIENTO AND CODDETASIENTO = @ULTIMALINEADEBE" & _
+                  " END" & _
+                  " SET @SUMADEBE = 0" & _
+                  " SET @SUMAHABER = 0" & _
+                  " SET @DIFERENCIA = 0" & _
+                  " SET @CODASIENTO = @CODASIENTO + 1" & _
+                  " FETCH NEXT FROM CURSORAJUSTES INTO @CODSUCURSAL, @FECHAAJUSTE, @MES, @NUMSUCURSAL, @DESSUCURSALPERTENECE" & _
+                  " SET @NUMMOVIMIENTO = @NUMMOVIMIENTO + 1" & _
+                  " END " & _
+                  " CLOSE CURSORAJUSTES " & _
+                  " DEALLOCATE CURSORAJUSTES " & _
+                  " SELECT @CONTADOR AS CONTADOR "
+        End If
+
+        Try
+            ser = New ABD
+            cnn = New SqlConnection
+            cnn = ser.Abrir
+            myTrans = cnn.BeginTransaction(IsolationLevel.ReadCommitted, "IntegracionAjustes")
+            cmd.Connection = cnn
+            cmd.Transaction = myTrans
+            cmd.CommandText = sql
+            cmd.CommandTimeout = 300000
+            dr = cmd.ExecuteReader
+            Dim conta As Long
+
+            Dim mensaje As String = ""
+
+            Try
+                dr.Read()
+                conta = dr("CONTADOR")
+            Catch ex As Exception
+                MsgBox(ex.ToString)
+            Finally
+                dr.Close()
+            End Try
+
+            If conta = 0 Then
+                mensaje = "No existen comprobantes para la integración!"
+            ElseIf detalleDevolucion Then
+                mensaje = "Se han Integrado " & conta & " Comprobantes..."
+            Else
+                mensaje = "Registros Generados..."
+            End If
+
+            myTrans.Commit()
+
+            Return mensaje
+
+        Catch ex As Exception
+            MsgBox(ex.ToString)
+            Try
+                myTrans.Rollback("IntegracionAjustes")
+            Catch ex1 As SqlException
+                If Not myTrans.Connection Is Nothing Then
+                    Return "Ha ocurrido un error al iniciar la integración. Verifique los parametros!"
+                End If
+            End Try
+            Return "Ha ocurrido un error al iniciar la integración. Verifique los parametros!"
+        Finally
+            ser.Cerrar(cnn)
+        End Try
+    End Function
+
+#End Region
+
+End Class
+End Namespace

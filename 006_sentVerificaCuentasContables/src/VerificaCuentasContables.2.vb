@@ -683,7 +683,7 @@ Public Class VerificaCuentasContables
         cnn = ser.Abrir
         sql = ""
         sql = "SELECT DISTINCT RTRIM(CL.NUMCLIENTE) AS NUMERO, (RTRIM(CL.APELLIDO) + ' ' + RTRIM(CL.NOMBRE)) AS DESCRIPCION " & _
-              "FROM DEVOLUCIONES D, SUCURSAL S, CLIENTES CL " & _
+              "FROM DEVOLUCION D, SUCURSAL S, CLIENTES CL " & _
               "WHERE D.CODCLIENTE = CL.CODCLIENTE " & _
               "AND D.CODSUCURSAL = S.CODSUCURSAL " & _
               "AND CL.CODPLANCUENTA IS NULL " & _

@@ -49,14 +49,14 @@ Public Class Funcion
 
     ''' <summary>Valor de campo en la fila de tabla cuyo campoClave es valor; "0" si no existe.</summary>
     Public Function Descripcion_Tabla(ByVal campo As String, ByVal tabla As String, ByVal campoClave As String, ByVal valor As Object, ByVal codEmpresa As Long) As String
-        Dim resultado As Object = Valor("SELECT " & campo & " FROM " & tabla & " WHERE " & campoClave & " = @p0 AND CODEMPRESA = @p1", valor, codEmpresa)
+        Dim resultado As Object = Me.Valor("SELECT " & campo & " FROM " & tabla & " WHERE " & campoClave & " = @p0 AND CODEMPRESA = @p1", valor, codEmpresa)
         If resultado Is Nothing Then Return "0"
         Return CStr(resultado)
     End Function
 
     ''' <summary>Código interno (campoCodigo) de la fila cuyo campoNumero es valor; 0 si no existe.</summary>
     Public Function Validar_Tabla(ByVal campoCodigo As String, ByVal tabla As String, ByVal campoNumero As String, ByVal valor As Object, ByVal codEmpresa As Object) As Long
-        Dim resultado As Object = Valor("SELECT " & campoCodigo & " FROM " & tabla & " WHERE " & campoNumero & " = @p0 AND CODEMPRESA = @p1", valor, codEmpresa)
+        Dim resultado As Object = Me.Valor("SELECT " & campoCodigo & " FROM " & tabla & " WHERE " & campoNumero & " = @p0 AND CODEMPRESA = @p1", valor, codEmpresa)
         If resultado Is Nothing Then Return 0
         Return CLng(resultado)
     End Function
@@ -115,9 +115,9 @@ Public Class Funcion
         Dim sql As String = "SELECT M.CODMONEDA, " & _
             "(SELECT TOP 1 C.FACTORVENTA FROM COTIZACION C WHERE C.CODEMPRESA = @p0 AND C.CODMONEDA = M.CODMONEDA AND C.FECHAMOVIMIENTO <= @p1 ORDER BY C.FECHAMOVIMIENTO DESC) AS VENTA, " & _
             "(SELECT TOP 1 C.FACTORCOBRO FROM COTIZACION C WHERE C.CODEMPRESA = @p0 AND C.CODMONEDA = M.CODMONEDA AND C.FECHAMOVIMIENTO <= @p1 ORDER BY C.FECHAMOVIMIENTO DESC) AS COMPRA, " & _
-            "CASE WHEN M.NUMMONEDA = F.MONEDA1 THEN 1 WHEN M.NUMMONEDA = F.MONEDA2 THEN 2 ELSE 0 END AS ORDEN " & _
+            "CASE WHEN M.CODMONEDA = F.MONEDA1 THEN 1 WHEN M.CODMONEDA = F.MONEDA2 THEN 2 ELSE 0 END AS ORDEN " & _
             "FROM MONEDA M, CONFIGURACION F WHERE M.CODEMPRESA = @p0 AND F.CODEMPRESA = @p0 " & _
-            "AND (M.CODMONEDA = @p2 OR M.NUMMONEDA = F.MONEDA1 OR M.NUMMONEDA = F.MONEDA2)"
+            "AND (M.CODMONEDA = @p2 OR M.CODMONEDA = F.MONEDA1 OR M.CODMONEDA = F.MONEDA2)"
         Dim dt As DataTable = Consulta(sql, codEmpresa, Date.Parse(fecha, formato), codMoneda).Tables(0)
         Dim venta(2), compra(2) As Double
         For Each fila As DataRow In dt.Rows
@@ -143,7 +143,7 @@ Public Class Funcion
 
     ''' <summary>Si la moneda principal de la empresa usa decimales.</summary>
     Public Function DecimalPrincipal(ByVal codEmpresa As Long) As Boolean
-        Return CLng(If(Valor("SELECT M.DECIMALES FROM MONEDA M, CONFIGURACION F WHERE M.CODEMPRESA = @p0 AND F.CODEMPRESA = @p0 AND M.NUMMONEDA = F.MONEDA1", codEmpresa), 0)) > 0
+        Return CLng(If(Valor("SELECT M.DECIMALES FROM MONEDA M, CONFIGURACION F WHERE M.CODEMPRESA = @p0 AND F.CODEMPRESA = @p0 AND M.CODMONEDA = F.MONEDA1", codEmpresa), 0)) > 0
     End Function
 
     ''' <summary>Si la fecha cae dentro del periodo fiscal (CONPARAMETRO.INICIO a FIN) de la empresa.</summary>

@@ -2,6 +2,7 @@ Imports System.Data.SqlClient
 Imports Funcion
 
 Partial Public Class Informes
+#If False Then ' Repetidas: se compilan las copias de Informes.vb
 #Region " Tesorería "
     Public Function infPropuestaAsiento(ByVal direccion As String, ByVal empCodigo As Long, ByVal empDescripcion As String, ByVal desdeSucursal As String, ByVal hastaSucursal As String, ByVal Sistema As String, ByVal Movimiento As String, ByVal desdeFecha As String, ByVal hastaFecha As String, ByVal codMoneda As Long, ByVal moneda As String, ByVal cotizacion As String, ByVal canDecimales As Integer, ByVal condiciones As String, ByVal grupoSucursal As Byte, ByVal grupoFecha As Byte, ByVal titulo As Byte) As DataSet
         Dim DS As New DataSet
@@ -221,6 +222,7 @@ Partial Public Class Informes
         Return DS
     End Function
 #End Region
+#End If
 #Region " Clientes "
     Public Function Infclientesconcta(ByVal Direccion As String, _
                                     ByVal Cliente_desde As String, _
@@ -283,6 +285,7 @@ Partial Public Class Informes
         Return DS
     End Function
 #End Region
+#If False Then ' Repetida: se compila la copia de Informes.vb
 #Region " Producto "
 
     Public Function InfProductosCuentaContable(ByVal Direccion As String, _
@@ -357,5 +360,6 @@ Partial Public Class Informes
     End Function
 
 #End Region
+#End If
 
 End Class

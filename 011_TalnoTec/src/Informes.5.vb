@@ -4,6 +4,7 @@ Imports System.Data.SqlClient.SqlConnection
 
 Partial Public Class Informes
 
+#If False Then ' Repetida: se compila la copia de Informes.vb
     Public Function infControlPagosProveedores(ByVal direccion As String, ByVal empCodigo As Long, ByVal empDescripcion As String, ByVal desdeSucursal As String, ByVal hastaSucursal As String, ByVal desdeFecha As String, ByVal hastaFecha As String, ByVal desSucursal1 As String, ByVal desSucursal2 As String, ByVal condiciones As String) As DataSet
         Dim dts As New DataSet
         Dim dtr As DataRow
@@ -83,6 +84,7 @@ Partial Public Class Informes
         End Try
         Return dts
     End Function
+#End If
 
     Public Function infControlBancoCheques(ByVal direccion As String, ByVal empCodigo As Long, ByVal empDescripcion As String, ByVal desdeFecha As String, ByVal hastaFecha As String, ByVal condiciones As String) As DataSet
 
@@ -153,6 +155,7 @@ Partial Public Class Informes
 
     End Function
 
+#If False Then ' Repetida: se compila la copia de Informes.vb
     Public Function infControlOrdenProduccion(ByVal direccion As String, ByVal empCodigo As Long, ByVal empDescripcion As String, ByVal desdeSucursal As String, ByVal hastaSucursal As String, ByVal desdeFecha As String, ByVal hastaFecha As String, ByVal desSucursal1 As String, ByVal desSucursal2 As String, ByVal condiciones As String) As DataSet
         Dim dts As New DataSet
         Dim dtr As DataRow
@@ -225,6 +228,7 @@ Partial Public Class Informes
         End Try
         Return dts
     End Function
+#End If
 
     Public Function infControlProduccionMatadero(ByVal direccion As String, ByVal empCodigo As Long, ByVal empDescripcion As String, ByVal desdeSucursal As String, ByVal hastaSucursal As String, ByVal desdeFecha As String, ByVal hastaFecha As String, ByVal desSucursal1 As String, ByVal desSucursal2 As String, ByVal condiciones As String) As DataSet
 
@@ -295,6 +299,7 @@ Partial Public Class Informes
 
     End Function
 
+#If False Then ' Repetida: se compila la copia de Informes.vb
     Public Function infControlBancoDeposito(ByVal direccion As String, ByVal empCodigo As Long, ByVal empDescripcion As String, ByVal desdeFecha As String, ByVal hastaFecha As String, ByVal condiciones As String) As DataSet
 
         Dim dts As New DataSet
@@ -357,6 +362,7 @@ Partial Public Class Informes
         Return dts
 
     End Function
+#End If
 
     Public Function infControlAjuste(ByVal direccion As String, ByVal empCodigo As Long, ByVal empDescripcion As String, ByVal desdeSucursal As String, ByVal hastaSucursal As String, ByVal desdeFecha As String, ByVal hastaFecha As String, ByVal desSucursal1 As String, ByVal desSucursal2 As String, ByVal condiciones As String) As DataSet
 

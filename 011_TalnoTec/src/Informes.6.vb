@@ -3,6 +3,7 @@ Imports BD
 Imports System.Data.SqlClient
 Partial Public Class Informes
 
+#If False Then ' Repetidas: se compilan las copias de Informes.vb
     Public Function infControlTransferencia(ByVal direccion As String, ByVal empCodigo As Long, _
                                   ByVal empDescripcion As String, ByVal desdeSucursal As String, ByVal hastaSucursal As String, ByVal desdeFecha As String, _
                                   ByVal hastaFecha As String, ByVal desSucursal1 As String, _
@@ -176,6 +177,7 @@ Partial Public Class Informes
 
 
     End Function
+#End If
 
 
     '/*ControlOrdenProduccionDerivado*/ 

@@ -3,6 +3,7 @@ Partial Public Class Informes
 
 #Region "   Variables   "
 
+#If False Then ' Campos repetidos: se declaran en Informes.vb
     ''' <summary>
     ''' Connection, command and reader are fields shared by all report methods, and each call
     ''' reassigns them.
@@ -12,6 +13,7 @@ Partial Public Class Informes
     Private Funcion As New Funcion.Funcion
     Private sentFuncion As New Funcion.Cadenas
     Private sentfuncion1 As New Funcion.Funcion
+#End If
     Private Orden As Int64
 
     'Tablas Temporales para informes

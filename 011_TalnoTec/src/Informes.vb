@@ -22,6 +22,7 @@ Public Class Informes
     Private OrdenNro As Long
     Private detalle As New DataTable()
     Private Acumular As New DataTable()
+#If False Then ' Repetidas: se compilan las copias de Informes.9.vb y Informes.2.vb
     Function InfEmpresa(ByVal Direccion As String, ByVal EmpCodigo As Long, ByVal EmpDescripcion As String, ByVal SucCodigo As Long, ByVal SucDescripcion As String) As DataSet
         Dim ds As New DataSet
         ds.ReadXml(Direccion)
@@ -902,6 +903,7 @@ Public Class Informes
         dar = cmd.ExecuteReader()
         Cuentas = dar
     End Function
+#End If
     ' PROPUESTA DE ASIENTOS SIN GENERAR
     Function infPropuestaAsiento(ByVal direccion As String, ByVal empCodigo As Long, ByVal empDescripcion As String, ByVal desdeSucursal As String, ByVal hastaSucursal As String, ByVal Sistema As String, ByVal Movimiento As String, ByVal desdeFecha As String, ByVal hastaFecha As String, ByVal codMoneda As Long, ByVal moneda As String, ByVal cotizacion As String, ByVal canDecimales As Integer, ByVal condiciones As String, ByVal grupoSucursal As Byte, ByVal grupoFecha As Byte, ByVal titulo As Byte) As DataSet
 
@@ -1388,6 +1390,7 @@ Public Class Informes
     End Function
 
 
+#If False Then ' Repetida: se compila la copia de Informes.3.vb
     Function Infclientesconcta(ByVal Direccion As String, ByVal Cliente_desde As String, ByVal Cliente_hasta As String, ByVal Zona_desde As String, ByVal Zona_hasta As String, ByVal Fecha_desde As String, ByVal Fecha_hasta As String, ByVal EmpCodigo As Long, ByVal EmpDescripcion As String, Optional ByVal condiciones As String = "") As DataSet
         Dim ds As New DataSet
         ds.ReadXml(Direccion)
@@ -1435,6 +1438,7 @@ Public Class Informes
         End Try
         Return ds
     End Function
+#End If
     Function InfProductosCuentaContable(ByVal Direccion As String, ByVal EmpCodigo As Long, ByVal EmpDescripcion As String, Optional ByVal condiciones As String = "", Optional ByVal PRODUCTO1 As String = "", Optional ByVal PRODUCTO2 As String = "", Optional ByVal PRODUCTO3 As String = "") As DataSet
         Dim ds As New DataSet
         ds.ReadXml(Direccion)
@@ -1994,6 +1998,7 @@ Public Class Informes
         Return ds
     End Function
 
+#If False Then ' Repetida: se compila la copia de Informes.5.vb
     Function infControlBancoCheques(ByVal direccion As String, ByVal empCodigo As Long, ByVal empDescripcion As String, ByVal desdeFecha As String, ByVal hastaFecha As String, ByVal condiciones As String) As DataSet
 
         Dim ds As New DataSet
@@ -2047,6 +2052,7 @@ Public Class Informes
         End Try
         Return ds
     End Function
+#End If
     Function infControlOrdenProduccion(ByVal direccion As String, ByVal empCodigo As Long, ByVal empDescripcion As String, ByVal desdeSucursal As String, ByVal hastaSucursal As String, ByVal desdeFecha As String, ByVal hastaFecha As String, ByVal desSucursal1 As String, ByVal desSucursal2 As String, ByVal condiciones As String) As DataSet
 
         Dim ds As New DataSet
@@ -2111,6 +2117,7 @@ Public Class Informes
         End Try
         Return ds
     End Function
+#If False Then ' Repetida: se compila la copia de Informes.5.vb
     Function infControlProduccionMatadero(ByVal direccion As String, ByVal empCodigo As Long, ByVal empDescripcion As String, ByVal desdeSucursal As String, ByVal hastaSucursal As String, ByVal desdeFecha As String, ByVal hastaFecha As String, ByVal desSucursal1 As String, ByVal desSucursal2 As String, ByVal condiciones As String) As DataSet
 
         Dim ds As New DataSet
@@ -2173,6 +2180,7 @@ Public Class Informes
         End Try
         Return ds
     End Function
+#End If
     Function infControlBancoDeposito(ByVal direccion As String, ByVal empCodigo As Long, ByVal empDescripcion As String, ByVal desdeFecha As String, ByVal hastaFecha As String, ByVal condiciones As String) As DataSet
 
         Dim ds As New DataSet
@@ -2224,6 +2232,7 @@ Public Class Informes
         End Try
         Return ds
     End Function
+#If False Then ' Repetida: se compila la copia de Informes.5.vb
     Function infControlAjuste(ByVal direccion As String, ByVal empCodigo As Long, ByVal empDescripcion As String, ByVal desdeSucursal As String, ByVal hastaSucursal As String, ByVal desdeFecha As String, ByVal hastaFecha As String, ByVal desSucursal1 As String, ByVal desSucursal2 As String, ByVal condiciones As String) As DataSet
 
         Dim ds As New DataSet
@@ -2285,6 +2294,7 @@ Public Class Informes
         End Try
         Return ds
     End Function
+#End If
     Function infControlTransferencia(ByVal direccion As String, ByVal empCodigo As Long, ByVal empDescripcion As String, ByVal desdeSucursal As String, ByVal hastaSucursal As String, ByVal desdeFecha As String, ByVal hastaFecha As String, ByVal desSucursal1 As String, ByVal desSucursal2 As String, ByVal condiciones As String) As DataSet
 
         Dim ds As New DataSet

@@ -48,6 +48,8 @@ Public Class LibroVenta
         Dim Retorno(1) As String
         cnn = New SqlClient.SqlConnection
         cnn = ser.Abrir()
+        b = Date.Parse(Now, formato)
+        strFecha = CStr(b)
 
         ' A result of 0 is treated as an empty table, so the first sale gets key 1.
         CodVentas = sentFuncion.MaximoMas1("CODCONVENTAS", "CONVENTAS", cnn)

@@ -224,6 +224,7 @@ public static class Conv
     public static DateTime ToDateTime(object v) => v switch
     {
         DateTime d => d,
+        DateOnly o => o.ToDateTime(TimeOnly.MinValue),
         string s => ParseDate(s, 0),
         _ => new DateTime(1900, 1, 1).AddDays((double)ToDecimal(v))
     };

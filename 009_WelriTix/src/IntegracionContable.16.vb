@@ -8,9 +8,11 @@ Imports SentParametros
 Namespace WelriTix
 Partial Public Class IntegracionContable
     Dim cnn2 As SqlConnection
+#If False Then ' Declarados con New en IntegracionContable.70.vb
     Dim cmd3 As SqlCommand
 
     Dim garnoVio As LibroVenta
+#End If
 
 
     Public Function EliminarAsientosPagosProveedores(ByVal empCodigo As Long, ByVal usuCodigo As Long, ByVal condiciones As String, ByVal condicionesFecha As String) As String

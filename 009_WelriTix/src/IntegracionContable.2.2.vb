@@ -563,7 +563,7 @@ Partial Public Class IntegracionContable
             cnn = New SqlConnection
             cnn = ser.Abrir
 
-            myTrans = cnn.BeginTransaction(IsolationLevel.ReadCommitted, "IntegracionContableCompras")
+            myTrans = cnn.BeginTransaction(System.Data.IsolationLevel.ReadCommitted, "IntegracionContableCompras")
             cmd.Connection = cnn
             cmd.Transaction = myTrans
 

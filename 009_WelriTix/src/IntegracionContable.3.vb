@@ -10,14 +10,18 @@ Partial Public Class IntegracionContable
     Private ser As ABD
     Private cnn As SqlConnection
     Private cnn1 As SqlConnection
+#If False Then ' Declarados con New en IntegracionContable.70.vb
     Private cmd As SqlCommand
     Private cmd1 As SqlCommand
+#End If
     Private myTrans As SqlTransaction
     Private dr As SqlDataReader
     Private dr1 As SqlDataReader
     Private sql As String
     Private sql1 As String
+#If False Then ' Declarados con New en IntegracionContable.70.vb
     Private sentFuncion As Funcion.Funcion
+#End If
     Public sucursal, condiciones As String
     Public cenCosto, cuentaD, cuentaH, codTipoGastoDet As Long
     Public comentarioD, comentarioH As String

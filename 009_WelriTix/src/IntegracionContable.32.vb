@@ -231,7 +231,7 @@ Partial Public Class IntegracionContable
 
         sql = sql & " DECLARE CURSORDETALLE CURSOR STATIC FOR " & vbCrLf
         sql = sql & " SELECT P.CUENTAMERCADERIA AS CUENTAMERCADERIA, " & vbCrLf
-        sql = sql & " ISNULL((SELECT SUM(COD.COSTOBRUTO - ((COD.COSTOBRUTO*COD.[DESC])/100 ) * COD.CANTIDADCOMPRA) " & vbCrLf
+        sql = sql & " ISNULL((SELECT SUM((COD.COSTOBRUTO - ((COD.COSTOBRUTO*COD.[DESC])/100 )) * COD.CANTIDADCOMPRA) " & vbCrLf
         sql = sql & " FROM COMPRASDETALLE COD, PRODUCTOS PR " & vbCrLf
         sql = sql & " WHERE COD.CODPRODUCTO = PR.CODPRODUCTO " & vbCrLf
         sql = sql & " AND COD.IVA = 0 AND COD.CODCOMPRA IN(SELECT INCLUYE FROM @TABLA WHERE CODCOMPRA = @CODCOMPRA) " & vbCrLf
@@ -280,7 +280,7 @@ Partial Public Class IntegracionContable
         sql = sql & " BEGIN " & vbCrLf
         sql = sql & " DECLARE CURSORIVA CURSOR STATIC FOR " & vbCrLf
         sql = sql & " SELECT MAX(I.CODIVA) AS CODIVA, " & vbCrLf
-        sql = sql & " SUM((CD.COSTOBRUTO - ((CD.COSTOBRUTO*CD.[DESC])/100 )* CD.CANTIDADCOMPRA)) AS IMPORTE, " & vbCrLf
+        sql = sql & " SUM((CD.COSTOBRUTO - ((CD.COSTOBRUTO*CD.[DESC])/100 ))* CD.CANTIDADCOMPRA) AS IMPORTE, " & vbCrLf
         sql = sql & " SUM(((((CD.COSTOBRUTO - ((CD.COSTOBRUTO*CD.[DESC])/100 ))* CD.CANTIDADCOMPRA) / I.COHEFICIENTE) * CD.IVA / 100)) AS IMPUESTO  " & vbCrLf
         sql = sql & " FROM COMPRASDETALLE CD, PRODUCTOS P, IVA I " & vbCrLf
         sql = sql & " WHERE CD.CODPRODUCTO = P.CODPRODUCTO " & vbCrLf
@@ -309,14 +309,14 @@ Partial Public Class IntegracionContable
         sql = sql & " DECLARE CURSORDETALLE CURSOR STATIC FOR " & vbCrLf
         sql = sql & " SELECT P.CUENTAMERCADERIA AS CUENTAMERCADERIA, " & vbCrLf
         sql = sql & "" & vbCrLf
-        sql = sql & " ISNULL((SELECT SUM(COD.COSTOBRUTO - ((COD.COSTOBRUTO*COD.[DESC])/100 ) * COD.CANTIDADCOMPRA) " & vbCrLf
+        sql = sql & " ISNULL((SELECT SUM((COD.COSTOBRUTO - ((COD.COSTOBRUTO*COD.[DESC])/100 )) * COD.CANTIDADCOMPRA) " & vbCrLf
         sql = sql & " FROM COMPRASDETALLE COD, PRODUCTOS PR " & vbCrLf
         sql = sql & " WHERE COD.CODPRODUCTO = PR.CODPRODUCTO " & vbCrLf
         sql = sql & " AND COD.IVA = 0 AND COD.CODCOMPRA IN(SELECT INCLUYE FROM @TABLA WHERE CODCOMPRA = @CODCOMPRA) " & vbCrLf
         ' OBS. ------------------------------------------------------------ ++++++++++++++++++++++++++++++++
         '      PRODROGAR
         sql = sql & " /* AND PR.CUENTAMERCADERIA = CS.CUENTAMERCADERIA */ ), 0) AS IMPORTEEXENTA, " & vbCrLf
-        sql = sql & " ISNULL((SELECT SUM(((COD.COSTOBRUTO - ((COD.COSTOBRUTO*COD.[DESC])/100 )* COD.CANTIDADCOMPRA) / I.COHEFICIENTE)) " & vbCrLf
+        sql = sql & " ISNULL((SELECT SUM(((COD.COSTOBRUTO - ((COD.COSTOBRUTO*COD.[DESC])/100 ))* COD.CANTIDADCOMPRA) / I.COHEFICIENTE) " & vbCrLf
         sql = sql & " FROM COMPRASDETALLE COD, IVA I " & vbCrLf
         sql = sql & " WHERE COD.IVA <> 0 AND COD.IVA = I.PORCENTAJEIVA AND I.CODEMPRESA = @EMPRESA " & vbCrLf
         sql = sql & " AND COD.CODCOMPRA IN(SELECT INCLUYE FROM @TABLA WHERE CODCOMPRA = @CODCOMPRA) " & vbCrLf
@@ -377,14 +377,14 @@ Partial Public Class IntegracionContable
         sql = sql & " DECLARE CURSORDETALLE CURSOR STATIC FOR " & vbCrLf
         sql = sql & " SELECT 1 AS ORDEN, P.CUENTAMERCADERIA AS CUENTAMERCADERIA, " & vbCrLf
         sql = sql & " " & vbCrLf
-        sql = sql & " ISNULL((SELECT SUM(COD.COSTOBRUTO - ((COD.COSTOBRUTO*COD.[DESC])/100 ) * COD.CANTIDADCOMPRA) " & vbCrLf
+        sql = sql & " ISNULL((SELECT SUM((COD.COSTOBRUTO - ((COD.COSTOBRUTO*COD.[DESC])/100 )) * COD.CANTIDADCOMPRA) " & vbCrLf
         sql = sql & " FROM COMPRASDETALLE COD, PRODUCTOS PR " & vbCrLf
         sql = sql & " WHERE COD.CODPRODUCTO = PR.CODPRODUCTO " & vbCrLf
         sql = sql & " AND COD.IVA = 0 AND COD.CODCOMPRA IN(SELECT INCLUYE FROM @TABLA WHERE CODCOMPRA = @CODCOMPRA) " & vbCrLf
         ' OBS. ---------------------------------------------------------------- ++++++++++++++++++++++++++++++++++
         '       PRODROGAR
         sql = sql & " /* AND PR.CUENTAMERCADERIA = CS.CUENTAMERCADERIA */ ), 0) AS IMPORTEEXENTA, " & vbCrLf
-        sql = sql & " ISNULL((SELECT SUM(((COD.COSTOBRUTO - ((COD.COSTOBRUTO*COD.[DESC])/100 )* COD.CANTIDADCOMPRA) / I.COHEFICIENTE)) " & vbCrLf
+        sql = sql & " ISNULL((SELECT SUM(((COD.COSTOBRUTO - ((COD.COSTOBRUTO*COD.[DESC])/100 ))* COD.CANTIDADCOMPRA) / I.COHEFICIENTE) " & vbCrLf
         sql = sql & " FROM COMPRASDETALLE COD, IVA I " & vbCrLf
         sql = sql & " WHERE COD.IVA <> 0 AND COD.IVA = I.PORCENTAJEIVA AND I.CODEMPRESA = @EMPRESA " & vbCrLf
         ' OBS. -----++++

@@ -204,7 +204,7 @@ Partial Public Class ProcesoIntegracionContable
                 codConventas = codConventas + 1
                 codVentas = codVentas + 1
             End While
-
+            dr.Close()
             '*****************************************************FIN DE LA INSERCION EN EL LIBRO DE VENTAS**********************************************************
             If sql = "" Then
                 Return "No existen comprobantes para la integración!"

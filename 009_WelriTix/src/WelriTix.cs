@@ -564,10 +564,10 @@ namespace WelriTix
                 sql += " SET @CONTADOR = 0 \r\n";
                 sql += " SET @CODEMPRESA = " + codEmpresa + " \r\n";
                 sql += " SET @CODUSUARIO =  " + codUsuario + " \r\n";
-                sql += " SET @CODASIENTO = (SELECT MAX(CODASIENTO) FROM ASIENTOS) \r\n";
+                sql += " SET @CODASIENTO = (SELECT ISNULL(MAX(CODASIENTO),0) FROM ASIENTOS) \r\n";
                 sql += " SET @FECHAINI = (SELECT CONVERT(VARCHAR(10),INICIO,103) FROM CONPARAMETRO WHERE CODEMPRESA = @CODEMPRESA) \r\n";
                 sql += " SET @FECHAFIN = (SELECT CONVERT(VARCHAR(10),FIN,103) FROM CONPARAMETRO WHERE CODEMPRESA = @CODEMPRESA) \r\n";
-                sql += " SET @NUMASIENTO = (SELECT MAX(NUMASIENTO) FROM ASIENTOS WHERE FECHAASIENTO >= @FECHAINI AND FECHAASIENTO <= @FECHAFIN) \r\n";
+                sql += " SET @NUMASIENTO = (SELECT ISNULL(MAX(NUMASIENTO),0) FROM ASIENTOS WHERE FECHAASIENTO >= @FECHAINI AND FECHAASIENTO <= @FECHAFIN) \r\n";
                 sql += " DECLARE ASIENTOCABECERA CURSOR  FOR \r\n";
                 sql += " SELECT M.CODASIENTO AS CODASIENTO, \r\n";
                 sql += " M.CODSUCURSAL AS CODSUCURSAL, \r\n";
@@ -697,10 +697,10 @@ namespace WelriTix
                 sql += " SET @CONTADOR = 0 \r\n";
                 sql += " SET @CODEMPRESA = " + codEmpresa + " \r\n";
                 sql += " SET @CODUSUARIO =  " + codUsuario + " \r\n";
-                sql += " SET @CODASIENTO = (SELECT MAX(CODASIENTO) FROM ASIENTOS) \r\n";
+                sql += " SET @CODASIENTO = (SELECT ISNULL(MAX(CODASIENTO),0) FROM ASIENTOS) \r\n";
                 sql += " SET @FECHAINI = (SELECT CONVERT(VARCHAR(10),INICIO,103) FROM CONPARAMETRO WHERE CODEMPRESA = @CODEMPRESA) \r\n";
                 sql += " SET @FECHAFIN = (SELECT CONVERT(VARCHAR(10),FIN,103) FROM CONPARAMETRO WHERE CODEMPRESA = @CODEMPRESA) \r\n";
-                sql += " SET @NUMASIENTO = (SELECT MAX(NUMASIENTO) FROM ASIENTOS WHERE FECHAASIENTO >= @FECHAINI AND FECHAASIENTO <= @FECHAFIN) \r\n";
+                sql += " SET @NUMASIENTO = (SELECT ISNULL(MAX(NUMASIENTO),0) FROM ASIENTOS WHERE FECHAASIENTO >= @FECHAINI AND FECHAASIENTO <= @FECHAFIN) \r\n";
                 sql += " DECLARE ASIENTOCABECERA CURSOR  FOR \r\n";
                 sql += " SELECT M.CODASIENTO AS CODASIENTO, \r\n";
                 sql += " M.CODSUCURSAL AS CODSUCURSAL, \r\n";

@@ -470,7 +470,7 @@ Public Class CobroPrestamoPer
         Dim cantidadRegistos As Long
         ' The cost center passed is the code in TextBox5.Tag, set by Limpiar or the search, not
         ' the number shown in the text. The return value is the count of entries generated.
-        cantidadRegistos = SentAsientosPer.CobroPrestamoExito(condicion, codMonedaPrincipal, CLng(TextBox5.Tag), SucCodigo, CANDECIMALESIMPORTE, UsuCodigo, EmpCodigo)
+        cantidadRegistos = SentAsientosPer.CobroPrestamoPer(condicion, codMonedaPrincipal, CLng(TextBox5.Tag), SucCodigo, CANDECIMALESIMPORTE, UsuCodigo, EmpCodigo)
 
         If cantidadRegistos <> 0 Then
             ' The screen is cleared only when entries were produced; otherwise the filters stay so

@@ -475,13 +475,13 @@ Public Class EliminaPropuestaAsiento
             condicion = condicion & "AND S.NUMSUCURSAL <= " & "'" & Replace(TextBox2.Text, "'", "''") & "'" & " "
         End If
         If TextBox4.Text.Length <> 0 And TextBox5.Text.Length <> 0 Then
-            condicion = condicion & "AND SI.NUMSISTEMA >= " & "'" & Replace(TextBox4.Text, "'", "''") & "'" & " AND SI.NUMSISTEMA <= " & "'" & Replace(TextBox5.Text, "'", "''") & "'" & " "
+            condicion = condicion & "AND SI.NUMSISTEMAS >= " & "'" & Replace(TextBox4.Text, "'", "''") & "'" & " AND SI.NUMSISTEMAS <= " & "'" & Replace(TextBox5.Text, "'", "''") & "'" & " "
         End If
         If TextBox4.Text.Length <> 0 And TextBox5.Text.Length = 0 Then
-            condicion = condicion & "AND SI.NUMSISTEMA >= " & "'" & Replace(TextBox4.Text, "'", "''") & "'"
+            condicion = condicion & "AND SI.NUMSISTEMAS >= " & "'" & Replace(TextBox4.Text, "'", "''") & "'"
         End If
         If TextBox4.Text.Length = 0 And TextBox5.Text.Length <> 0 Then
-            condicion = condicion & "AND SI.NUMSISTEMA <= " & "'" & Replace(TextBox5.Text, "'", "''") & "'" & " "
+            condicion = condicion & "AND SI.NUMSISTEMAS <= " & "'" & Replace(TextBox5.Text, "'", "''") & "'" & " "
         End If
 
         If FlatComboBox1.SelectedValue <> 0 Then

@@ -430,7 +430,7 @@ Public Class EntregaPrestamos
         Dim result As Long
         ' Passes the filter, the main currency, the cost-centre code from the Tag, the current
         ' branch, the amount decimals, the user and the company.
-        result = SentAsientosPer.EntregaPrestamo(condicion, codMonedaPrincipal, CLng(TextBox5.Tag), SucCodigo, CANDECIMALESIMPORTE, UsuCodigo, EmpCodigo)
+        result = SentAsientosPer.EntregaPrestamoPer(condicion, codMonedaPrincipal, CLng(TextBox5.Tag), SucCodigo, CANDECIMALESIMPORTE, UsuCodigo, EmpCodigo)
         ' A result of 0 means nothing was generated. The screen is then left as is so the user can
         ' change the filters.
         If result <> 0 Then

@@ -101,6 +101,7 @@ Module Principal
     ' Identificar si pertenece a MDI
     Public Ver As VerInformes
     Public reporte As Object
+    Public informe As New TalnoTec.Informes
 #End Region
 
 	<STAThread()> _

@@ -92,5 +92,15 @@ Partial Class ProcesoIntegracionContable
     Friend WithEvents RadioButton10 As System.Windows.Forms.RadioButton
     Friend WithEvents RadioButton9 As System.Windows.Forms.RadioButton
     Friend WithEvents RadioButton14 As System.Windows.Forms.RadioButton
+    Private components As System.ComponentModel.IContainer
+    Friend WithEvents Button1 As System.Windows.Forms.Button
+    Friend WithEvents GroupBox18, GroupBox19 As System.Windows.Forms.GroupBox
+    Friend WithEvents Label9 As System.Windows.Forms.Label
+    Friend WithEvents RadioButton1, RadioButton3, RadioButton8, RadioButton11, RadioButton12, RadioButton13, RadioButton16, RadioButton17 As System.Windows.Forms.RadioButton
+    Friend WithEvents RadioButton18, RadioButton19, RadioButton21, RadioButton22, RadioButton24, RadioButton25, RadioButton27, RadioButton28 As System.Windows.Forms.RadioButton
+    Friend WithEvents RadioButton30, RadioButton31, RadioButton33, RadioButton34, RadioButton36, RadioButton37, RadioButton39, RadioButton40 As System.Windows.Forms.RadioButton
+    ' Módulo del área que se integra (de MODULOS) y variante elegida en sus opciones (1 a 4).
+    Private CodModulo As Long
+    Private tipo As Integer
 End Class
 End Namespace

@@ -277,6 +277,9 @@ Public Class RangoClientesConCta
             Exit Sub
         End If
     End Sub
+    Private Sub InformeClientesConCta()
+        MostrarInforme(New Reportes.infClientesConCta, TalnoTec.Infclientesconcta(ann.AppPath(False) & "\DsBalance.xsd", TextBox1.Text, TextBox2.Text, TextBox3.Text, TextBox4.Text, Fecha1.FechaCadena, Fecha2.FechaCadena, EmpCodigo, EmpDescripcion, condiciones))
+    End Sub
     Private Function TextoSql(ByVal valor As String) As String
         ' Doubling single quotes keeps a typed value inside its SQL literal, e.g. O'NEIL becomes
         ' O''NEIL.

@@ -280,6 +280,9 @@ Public Class RangoControlCuentaMercaderia
         End If
 
     End Sub
+    Private Sub InformeProductos()
+        MostrarInforme(New Reportes.infProductosCuentaContable, TalnoTec.InfProductosCuentaContable(ann.AppPath(False) & "\DsBalance.xsd", EmpCodigo, EmpDescripcion, condiciones, PRODUCTO1, PRODUCTO2, PRODUCTO3))
+    End Sub
     Private Sub ArmarCondicion()
         condiciones = ""
         ' Each part starts with "AND " because it is appended to a WHERE clause that already has a

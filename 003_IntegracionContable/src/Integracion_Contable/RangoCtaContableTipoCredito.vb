@@ -182,6 +182,14 @@ Public Class RangoCtaContableTipoCredito
             infRangoTipoCredito()
         End If
     End Sub
+    Private Sub infRangoTipoCredito()
+        Dim sistema As New Funcion.Sistema
+        Dim titulo As Byte
+        ' 1 repite el título en cada página; tipo 1 ordena por número.
+        If FlatCheckBox1.Checked = True Then titulo = 1 Else titulo = 0
+        If RadioButton1.Checked = True Then tipo = 0 Else tipo = 1
+        MostrarInforme(New Reportes.infCtaContableTipoCredito, informe.infCtaContableTipoCredito(sistema.AppPath(False) & "\DsBalance.xsd", EmpCodigo, EmpDescripcion, RTrim(Label2.Text), RTrim(Label4.Text), titulo, condicion, orden, CByte(tipo)))
+    End Sub
 
     Private Sub cmdLimpiar_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles cmdLimpiar.Click
         Limpiar()

@@ -512,6 +512,13 @@ Partial Public Class VentasContabilidad
         End If
 
     End Sub
+    ''' <summary>
+    ''' Calcula las ventas del filtro con TalnoTec y las muestra en el visor de informes.
+    ''' </summary>
+    Private Sub infVentasContabilidad()
+        Dim sistema As New Funcion.Sistema
+        MostrarInforme(New Reportes.infVentasContabilidad, TalnoTec.infVentasContabilidad(sistema.AppPath(False) & "\DsBalance.xsd", EmpCodigo, EmpDescripcion, TextBox3.Text, TextBox4.Text, Fecha1.FechaCadena, Fecha2.FechaCadena, Label8.Text, Label9.Text, condiciones))
+    End Sub
     Private Function Validaciones() As Boolean
 
         ' The bounds are compared as text, not as numbers, so "10" counts as lower than "9". This

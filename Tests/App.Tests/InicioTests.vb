@@ -1,0 +1,141 @@
+Imports System.Windows.Forms
+Imports Xunit
+Imports Integracion_Contable
+Imports IntegracionContable
+
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
+''' <summary>
+''' El inicio del programa contra la base de prueba: ingreso con el usuario cargado (ADMIN / admin
+''' de la empresa 1), la ventana principal con su sesión y la búsqueda con "*". Los diálogos
+''' modales se contestan desde un reloj, que corre dentro de su ciclo de mensajes.
+''' </summary>
+Public Class InicioTests
+
+    Private Const USUARIO As String = "ADMIN"
+    Private Const CLAVE As String = "admin"
+
+    ''' <summary>Llama a paso en cada tic hasta que devuelve True; pasado un minuto, la prueba no puede seguir.</summary>
+    Private Shared Function Contestar(ByVal paso As Func(Of Boolean)) As Timer
+        Dim reloj As New Timer With {.Interval = 100}
+        Dim inicio As Date = Now
+        AddHandler reloj.Tick, Sub()
+                                   If paso() Then reloj.Stop()
+                                   If Now.Subtract(inicio).TotalSeconds > 60 Then Environment.Exit(2)
+                               End Sub
+        reloj.Start()
+        Return reloj
+    End Function
+
+    Private Shared Function Abierta(Of T As Form)() As T
+        Return Application.OpenForms.OfType(Of T)().FirstOrDefault(Function(f) f.Visible)
+    End Function
+
+    ''' <summary>El valor de la consulta (o la orden), con el parámetro @0.</summary>
+    Private Shared Function Valor(ByVal sql As String, Optional ByVal parametro As Object = Nothing) As String
+        Dim ser As New BD.ABD
+        Dim cnn As SqlClient.SqlConnection = ser.Abrir()
+        Try
+            Dim cmd As New SqlClient.SqlCommand(sql, cnn)
+            If parametro IsNot Nothing Then cmd.Parameters.AddWithValue("@0", parametro)
+            Return (cmd.ExecuteScalar() & "").Trim
+        Finally
+            ser.Cerrar(cnn)
+        End Try
+    End Function
+
+    <Fact>
+    Public Sub ElUsuarioDeLaBaseEntraYLaVentanaPrincipalMuestraSuSesion()
+        Dim empresa As String = "", sucursal As String = "", usuarioMostrado As String = ""
+        Dim sucursalElegida As String = Nothing
+        Contestar(Function()
+                      Dim acceso As Acceso = Abierta(Of Acceso)()
+                      If sucursalElegida Is Nothing AndAlso acceso IsNot Nothing AndAlso acceso.cboSucursal.Items.Count > 0 Then
+                          acceso.txtUsuario.Text = USUARIO
+                          acceso.txtPassword.Text = CLAVE
+                          sucursalElegida = acceso.cboSucursal.Text
+                          acceso.cmdAceptar.PerformClick()
+                      End If
+                      Dim ventana As MDIIntegracion = Abierta(Of MDIIntegracion)()
+                      If ventana Is Nothing Then Return False
+                      empresa = ventana.lblEmpresa.Text
+                      sucursal = ventana.lblDatosSucursal.Text
+                      usuarioMostrado = ventana.lblUsuario.Text
+                      ventana.Close()
+                      Return True
+                  End Function)
+
+        Principal.main()
+        ' main deja la ventana cerrada pero sin liberar, como al salir de ShowDialog.
+        Integracion.Dispose()
+
+        Assert.NotEqual(0L, Entrar)
+        Assert.Equal(Valor("SELECT DESEMPRESA FROM EMPRESA WHERE CODEMPRESA = 1"), empresa)
+        Assert.StartsWith(sucursalElegida & "   PC.", sucursal)
+        Assert.Equal(USUARIO, usuarioMostrado.Trim)
+        ' La sesión quedó en ElriVo.xml, de donde la leyó Principal.Configuraciones.
+        Assert.Equal(1L, EmpCodigo)
+        Assert.Equal(USUARIO, UsuDescripcion)
+    End Sub
+
+    <Fact>
+    Public Sub UnaContrasenaEquivocadaSeAvisaYNoEntra()
+        Entrar = 0
+        Using acceso As New Acceso
+            acceso.Show()
+            Application.DoEvents()
+            acceso.txtUsuario.Text = USUARIO
+            acceso.txtPassword.Text = "otra"
+            acceso.cmdAceptar.PerformClick()
+            Application.DoEvents()
+
+            Assert.Equal(0L, Entrar)
+            Assert.Equal("Usuario o contraseña incorrectos", acceso.lblMensaje.Text)
+            Assert.Equal("", acceso.txtPassword.Text)
+            Assert.True(acceso.Visible)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ModulosDaDeAltaLosModulosDelArchivoParaLaEmpresa()
+        ' Empresa 2 con su sistema 9 (9202) y sin módulos.
+        Valor("DELETE FROM MODULOS WHERE CODSISTEMAS = 9202; DELETE FROM SISTEMAS WHERE CODSISTEMAS = 9202; " & _
+              "INSERT INTO SISTEMAS (CODSISTEMAS, CODEMPRESA, NUMSISTEMAS, DESSISTEMAS) VALUES (9202, 2, '9', 'INTEGRACION CONTABLE')")
+        EmpCodigo = 2 : UsuCodigo = 1 : NumSistemas = "9"
+        EmpDescripcion = "EMPRESA 2" : SucDescripcion = "" : UsuDescripcion = USUARIO : IpMaquina = ""
+        Integracion = New MDIIntegracion
+        Using Integracion
+            Integracion.Show()
+            Application.DoEvents()
+            Integracion.MódulosToolStripMenuItem.PerformClick()
+
+            Dim archivo As New Xml.XmlDocument
+            archivo.Load(IO.Path.GetDirectoryName(GetType(MDIIntegracion).Assembly.Location) & "/ElriVo.xml")
+            Assert.Equal(archivo.SelectNodes("configuration/Modulos/add").Count.ToString, Valor("SELECT COUNT(*) FROM MODULOS WHERE CODEMPRESA = 2 AND CODSISTEMAS = 9202"))
+            Assert.Equal("1", Valor("SELECT COUNT(*) FROM MODULOS WHERE CODEMPRESA = 2 AND CODSISTEMAS = 9202 AND DESMODULO = @0", "Generación de Asientos"))
+            Assert.Equal("Módulos verificados correctamente", Integracion.WinPopup1.WinPopupMensaje)
+            Assert.True(Integracion.WinPopup1.Visible)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub LaBusquedaDevuelveLaFilaElegida()
+        EmpCodigo = 1
+        Dim descripcion As String = Valor("SELECT MAX(DESSUCURSAL) FROM SUCURSAL WHERE CODEMPRESA = 1")
+        Contestar(Function()
+                      Dim buscador As BuscadoresGrilla = Abierta(Of BuscadoresGrilla)()
+                      If buscador Is Nothing Then Return False
+                      buscador.txtBuscar.Text = descripcion
+                      buscador.dgBuscar.CurrentCell = buscador.dgBuscar.Rows(buscador.dgBuscar.RowCount - 1).Cells("NUMERO")
+                      buscador.cmdAceptar.PerformClick()
+                      Return True
+                  End Function)
+
+        MdBuscador.Buscar_Tabla("SUCURSAL", "DESSUCURSAL", "CODSUCURSAL", "NUMSUCURSAL", "Buscar Sucursal", "", "", "", "", "", "", "", "", "", "", "", "")
+
+        Assert.Equal(descripcion, MdBuscador.Campo_descripcion_tablas)
+        Assert.Equal(Valor("SELECT MAX(CODSUCURSAL) FROM SUCURSAL WHERE CODEMPRESA = 1 AND DESSUCURSAL = @0", descripcion), MdBuscador.Campo_clave_tablas)
+        Assert.Equal(Valor("SELECT MAX(NUMSUCURSAL) FROM SUCURSAL WHERE CODEMPRESA = 1 AND DESSUCURSAL = @0", descripcion), MdBuscador.Campo_numero_tablas)
+    End Sub
+
+End Class

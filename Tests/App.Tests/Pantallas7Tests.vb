@@ -1,0 +1,263 @@
+Imports System.Data.SqlClient
+Imports System.Windows.Forms
+Imports Integracion_Contable
+Imports IntegracionContable
+Imports Xunit
+
+''' <summary>
+''' Las pantallas que el menú principal abre con otro nombre y las de informe que no tenían su
+''' informe. Cada prueba carga sus filas con claves 97xx y fechas de 2037, abre la pantalla con su
+''' opción del menú, la llena, aprieta el botón (contestando que sí a la confirmación) y mira la
+''' base o los datos que quedaron en el visor de informes.
+''' </summary>
+Public Class Pantallas7Tests
+    Implements IDisposable
+
+    ''' <summary>Cada prueba cierra la ventana principal que abrió, para no dejarla a las que siguen.</summary>
+    Public Sub Dispose() Implements IDisposable.Dispose
+        If Integracion IsNot Nothing Then Integracion.Close()
+    End Sub
+
+    Private Shared Function Ejecutar(ByVal sql As String, ByVal ParamArray valores() As Object) As Object
+        Dim ser As New BD.ABD
+        Dim cnn As SqlConnection = ser.Abrir
+        Dim cmd As New SqlCommand(sql, cnn)
+        For i As Integer = 0 To valores.Length - 1
+            cmd.Parameters.AddWithValue("@" & i, If(valores(i), DBNull.Value))
+        Next
+        Try
+            Return cmd.ExecuteScalar
+        Finally
+            ser.Cerrar(cnn)
+        End Try
+    End Function
+
+    ''' <summary>Borra las filas con esa clave (primera columna) y carga una con los valores dados.</summary>
+    Private Shared Sub Fila(ByVal tabla As String, ByVal columnas As String, ByVal ParamArray valores() As Object)
+        Dim nombres() As String = columnas.Split(","c)
+        Ejecutar("DELETE FROM " & tabla & " WHERE " & nombres(0) & " = @0; INSERT INTO " & tabla & " (" & columnas & ") VALUES (@" & String.Join(", @", Enumerable.Range(0, nombres.Length)) & ")", valores)
+    End Sub
+
+    ''' <summary>La ventana principal con la sesión que deja el ingreso, y la sucursal, sistema y módulo 97.</summary>
+    Private Shared Function Menu() As MDIIntegracion
+        EmpCodigo = 1 : UsuCodigo = 1 : SucCodigo = 9701 : NumSistemas = "9"
+        EmpDescripcion = "Empresa" : SucDescripcion = "Sucursal 97" : UsuDescripcion = "ADMIN" : IpMaquina = "127.0.0.1"
+        CargarConfiguraciones()
+        Fila("SUCURSAL", "CODSUCURSAL,NUMSUCURSAL,DESSUCURSAL,CODEMPRESA", 9701, "T97", "Sucursal 97", 1)
+        Fila("SISTEMAS", "CODSISTEMAS,NUMSISTEMAS,DESSISTEMAS,CODEMPRESA", 9701, "S97", "Préstamos 97", 1)
+        Fila("MODULOS", "CODMODULO,DESMODULO,CODSISTEMAS,CODEMPRESA", 9701, "Préstamos Concedidos 97", 9701, 1)
+        Fila("PLANCUENTAS", "CODPLANCUENTA,NUMPLANCUENTA,DESPLANCUENTA,CODEMPRESA", 9701, "1.97", "Caja 97", 1)
+        Integracion = New MDIIntegracion
+        Integracion.Show()
+        Return Integracion
+    End Function
+
+    ''' <summary>Abre la pantalla con su opción del menú, como el usuario.</summary>
+    Private Shared Function Abrir(Of T As Form)(ByVal opcion As ToolStripMenuItem) As T
+        opcion.PerformClick()
+        Application.DoEvents()
+        Return Integracion.MdiChildren.OfType(Of T).Last
+    End Function
+
+    ''' <summary>Aprieta el botón contestando que sí a cada diálogo; devuelve el mensaje de la ventana principal.</summary>
+    Private Shared Function Confirmar(ByVal boton As Button) As String
+        Dim reloj As New Timer With {.Interval = 50}
+        AddHandler reloj.Tick, Sub()
+                                   For Each abierta As Form In Application.OpenForms.Cast(Of Form).ToArray
+                                       If abierta.Modal Then abierta.DialogResult = DialogResult.Yes
+                                   Next
+                               End Sub
+        Integracion.WinPopup1.WinPopupMensaje = ""
+        reloj.Start()
+        Try
+            boton.PerformClick()
+        Finally
+            reloj.Stop()
+        End Try
+        boton.FindForm.Close()
+        Return Integracion.WinPopup1.WinPopupMensaje
+    End Function
+
+    ''' <summary>Aprieta Mostrar y devuelve la columna pedida de las filas de detalle que muestra el visor.</summary>
+    Private Shared Function Informe(ByVal boton As Button, ByVal columna As String) As String()
+        Ver = Nothing
+        boton.PerformClick()
+        boton.FindForm.Close()
+        Dim hojas As TabControl = Ver.MyCrystalReportViewer1.Controls.OfType(Of TabControl).Single
+        Dim detalle As DataTable = hojas.TabPages("Detalle").Controls.OfType(Of DataGridView).Single.DataSource
+        Ver.Close()
+        Return detalle.Rows.Cast(Of DataRow).Select(Function(r) CStr(r(columna)).Trim).ToArray
+    End Function
+
+    ''' <summary>Una propuesta de asiento del módulo 97 por la entrega de préstamo del mismo número, sin asiento contable.</summary>
+    Private Shared Sub Propuesta(ByVal codigo As Integer, ByVal fecha As Date)
+        Fila("MOVIASIENTO", "CODASIENTO,CODSUCURSAL,CODCENTRO,CODSISTEMAS,CODMODULO,CODMONEDA,COTIZACION1,COTIZACION2,FECHAASIENTO,NUMMOVIMIENTO,CODEMPRESA", _
+             codigo, 9701, 1, 9701, 9701, 1, 1, 1, fecha, codigo, 1)
+        Ejecutar("DELETE FROM MOVIASIENTODET WHERE CODASIENTO = @0; DELETE FROM MOVIASIENTOMOVI WHERE CODASIENTO = @0; " & _
+                 "INSERT INTO MOVIASIENTODET (CODASIENTO,CODDETASIENTO,CODPLANCUENTA,COMENTARIO,IMPORTEDEBE,IMPORTEHABER) VALUES (@0, 1, 9701, 'Préstamo', 100, 0), (@0, 2, 9701, 'Préstamo', 0, 100); " & _
+                 "INSERT INTO MOVIASIENTOMOVI (CODASIENTO,CODEGRESO) VALUES (@0, @0)", codigo)
+        Fila("PRESTAMOCAJAEGRESO", "CODEGRESO,CODSUCURSAL,FECHAEGRESO,IMPORTE,ELIMINADO,CODEMPRESA", codigo, 9701, fecha, 100, 0, 1)
+    End Sub
+
+    ''' <summary>
+    ''' Integra las ventas de septiembre de 2037 de la sucursal 97 desde la pantalla que abre la opción,
+    ''' con el centro de costo 1 en el diálogo de datos; devuelve lo que informó la integración.
+    ''' </summary>
+    Private Shared Function IntegrarVentas(ByVal opcion As ToolStripMenuItem) As String
+        Dim resultado As String = Nothing
+        Dim pantalla As frmIntegracionContableVentasClientes = Abrir(Of frmIntegracionContableVentasClientes)(opcion)
+        pantalla.TextBox2.Text = "01/09/2037" : pantalla.TextBox3.Text = "30/09/2037"
+        Dim reloj As New Timer With {.Interval = 50}
+        AddHandler reloj.Tick, Sub()
+                                   Dim datos As IntegracionDatos = Application.OpenForms.OfType(Of IntegracionDatos).FirstOrDefault
+                                   If datos Is Nothing OrElse Not datos.Visible Then Return
+                                   reloj.Stop()
+                                   datos.TextBox1.Tag = 1
+                                   datos.cmdProcesar.PerformClick()
+                                   resultado = datos.txtResultado.Text
+                                   datos.Close()
+                               End Sub
+        reloj.Start()
+        pantalla.cmdIntegrar.PerformClick()
+        pantalla.Close()
+        Return resultado
+    End Function
+
+    Private Shared Function Integradas(ByVal tabla As String, ByVal venta As Integer) As Integer
+        Return CInt(Ejecutar("SELECT COUNT(*) FROM " & tabla & " WHERE CODVENTA = @0", venta))
+    End Function
+
+    <Fact>
+    Public Sub EliminarPropuestasBorraLasDelRangoConSuDetalle()
+        Dim principal As MDIIntegracion = Menu()
+        Propuesta(9711, New Date(2037, 2, 10))
+        Propuesta(9712, New Date(2037, 3, 10))
+        Dim pantalla As EliminarPropuestaAsiento = Abrir(Of EliminarPropuestaAsiento)(principal.EliminarPropuestasDeAsientosToolStripMenuItem)
+        pantalla.TextBox1.Text = "T97" : pantalla.TextBox2.Text = "T97"
+        pantalla.TextBox4.Text = "S97" : pantalla.TextBox5.Text = "S97"
+        pantalla.Fecha1.Text = "01/02/2037" : pantalla.Fecha2.Text = "28/02/2037"
+
+        Assert.Equal("Registros Eliminados", Confirmar(pantalla.cmdEliminar))
+        Assert.Equal(0, CInt(Ejecutar("SELECT COUNT(*) FROM MOVIASIENTODET WHERE CODASIENTO = 9711")) + CInt(Ejecutar("SELECT COUNT(*) FROM MOVIASIENTO WHERE CODASIENTO = 9711")))
+        Assert.Equal(2, CInt(Ejecutar("SELECT COUNT(*) FROM MOVIASIENTODET WHERE CODASIENTO = 9712")))
+    End Sub
+
+    <Fact>
+    Public Sub GenerarAsientosPasaLaPropuestaALaContabilidadYRevertirLaDevuelve()
+        Dim principal As MDIIntegracion = Menu()
+        Propuesta(9721, New Date(2037, 4, 10))
+        ' La numeración sigue al último asiento contable, que en una base nueva no existe.
+        Fila("ASIENTOS", "CODASIENTO,NUMASIENTO,FECHAASIENTO,CODEMPRESA", 9700, 1, New Date(2037, 1, 1), 1)
+        Dim generar As frmTraspasoContabilidad = Abrir(Of frmTraspasoContabilidad)(principal.GeneraciónDeAsientosToolStripMenuItem)
+        generar.TextBox1.Text = "T97" : generar.TextBox2.Text = "T97"
+        generar.Fecha1.Text = "01/04/2037" : generar.Fecha2.Text = "30/04/2037"
+        generar.FlatComboBox1.SelectedValue = 9701D
+
+        Assert.Equal("Registros traspasados", Confirmar(generar.cmdTraspasar))
+        Dim asiento As Object = Ejecutar("SELECT CODASIENTOCONTA FROM MOVIASIENTO WHERE CODASIENTO = 9721")
+        Assert.Equal(200, CInt(Ejecutar("SELECT SUM(IMPORTED + IMPORTEH) FROM DETASIENTO WHERE CODASIENTO = @0", asiento)))
+
+        Dim revertir As ReversionAsientos = Abrir(Of ReversionAsientos)(principal.ReversiónDeAsientosToolStripMenuItem)
+        revertir.TextBox1.Text = "T97" : revertir.TextBox2.Text = "T97"
+        revertir.Fecha1.Text = "01/04/2037" : revertir.Fecha2.Text = "30/04/2037"
+        revertir.FlatComboBox1.SelectedValue = 9701D
+
+        Assert.Equal("Registros eliminados", Confirmar(revertir.cmdRevertir))
+        Assert.Equal(DBNull.Value, Ejecutar("SELECT CODASIENTOCONTA FROM MOVIASIENTO WHERE CODASIENTO = 9721"))
+        Assert.Equal(0, CInt(Ejecutar("SELECT COUNT(*) FROM ASIENTOS WHERE CODASIENTO = @0", asiento)))
+    End Sub
+
+    <Fact>
+    Public Sub PropuestasDeAsientosMuestraLasDelRango()
+        Dim principal As MDIIntegracion = Menu()
+        Propuesta(9731, New Date(2037, 5, 10))
+        Propuesta(9732, New Date(2037, 6, 10))
+        Dim pantalla As PropuestaAsiento = Abrir(Of PropuestaAsiento)(principal.PropuestasDeAsientosToolStripMenuItem)
+        pantalla.TextBox1.Text = "T97" : pantalla.TextBox2.Text = "T97"
+        pantalla.Fecha1.Text = "01/05/2037" : pantalla.Fecha2.Text = "31/05/2037"
+
+        Assert.Equal({"9731", "9731"}, Informe(pantalla.cmdMostrar, "Numero1"))
+    End Sub
+
+    <Fact>
+    Public Sub ControlDeVentasMuestraLasVentasDelRangoYRechazaFechasInvertidas()
+        Dim principal As MDIIntegracion = Menu()
+        Fila("ZONA", "CODZONA,NUMZONA,DESZONA", 9701, "Z97", "Zona 97")
+        Fila("CLIENTES", "CODCLIENTE,NUMCLIENTE,APELLIDO,NOMBRE,CODZONA,CODPLANCUENTA,FECHAINGRESO,CODEMPRESA", 9741, "C9741", "Cliente", "Con Cuenta", 9701, 9701, New Date(2001, 1, 1), 1)
+        Fila("TIPOCOMPROBANTE", "CODCOMPROBANTE,NUMTIPOCOMPRO,DESCOMPROBANTE,CODPLANCUENTA,CODEMPRESA", 9701, "F97", "Factura 97", 9701, 1)
+        For Each venta As Object() In {New Object() {9741, New Date(2037, 7, 10)}, New Object() {9742, New Date(2037, 8, 10)}}
+            Fila("VENTAS", "CODVENTA,NUMVENTA,CODSUCURSAL,CODCOMPROBANTE,CODCLIENTE,CODMONEDA,FECHAVENTA,MODALIDADPAGO,ESTADO,TOTALEXENTA,TOTALGRAVADA,TOTALIVA,TOTALDESCUENTO,CODEMPRESA", _
+                 venta(0), "V" & venta(0), 9701, 9701, 9741, 1, venta(1), 1, 5, 0, 1000, 100, 0, 1)
+        Next
+        Dim pantalla As VentasContabilidad = Abrir(Of VentasContabilidad)(principal.VentasToolStripMenuItem2)
+        pantalla.TextBox3.Text = "T97" : pantalla.TextBox4.Text = "T97"
+        pantalla.Fecha1.Text = "01/07/2037" : pantalla.Fecha2.Text = "31/07/2037"
+
+        Assert.Equal({"V9741"}, Informe(pantalla.cmdMostrar, "Campo5"))
+
+        pantalla = Abrir(Of VentasContabilidad)(principal.VentasToolStripMenuItem2)
+        pantalla.Fecha1.Text = "31/07/2037" : pantalla.Fecha2.Text = "01/07/2037"
+        Ver = Nothing
+        pantalla.cmdMostrar.PerformClick()
+        Assert.Null(Ver)
+        Assert.Equal("La fecha hasta debe ser mayor a la fecha desde", pantalla.WinPopup2.WinPopupMensaje)
+        pantalla.Close()
+    End Sub
+
+    <Fact>
+    Public Sub CuentasContablesMuestranLosDelRangoConOSinCuenta()
+        Dim principal As MDIIntegracion = Menu()
+        Fila("ZONA", "CODZONA,NUMZONA,DESZONA", 9701, "Z97", "Zona 97")
+        Fila("CLIENTES", "CODCLIENTE,NUMCLIENTE,APELLIDO,NOMBRE,CODZONA,CODPLANCUENTA,FECHAINGRESO,CODEMPRESA", 9741, "C9741", "Cliente", "Con Cuenta", 9701, 9701, New Date(2001, 1, 1), 1)
+        Fila("CLIENTES", "CODCLIENTE,NUMCLIENTE,APELLIDO,NOMBRE,CODZONA,CODPLANCUENTA,FECHAINGRESO,CODEMPRESA", 9742, "C9742", "Cliente", "Sin Cuenta", 9701, Nothing, New Date(2001, 1, 1), 1)
+        Fila("TIPOCREDITO", "CODTIPOCREDITO,NUMTIPOCREDITO,DESTIPOCREDITO,CODPLANCUENTA,PRIORIDAD,CODEMPRESA", 9761, "K9761", "Crédito con cuenta", 9701, 0, 1)
+        Fila("TIPOCREDITO", "CODTIPOCREDITO,NUMTIPOCREDITO,DESTIPOCREDITO,CODPLANCUENTA,PRIORIDAD,CODEMPRESA", 9762, "K9762", "Crédito sin cuenta", Nothing, 0, 1)
+        Fila("TIPODEBITO", "CODTIPODEBITO,NUMTIPODEBITO,DESTIPODEBITO,CODPLANCUENTA,PRIORIDAD,CODEMPRESA", 9761, "D9761", "Débito con cuenta", 9701, 0, 1)
+        Fila("FAMILIA", "CODFAMILIA,DESFAMILIA", 9701, "Familia 97")
+        Fila("LINEA", "CODLINEA,DESLINEA", 9701, "Línea 97")
+        Fila("RUBRO", "CODRUBRO,DESRUBRO", 9701, "Rubro 97")
+        Fila("PRODUCTOS", "CODPRODUCTO,CODIGOBARRA,DESPRODUCTO,CODFAMILIA,CODLINEA,CODRUBRO,CUENTAMERCADERIA,PRODUCTOACTIVO,CODEMPRESA", 9751, "B9751", "Producto 97", 9701, 9701, 9701, 9701, 1, 1)
+
+        Dim clientes As RangoClientesConCta = Abrir(Of RangoClientesConCta)(principal.ClientesToolStripMenuItem1)
+        clientes.TextBox1.Text = "C9741" : clientes.TextBox2.Text = "C9742"
+        clientes.CheckBox2.Checked = True
+        Assert.Equal({"C9742"}, Informe(clientes.cmdMostrar, "Campo1"))
+
+        Dim productos As RangoProductosCuentaContable = Abrir(Of RangoProductosCuentaContable)(principal.ProductosToolStripMenuItem)
+        productos.TextBox1.Text = "B9751" : productos.TextBox2.Text = "B9751"
+        Assert.Equal({"1.97"}, Informe(productos.cmdMostrar, "Campo5"))
+
+        Dim creditos As Integracion_Contable.RangoCtaContableTipoCredito = Abrir(Of Integracion_Contable.RangoCtaContableTipoCredito)(principal.TipoDeCréditoToolStripMenuItem)
+        creditos.TextBox1.Text = "K9761" : creditos.TextBox2.Text = "K9762"
+        Assert.Equal({"K9762"}, Informe(creditos.cmdMostrar, "Campo1"))
+
+        Dim debitos As RangoCtaContableTipoDebito = Abrir(Of RangoCtaContableTipoDebito)(principal.TipoDeDébitoToolStripMenuItem)
+        debitos.TextBox1.Text = "D9761" : debitos.TextBox2.Text = "D9761"
+        debitos.FlatCheckBox2.Checked = True : debitos.FlatCheckBox3.Checked = False
+        Assert.Equal({"1.97   Caja 97"}, Informe(debitos.cmdMostrar, "Campo3"))
+    End Sub
+
+    <Fact>
+    Public Sub VentasStockClientesYCostosIntegranLasVentasDeSuOpcion()
+        Dim principal As MDIIntegracion = Menu()
+        Fila("ZONA", "CODZONA,NUMZONA,DESZONA", 9701, "Z97", "Zona 97")
+        Fila("CLIENTES", "CODCLIENTE,NUMCLIENTE,APELLIDO,NOMBRE,CODZONA,CODPLANCUENTA,RUC,FECHAINGRESO,CODEMPRESA", 9771, "C9771", "Cliente", "Ventas", 9701, 9701, "80000001-1", New Date(2001, 1, 1), 1)
+        Fila("TIPOCOMPROBANTE", "CODCOMPROBANTE,NUMTIPOCOMPRO,DESCOMPROBANTE,CODPLANCUENTA,CODEMPRESA", 9701, "F97", "Factura 97", 9701, 1)
+        Fila("PRODUCTOS", "CODPRODUCTO,CODIGOBARRA,DESPRODUCTO,CUENTAMERCADERIA,CUENTACOSTO,CUENTAVENTA,CONTROLASTOCK,PRODUCTOACTIVO,CODEMPRESA", 9771, "B9771", "Producto 97", 9701, 9701, 9701, 1, 1, 1)
+        ' 9771 es una factura de clientes (estado 5, sin detalle); 9772 una venta de stock con su producto.
+        For Each venta As Object() In {New Object() {9771, 5}, New Object() {9772, 0}}
+            Ejecutar("DELETE FROM CONVENTAS WHERE CODVENTA = @0; DELETE FROM MOVIASIENTOMOVI WHERE CODVENTA = @0; DELETE FROM VENTASDETALLE WHERE CODVENTA = @0", venta(0))
+            Fila("VENTAS", "CODVENTA,NUMVENTA,CODSUCURSAL,CODCOMPROBANTE,CODCLIENTE,CODMONEDA,COTIZACION1,COTIZACION2,FECHAVENTA,MODALIDADPAGO,ESTADO,TOTALEXENTA,TOTALGRAVADA,TOTALIVA,TOTALDESCUENTO,CODEMPRESA", _
+                 venta(0), "V" & venta(0), 9701, 9701, 9771, 1, 1, 1, New Date(2037, 9, 10), 1, venta(1), 1000, 0, 0, 0, 1)
+        Next
+        Ejecutar("INSERT INTO VENTASDETALLE (CODVENTA,CODPRODUCTO,CANTIDADVENTA,PRECIOVENTABRUTO,PRECIOVENTANETO,[DESC],IVA,CANTIDADMINIMA,COSTOPROMEDIO) VALUES (9772, 9771, 1, 1000, 1000, 0, 0, 0, 600)")
+
+        IntegrarVentas(principal.ClientesToolStripMenuItem)
+        Assert.Equal({1, 0}, {Integradas("CONVENTAS", 9771), Integradas("CONVENTAS", 9772)})
+        IntegrarVentas(principal.StockToolStripMenuItem1)
+        Assert.Equal(1, Integradas("CONVENTAS", 9772))
+        IntegrarVentas(principal.CostosToolStripMenuItem)
+        Assert.Equal({0, 1}, {Integradas("MOVIASIENTOMOVI", 9771), Integradas("MOVIASIENTOMOVI", 9772)})
+    End Sub
+
+End Class

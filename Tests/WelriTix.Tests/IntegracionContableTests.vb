@@ -1,0 +1,230 @@
+Imports Xunit
+
+''' <summary>
+''' Los procesos de WelriTix.IntegracionContable tal como los llaman sus pantallas: el filtro de
+''' fechas sobre la columna del documento, la empresa 1 y el usuario 1.
+''' </summary>
+Public Class IntegracionContableTests
+
+    Private integracion As New WelriTix.IntegracionContable
+
+    ''' <summary>El filtro de un solo día que arman las pantallas sobre la columna dada.</summary>
+    Private Function Dia(ByVal columna As String, ByVal fecha As String) As String
+        Return "AND " & columna & " >= CAST('" & fecha & "' AS DATETIME) AND " & columna & " <= CAST('" & fecha & "' AS DATETIME) "
+    End Function
+
+    ''' <summary>
+    ''' Traspasa a contabilidad las propuestas de la sucursal, como la pantalla de traspaso, y las
+    ''' revierte con la reversión dada; devuelve lo que dice la reversión. Luego no queda traspasada ninguna.
+    ''' </summary>
+    Private Function TraspasarYRevertir(ByVal numSucursal As String, ByVal reversion As Func(Of String)) As String
+        Apertura()
+        Assert.Equal("Registros traspasados", New WelriTix.welriTix().TraspasoAContabilidad(Sucursal(numSucursal), 1, 1))
+        Dim mensaje As String = reversion()
+        Assert.Equal("0", Texto("SELECT COUNT(*) FROM MOVIASIENTO M INNER JOIN SUCURSAL S ON M.CODSUCURSAL = S.CODSUCURSAL WHERE S.NUMSUCURSAL = @p0 AND M.CODASIENTOCONTA IS NOT NULL", numSucursal))
+        Return mensaje
+    End Function
+
+    <Fact>
+    Public Sub ComprasStockYComprasProveedoresPasanAlLibroDeCompras()
+        Maestros(501)
+        Tabla("INSERT INTO COMPRAS(CODCOMPRA, CODEMPRESA, CODSUCURSAL, CODPROVEEDOR, CODCOMPROBANTE, NUMCOMPRA, FECHACOMPRA, MODALIDADPAGO, CODMONEDA, COTIZACION1, COTIZACION2, " & _
+            "TOTALCOMPRA, TOTALIVA, BASEIMPONIBLE, TOTALEXENTA) VALUES(5010, 1, 501, 400, 400, '5010', '01/04/2026', 1, 1, 1, 1, 110000, 10000, 100000, 0) " & _
+            "INSERT INTO COMPRASDETALLE(CODCOMPRA, CODPRODUCTO, CANTIDADCOMPRA, COSTOBRUTO, COSTOUNITARIO, IVA, [DESC]) VALUES(5010, 400, 2, 55000, 50000, 10, 0) " & _
+            "INSERT INTO COMPRAS(CODCOMPRA, CODEMPRESA, CODSUCURSAL, CODPROVEEDOR, CODCOMPROBANTE, CODTIPOGASTODET, NUMCOMPRA, FECHACOMPRA, ESTADO, CODMONEDA, COTIZACION1, COTIZACION2, " & _
+            "TOTALEXENTA, TOTALGRAVADA, TOTALIVA) VALUES(5011, 1, 501, 400, 400, 400, '5011', '01/04/2026', 5, 1, 1, 1, 0, 50000, 5000) " & _
+            "INSERT INTO MAGICIVA(CODCOMPRA, CODIVA, IMPORTE, IMPUESTO) VALUES(5011, 410, 55000, 5000)")
+        Dim fecha As String = Dia("C.FECHACOMPRA", "01/04/2026")
+        Assert.Equal("Se ha Integrado 1 Comprobante ...", integracion.ComprasStock(1, 1, 0, fecha))
+        Assert.Equal("El proceso de integración ha culminado satisfactoriamente!", integracion.ComprasProveedores(1, 1, 0, fecha))
+        ' Stock: mercadería sin IVA al debe, proveedor al haber; proveedores: el tipo de gasto al debe.
+        Assert.Equal("5010 1401 100000 0|5010 2101 110000 1|5011 5501 50000 0|5011 2101 55000 1", Texto("SELECT C.CODCOMPRA, D.CODPLANCUENTA, D.IMPORTENETOGRAVADO, " & _
+            "D.TIPOMOVIMIENTO FROM CONCOMPRAS C INNER JOIN CONCOMPRASDETALLE D ON C.CODCONCOMPRA = D.CODCONCOMPRA WHERE C.CODCOMPRA IN (5010, 5011) ORDER BY C.CODCOMPRA, D.CONLINEA"))
+        ' Las reversiones del libro quitan lo que aún no pasó a asientos.
+        Assert.Equal(" Registros eliminados correctamente", integracion.EliminarIntegracionComprasStock(1, fecha))
+        Assert.Equal(" Registros eliminados correctamente", integracion.EliminarIntegracionComprasProveedores(1, fecha))
+        Assert.Equal("0", Texto("SELECT COUNT(*) FROM CONCOMPRAS WHERE CODCOMPRA IN (5010, 5011)"))
+    End Sub
+
+    <Fact>
+    Public Sub CobrosAClientesProponenLaCajaAlDebeYElClienteAlHaber()
+        Maestros(502)
+        Tabla("INSERT INTO CAJA(NUMCAJA, CODSUCURSAL, CODPLANCUENTA) VALUES('502', 502, 1107) " & _
+            "INSERT INTO CUENTACAJA(NUMCAJA, CODFORCOBRO, CODPLANCUENTA) VALUES('502', 400, 1107) " & _
+            "INSERT INTO CAJAINGRESOS(CODINGRESO, CODEMPRESA, NUMCAJA, CODFORCOBRO, FECINGRESO, IMPORTE, COTIZACION1) VALUES(5020, 1, '502', 400, '02/04/2026', 70000, 1) " & _
+            "INSERT INTO CAJAFACTURASCREDITO(CODCOBRANZA, CODINGRESO, CODFORCOBRO) VALUES(5020, 5020, 400)")
+        Cobranza(5020, 502, "02/04/2026", 2, 7000, 10, 1)
+        Assert.Equal("Registros Generados...", integracion.CobrosAClientes(1, 1, 18, 0, 1, 502, 0, Dia("CO.FECHACOBRO", "02/04/2026"), 1))
+        Assert.Equal("1105 70000 0|1301 0 70000", PropuestaDe("CODCOBRANZA", 5020))
+        Assert.Equal(" Registros eliminados correctamente", TraspasarYRevertir("502", Function() integracion.EliminarAsientosCobranzas(1, 1, _
+            " AND MA.FECHAASIENTO = CAST('02/04/2026' AS DATETIME) ", Dia("C.FECHACOBRO", "02/04/2026"))))
+    End Sub
+
+    <Fact>
+    Public Sub DepositosYChequesProponenLosMovimientosDelBanco()
+        Maestros(503)
+        Tabla("INSERT INTO BANCO(CODBANCO, NUMBANCO, DESBANCO) VALUES(503, '503', 'BANCO') INSERT INTO CAJA(NUMCAJA, CODSUCURSAL, CODPLANCUENTA) VALUES('503', 503, 1107) " & _
+            "INSERT INTO CUENTABANCARIA(CODBANCO, NUMCUENTA, CODMONEDA, CODPLANCUENTA) VALUES(503, '503-1', 1, 1116) " & _
+            "INSERT INTO TIPOCREDITO(CODTIPOCREDITO, CODEMPRESA, CODPLANCUENTA, DESTIPOCREDITO) VALUES(503, 1, 1105, 'DEPOSITO') " & _
+            "INSERT INTO TIPODEBITO(CODTIPODEBITO, CODEMPRESA, CODPLANCUENTA, DESTIPODEBITO) VALUES(503, 1, 2101, 'CHEQUE') " & _
+            "INSERT INTO CREDITOS(CODCREDITO, CODEMPRESA, CODBANCO, NUMCUENTA, CODTIPOCREDITO, FECHA, IMPORTE, EFECTIVO, COTIZACION1, COTIZACION2, NUMDEPOSITO, DETALLE, NUMCAJA) VALUES(5030, 1, 503, '503-1', 503, '03/04/2026', 80000, 20000, 1, 1, 5030, 'DEPOSITO', '503') " & _
+            "INSERT INTO DEBITOS(CODDEBITO, CODEMPRESA, CODBANCO, NUMCUENTA, CODTIPODEBITO, FECHA, FECHAVENCIMIENTO, IMPORTE, COTIZACION1, COTIZACION2, ANULADO, NOMBREBENE, NUMBOLETA) " & _
+            "VALUES(5031, 1, 503, '503-1', 503, '03/04/2026', '03/04/2026', 5, 7000, 1, 0, 'PROVEEDOR UNO', '5031')")
+        Assert.Equal("Registros Generados...", integracion.Depositos(1, 1, 20, 0, 1, 503, 0, Dia("C.FECHA", "03/04/2026"), 1))
+        Assert.Equal("Registros Generados...", integracion.Cheques(1, 1, 21, 0, 1, 503, 0, Dia("D.FECHAVENCIMIENTO", "03/04/2026"), 1))
+        Assert.Equal("1105 0 100000|1116 100000 0", PropuestaDe("CODCREDITO", 5030))
+        Assert.Equal("1116 0 35000|2101 35000 0", PropuestaDe("CODDEBITO", 5031))
+        Assert.Equal(" Registros eliminados correctamente", TraspasarYRevertir("503", Function() integracion.EliminarAsientosBancosCreditos(1, 1, "", Dia("C.FECHA", "03/04/2026"))))
+        ' Los cheques se proponen en la sucursal central 001.
+        Assert.Equal(" Registros eliminados correctamente", TraspasarYRevertir("001", Function() integracion.EliminarAsientosBancosDebitos(1, 1, "", Dia("D.FECHAVENCIMIENTO", "03/04/2026"))))
+    End Sub
+
+    <Fact>
+    Public Sub DevolucionesDeVentasYDeComprasProponenSusAsientos()
+        Maestros(504)
+        Maestros(507)
+        Venta(5040, 504, "04/03/2026", 1, 1, 1, 1, 55000)
+        Tabla("INSERT INTO DEVOLUCION(CODDEVOLUCION, CODEMPRESA, CODSUCURSAL, CODCLIENTE, CODCOMPROBANTE, NUMDEVOLUCION, FECHADEVOLUCION, CODMONEDA, COTIZACION1, COTIZACION2, ESTADO, CODVENTA) " & _
+            "VALUES(5040, 1, 504, 400, 400, '5040', '04/04/2026', 1, 1, 1, 0, 5040) " & _
+            "INSERT INTO DEVOLUCIONDETALLE(CODDEVOLUCION, CODPRODUCTO, CANTIDADDEVUELTA, PRECIOBRUTO, IVA, [DESC], COSTOPROMEDIO) VALUES(5040, 400, 1, 55000, 10, 0, 600) " & _
+            "INSERT INTO DEVOLUCIONCOMPRA(CODDEVOLUCION, CODEMPRESA, CODSUCURSAL, CODPROVEEDOR, CODCOMPROBANTE, NUMDEVOLUCION, FECHADEVOLUCION, CODMONEDA, COTIZACION1, COTIZACION2, " & _
+            "TOTALDEVOLUCION) VALUES(5041, 1, 507, 400, 400, '5041', '04/04/2026', 1, 1, 1, 55000) " & _
+            "INSERT INTO DEVOLUCIONCOMPRADETALLE(CODDEVOLUCION, CODPRODUCTO, CANTIDADDEVUELTA, COSTOBRUTO, IVA) VALUES(5041, 400, 1, 55000, 10)")
+        Assert.Equal("Registros Generados...", integracion.DevolucionesDeVentas(1, 1, 14, 0, 1, 504, 0, Dia("D.FECHADEVOLUCION", "04/04/2026"), "", "", 1))
+        Assert.Equal("Registros Generados...", integracion.DevolucionesDeCompras(1, 1, 15, 0, 1, 504, 0, Dia("D.FECHADEVOLUCION", "04/04/2026"), "", "", 1))
+        ' Ventas: la venta exenta de la configuración (4306) y el IVA de notas de crédito (2411) al debe; el costo vuelve a mercaderías.
+        Assert.Equal("1301 0 55000|1401 600 0|2411 5000 0|4306 50000 0|5301 0 600", PropuestaDe("CODDEVOLUCION", 5040))
+        Assert.Equal("1104 55000 0|1401 0 50000|1411 0 5000", PropuestaDe("CODDEVOLUCIONCOMPRA", 5041))
+        Assert.Equal(" Registros eliminados correctamente", TraspasarYRevertir("504", Function() integracion.EliminarAsientosDevoluciones(1, 1, "", Dia("D.FECHADEVOLUCION", "04/04/2026"))))
+    End Sub
+
+    <Fact>
+    Public Sub PagosAProveedoresProponenElProveedorAlDebeYLaFormaDePagoAlHaber()
+        Maestros(505)
+        Pago(5050, 505, "05/04/2026", 2, 7000, 10, 1)
+        Assert.Equal("Registros Generados...", integracion.PagosAProveedores(1, 1, 19, 0, 1, 505, 0, Dia("P.FECHAPAGO", "05/04/2026"), " WHERE 1 = 1 " & Dia("NC.FECHACOMPROBANTE", "05/04/2026"), 1))
+        Assert.Equal("1105 0 70000|2101 70000 0", PropuestaDe("CODPAGANZAS", 5050))
+        Assert.Equal(" Registros eliminados correctamente", TraspasarYRevertir("505", Function() integracion.EliminarAsientosPagosProveedores(1, 1, "", Dia("P.FECHAPAGO", "05/04/2026"))))
+    End Sub
+
+    <Fact>
+    Public Sub AjustesOrdenesMataderoYTransferenciasProponenSusAsientos()
+        Maestros(506)
+        Tabla("INSERT INTO AJUSTE(CODAJUSTE, CODEMPRESA, CODSUCURSAL, CODCOMPROBANTE, NUMAJUSTE, FECHAAJUSTE, CODMONEDA, COTIZACION1, COTIZACION2, TIPOAJUSTE, ESTADO) " & _
+            "VALUES(5060, 1, 506, 402, 5060, '06/04/2026', 1, 1, 1, 0, NULL) " & _
+            "INSERT INTO AJUSTEDETALLE(CODAJUSTE, CODPRODUCTO, CANTIDADAJUSTE, COSTOPROMEDIO) VALUES(5060, 400, 2, 600) " & _
+            "INSERT INTO ORDENPRODUCCION(CODORDENPRODUCCION, CODEMPRESA, CODSUCURSAL, NUMEROOP, FECHAOP, CODMONEDA, COTIZACION1, COTIZACION2) VALUES(5061, 1, 506, '5061', '06/04/2026', 1, 1, 1) " & _
+            "INSERT INTO ORDENPRODUCCIONMATERIAPRIMA(CODORDENPRODUCCION, CODPRODUCTO, CODPRODUCTOMATERIAPRIMA, CANTIDAD, COSTO) VALUES(5061, 400, 401, 10, 150) " & _
+            "INSERT INTO PRODUCCIONMATADERO(CODPRODUCCION, CODEMPRESA, CODSUCURSAL, NUMPRODUCCION, FECHAPRODUCCION, CODMONEDA, COTIZACION1, COTIZACION2) VALUES(5062, 1, 506, '5062', '06/04/2026', 1, 1, 1) " & _
+            "INSERT INTO PRODUCCIONMATADEROINGRESO(CODPRODUCCION, CODPRODUCTO, CANTIDAD, PESO, COSTO) VALUES(5062, 401, 10, 20, 100) " & _
+            "INSERT INTO TRANFERENCIA(CODTRANSFERENCIA, CODEMPRESA, CODSUCURSAL, SUCURSALDESTINO, CODCOMPROBANTE, NUMTRANSFERENCIA, FECHATRANSFERENCIA, CODMONEDA, COTIZACION1, COTIZACION2, CODUSUARIO) " & _
+            "VALUES(5063, 1, 506, 506, 400, '5063', '06/04/2026', 1, 1, 1, 1) " & _
+            "INSERT INTO TRANSFERENCIASDETALLE(CODTRANSFERENCIA, CODPRODUCTO, CANTIDADTRANFERENCIA, COSTOPROMEDIO) VALUES(5063, 401, 10, 70)")
+        Tabla("IF NOT EXISTS (SELECT * FROM PRODUCCIONCONFIG) INSERT INTO PRODUCCIONCONFIG(CODEMPRESA, CODSUBPRODUCTO, CODPOLLO, CODPOLLITO) VALUES(1, 0, 401, 400)")
+        Dim generados As String = "Registros Generados..."
+        Assert.Equal(generados, integracion.Ajustes(1, 1, 17, 0, 1, 506, 0, Dia("AJ.FECHAAJUSTE", "06/04/2026"), 1))
+        Assert.Equal(generados, integracion.OrdenProduccionBalanceados(1, 1, 28, 0, 1, 506, 0, Dia("OP.FECHAOP", "06/04/2026"), 1))
+        Assert.Equal(generados, integracion.ProduccionMatadero(1, 1, 27, 0, 1, 506, 0, Dia("M.FECHAPRODUCCION", "06/04/2026"), 1))
+        Assert.Equal(generados, integracion.Transferencias(1, 1, 16, 0, 1, 506, 0, Dia("TR.FECHATRANSFERENCIA", "06/04/2026"), 1))
+        Assert.Equal("1401 0 1200|5601 1200 0", PropuestaDe("CODAJUSTE", 5060))
+        Assert.Equal("1401 1500 0|1402 0 1500", PropuestaDe("CODORDENPRODUCCION", 5061))
+        Assert.Equal("1402 0 1000|1404 1000 0", PropuestaDe("CODPRODUCCIONMATADERO", 5062))
+        Assert.Equal("1401 0 700|1402 700 0", PropuestaDe("CODTRANSFERENCIA", 5063))
+    End Sub
+
+    <Fact>
+    Public Sub VentasClientesVentasStockYCostosDeVentasComoLosCorreIntegracionDatos()
+        Maestros(508)
+        Venta(5080, 508, "08/04/2026", 1, 1, 1, 2, 55000)
+        Tabla("INSERT INTO VENTAS(CODVENTA, CODEMPRESA, CODSUCURSAL, CODCLIENTE, CODCOMPROBANTE, NUMVENTA, FECHAVENTA, CODMONEDA, COTIZACION1, COTIZACION2, MODALIDADPAGO, ESTADO, " & _
+            "TOTALEXENTA, TOTALGRAVADA, TOTALIVA, CODUSUARIO) VALUES(5081, 1, 508, 400, 400, '5081', '08/04/2026', 1, 1, 1, 1, 5, 0, 100000, 10000, 1) " & _
+            "INSERT INTO MAGICIVA(CODVENTA, CODIVA, IMPORTE, IMPUESTO) VALUES(5081, 410, 110000, 10000)")
+        ' La condición que arma la pantalla de ventas a clientes y completa IntegracionDatos con la sucursal.
+        Dim condicion As String = Dia("V.FECHAVENTA", "08/04/2026") & " AND S.NUMSUCURSAL BETWEEN '508' AND '508' "
+        Assert.Equal("El proceso de integración ha culminado satisfactoriamente!", integracion.VentasClientes(1, 1, 0, condicion))
+        Assert.Equal("Se ha Integrado 1 Comprobante ...", integracion.VentasStock(1, 1, 0, 0, condicion, 508))
+        integracion.fechaasiento = "08/04/2026"
+        Assert.Equal("Registros Generados...", integracion.CostosDeVentas(1, 1, 22, 0, 1, 508, 0, condicion, 1))
+        ' Al libro de ventas: venta sin IVA al haber, cliente al debe por el total.
+        Assert.Equal("5080 4301 100000 1|5080 1301 110000 0|5081 1301 110000 0|5081 4301 100000 1", Texto("SELECT C.CODVENTA, D.CODPLANCUENTA, D.IMPORTENETOGRAVADO, " & _
+            "D.TIPOMOVIMIENTO FROM CONVENTAS C INNER JOIN CONVENTASDETALLE D ON C.CODCONVENTAS = D.CODCONVENTAS WHERE C.CODVENTA IN (5080, 5081) ORDER BY C.CODVENTA, D.CONLINEA"))
+        Assert.Equal("1401 0 1200|5301 1200 0", PropuestaDe("CODVENTA", 5080))
+        ' Las reversiones del libro de ventas que llama la pantalla, con el alias VE.
+        Assert.Equal(" Registros eliminados correctamente", integracion.EliminarIntegracionVentasClientes(1, Dia("VE.FECHAVENTA", "08/04/2026")))
+        Assert.Equal(" Registros eliminados correctamente", integracion.EliminarIntegracionVentasStock(1, Dia("VE.FECHAVENTA", "08/04/2026")))
+        Assert.Equal("0", Texto("SELECT COUNT(*) FROM CONVENTAS WHERE CODVENTA IN (5080, 5081)"))
+    End Sub
+
+    <Fact>
+    Public Sub SueldosProponenAnticiposLiquidacionesYProvision()
+        Maestros(509)
+        Tabla("INSERT INTO CUENTABANCARIA(CODBANCO, NUMCUENTA, CODMONEDA, CODPLANCUENTA) VALUES(509, '509-1', 1, 1119) " & _
+            "INSERT INTO DEPARTAMENTOEMPRESA(CODDEPARTAMENTO, CODEMPRESA, NUMDEPARTAMENTO, DESDEPARTAMENTO, CUENTAANTICIPOSUELDO, CUENTASUELDOAPAGAR, CUENTASUELDO, CUENTABONIFICACION, " & _
+            "CUENTAAGUINALDO, CUENTAVACACION, CUENTAPREAVISO, CUENTAINDEMNIZACION, CUENTAAPORTEPATRONAL, CUENTAIPSAPAGAR) VALUES(509, 1, '509', 'ADMINISTRACION', 1501, 2501, 5701, 5702, 5703, 5704, 5705, 5706, 5707, 2502) " & _
+            "INSERT INTO EMPLEADO(CODEMPLEADO, CODDEPARTAMENTO, NUMEMPLEADO, APELLIDO, NOMBRE) VALUES(509, 509, '509', 'EMPLEADO', 'UNO') " & _
+            "INSERT INTO LIQUIDACIONBANCO(CODLIQUIDACION, CODEMPRESA, CODEMPLEADO, CODBANCO, NUMCUENTA, TIPO, FECHADESDE, FECHAHASTA, IMPORTE, CODMONEDA, COTIZACION1, COTIZACION2) " & _
+            "VALUES(5090, 1, 509, 509, '509-1', 2, '01/05/2026', '15/05/2026', 1000000, 1, 1, 1) " & _
+            "INSERT INTO LIQUIDACIONBANCO(CODLIQUIDACION, CODEMPRESA, CODEMPLEADO, CODBANCO, NUMCUENTA, TIPO, FECHADESDE, FECHAHASTA, IMPORTE, CODMONEDA, COTIZACION1, COTIZACION2) " & _
+            "VALUES(5091, 1, 509, 509, '509-1', 1, '01/05/2026', '31/05/2026', 2000000, 1, 1, 1)")
+        Dim quincena As String = "AND L.FECHADESDE >= CAST('01/05/2026' AS DATETIME) AND L.FECHAHASTA <= CAST('15/05/2026' AS DATETIME) "
+        Dim generados As String = "Registros Generados..."
+        Assert.Equal(generados, integracion.LiquidacionAnticipo(1, 1, 25, 0, 1, 509, 0, quincena, 1))
+        Assert.Equal(generados, integracion.AcreditacionAnticipo(1, 1, 26, 0, 1, 509, 0, quincena, 1))
+        Assert.Equal(generados, integracion.LiquidacionMensual(1, 1, 24, 0, 1, 509, 0, "AND L.FECHADESDE >= CAST('01/05/2026' AS DATETIME) AND L.FECHAHASTA <= CAST('31/05/2026' AS DATETIME) ", 1))
+        ' El anticipo sale del banco, se acredita contra el sueldo a pagar; la liquidación paga el sueldo desde el banco.
+        Assert.Equal("1119 0 1000000|1501 1000000 0", PropuestaDe("CODLIQUIDACION", 5090))
+        Assert.Equal("1501 0 1000000|2501 1000000 0", PropuestaDe("CODLIQUIDACIONANT", 5090))
+        Assert.Equal("1119 0 2000000|2501 2000000 0", PropuestaDe("CODLIQUIDACION", 5091))
+        ' Provisión del cierre de mayo: sueldo menos descuentos y aporte patronal al debe, neto e IPS a pagar al haber.
+        Tabla("INSERT INTO SUELDOCONFIG(CODEMPRESA, MOVI4, MOVI5, MOVI6, MOVI7, MOVI8, MOVI16, MOVI17) VALUES(1, 604, 605, 606, 607, 608, 616, 617) " & _
+            "INSERT INTO TIPOMOVIMIENTOSUELDO(CODTIPOMOV, CODEMPRESA, NUMTIPOMOV, DESTIPOMOV, SUMARESTA) VALUES(601, 1, '1', 'SUELDO', 1) " & _
+            "INSERT INTO TIPOMOVIMIENTOSUELDO(CODTIPOMOV, CODEMPRESA, NUMTIPOMOV, DESTIPOMOV, SUMARESTA) VALUES(609, 1, '9', 'IPS OBRERO', 0) " & _
+            "INSERT INTO TIPOMOVIMIENTOSUELDO(CODTIPOMOV, CODEMPRESA, NUMTIPOMOV, DESTIPOMOV, SUMARESTA) VALUES(607, 1, '7', 'NETO', 2) " & _
+            "INSERT INTO TIPOMOVIMIENTOSUELDO(CODTIPOMOV, CODEMPRESA, NUMTIPOMOV, DESTIPOMOV, SUMARESTA) VALUES(608, 1, '8', 'IPS', 2)")
+        For Each movimiento As Object() In New Object()() {New Object() {601, 3000000, 0}, New Object() {609, 270000, 0}, New Object() {607, 0, 2730000}, New Object() {608, 0, 3000000}}
+            Tabla("INSERT INTO PROCESOCIERRE(CODCIERRE, CODEMPRESA, CODEMPLEADO, CODTIPOMOV, FECHADESDE, FECHAHASTA, IMPORTEMOV, NETO, CODMONEDA, COTIZACION1, COTIZACION2) " & _
+                "VALUES(5092, 1, 509, @p0, '01/05/2026', '31/05/2026', @p1, @p2, 1, 1, 1)", movimiento)
+        Next
+        Assert.Equal(generados, integracion.ProvisionSueldo(1, 1, 23, 0, 1, 509, 0, "AND PC.FECHADESDE >= CAST('01/05/2026' AS DATETIME) AND PC.FECHAHASTA <= CAST('31/05/2026' AS DATETIME) ", _
+            "AND PCR.FECHADESDE >= CAST('01/05/2026' AS DATETIME) AND PCR.FECHAHASTA <= CAST('31/05/2026' AS DATETIME) ", 1))
+        Assert.Equal("2501 0 2730000|2502 0 765000|5701 2730000 0|5707 765000 0", PropuestaDe("CODCIERRE", 5092))
+    End Sub
+
+    <Fact>
+    Public Sub DiferenciaCambioDeComprasYTraspasoResumenDeCaja()
+        Maestros(510)
+        Tabla("INSERT INTO COMPRAS(CODCOMPRA, CODEMPRESA, CODSUCURSAL, CODPROVEEDOR, CODCOMPROBANTE, CODTIPOGASTODET, NUMCOMPRA, FECHACOMPRA, ESTADO, CODMONEDA, COTIZACION1, " & _
+            "TOTALEXENTA, CODCOMPRADIF, CODPAGODIF) VALUES(5100, 1, 510, 400, 401, 401, '5100', '10/04/2026', 5, 1, 1, 3000, 5010, 5050) " & _
+            "INSERT INTO COMPRAS(CODCOMPRA, CODEMPRESA, CODSUCURSAL, CODPROVEEDOR, CODCOMPROBANTE, CODTIPOGASTODET, NUMCOMPRA, FECHACOMPRA, ESTADO, CODMONEDA, COTIZACION1, " & _
+            "TOTALEXENTA, CODCOMPRADIF, CODPAGODIF) VALUES(5101, 1, 510, 400, 401, 401, '5101', '11/04/2026', 5, 1, 1, 2000, 5010, 5050)")
+        Assert.Equal("Registros Generados...", integracion.DiferenciaCambioCompraProv(1, 1, 0, 0, 1, 510, Dia("C.FECHACOMPRA", "10/04/2026")))
+        Assert.Equal("Registros Generados...", integracion.DiferenciaCambioMES(1, 1, 0, 0, 1, 510, Dia("C.FECHACOMPRA", "11/04/2026")))
+        ' Pérdida por diferencia de cambio contra el proveedor.
+        Assert.Equal("2101 0 3000|5401 3000 0", PropuestaDe("CODCOMPRA", 5100))
+        Assert.Equal("2101 0 2000|5401 2000 0", PropuestaDe("CODCOMPRA", 5101))
+    End Sub
+
+    <Fact>
+    Public Sub TraspasoContabilidadCajaResumenJuntaEnUnAsientoLasPropuestasDelDia()
+        Maestros(511)
+        Apertura()
+        Tabla("INSERT INTO CAJA(NUMCAJA, CODSUCURSAL, CODPLANCUENTA) VALUES('511', 511, 1107) " & _
+            "INSERT INTO CUENTACAJA(NUMCAJA, CODFORCOBRO, CODPLANCUENTA) VALUES('511', 400, 1107) " & _
+            "INSERT INTO CAJAINGRESOS(CODINGRESO, CODEMPRESA, NUMCAJA, CODFORCOBRO, FECINGRESO, IMPORTE, COTIZACION1) VALUES(5110, 1, '511', 400, '12/04/2026', 90000, 1)")
+        For Each codigo As Integer In New Integer() {5110, 5111}
+            Cobranza(codigo, 511, "12/04/2026", 1, 1, 45000, 1)
+            Tabla("INSERT INTO CAJAFACTURASCREDITO(CODCOBRANZA, CODINGRESO, CODFORCOBRO) VALUES(@p0, 5110, 400)", codigo)
+        Next
+        Dim proceso As New WelriTix.ProcesoIntegracionContable
+        proceso.CobrosAClientesCaja(1, 1, 18, 0, 1, 511, 0, Fecha("12/04/2026"), 1)
+        ' Las fechas, la sucursal y el módulo como los pasa la pantalla de traspaso de caja.
+        Assert.Equal("El proceso de integración del  12/04/2026 hasta el 12/04/2026 ha culminado satisfactoriamente!", _
+            integracion.TraspasoContabilidadCajaResumen(1, 1, "12/04/2026", "12/04/2026", "511", "511", "18"))
+        Assert.Equal("1", Texto("SELECT COUNT(DISTINCT CODASIENTOCONTA) FROM MOVIASIENTO WHERE CODSUCURSAL = 511"))
+        Assert.Equal("1107 90000 0|1301 0 90000", Texto("SELECT D.CODPLANCUENTA, D.IMPORTED, D.IMPORTEH FROM DETASIENTO D WHERE D.CODASIENTO = " & _
+            "(SELECT MAX(CODASIENTOCONTA) FROM MOVIASIENTO WHERE CODSUCURSAL = 511) ORDER BY D.CODDETASIENTO"))
+        ' El periodo fiscal que la pantalla compara con las fechas.
+        Assert.Equal(#1/1/2026#, CDate(integracion.CargarParametrosContables(1, "INICIO")))
+    End Sub
+
+End Class

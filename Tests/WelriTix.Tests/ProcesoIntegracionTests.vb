@@ -1,0 +1,274 @@
+Imports Xunit
+
+''' <summary>
+''' Los pasos de WelriTix.ProcesoIntegracionContable tal como los corre la pantalla de integración:
+''' el filtro de fechas de la pantalla, la empresa 1 y el usuario 1. Cada prueba usa su sucursal y su día.
+''' </summary>
+Public Class ProcesoIntegracionTests
+
+    Private proceso As New WelriTix.ProcesoIntegracionContable
+
+    <Fact>
+    Public Sub ComprasStockUltimoPasaLasComprasAlLibroDeCompras()
+        Maestros(410)
+        Tabla("INSERT INTO COMPRAS(CODCOMPRA, CODEMPRESA, CODSUCURSAL, CODPROVEEDOR, CODCOMPROBANTE, NUMCOMPRA, FECHACOMPRA, MODALIDADPAGO, CODMONEDA, COTIZACION1, COTIZACION2, " & _
+            "TOTALCOMPRA, TOTALIVA, BASEIMPONIBLE, TOTALEXENTA) VALUES(4100, 1, 410, 400, 400, '001-001-0004100', '02/02/2026', 1, 1, 1, 1, 110000, 10000, 100000, 0) " & _
+            "INSERT INTO COMPRASDETALLE(CODCOMPRA, CODPRODUCTO, CANTIDADCOMPRA, COSTOBRUTO, COSTOUNITARIO, IVA, [DESC]) VALUES(4100, 400, 2, 55000, 50000, 10, 0) " & _
+            "INSERT INTO COMPRAS(CODCOMPRA, CODEMPRESA, CODSUCURSAL, CODPROVEEDOR, CODCOMPROBANTE, NUMCOMPRA, FECHACOMPRA, MODALIDADPAGO, CODMONEDA, COTIZACION1, COTIZACION2, " & _
+            "TOTALCOMPRA, TOTALIVA, BASEIMPONIBLE, TOTALEXENTA) VALUES(4101, 1, 410, 400, 400, '001-001-0004101', '02/02/2026', 1, 2, 7000, 1, 11, 1, 10, 0) " & _
+            "INSERT INTO COMPRASDETALLE(CODCOMPRA, CODPRODUCTO, CANTIDADCOMPRA, COSTOBRUTO, COSTOUNITARIO, IVA, [DESC]) VALUES(4101, 400, 1, 11, 10, 10, 0) " & _
+            "INSERT INTO PROVEEDOR(CODPROVEEDOR, CODEMPRESA, NUMPROVEEDOR, APELLIDO, NOMBRE) VALUES(4102, 1, '4102', 'SIN', 'CUENTA') " & _
+            "INSERT INTO COMPRAS(CODCOMPRA, CODEMPRESA, CODSUCURSAL, CODPROVEEDOR, CODCOMPROBANTE, NUMCOMPRA, FECHACOMPRA, MODALIDADPAGO, CODMONEDA, COTIZACION1, COTIZACION2, " & _
+            "TOTALCOMPRA, TOTALIVA, BASEIMPONIBLE, TOTALEXENTA) VALUES(4102, 1, 410, 4102, 400, '001-001-0004102', '02/02/2026', 1, 1, 1, 1, 11000, 1000, 10000, 0)")
+        ' La compra del proveedor sin cuenta contable queda afuera.
+        Assert.Equal("Se han Integrado 2 Comprobantes...", proceso.ComprasStockUltimo(1, 1, 0, Fecha("02/02/2026"), 1))
+        Assert.Equal("0", Texto("SELECT COUNT(*) FROM CONCOMPRAS WHERE CODCOMPRA = 4102"))
+        ' Al debe la mercadería sin IVA, al haber el proveedor por el total; en la moneda de la compra.
+        Assert.Equal("4100 1 1401 100000 0|4100 1 2101 110000 1|4101 7000 1401 10 0|4101 7000 2101 11 1", Texto("SELECT C.CODCOMPRA, C.COTIZACION1, D.CODPLANCUENTA, " & _
+            "D.IMPORTENETOGRAVADO, D.TIPOMOVIMIENTO FROM CONCOMPRAS C INNER JOIN CONCOMPRASDETALLE D ON C.CODCONCOMPRA = D.CODCONCOMPRA WHERE C.CODCOMPRA IN (4100, 4101) ORDER BY C.CODCOMPRA, D.CONLINEA"))
+        Assert.Equal("10000|1", Texto("SELECT IMPORTEIVA FROM CONCOMPRAS WHERE CODCOMPRA IN (4100, 4101) ORDER BY CODCOMPRA"))
+        ' Una segunda corrida, o un día sin compras, no encuentra nada.
+        Assert.Equal("No existen comprobantes para la integración!", proceso.ComprasStockUltimo(1, 1, 0, Fecha("02/02/2026"), 1))
+    End Sub
+
+    <Fact>
+    Public Sub VentasStockFormaCobroPasaAlLibroDeVentasLasVentasDelPeriodo()
+        Maestros(411)
+        Venta(4110, 411, "03/02/2026", 1, 1, 1, 2, 55000)
+        Venta(4111, 411, "03/02/2026", 2, 7000, 0, 1, 11)
+        ' La venta de contado fue cobrada en caja, en efectivo.
+        Tabla("INSERT INTO CAJAFACTURASCOBRADAS(CODINGRESO, CODVENTA) VALUES(4111, 4111) " & _
+            "INSERT INTO CAJAFORMACOBRO(CODINGRESO, CODFORCOBRO, IMPORTE, COTIZACION1) VALUES(4111, 400, 11, 7000)")
+        Assert.Equal("El proceso de integración de la fecha 03/02/2026 ha culminado satisfactoriamente!", _
+            proceso.VentasStockFormaCobro(1, 1, 0, 0, "03/02/2026", "03/02/2026", "", "", 99, "", "", "03/02/2026", "03/02/2026"))
+        ' Al haber la venta sin IVA; al debe el cliente (crédito) o el comprobante (contado) por el total.
+        Assert.Equal("4110 4301 100000 1|4110 1301 110000 0|4111 4301 10 1|4111 1104 11 0", Texto("SELECT C.CODVENTA, D.CODPLANCUENTA, D.IMPORTENETOGRAVADO, D.TIPOMOVIMIENTO " & _
+            "FROM CONVENTAS C INNER JOIN CONVENTASDETALLE D ON C.CODCONVENTAS = D.CODCONVENTAS WHERE C.CODVENTA IN (4110, 4111) ORDER BY C.CODVENTA, D.CONLINEA"))
+        Assert.Equal("4110 100000 10000|4111 10 1", Texto("SELECT CODVENTA, IMPORTEBASEIMPO, IMPORTEIVA FROM CONVENTAS WHERE CODVENTA IN (4110, 4111) ORDER BY CODVENTA"))
+    End Sub
+
+    <Fact>
+    Public Sub CostosDeVentasProponeElCostoDeLoVendido()
+        Maestros(412)
+        Venta(4120, 412, "04/02/2026", 1, 1, 1, 2, 55000)
+        Venta(4121, 412, "04/02/2026", 2, 7000, 1, 1, 11)
+        Assert.Equal("Se han Integrado 2 Comprobantes...", proceso.CostosDeVentas(1, 1, 22, 0, 1, 412, 0, Fecha("04/02/2026")))
+        ' Un asiento por mes: cantidad x costo promedio x cotización de cada venta.
+        Assert.Equal("1401 0 4201200|5301 4201200 0", PropuestaDe("CODVENTA", 4121))
+    End Sub
+
+    <Fact>
+    Public Sub CostosDeVentasDiarioProponeElCostoDeCadaDia()
+        Maestros(413)
+        Venta(4130, 413, "05/02/2026", 1, 1, 1, 3, 55000)
+        Assert.Equal("Se han Integrado 2 Comprobantes...", proceso.CostosDeVentasDiario(1, 1, 22, 0, 1, 413, 0, Fecha("05/02/2026")))
+        Assert.Equal("1401 0 1800|5301 1800 0", PropuestaDe("CODVENTA", 4130))
+    End Sub
+
+    <Fact>
+    Public Sub CobrosAClientesCajaProponeLaCajaAlDebeYElClienteAlHaber()
+        Maestros(414)
+        ' Un recibo en dólares y otro en guaraníes, cobrados en efectivo en la caja 414 (cuenta 1107).
+        Tabla("INSERT INTO CAJA(NUMCAJA, CODSUCURSAL, CODPLANCUENTA) VALUES('414', 414, 1107) " & _
+            "INSERT INTO CUENTACAJA(NUMCAJA, CODFORCOBRO, CODPLANCUENTA) VALUES('414', 400, 1107) " & _
+            "INSERT INTO CAJAINGRESOS(CODINGRESO, CODEMPRESA, NUMCAJA, CODFORCOBRO, FECINGRESO, IMPORTE, COTIZACION1) VALUES(4140, 1, '414', 400, '06/02/2026', 120000, 1) " & _
+            "INSERT INTO CAJAFACTURASCREDITO(CODCOBRANZA, CODINGRESO, CODFORCOBRO) VALUES(4140, 4140, 400) " & _
+            "INSERT INTO CAJAFACTURASCREDITO(CODCOBRANZA, CODINGRESO, CODFORCOBRO) VALUES(4141, 4140, 400)")
+        Cobranza(4140, 414, "06/02/2026", 2, 7000, 10, 1)
+        Cobranza(4141, 414, "06/02/2026", 1, 1, 50000, 1)
+        Assert.Equal("Registros Generados...", proceso.CobrosAClientesCaja(1, 1, 18, 0, 1, 414, 0, Fecha("06/02/2026"), 1))
+        ' Un asiento por recibo, en guaraníes.
+        Assert.Equal("1107 70000 0|1301 0 70000", PropuestaDe("CODCOBRANZA", 4140))
+        Assert.Equal("1107 50000 0|1301 0 50000", PropuestaDe("CODCOBRANZA", 4141))
+    End Sub
+
+    <Fact>
+    Public Sub DevolucionesDeVentasProponenLaVentaYElIvaAlDebeYElClienteAlHaber()
+        Maestros(415)
+        Venta(4150, 415, "07/01/2026", 1, 1, 1, 1, 55000)
+        Tabla("INSERT INTO DEVOLUCION(CODDEVOLUCION, CODEMPRESA, CODSUCURSAL, CODCLIENTE, CODCOMPROBANTE, NUMDEVOLUCION, FECHADEVOLUCION, CODMONEDA, COTIZACION1, COTIZACION2, ESTADO) " & _
+            "VALUES(4150, 1, 415, 400, 400, '4150', '07/02/2026', 1, 1, 1, 0) UPDATE DEVOLUCION SET CODVENTA = 4150 WHERE CODDEVOLUCION = 4150 " & _
+            "INSERT INTO DEVOLUCIONDETALLE(CODDEVOLUCION, CODPRODUCTO, CANTIDADDEVUELTA, PRECIOBRUTO, IVA, [DESC], COSTOPROMEDIO) VALUES(4150, 400, 1, 55000, 10, 0, 600)")
+        Assert.Equal("Se han Integrado 1 Comprobantes...", proceso.DevolucionesDeVentas(1, 1, 14, 0, 1, 415, 0, Fecha("07/02/2026"), 1))
+        ' La devolución de una venta a crédito: venta e IVA al debe, el cliente al haber; y el costo vuelve a mercaderías.
+        Assert.Equal("1301 0 55000|1401 600 0|1410 5000 0|4301 50000 0|5301 0 600", PropuestaDe("CODDEVOLUCION", 4150))
+    End Sub
+
+    <Fact>
+    Public Sub DepositosProponenElBancoAlDebeYElTipoDeCreditoAlHaber()
+        Maestros(416)
+        Tabla("INSERT INTO CUENTABANCARIA(CODBANCO, NUMCUENTA, CODMONEDA, CODPLANCUENTA) VALUES(416, '416-1', 1, 1116) " & _
+            "INSERT INTO TIPOCREDITO(CODTIPOCREDITO, CODEMPRESA, CODPLANCUENTA, DESTIPOCREDITO) VALUES(416, 1, 1105, 'DEPOSITO') " & _
+            "INSERT INTO CREDITOS(CODCREDITO, CODEMPRESA, CODBANCO, NUMCUENTA, CODTIPOCREDITO, FECHA, IMPORTE, EFECTIVO, COTIZACION1, NUMDEPOSITO) VALUES(4160, 1, 416, '416-1', 416, '08/02/2026', 80000, 20000, 1, 4160)")
+        Assert.Equal("Se han Integrado 1 Comprobantes...", proceso.Depositos(1, 1, 20, 0, 1, 416, 0, Fecha("08/02/2026"), 1))
+        ' Cheques más efectivo depositados.
+        Assert.Equal("1105 0 100000|1116 100000 0", PropuestaDe("CODCREDITO", 4160))
+    End Sub
+
+    <Fact>
+    Public Sub ChequesProponenElTipoDeDebitoAlDebeYElBancoAlHaber()
+        Maestros(417)
+        Tabla("INSERT INTO CUENTABANCARIA(CODBANCO, NUMCUENTA, CODMONEDA, CODPLANCUENTA) VALUES(417, '417-1', 2, 1117) " & _
+            "INSERT INTO TIPODEBITO(CODTIPODEBITO, CODEMPRESA, CODPLANCUENTA, DESTIPODEBITO) VALUES(417, 1, 2101, 'CHEQUE') " & _
+            "INSERT INTO DEBITOS(CODDEBITO, CODEMPRESA, CODBANCO, NUMCUENTA, CODTIPODEBITO, FECHA, FECHAVENCIMIENTO, IMPORTE, COTIZACION1, ANULADO, NOMBREBENE, NUMBOLETA) " & _
+            "VALUES(4170, 1, 417, '417-1', 417, '09/02/2026', '09/02/2026', 5, 7000, 0, 'PROVEEDOR UNO', '4170')")
+        Assert.Equal("Se han Integrado 1 Comprobantes...", proceso.Cheques(1, 1, 21, 0, 1, 417, 0, Fecha("09/02/2026"), 1))
+        Assert.Equal("1117 0 35000|2101 35000 0", PropuestaDe("CODDEBITO", 4170))
+    End Sub
+
+    <Fact>
+    Public Sub PagosAProveedoresCajaProponenElProveedorAlDebeYLaFormaDePagoAlHaber()
+        Maestros(418)
+        Pago(4180, 418, "10/02/2026", 2, 7000, 10, 1)
+        Assert.Equal("Registros Generados...", proceso.PagosAProveedoresCaja(1, 1, 19, 0, 1, 418, 0, Fecha("10/02/2026"), "", 1))
+        Assert.Equal("1105 0 70000|2101 70000 0", PropuestaDe("CODPAGANZAS", 4180))
+    End Sub
+
+    <Fact>
+    Public Sub DevolucionesDeComprasProponenElProveedorAlDebeYMercaderiaEIvaAlHaber()
+        Maestros(419)
+        Tabla("INSERT INTO DEVOLUCIONCOMPRA(CODDEVOLUCION, CODEMPRESA, CODSUCURSAL, CODPROVEEDOR, CODCOMPROBANTE, NUMDEVOLUCION, FECHADEVOLUCION, CODMONEDA, COTIZACION1, COTIZACION2, " & _
+            "TOTALDEVOLUCION) VALUES(4190, 1, 419, 400, 400, '4190', '11/02/2026', 1, 1, 1, 55000) " & _
+            "INSERT INTO DEVOLUCIONCOMPRADETALLE(CODDEVOLUCION, CODPRODUCTO, CANTIDADDEVUELTA, COSTOBRUTO, IVA) VALUES(4190, 400, 1, 55000, 10)")
+        Assert.Equal("Se han Integrado 1 Comprobantes...", proceso.DevolucionesDeCompras(1, 1, 15, 0, 1, 419, 0, Fecha("11/02/2026")))
+        Assert.Equal("1104 55000 0|1401 0 50000|2410 0 5000", PropuestaDe("CODDEVOLUCIONCOMPRA", 4190))
+    End Sub
+
+    <Fact>
+    Public Sub DiferenciaCambioProponeLaPerdidaYLaGananciaContraElProveedor()
+        Maestros(420)
+        ' Dos diferencias de cambio de pagos en dólares: una pérdida (DCP) y una ganancia (DCN).
+        Tabla("INSERT INTO COMPRAS(CODCOMPRA, CODEMPRESA, CODSUCURSAL, CODPROVEEDOR, CODCOMPROBANTE, CODTIPOGASTODET, NUMCOMPRA, FECHACOMPRA, ESTADO, CODMONEDA, COTIZACION1, " & _
+            "TOTALEXENTA, CODCOMPRADIF, CODPAGODIF) VALUES(4200, 1, 420, 400, 401, 401, '4200', '12/02/2026', 5, 1, 1, 3000, 4100, 4180) " & _
+            "INSERT INTO COMPRAS(CODCOMPRA, CODEMPRESA, CODSUCURSAL, CODPROVEEDOR, CODCOMPROBANTE, CODTIPOGASTODET, NUMCOMPRA, FECHACOMPRA, ESTADO, CODMONEDA, COTIZACION1, " & _
+            "TOTALEXENTA, CODCOMPRADIF, CODPAGODIF) VALUES(4201, 1, 420, 400, 401, 402, '4201', '12/02/2026', 5, 1, 1, 1000, 4100, 4180)")
+        Assert.Equal("Se han Integrado 4 Comprobantes...", proceso.DiferenciaCambioCompraProv(1, 1, 0, 0, 1, Fecha("12/02/2026"), 420))
+        Assert.Equal("2101 1000 3000|4401 0 1000|5401 3000 0", PropuestaDe("CODCOMPRA", 4200))
+        ' La versión mensual arma el mismo asiento.
+        Tabla("UPDATE COMPRAS SET FECHACOMPRA = '13/02/2026', CODCOMPRA = CODCOMPRA + 2 WHERE CODCOMPRA IN (4200, 4201)")
+        Assert.Equal("Se han Integrado 4 Comprobantes...", proceso.DiferenciaCambioMES(1, 1, 0, 0, 1, Fecha("13/02/2026"), 420))
+        Assert.Equal("2101 1000 3000|4401 0 1000|5401 3000 0", PropuestaDe("CODCOMPRA", 4202))
+    End Sub
+
+    <Fact>
+    Public Sub RetencionesProponenElComprobanteAlDebeYLaRetencionAlHaber()
+        Maestros(421)
+        Tabla("INSERT INTO PAGORETENCION(CODRETEN, CODEMPRESA, CODSUCURSAL, CODPROVEEDOR, CODCOMPROBANTE, NUMRETEN, FECHA, FECHAEMISION, CODMONEDA, COTIZACION1, COTIZACION2, IMPORTE, ESTADO) " & _
+            "VALUES(4210, 1, 421, 400, 400, '4210', '14/02/2026', '14/02/2026', 1, 1, 1, 3000, 0)")
+        Assert.Equal("Se han Integrado 2 Comprobantes...", proceso.Retenciones(1, 1, 0, 0, 1, 421, Fecha("14/02/2026"), 1, "14/02/2026"))
+        Assert.Equal("1104 3000 0|2201 0 3000", PropuestaDe("CODRETENCION", 4210))
+    End Sub
+
+    <Fact>
+    Public Sub AjustesProponenLaPerdidaAlDebeYLaMercaderiaAlHaber()
+        Maestros(422)
+        Tabla("INSERT INTO AJUSTE(CODAJUSTE, CODEMPRESA, CODSUCURSAL, CODCOMPROBANTE, NUMAJUSTE, FECHAAJUSTE, CODMONEDA, COTIZACION1, COTIZACION2, TIPOAJUSTE, ESTADO) " & _
+            "VALUES(4220, 1, 422, 402, 4220, '15/02/2026', 1, 1, 1, 0, NULL) " & _
+            "INSERT INTO AJUSTEDETALLE(CODAJUSTE, CODPRODUCTO, CANTIDADAJUSTE, COSTOPROMEDIO) VALUES(4220, 400, 2, 600)")
+        Assert.Equal("Se han Integrado 2 Comprobantes...", proceso.Ajustes(1, 1, 17, 0, 1, 422, 0, Fecha("15/02/2026"), 1, "15/02/2026"))
+        Assert.Equal("1401 0 1200|5601 1200 0", PropuestaDe("CODAJUSTE", 4220))
+    End Sub
+
+    <Fact>
+    Public Sub OrdenesDeProduccionPasanLaMateriaPrimaAlProducto()
+        Maestros(423)
+        Tabla("INSERT INTO ORDENPRODUCCION(CODORDENPRODUCCION, CODEMPRESA, CODSUCURSAL, NUMEROOP, FECHAOP, CODMONEDA, COTIZACION1, COTIZACION2) VALUES(4230, 1, 423, '4230', '16/02/2026', 1, 1, 1) " & _
+            "INSERT INTO ORDENPRODUCCIONMATERIAPRIMA(CODORDENPRODUCCION, CODPRODUCTO, CODPRODUCTOMATERIAPRIMA, CANTIDAD, COSTO) VALUES(4230, 400, 401, 10, 150) " & _
+            "INSERT INTO ORDENPRODUCCIONDERIVADO(CODORDENPRODUCCION, CODEMPRESA, CODSUCURSAL, NUMEROOP, FECHAOP, CODMONEDA, COTIZACION1, COTIZACION2) VALUES(4231, 1, 423, '4231', '16/02/2026', 1, 1, 1) " & _
+            "INSERT INTO ORDENPRODUCCIONDERIVADOMATERIAPRIMA(CODORDENPRODUCCION, CODPRODUCTO, CODPRODUCTOMATERIAPRIMA, CANTIDAD, COSTO) VALUES(4231, 400, 401, 10, 160) " & _
+            "INSERT INTO ORDENPRODUCCIONFABRICA(CODORDENPRODUCCION, CODEMPRESA, CODSUCURSAL, NUMEROOP, FECHAOP, CODMONEDA, COTIZACION1, COTIZACION2) VALUES(4232, 1, 423, '4232', '16/02/2026', 1, 1, 1) " & _
+            "INSERT INTO ORDENPRODUCCIONDETALLEFABRICA(CODORDENPRODUCCION, CODPRODUCTO, CANTIDAD, COSTO) VALUES(4232, 400, 10, 170) " & _
+            "INSERT INTO ORDENPRODUCCIONMATERIAPRIMAFABRICA(CODORDENPRODUCCION, CODPRODUCTOMATERIAPRIMA, CANTIDAD, COSTO) VALUES(4232, 401, 10, 170) " & _
+            "INSERT INTO ORDENPRODCOCINADO(CODORDENPROD, CODEMPRESA, CODSUCURSAL, NUMEROOP, FECHAOP, CODMONEDA, COTIZACION1, COTIZACION2) VALUES(4233, 1, 423, '4233', '16/02/2026', 1, 1, 1) " & _
+            "INSERT INTO ORDENPRODCOCINADOMP(CODORDENPROD, CODPRODUCTO, CODPRODUCTOMP, CANTIDAD, COSTO) VALUES(4233, 400, 401, 10, 180)")
+        Dim integrado As String = "Se han Integrado 1 Comprobantes..."
+        Assert.Equal(integrado, proceso.OrdenProduccionBalanceados(1, 1, 28, 0, 1, 423, 0, Fecha("16/02/2026"), 1, "16/02/2026"))
+        Assert.Equal(integrado, proceso.OrdenProduccionDerivados(1, 1, 28, 0, 1, 423, 0, Fecha("16/02/2026"), 1, "16/02/2026"))
+        Assert.Equal(integrado, proceso.OrdenProduccionFabrica(1, 1, 28, 0, 1, 423, 0, Fecha("16/02/2026"), 1, "16/02/2026"))
+        Assert.Equal(integrado, proceso.OrdenProduccionCocinados(1, 1, 28, 0, 1, 423, 0, Fecha("16/02/2026"), 1, "16/02/2026"))
+        ' Al debe la mercadería del producto, al haber la de la materia prima: cantidad x costo.
+        Assert.Equal("1401 1500 0|1402 0 1500", PropuestaDe("CODORDENPRODUCCION", 4230))
+        Assert.Equal("1401 1600 0|1402 0 1600", PropuestaDe("CODORDENPRODUCCIONDERIVADO", 4231))
+        Assert.Equal("1401 1700 0|1402 0 1700", PropuestaDe("CODORDENPRODUCCIONFABRICA", 4232))
+        Assert.Equal("1401 1800 0|1402 0 1800", PropuestaDe("CODORDENPRODCOCINADO", 4233))
+    End Sub
+
+    <Fact>
+    Public Sub ProduccionesYTransferenciasDePollosPasanLoIngresadoALoProducido()
+        Maestros(424)
+        Tabla("IF NOT EXISTS (SELECT * FROM PRODUCCIONCONFIG) INSERT INTO PRODUCCIONCONFIG(CODEMPRESA, CODSUBPRODUCTO, CODPOLLO, CODPOLLITO) VALUES(1, 0, 401, 400) " & _
+            "INSERT INTO FAMILIA(CODFAMILIA, NUMFAMILIA, DESFAMILIA) VALUES(424, '9', 'GRASERIA') " & _
+            "INSERT INTO PRODUCTOS(CODPRODUCTO, CODEMPRESA, DESPRODUCTO, CODFAMILIA, CUENTAVENTA, CUENTAMERCADERIA) VALUES(424, 1, 'GRASA', 424, 4304, 1405) " & _
+            "INSERT INTO PRODUCCIONMATADERO(CODPRODUCCION, CODEMPRESA, CODSUCURSAL, NUMPRODUCCION, FECHAPRODUCCION, CODMONEDA, COTIZACION1, COTIZACION2) VALUES(4240, 1, 424, '4240', '17/02/2026', 1, 1, 1) " & _
+            "INSERT INTO PRODUCCIONMATADEROINGRESO(CODPRODUCCION, CODPRODUCTO, CANTIDAD, PESO, COSTO) VALUES(4240, 401, 10, 20, 100) " & _
+            "INSERT INTO PRODUCCIONMATADEROSUB(CODPRODUCCIONSUB, CODEMPRESA, CODSUCURSAL, NUMPRODUCCIONSUB, FECHAPRODSUB, CODMONEDA, COTIZACION1, COTIZACION2) VALUES(4241, 1, 424, '4241', '17/02/2026', 1, 1, 1) " & _
+            "INSERT INTO PRODUCCIONMATADEROSUBINGRESO(CODPRODUCCIONSUB, CODPRODUCTO, CANTIDAD, COSTO) VALUES(4241, 401, 5, 100) " & _
+            "INSERT INTO PRODUCCIONHUEVO(CODPRODUCCION, CODEMPRESA, CODSUCURSAL, NUMPRODUCCION, FECHAPRODFIN, CODMONEDA, COTIZACION1, COTIZACION2) VALUES(4242, 1, 424, '4242', '17/02/2026', 1, 1, 1) " & _
+            "INSERT INTO PRODUCCIONHUEVOINGRESO(CODPRODUCCION, CODPRODUCTO, CANTIDAD, COSTO) VALUES(4242, 401, 8, 100) " & _
+            "INSERT INTO PRODUCCIONHUEVOSALIDA(CODPRODUCCION, CODPRODUCTO, CANTIDAD, COSTO) VALUES(4242, 400, 8, 100) " & _
+            "INSERT INTO TRANFERENCIA(CODTRANSFERENCIA, CODEMPRESA, CODSUCURSAL, SUCURSALDESTINO, CODCOMPROBANTE, NUMTRANSFERENCIA, FECHATRANSFERENCIA, CODMONEDA, COTIZACION1, COTIZACION2, CODUSUARIO) " & _
+            "VALUES(4243, 1, 424, 424, 400, '4243', '17/02/2026', 1, 1, 1, 1) " & _
+            "INSERT INTO PRODUCCIONPOLLODETALLE(CODTRANSFERENCIA) VALUES(4243) " & _
+            "INSERT INTO TRANSFERENCIASDETALLE(CODTRANSFERENCIA, CODPRODUCTO, CANTIDADTRANFERENCIA, COSTOPROMEDIO) VALUES(4243, 401, 10, 70)")
+        Assert.Equal("Registros Generados 1 ...", proceso.ProduccionMatadero(1, 1, 27, 0, 1, 424, 0, Fecha("17/02/2026"), 1, "17/02/2026"))
+        Assert.Equal("Registros Generados 1 ...", proceso.ProduccionGraseria(1, 1, 27, 0, 1, 424, 0, Fecha("17/02/2026"), 1, "17/02/2026"))
+        Assert.Equal("Registros Generados...", proceso.ProduccionPollitos(1, 1, 27, 0, 1, 424, 0, Fecha("17/02/2026"), 1, "17/02/2026"))
+        Assert.Equal("Se han Integrado 1 Comprobantes...", proceso.TrProduccionPollito(1, 1, 16, 0, 1, 424, 0, Fecha("17/02/2026"), 1, "17/02/2026", _
+            "AND TR.FECHATRANSFERENCIA >= CAST('17/02/2026' AS DATETIME) AND TR.FECHATRANSFERENCIA <= CAST('17/02/2026' AS DATETIME) "))
+        ' Matadero: al pollo faenado de la configuración; grasería: a la mercadería de la familia 9; pollitos: de la cuenta extra de lo ingresado.
+        Assert.Equal("1402 0 1000|1404 1000 0", PropuestaDe("CODPRODUCCIONMATADERO", 4240))
+        Assert.Equal("1402 0 500|1405 500 0", PropuestaDe("CODPRODUCCIONMATADEROSUB", 4241))
+        Assert.Equal("1401 800 0|1403 0 800", PropuestaDe("CODPRODUCCIONHUEVO", 4242))
+        ' Transferencia de pollos vivos: a la mercadería del pollo desde la del pollito.
+        Assert.Equal("1401 0 700|1402 700 0", PropuestaDe("CODTRANSFERENCIA", 4243))
+    End Sub
+
+    <Fact>
+    Public Sub TransferenciaCajaProponeLaCajaDestinoAlDebeYLaOrigenAlHaber()
+        Maestros(425)
+        Tabla("INSERT INTO CAJA(NUMCAJA, CODSUCURSAL, CODPLANCUENTA) VALUES('4251', 425, 1108) " & _
+            "INSERT INTO CAJA(NUMCAJA, CODSUCURSAL, CODPLANCUENTA) VALUES('4252', 425, 1109) " & _
+            "INSERT INTO TIPOEGRESO(CODTIPOEGRESO, DESTIPOEGRESO, CODPLANCUENTA) VALUES(425, 'TRANSFERENCIA', 1109) " & _
+            "INSERT INTO CAJAINGRESOS(CODINGRESO, CODEMPRESA, NUMCAJA, CODFORCOBRO, FECINGRESO, IMPORTE, COTIZACION1) VALUES(4250, 1, '4252', 400, '18/02/2026', 40000, 1) " & _
+            "INSERT INTO CAJAEGRESOS(CODEGRESO, CODEMPRESA, NUMCAJA, CODFORCOBRO, CODTIPOEGRESO, CODINGRESOTRANSF, FECHAMOVIMIENTO, FECHAEGRESO, IMPORTE, COTIZACION1, CODMONEDA) " & _
+            "VALUES(4250, 1, '4251', 400, 425, 4250, '18/02/2026', '18/02/2026', 40000, 1, 1)")
+        Assert.Equal("Se han Integrado 1 Comprobantes...", proceso.TransferenciaCaja(1, 1, 0, 0, 1, 425, 0, Fecha("18/02/2026"), 1))
+        Assert.Equal("1108 0 40000|1109 40000 0", PropuestaDe("CODEGRESO", 4250))
+    End Sub
+
+    <Fact>
+    Public Sub AplicacionesDePagosYCobrosPasanElAnticipoALaCuentaCorriente()
+        Maestros(426)
+        Pago(4260, 426, "01/02/2026", 1, 1, 30000, 0)
+        Cobranza(4261, 426, "01/02/2026", 1, 1, 20000, 0)
+        Tabla("INSERT INTO COMPRAS(CODCOMPRA, CODEMPRESA, CODSUCURSAL, CODPROVEEDOR, NUMCOMPRA, FECHACOMPRA) VALUES(4260, 1, 426, 400, '4260', '01/02/2026') " & _
+            "INSERT INTO APLICACIONRECIBOPAGO(CODAPLICACION, CODPAGANZAS, CODCOMPRA, CODPAGOAFECTADA, FECHAAPLICACION, IMPMONPAGO) VALUES(4260, 4260, 4260, 4260, '19/02/2026', 30000) " & _
+            "INSERT INTO APLICACIONRECIBO(CODAPLICACION, CODCOBRANZA, CODAFECTADA, FECHAAPLICACION, IMPMONCOBRO, COTIZACION1REC) VALUES(4261, 4261, 4261, '19/02/2026', 20000, 1)")
+        Assert.Equal("Se han Integrado 1 Comprobantes...", proceso.PagosAProveedoresAplicacion(1, 1, 0, 0, 1, 426, 0, Fecha("19/02/2026"), ""))
+        proceso.CobrosAClientesAplicacion(1, 1, 0, 0, 1, 426, 0, Fecha("19/02/2026"), 1)
+        ' Pago: proveedor al debe, anticipo al proveedor (1201) al haber; cobro: anticipo del cliente (2301) al debe, cliente al haber.
+        Assert.Equal("1201 0 30000|2101 30000 0", PropuestaDe("CODAPLICACION", 4260))
+        Assert.Equal("1301 0 20000|2301 20000 0", PropuestaDe("CODAPLICACIONC", 4261))
+    End Sub
+
+    <Fact>
+    Public Sub VentasClientesYComprasProveedoresPasanAlLibroLosComprobantesSinDetalle()
+        Maestros(427)
+        Tabla("INSERT INTO VENTAS(CODVENTA, CODEMPRESA, CODSUCURSAL, CODCLIENTE, CODCOMPROBANTE, NUMVENTA, FECHAVENTA, CODMONEDA, COTIZACION1, COTIZACION2, MODALIDADPAGO, ESTADO, " & _
+            "TOTALEXENTA, TOTALGRAVADA, TOTALIVA, CODUSUARIO) VALUES(4270, 1, 427, 400, 400, '4270', '20/02/2026', 1, 1, 1, 1, 1, 0, 100000, 10000, 1) " & _
+            "INSERT INTO COMPRAS(CODCOMPRA, CODEMPRESA, CODSUCURSAL, CODPROVEEDOR, CODCOMPROBANTE, CODTIPOGASTODET, NUMCOMPRA, FECHACOMPRA, ESTADO, CODMONEDA, COTIZACION1, COTIZACION2, " & _
+            "TOTALEXENTA, TOTALGRAVADA, TOTALIVA) VALUES(4271, 1, 427, 400, 400, 400, '4271', '20/02/2026', 5, 1, 1, 1, 0, 50000, 5000) " & _
+            "INSERT INTO MAGICIVA(CODVENTA, CODIVA, IMPORTE, IMPUESTO) VALUES(4270, 410, 110000, 10000) " & _
+            "INSERT INTO MAGICIVA(CODCOMPRA, CODIVA, IMPORTE, IMPUESTO) VALUES(4271, 410, 55000, 5000)")
+        Dim culminado As String = "El proceso de integración ha culminado satisfactoriamente!"
+        Assert.Equal(culminado, proceso.VentasClientes(1, 1, 0, Fecha("20/02/2026"), 427))
+        Assert.Equal(culminado, proceso.ComprasProveedores(1, 1, 0, Fecha("20/02/2026"), 427))
+        ' Venta: cliente al debe por el total, la cuenta de ventas gravadas de los parámetros al haber sin IVA.
+        Assert.Equal("1301 110000 0|4301 100000 1", Texto("SELECT D.CODPLANCUENTA, D.IMPORTENETOGRAVADO, D.TIPOMOVIMIENTO FROM CONVENTAS C " & _
+            "INNER JOIN CONVENTASDETALLE D ON C.CODCONVENTAS = D.CODCONVENTAS WHERE C.CODVENTA = 4270 ORDER BY D.CONLINEA"))
+        ' Compra: el tipo de gasto al debe sin IVA, el proveedor al haber por el total.
+        Assert.Equal("5501 50000 0|2101 55000 1", Texto("SELECT D.CODPLANCUENTA, D.IMPORTENETOGRAVADO, D.TIPOMOVIMIENTO FROM CONCOMPRAS C " & _
+            "INNER JOIN CONCOMPRASDETALLE D ON C.CODCONCOMPRA = D.CODCONCOMPRA WHERE C.CODCOMPRA = 4271 ORDER BY D.CONLINEA"))
+    End Sub
+
+End Class

@@ -449,7 +449,7 @@ Partial Public Class IntegracionContable
                " AND PP.CUENTACOSTO IS NOT NULL " & vbNewLine & _
                " AND (SELECT COUNT(M.CODDEVOLUCION) " & vbNewLine & _
                " FROM MOVIASIENTOMOVI M WHERE M.CODDEVOLUCION = DE.CODDEVOLUCION) = 0 " & vbNewLine & _
-               " " & condicionSucursal & " " & vbNewLine & _
+               " " & condicionesSucursal & " " & vbNewLine & _
                " AND DDE.IVA = 0 ), 0) AS IMPORTEEXENTA, " & vbNewLine & _
                " ISNULL((SELECT SUM(ROUND((((DDE.PRECIOBRUTO * DDE.CANTIDADDEVUELTA * DE.COTIZACION1)-(DDE.PRECIOBRUTO * DDE.CANTIDADDEVUELTA * DE.COTIZACION1 * DDE.[DESC] / 100))  / I.COHEFICIENTE),0)) " & vbNewLine & _
                " FROM DEVOLUCION DE, DEVOLUCIONDETALLE DDE, IVA I, PRODUCTOS PP,  TIPOCOMPROBANTE TT, SUCURSAL SS, CLIENTES CLL " & vbNewLine & _
@@ -466,7 +466,7 @@ Partial Public Class IntegracionContable
                " AND PP.CUENTACOSTO IS NOT NULL " & vbNewLine & _
                " AND (SELECT COUNT(M.CODDEVOLUCION) " & vbNewLine & _
                " FROM MOVIASIENTOMOVI M WHERE M.CODDEVOLUCION = DE.CODDEVOLUCION) = 0 " & vbNewLine & _
-               " " & condicionSucursal & " " & vbNewLine & _
+               " " & condicionesSucursal & " " & vbNewLine & _
                " AND DDE.IVA <> 0 AND DDE.IVA = I.PORCENTAJEIVA AND I.CODEMPRESA = @EMPRESA ), 0) AS IMPORTEGRAVADA " & vbNewLine & _
                " FROM DEVOLUCION D, DEVOLUCIONDETALLE DD, PRODUCTOS P,  TIPOCOMPROBANTE T, SUCURSAL S, CLIENTES CL " & vbNewLine & _
                " WHERE D.CODDEVOLUCION = DD.CODDEVOLUCION " & vbNewLine & _
@@ -482,7 +482,7 @@ Partial Public Class IntegracionContable
                " AND (SELECT COUNT(M.CODDEVOLUCION) " & vbNewLine & _
                " FROM MOVIASIENTOMOVI M WHERE M.CODDEVOLUCION = D.CODDEVOLUCION) = 0 " & vbNewLine & _
                " AND D.FECHADEVOLUCION = @FECHADEVOLUCION " & vbNewLine & _
-               " " & condicionSuc & " " & vbNewLine & _
+               " " & condicionesSuc & " " & vbNewLine & _
                " GROUP BY D.FECHADEVOLUCION, T.CODPLANCUENTA " & vbNewLine & _
                " OPEN CURSORMOVIASIENTODETDEBE " & vbNewLine & _
                " FETCH NEXT FROM CURSORMOVIASIENTODETDEBE INTO @CUENTADEBEVENTA, @IMPORTEEXENTA, @IMPORTEGRAVADA " & vbNewLine & _
@@ -518,7 +518,7 @@ Partial Public Class IntegracionContable
                " AND (SELECT COUNT(M.CODDEVOLUCION) " & vbNewLine & _
                " FROM MOVIASIENTOMOVI M WHERE M.CODDEVOLUCION = DI.CODDEVOLUCION) = 0 " & vbNewLine & _
                " AND DI.FECHADEVOLUCION = @FECHADEVOLUCION " & vbNewLine & _
-               " " & condicionSuc & " " & vbNewLine & _
+               " " & condicionesSuc & " " & vbNewLine & _
                " GROUP BY DI.FECHADEVOLUCION, CUENTADEBE " & vbNewLine & _
                " OPEN CURSORMOVIASIENTODETPORIVA " & vbNewLine & _
                " FETCH NEXT FROM CURSORMOVIASIENTODETPORIVA INTO @CUENTADEBEIVA, @IMPORTEDEBE " & vbNewLine & _
@@ -552,7 +552,7 @@ Partial Public Class IntegracionContable
                " AND PP.CUENTAMERCADERIA IS NOT NULL " & vbNewLine & _
                " AND PP.CUENTACOSTO IS NOT NULL " & vbNewLine & _
                " AND (SELECT COUNT(M.CODDEVOLUCION) FROM MOVIASIENTOMOVI M WHERE M.CODDEVOLUCION = DE.CODDEVOLUCION) = 0 " & vbNewLine & _
-               " " & condicionSucursal & " " & vbNewLine & _
+               " " & condicionesSucursal & " " & vbNewLine & _
                " AND DDE.IVA = 0 ), 0) AS IMPORTEEXENTA, " & vbNewLine & _
                " ISNULL((SELECT SUM(((DDE.PRECIOBRUTO * DDE.CANTIDADDEVUELTA * DE.COTIZACION1 )-(DDE.PRECIOBRUTO * DDE.CANTIDADDEVUELTA * DE.COTIZACION1 * DDE.[DESC] / 100))) " & vbNewLine & _
                " FROM DEVOLUCION DE, DEVOLUCIONDETALLE DDE, IVA I, PRODUCTOS PP, CLIENTES CLL, TIPOCOMPROBANTE TT, SUCURSAL SS " & vbNewLine & _
@@ -568,7 +568,7 @@ Partial Public Class IntegracionContable
                " AND PP.CUENTAMERCADERIA IS NOT NULL " & vbNewLine & _
                " AND PP.CUENTACOSTO IS NOT NULL " & vbNewLine & _
                " AND (SELECT COUNT(M.CODDEVOLUCION) FROM MOVIASIENTOMOVI M WHERE M.CODDEVOLUCION = DE.CODDEVOLUCION) = 0 " & vbNewLine & _
-               " " & condicionSucursal & " " & vbNewLine & _
+               " " & condicionesSucursal & " " & vbNewLine & _
                " AND DDE.IVA <> 0 AND DDE.IVA = I.PORCENTAJEIVA AND I.CODEMPRESA = @EMPRESA ), 0) AS IMPORTEGRAVADA " & vbNewLine & _
                " FROM DEVOLUCION D, DEVOLUCIONDETALLE DD, PRODUCTOS P, CLIENTES CL, TIPOCOMPROBANTE T, SUCURSAL S " & vbNewLine & _
                " WHERE D.CODDEVOLUCION = DD.CODDEVOLUCION " & vbNewLine & _
@@ -583,7 +583,7 @@ Partial Public Class IntegracionContable
                " AND P.CUENTACOSTO IS NOT NULL " & vbNewLine & _
                " AND (SELECT COUNT(M.CODDEVOLUCION) FROM MOVIASIENTOMOVI M WHERE M.CODDEVOLUCION = D.CODDEVOLUCION) = 0 " & vbNewLine & _
                " AND D.FECHADEVOLUCION = @FECHADEVOLUCION " & vbNewLine & _
-               " " & condicionSuc & " " & vbNewLine & _
+               " " & condicionesSuc & " " & vbNewLine & _
                " GROUP BY D.FECHADEVOLUCION, CL.CODPLANCUENTA " & vbNewLine & _
                " OPEN CURSORMOVIASIENTODETHABER " & vbNewLine & _
                " FETCH NEXT FROM CURSORMOVIASIENTODETHABER INTO @CUENTAHABERVENTA,@IMPORTEEXENTA, @IMPORTEGRAVADA " & vbNewLine & _
@@ -631,7 +631,7 @@ Partial Public Class IntegracionContable
                " AND (SELECT COUNT(M.CODDEVOLUCION) " & vbNewLine & _
                " FROM MOVIASIENTOMOVI M WHERE M.CODDEVOLUCION = D.CODDEVOLUCION) = 0 " & vbNewLine & _
                " AND D.FECHADEVOLUCION = @FECHADEVOLUCION " & vbNewLine & _
-               " " & condicionSuc & " " & vbNewLine & _
+               " " & condicionesSuc & " " & vbNewLine & _
                " GROUP BY D.CODDEVOLUCION, D.NUMDEVOLUCION " & vbNewLine & _
                " ORDER BY D.CODDEVOLUCION, D.NUMDEVOLUCION " & vbNewLine & _
                " DECLARE @AUX INT " & vbNewLine & _
@@ -664,7 +664,7 @@ Partial Public Class IntegracionContable
                " AND P.CUENTACOSTO IS NOT NULL " & vbNewLine & _
                " AND (SELECT COUNT(M.CODDEVOLUCION) FROM MOVIASIENTOMOVI M WHERE M.CODDEVOLUCION = D.CODDEVOLUCION) = 0 " & vbNewLine & _
                " AND D.FECHADEVOLUCION = @FECHADEVOLUCION " & vbNewLine & _
-               " " & condicionSuc & " " & vbNewLine & _
+               " " & condicionesSuc & " " & vbNewLine & _
                " GROUP BY D.FECHADEVOLUCION, DD.CODPRODUCTO " & vbNewLine & _
                " OPEN CURSORCOSTOPROMEDIO " & vbNewLine & _
                " FETCH NEXT FROM CURSORCOSTOPROMEDIO INTO @CUENTACOSTOPROMEDIO, @COSTOPROMEDIO " & vbNewLine & _
@@ -697,7 +697,7 @@ Partial Public Class IntegracionContable
                " AND P.CUENTACOSTO IS NOT NULL " & vbNewLine & _
                " AND (SELECT COUNT(M.CODDEVOLUCION) FROM MOVIASIENTOMOVI M WHERE M.CODDEVOLUCION = D.CODDEVOLUCION) = 0 " & vbNewLine & _
                " AND D.FECHADEVOLUCION = @FECHADEVOLUCION " & vbNewLine & _
-               " " & condicionSuc & " " & vbNewLine & _
+               " " & condicionesSuc & " " & vbNewLine & _
                " GROUP BY D.CODDEVOLUCION, D.NUMDEVOLUCION " & vbNewLine & _
                " ORDER BY D.NUMDEVOLUCION " & vbNewLine & _
                " SET @AUX = 1 " & vbNewLine & _
@@ -757,7 +757,7 @@ Partial Public Class IntegracionContable
                " AND (SELECT COUNT(M.CODDEVOLUCION) " & vbNewLine & _
                " FROM MOVIASIENTOMOVI M WHERE M.CODDEVOLUCION = D.CODDEVOLUCION) = 0 " & vbNewLine & _
                " AND D.FECHADEVOLUCION = @FECHADEVOLUCION " & vbNewLine & _
-               " " & condicionSuc & " " & vbNewLine & _
+               " " & condicionesSuc & " " & vbNewLine & _
                " GROUP BY D.FECHADEVOLUCION, DD.CODPRODUCTO " & vbNewLine & _
                " OPEN CURSORCOSTOPROMEDIOH " & vbNewLine & _
                " FETCH NEXT FROM CURSORCOSTOPROMEDIOH INTO @CUENTACOSTOPROMEDIO, @COSTOPROMEDIO " & vbNewLine & _

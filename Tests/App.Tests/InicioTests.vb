@@ -44,20 +44,26 @@ Public Class InicioTests
         End Try
     End Function
 
+    ''' <summary>Ingresa con el usuario de la base en la pantalla de acceso abierta, una vez por pantalla.</summary>
+    Private Function Ingresar() As Boolean
+        Dim acceso As Acceso = Abierta(Of Acceso)()
+        If acceso Is Nothing OrElse acceso Is ultimoAcceso OrElse acceso.cboSucursal.Items.Count = 0 Then Return False
+        ultimoAcceso = acceso
+        acceso.txtUsuario.Text = USUARIO
+        acceso.txtPassword.Text = CLAVE
+        acceso.cmdAceptar.PerformClick()
+        Return True
+    End Function
+
+    Private ultimoAcceso As Acceso
+
     <Fact>
     Public Sub ElUsuarioDeLaBaseEntraYLaVentanaPrincipalMuestraSuSesion()
         Dim empresa As String = "", sucursal As String = "", usuarioMostrado As String = ""
-        Dim sucursalElegida As String = Nothing
         Contestar(Function()
-                      Dim acceso As Acceso = Abierta(Of Acceso)()
-                      If sucursalElegida Is Nothing AndAlso acceso IsNot Nothing AndAlso acceso.cboSucursal.Items.Count > 0 Then
-                          acceso.txtUsuario.Text = USUARIO
-                          acceso.txtPassword.Text = CLAVE
-                          sucursalElegida = acceso.cboSucursal.Text
-                          acceso.cmdAceptar.PerformClick()
-                      End If
-                      Dim ventana As MDIIntegracion = Abierta(Of MDIIntegracion)()
-                      If ventana Is Nothing Then Return False
+                      Ingresar()
+                      Dim ventana As MDIIntegracion = Integracion
+                      If ventana Is Nothing OrElse Not ventana.Visible Then Return False
                       empresa = ventana.lblEmpresa.Text
                       sucursal = ventana.lblDatosSucursal.Text
                       usuarioMostrado = ventana.lblUsuario.Text
@@ -65,17 +71,47 @@ Public Class InicioTests
                       Return True
                   End Function)
 
+        ' Integracion queda en Nothing hasta que main crea la ventana principal.
+        Integracion = Nothing
         Principal.main()
         ' main deja la ventana cerrada pero sin liberar, como al salir de ShowDialog.
         Integracion.Dispose()
 
         Assert.NotEqual(0L, Entrar)
         Assert.Equal(Valor("SELECT DESEMPRESA FROM EMPRESA WHERE CODEMPRESA = 1"), empresa)
-        Assert.StartsWith(sucursalElegida & "   PC.", sucursal)
+        Assert.StartsWith(ultimoAcceso.cboSucursal.Text & "   PC.", sucursal)
         Assert.Equal(USUARIO, usuarioMostrado.Trim)
         ' La sesión quedó en ElriVo.xml, de donde la leyó Principal.Configuraciones.
         Assert.Equal(1L, EmpCodigo)
         Assert.Equal(USUARIO, UsuDescripcion)
+    End Sub
+
+    <Fact>
+    Public Sub CambiarDeEmpresaPideOtraVezElIngresoYAbreOtraVentana()
+        Dim primera As MDIIntegracion = Nothing, segunda As MDIIntegracion = Nothing
+        Dim ingresos As Integer = 0
+        Contestar(Function()
+                      If Ingresar() Then ingresos += 1
+                      If Integracion Is Nothing OrElse Not Integracion.Visible Then Return False
+                      If primera Is Nothing Then
+                          ' El clic corre fuera del tic: main vuelve a empezar dentro de él.
+                          primera = Integracion
+                          primera.BeginInvoke(New MethodInvoker(AddressOf primera.CambiarDeEmpresaToolStripMenuItem.PerformClick))
+                          Return False
+                      End If
+                      If Integracion Is primera Then Return False
+                      segunda = Integracion
+                      segunda.Close()
+                      Return True
+                  End Function)
+
+        Integracion = Nothing
+        Principal.main()
+        segunda.Dispose()
+
+        Assert.Equal(2, ingresos)
+        Assert.True(primera.IsDisposed)
+        Assert.NotNull(segunda)
     End Sub
 
     <Fact>

@@ -145,11 +145,12 @@ Partial Public Class MDIIntegracion
         form.ShowDialog()
     End Sub
     Private Sub CambiarDeEmpresaToolStripMenuItem_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles CambiarDeEmpresaToolStripMenuItem.Click
-        ' main() runs inside this click handler after this window is already closed and disposed.
-        ' Nothing on this form may be used once it returns.
+        ' main() runs inside this click handler after this window is already closed. It is disposed
+        ' only when main returns: a window disposed while still in ShowDialog ends the next dialog
+        ' at once under Mono.
         Me.Close()
-        Me.Dispose()
         main()
+        Me.Dispose()
     End Sub
     Private Sub SalirToolStripMenuItem1_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles SalirToolStripMenuItem1.Click
         GC.Collect()

@@ -483,7 +483,7 @@ Public Class frmTraspasoContabilidadCaja
 
             MsgBox(welriTix.TraspasoContabilidadCajaResumen(EmpCodigo, UsuCodigo, _
             Me.Fecha1.Text, Me.Fecha2.Text, _
-            Me.TextBox3.Text, Me.TextBox3.Text, Me.FlatComboBox1.SelectedValue), MsgBoxStyle.Information, "Generación de Asientos")
+            Me.TextBox2.Text, Me.TextBox3.Text, Me.FlatComboBox1.SelectedValue), MsgBoxStyle.Information, "Generación de Asientos")
 
             Me.Enabled = True
             Me.Cursor = Cursors.Default

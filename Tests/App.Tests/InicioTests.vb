@@ -3,46 +3,14 @@ Imports Xunit
 Imports Integracion_Contable
 Imports IntegracionContable
 
-<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
-
 ''' <summary>
 ''' El inicio del programa contra la base de prueba: ingreso con el usuario cargado (ADMIN / admin
-''' de la empresa 1), la ventana principal con su sesión y la búsqueda con "*". Los diálogos
-''' modales se contestan desde un reloj, que corre dentro de su ciclo de mensajes.
+''' de la empresa 1), la ventana principal con su sesión y la búsqueda con "*".
 ''' </summary>
 Public Class InicioTests
 
     Private Const USUARIO As String = "ADMIN"
     Private Const CLAVE As String = "admin"
-
-    ''' <summary>Llama a paso en cada tic hasta que devuelve True; pasado un minuto, la prueba no puede seguir.</summary>
-    Private Shared Function Contestar(ByVal paso As Func(Of Boolean)) As Timer
-        Dim reloj As New Timer With {.Interval = 100}
-        Dim inicio As Date = Now
-        AddHandler reloj.Tick, Sub()
-                                   If paso() Then reloj.Stop()
-                                   If Now.Subtract(inicio).TotalSeconds > 60 Then Environment.Exit(2)
-                               End Sub
-        reloj.Start()
-        Return reloj
-    End Function
-
-    Private Shared Function Abierta(Of T As Form)() As T
-        Return Application.OpenForms.OfType(Of T)().FirstOrDefault(Function(f) f.Visible)
-    End Function
-
-    ''' <summary>El valor de la consulta (o la orden), con el parámetro @0.</summary>
-    Private Shared Function Valor(ByVal sql As String, Optional ByVal parametro As Object = Nothing) As String
-        Dim ser As New BD.ABD
-        Dim cnn As SqlClient.SqlConnection = ser.Abrir()
-        Try
-            Dim cmd As New SqlClient.SqlCommand(sql, cnn)
-            If parametro IsNot Nothing Then cmd.Parameters.AddWithValue("@0", parametro)
-            Return (cmd.ExecuteScalar() & "").Trim
-        Finally
-            ser.Cerrar(cnn)
-        End Try
-    End Function
 
     ''' <summary>Ingresa con el usuario de la base en la pantalla de acceso abierta, una vez por pantalla.</summary>
     Private Function Ingresar() As Boolean
@@ -135,7 +103,7 @@ Public Class InicioTests
     <Fact>
     Public Sub ModulosDaDeAltaLosModulosDelArchivoParaLaEmpresa()
         ' Empresa 2 con su sistema 9 (9202) y sin módulos.
-        Valor("DELETE FROM MODULOS WHERE CODSISTEMAS = 9202; DELETE FROM SISTEMAS WHERE CODSISTEMAS = 9202; " & _
+        Ejecutar("DELETE FROM MODULOS WHERE CODSISTEMAS = 9202; DELETE FROM SISTEMAS WHERE CODSISTEMAS = 9202; " & _
               "INSERT INTO SISTEMAS (CODSISTEMAS, CODEMPRESA, NUMSISTEMAS, DESSISTEMAS) VALUES (9202, 2, '9', 'INTEGRACION CONTABLE')")
         EmpCodigo = 2 : UsuCodigo = 1 : NumSistemas = "9"
         EmpDescripcion = "EMPRESA 2" : SucDescripcion = "" : UsuDescripcion = USUARIO : IpMaquina = ""
@@ -147,8 +115,8 @@ Public Class InicioTests
 
             Dim archivo As New Xml.XmlDocument
             archivo.Load(IO.Path.GetDirectoryName(GetType(MDIIntegracion).Assembly.Location) & "/ElriVo.xml")
-            Assert.Equal(archivo.SelectNodes("configuration/Modulos/add").Count.ToString, Valor("SELECT COUNT(*) FROM MODULOS WHERE CODEMPRESA = 2 AND CODSISTEMAS = 9202"))
-            Assert.Equal("1", Valor("SELECT COUNT(*) FROM MODULOS WHERE CODEMPRESA = 2 AND CODSISTEMAS = 9202 AND DESMODULO = @0", "Generación de Asientos"))
+            Assert.Equal(archivo.SelectNodes("configuration/Modulos/add").Count, Valor("SELECT COUNT(*) FROM MODULOS WHERE CODEMPRESA = 2 AND CODSISTEMAS = 9202"))
+            Assert.Equal(1, Valor("SELECT COUNT(*) FROM MODULOS WHERE CODEMPRESA = 2 AND CODSISTEMAS = 9202 AND DESMODULO = @0", "Generación de Asientos"))
             Assert.Equal("Módulos verificados correctamente", Integracion.WinPopup1.WinPopupMensaje)
             Assert.True(Integracion.WinPopup1.Visible)
         End Using
@@ -170,8 +138,8 @@ Public Class InicioTests
         MdBuscador.Buscar_Tabla("SUCURSAL", "DESSUCURSAL", "CODSUCURSAL", "NUMSUCURSAL", "Buscar Sucursal", "", "", "", "", "", "", "", "", "", "", "", "")
 
         Assert.Equal(descripcion, MdBuscador.Campo_descripcion_tablas)
-        Assert.Equal(Valor("SELECT MAX(CODSUCURSAL) FROM SUCURSAL WHERE CODEMPRESA = 1 AND DESSUCURSAL = @0", descripcion), MdBuscador.Campo_clave_tablas)
-        Assert.Equal(Valor("SELECT MAX(NUMSUCURSAL) FROM SUCURSAL WHERE CODEMPRESA = 1 AND DESSUCURSAL = @0", descripcion), MdBuscador.Campo_numero_tablas)
+        Assert.Equal(CStr(Valor("SELECT MAX(CODSUCURSAL) FROM SUCURSAL WHERE CODEMPRESA = 1 AND DESSUCURSAL = @0", descripcion)), MdBuscador.Campo_clave_tablas)
+        Assert.Equal(CStr(Valor("SELECT MAX(NUMSUCURSAL) FROM SUCURSAL WHERE CODEMPRESA = 1 AND DESSUCURSAL = @0", descripcion)), MdBuscador.Campo_numero_tablas)
     End Sub
 
 End Class

@@ -18,28 +18,13 @@ Public Class Pantallas10Tests
         CargarConfiguraciones()
     End Sub
 
-    Private Shared Function Valor(ByVal sql As String, Optional ByVal parametro As Object = Nothing) As Object
-        Dim ser As New BD.ABD
-        Dim cnn As SqlClient.SqlConnection = ser.Abrir()
-        Try
-            Dim cmd As New SqlClient.SqlCommand(sql, cnn)
-            cmd.Parameters.AddWithValue("@0", If(parametro, DBNull.Value))
-            Return cmd.ExecuteScalar()
-        Finally
-            ser.Cerrar(cnn)
-        End Try
-    End Function
-
-    ''' <summary>Contesta la próxima pregunta de frmMensaje desde un reloj, dentro de su ShowDialog.</summary>
+    ''' <summary>Contesta la próxima pregunta de frmMensaje, dentro de su ShowDialog.</summary>
     Private Shared Sub Responder(ByVal respuesta As DialogResult)
-        Dim reloj As New Timer With {.Interval = 100}
-        AddHandler reloj.Tick, Sub()
-                                   Dim pregunta As frmMensaje = Application.OpenForms.OfType(Of frmMensaje)().FirstOrDefault(Function(f) f.Visible)
-                                   If pregunta Is Nothing Then Exit Sub
-                                   reloj.Stop()
-                                   pregunta.DialogResult = respuesta
-                               End Sub
-        reloj.Start()
+        Contestar(Function()
+                      Dim pregunta As frmMensaje = Abierta(Of frmMensaje)()
+                      If pregunta IsNot Nothing Then pregunta.DialogResult = respuesta
+                      Return pregunta IsNot Nothing
+                  End Function)
     End Sub
 
     Private Shared Sub Agregar(ByVal pantalla As Moneda, ByVal numero As String, ByVal descripcion As String)
@@ -51,6 +36,8 @@ Public Class Pantallas10Tests
 
     <Fact>
     Public Sub MonedasYCotizacionesSeAgreganCambianRecorrenYEliminan()
+        ' Sin las monedas que dejó una corrida anterior.
+        Ejecutar("DELETE FROM COTIZACION WHERE CODEMPRESA = @0; DELETE FROM MONEDA WHERE CODEMPRESA = @0", EMPRESA)
         EmpCodigo = EMPRESA
         Using pantalla As New Moneda
             pantalla.Show()

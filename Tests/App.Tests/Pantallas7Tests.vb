@@ -1,4 +1,3 @@
-Imports System.Data.SqlClient
 Imports System.Windows.Forms
 Imports Integracion_Contable
 Imports IntegracionContable
@@ -18,32 +17,9 @@ Public Class Pantallas7Tests
         If Integracion IsNot Nothing Then Integracion.Close()
     End Sub
 
-    Private Shared Function Ejecutar(ByVal sql As String, ByVal ParamArray valores() As Object) As Object
-        Dim ser As New BD.ABD
-        Dim cnn As SqlConnection = ser.Abrir
-        Dim cmd As New SqlCommand(sql, cnn)
-        For i As Integer = 0 To valores.Length - 1
-            cmd.Parameters.AddWithValue("@" & i, If(valores(i), DBNull.Value))
-        Next
-        Try
-            Return cmd.ExecuteScalar
-        Finally
-            ser.Cerrar(cnn)
-        End Try
-    End Function
-
-    ''' <summary>Borra las filas con esa clave (primera columna) y carga una con los valores dados.</summary>
-    Private Shared Sub Fila(ByVal tabla As String, ByVal columnas As String, ByVal ParamArray valores() As Object)
-        Dim nombres() As String = columnas.Split(","c)
-        Ejecutar("DELETE FROM " & tabla & " WHERE " & nombres(0) & " = @0; INSERT INTO " & tabla & " (" & columnas & ") VALUES (@" & String.Join(", @", Enumerable.Range(0, nombres.Length)) & ")", valores)
-    End Sub
-
     ''' <summary>La ventana principal con la sesión que deja el ingreso, y la sucursal, sistema y módulo 97.</summary>
     Private Shared Function Menu() As MDIIntegracion
-        EmpCodigo = 1 : UsuCodigo = 1 : SucCodigo = 9701 : NumSistemas = "9"
-        EmpDescripcion = "Empresa" : SucDescripcion = "Sucursal 97" : UsuDescripcion = "ADMIN" : IpMaquina = "127.0.0.1"
-        CargarConfiguraciones()
-        Fila("SUCURSAL", "CODSUCURSAL,NUMSUCURSAL,DESSUCURSAL,CODEMPRESA", 9701, "T97", "Sucursal 97", 1)
+        Sesion(9701, "T97", "Sucursal 97")
         Fila("SISTEMAS", "CODSISTEMAS,NUMSISTEMAS,DESSISTEMAS,CODEMPRESA", 9701, "S97", "Préstamos 97", 1)
         Fila("MODULOS", "CODMODULO,DESMODULO,CODSISTEMAS,CODEMPRESA", 9701, "Préstamos Concedidos 97", 9701, 1)
         Fila("PLANCUENTAS", "CODPLANCUENTA,NUMPLANCUENTA,DESPLANCUENTA,CODEMPRESA", 9701, "1.97", "Caja 97", 1)
@@ -52,41 +28,12 @@ Public Class Pantallas7Tests
         Return Integracion
     End Function
 
-    ''' <summary>Abre la pantalla con su opción del menú, como el usuario.</summary>
-    Private Shared Function Abrir(Of T As Form)(ByVal opcion As ToolStripMenuItem) As T
-        opcion.PerformClick()
-        Application.DoEvents()
-        Return Integracion.MdiChildren.OfType(Of T).Last
-    End Function
-
     ''' <summary>Aprieta el botón contestando que sí a cada diálogo; devuelve el mensaje de la ventana principal.</summary>
     Private Shared Function Confirmar(ByVal boton As Button) As String
-        Dim reloj As New Timer With {.Interval = 50}
-        AddHandler reloj.Tick, Sub()
-                                   For Each abierta As Form In Application.OpenForms.Cast(Of Form).ToArray
-                                       If abierta.Modal Then abierta.DialogResult = DialogResult.Yes
-                                   Next
-                               End Sub
         Integracion.WinPopup1.WinPopupMensaje = ""
-        reloj.Start()
-        Try
-            boton.PerformClick()
-        Finally
-            reloj.Stop()
-        End Try
+        Apretar(boton, DialogResult.Yes)
         boton.FindForm.Close()
         Return Integracion.WinPopup1.WinPopupMensaje
-    End Function
-
-    ''' <summary>Aprieta Mostrar y devuelve la columna pedida de las filas de detalle que muestra el visor.</summary>
-    Private Shared Function Informe(ByVal boton As Button, ByVal columna As String) As String()
-        Ver = Nothing
-        boton.PerformClick()
-        boton.FindForm.Close()
-        Dim hojas As TabControl = Ver.MyCrystalReportViewer1.Controls.OfType(Of TabControl).Single
-        Dim detalle As DataTable = hojas.TabPages("Detalle").Controls.OfType(Of DataGridView).Single.DataSource
-        Ver.Close()
-        Return detalle.Rows.Cast(Of DataRow).Select(Function(r) CStr(r(columna)).Trim).ToArray
     End Function
 
     ''' <summary>Una propuesta de asiento del módulo 97 por la entrega de préstamo del mismo número, sin asiento contable.</summary>
@@ -107,24 +54,22 @@ Public Class Pantallas7Tests
         Dim resultado As String = Nothing
         Dim pantalla As frmIntegracionContableVentasClientes = Abrir(Of frmIntegracionContableVentasClientes)(opcion)
         pantalla.TextBox2.Text = "01/09/2037" : pantalla.TextBox3.Text = "30/09/2037"
-        Dim reloj As New Timer With {.Interval = 50}
-        AddHandler reloj.Tick, Sub()
-                                   Dim datos As IntegracionDatos = Application.OpenForms.OfType(Of IntegracionDatos).FirstOrDefault
-                                   If datos Is Nothing OrElse Not datos.Visible Then Return
-                                   reloj.Stop()
-                                   datos.TextBox1.Tag = 1
-                                   datos.cmdProcesar.PerformClick()
-                                   resultado = datos.txtResultado.Text
-                                   datos.Close()
-                               End Sub
-        reloj.Start()
+        Contestar(Function()
+                      Dim datos As IntegracionDatos = Abierta(Of IntegracionDatos)()
+                      If datos Is Nothing Then Return False
+                      datos.TextBox1.Tag = 1
+                      datos.cmdProcesar.PerformClick()
+                      resultado = datos.txtResultado.Text
+                      datos.Close()
+                      Return True
+                  End Function)
         pantalla.cmdIntegrar.PerformClick()
         pantalla.Close()
         Return resultado
     End Function
 
     Private Shared Function Integradas(ByVal tabla As String, ByVal venta As Integer) As Integer
-        Return CInt(Ejecutar("SELECT COUNT(*) FROM " & tabla & " WHERE CODVENTA = @0", venta))
+        Return CInt(Valor("SELECT COUNT(*) FROM " & tabla & " WHERE CODVENTA = @0", venta))
     End Function
 
     <Fact>
@@ -138,8 +83,8 @@ Public Class Pantallas7Tests
         pantalla.Fecha1.Text = "01/02/2037" : pantalla.Fecha2.Text = "28/02/2037"
 
         Assert.Equal("Registros Eliminados", Confirmar(pantalla.cmdEliminar))
-        Assert.Equal(0, CInt(Ejecutar("SELECT COUNT(*) FROM MOVIASIENTODET WHERE CODASIENTO = 9711")) + CInt(Ejecutar("SELECT COUNT(*) FROM MOVIASIENTO WHERE CODASIENTO = 9711")))
-        Assert.Equal(2, CInt(Ejecutar("SELECT COUNT(*) FROM MOVIASIENTODET WHERE CODASIENTO = 9712")))
+        Assert.Equal(0, CInt(Valor("SELECT COUNT(*) FROM MOVIASIENTODET WHERE CODASIENTO = 9711")) + CInt(Valor("SELECT COUNT(*) FROM MOVIASIENTO WHERE CODASIENTO = 9711")))
+        Assert.Equal(2, CInt(Valor("SELECT COUNT(*) FROM MOVIASIENTODET WHERE CODASIENTO = 9712")))
     End Sub
 
     <Fact>
@@ -154,8 +99,8 @@ Public Class Pantallas7Tests
         generar.FlatComboBox1.SelectedValue = 9701D
 
         Assert.Equal("Registros traspasados", Confirmar(generar.cmdTraspasar))
-        Dim asiento As Object = Ejecutar("SELECT CODASIENTOCONTA FROM MOVIASIENTO WHERE CODASIENTO = 9721")
-        Assert.Equal(200, CInt(Ejecutar("SELECT SUM(IMPORTED + IMPORTEH) FROM DETASIENTO WHERE CODASIENTO = @0", asiento)))
+        Dim asiento As Object = Valor("SELECT CODASIENTOCONTA FROM MOVIASIENTO WHERE CODASIENTO = 9721")
+        Assert.Equal(200, CInt(Valor("SELECT SUM(IMPORTED + IMPORTEH) FROM DETASIENTO WHERE CODASIENTO = @0", asiento)))
 
         Dim revertir As ReversionAsientos = Abrir(Of ReversionAsientos)(principal.ReversiónDeAsientosToolStripMenuItem)
         revertir.TextBox1.Text = "T97" : revertir.TextBox2.Text = "T97"
@@ -163,8 +108,8 @@ Public Class Pantallas7Tests
         revertir.FlatComboBox1.SelectedValue = 9701D
 
         Assert.Equal("Registros eliminados", Confirmar(revertir.cmdRevertir))
-        Assert.Equal(DBNull.Value, Ejecutar("SELECT CODASIENTOCONTA FROM MOVIASIENTO WHERE CODASIENTO = 9721"))
-        Assert.Equal(0, CInt(Ejecutar("SELECT COUNT(*) FROM ASIENTOS WHERE CODASIENTO = @0", asiento)))
+        Assert.Equal(DBNull.Value, Valor("SELECT CODASIENTOCONTA FROM MOVIASIENTO WHERE CODASIENTO = 9721"))
+        Assert.Equal(0, CInt(Valor("SELECT COUNT(*) FROM ASIENTOS WHERE CODASIENTO = @0", asiento)))
     End Sub
 
     <Fact>
@@ -194,6 +139,7 @@ Public Class Pantallas7Tests
         pantalla.Fecha1.Text = "01/07/2037" : pantalla.Fecha2.Text = "31/07/2037"
 
         Assert.Equal({"V9741"}, Informe(pantalla.cmdMostrar, "Campo5"))
+        pantalla.Close()
 
         pantalla = Abrir(Of VentasContabilidad)(principal.VentasToolStripMenuItem2)
         pantalla.Fecha1.Text = "31/07/2037" : pantalla.Fecha2.Text = "01/07/2037"

@@ -1,4 +1,3 @@
-Imports System.Data.SqlClient
 Imports System.Windows.Forms
 Imports Integracion_Contable
 Imports IntegracionContable
@@ -12,32 +11,9 @@ Imports Xunit
 ''' </summary>
 Public Class Pantallas8Tests
 
-    Private Shared Sub Ejecutar(ByVal sql As String, ByVal ParamArray valores() As Object)
-        Dim ser As New BD.ABD
-        Dim cnn As SqlConnection = ser.Abrir
-        Dim cmd As New SqlCommand(sql, cnn)
-        For i As Integer = 0 To valores.Length - 1
-            cmd.Parameters.AddWithValue("@" & i, If(valores(i), DBNull.Value))
-        Next
-        Try
-            cmd.ExecuteNonQuery()
-        Finally
-            ser.Cerrar(cnn)
-        End Try
-    End Sub
-
-    ''' <summary>Borra las filas con esa clave (primera columna) y carga una con los valores dados.</summary>
-    Private Shared Sub Fila(ByVal tabla As String, ByVal columnas As String, ByVal ParamArray valores() As Object)
-        Dim nombres() As String = columnas.Split(","c)
-        Ejecutar("DELETE FROM " & tabla & " WHERE " & nombres(0) & " = @0; INSERT INTO " & tabla & " (" & columnas & ") VALUES (@" & String.Join(", @", Enumerable.Range(0, nombres.Length)) & ")", valores)
-    End Sub
-
     ''' <summary>La ventana principal con la sesión que deja el ingreso, y las sucursales T98 y T99 con lo que piden sus operaciones.</summary>
     Private Shared Function Menu() As MDIIntegracion
-        EmpCodigo = 1 : UsuCodigo = 1 : SucCodigo = 9801 : NumSistemas = "9"
-        EmpDescripcion = "Empresa" : SucDescripcion = "Sucursal 98" : UsuDescripcion = "ADMIN" : IpMaquina = "127.0.0.1"
-        CargarConfiguraciones()
-        Fila("SUCURSAL", "CODSUCURSAL,NUMSUCURSAL,DESSUCURSAL,CODEMPRESA", 9801, "T98", "Sucursal 98", 1)
+        Sesion(9801, "T98", "Sucursal 98")
         Fila("SUCURSAL", "CODSUCURSAL,NUMSUCURSAL,DESSUCURSAL,CODEMPRESA", 9802, "T99", "Sucursal 99", 1)
         Fila("MONEDA", "CODMONEDA,NUMMONEDA,DESMONEDA,DECIMALES,CODEMPRESA", 9801, "M98", "Moneda 98", 0, 1)
         Fila("TIPOCOMPROBANTE", "CODCOMPROBANTE,NUMTIPOCOMPRO,DESCOMPROBANTE,CODEMPRESA", 9801, "F98", "Factura 98", 1)
@@ -101,23 +77,6 @@ Public Class Pantallas8Tests
                 Fila("PRODUCCIONMATADERO", "CODPRODUCCION,NUMPRODUCCION,CODSUCURSAL,CODMONEDA,FECHAPRODUCCION,CODEMPRESA", codigo, codigo, 9801, 9801, fecha, 1)
                 Return principal.ProducciónMataderoToolStripMenuItem
         End Select
-    End Function
-
-    ''' <summary>Abre la pantalla con su opción del menú, como el usuario.</summary>
-    Private Shared Function Abrir(Of T As Form)(ByVal opcion As ToolStripMenuItem) As T
-        opcion.PerformClick()
-        Application.DoEvents()
-        Return Integracion.MdiChildren.OfType(Of T).Last
-    End Function
-
-    ''' <summary>Aprieta Mostrar y devuelve las filas de detalle que muestra el visor, con las columnas pedidas unidas por "|".</summary>
-    Private Shared Function Informe(ByVal boton As Button, ByVal ParamArray columnas() As String) As String()
-        Ver = Nothing
-        boton.PerformClick()
-        Dim hojas As TabControl = Ver.MyCrystalReportViewer1.Controls.OfType(Of TabControl).Single
-        Dim detalle As DataTable = hojas.TabPages("Detalle").Controls.OfType(Of DataGridView).Single.DataSource
-        Ver.Close()
-        Return detalle.Rows.Cast(Of DataRow).Select(Function(r) String.Join("|", columnas.Select(Function(c) CStr(r(c)).Trim))).OrderBy(Function(s) s).ToArray
     End Function
 
     <Theory>

@@ -1,4 +1,3 @@
-Imports System.Data.SqlClient
 Imports System.Windows.Forms
 Imports Integracion_Contable
 Imports Xunit
@@ -10,33 +9,13 @@ Imports Xunit
 ''' </summary>
 Public Class Pantallas9Tests
 
-    ''' <summary>Borra las filas con esa clave (primera columna) y carga una con los valores dados.</summary>
-    Private Shared Sub Fila(ByVal tabla As String, ByVal columnas As String, ByVal ParamArray valores() As Object)
-        Dim nombres() As String = columnas.Split(","c)
-        Ejecutar("DELETE FROM " & tabla & " WHERE " & nombres(0) & " = @0; INSERT INTO " & tabla & " (" & columnas & ") VALUES (@" & String.Join(", @", Enumerable.Range(0, nombres.Length)) & ")", valores)
-    End Sub
-
-    Private Shared Function Ejecutar(ByVal sql As String, ByVal ParamArray valores() As Object) As Object
-        Dim ser As New BD.ABD
-        Dim cnn As SqlConnection = ser.Abrir
-        Dim cmd As New SqlCommand(sql, cnn)
-        For i As Integer = 0 To valores.Length - 1
-            cmd.Parameters.AddWithValue("@" & i, If(valores(i), DBNull.Value))
-        Next
-        Try
-            Return cmd.ExecuteScalar
-        Finally
-            ser.Cerrar(cnn)
-        End Try
-    End Function
-
     Private Shared Function Contar(ByVal sql As String, ByVal ParamArray valores() As Object) As Integer
-        Return CInt(Ejecutar(sql, valores))
+        Return CInt(Valor(sql, valores))
     End Function
 
     ''' <summary>The entries written for a document: "count debe haber".</summary>
     Private Shared Function Asientos(ByVal columna As String, ByVal codigo As Long) As String
-        Return CStr(Ejecutar("SELECT CAST(COUNT(DISTINCT M.CODASIENTO) AS VARCHAR(10)) + ' ' + CAST(CAST(ISNULL(SUM(D.IMPORTEDEBE), 0) AS INT) AS VARCHAR(20)) + ' ' + CAST(CAST(ISNULL(SUM(D.IMPORTEHABER), 0) AS INT) AS VARCHAR(20)) " & _
+        Return CStr(Valor("SELECT CAST(COUNT(DISTINCT M.CODASIENTO) AS VARCHAR(10)) + ' ' + CAST(CAST(ISNULL(SUM(D.IMPORTEDEBE), 0) AS INT) AS VARCHAR(20)) + ' ' + CAST(CAST(ISNULL(SUM(D.IMPORTEHABER), 0) AS INT) AS VARCHAR(20)) " & _
             "FROM MOVIASIENTOMOVI M LEFT JOIN MOVIASIENTODET D ON D.CODASIENTO = M.CODASIENTO WHERE M." & columna & " = @0", codigo))
     End Function
 
@@ -49,17 +28,13 @@ Public Class Pantallas9Tests
 
     Private Shared ReadOnly Property Moneda() As Object
         Get
-            Return Ejecutar("SELECT MAX(CODMONEDA) FROM MONEDA WHERE NUMMONEDA = @0 AND CODEMPRESA = 1", Principal.MONEDA1)
+            Return Valor("SELECT MAX(CODMONEDA) FROM MONEDA WHERE NUMMONEDA = @0 AND CODEMPRESA = 1", Principal.MONEDA1)
         End Get
     End Property
 
-    ''' <summary>The session of the program, as the login and Configuraciones leave it.</summary>
+    ''' <summary>The session of the program, as the login and Configuraciones leave it, in branch T93 with what its operations need.</summary>
     Private Shared Sub Sesion()
-        Principal.EmpCodigo = 1
-        Principal.UsuCodigo = 1
-        Principal.SucCodigo = 9301
-        Principal.CargarConfiguraciones()
-        Fila("SUCURSAL", "CODSUCURSAL,NUMSUCURSAL,DESSUCURSAL,CODEMPRESA", 9301, "T93", "Sucursal 9", 1)
+        Ventanas.Sesion(9301, "T93", "Sucursal 9")
         Fila("CENTROCOSTO", "CODCENTRO,NUMCENTRO,DESCENTRO,CODSUCURSAL,CODEMPRESA,PRIORIDAD", 9301, "C93", "Centro 9", 9301, 1, 0)
         Fila("PRODUCTOS", "CODPRODUCTO,DESPRODUCTO,CUENTAMERCADERIA,CUENTACOSTO,CUENTAVENTA,CODEMPRESA", 9301, "Producto 9", 9301, 9302, 9303, 1)
         Fila("PROVEEDOR", "CODPROVEEDOR,NUMPROVEEDOR,APELLIDO,NOMBRE,CODPLANCUENTA,CODPLANCTAANTICIPO,CODEMPRESA", 9301, "V93", "Proveedor", "Nueve", 9304, 9304, 1)
@@ -72,29 +47,12 @@ Public Class Pantallas9Tests
     ''' message the screen gave.
     ''' </summary>
     Private Shared Function Correr(ByVal pantalla As frmIntegracionContable, ByVal desde As Date, ByVal hasta As Date, Optional ByVal tipo As Integer = 1, Optional ByVal respuesta As DialogResult = DialogResult.Yes, Optional ByVal asiento As Object = Nothing) As String
-        Dim dialogos As String = ""
-        Dim contestar As New Timer
-        contestar.Interval = 50
-        AddHandler contestar.Tick, Sub()
-                                       For Each abierta As Form In Application.OpenForms.Cast(Of Form).ToArray
-                                           If abierta.Modal Then
-                                               dialogos = dialogos & abierta.Text & ";"
-                                               abierta.DialogResult = respuesta
-                                           End If
-                                       Next
-                                   End Sub
         pantalla.Show()
         pantalla.Fecha1.Text = desde.ToString("dd/MM/yyyy")
         pantalla.Fecha2.Text = hasta.ToString("dd/MM/yyyy")
         pantalla.Fecha3.Text = If(asiento Is Nothing, "", CDate(asiento).ToString("dd/MM/yyyy"))
         If pantalla.ComboBox1.Items.Count > 0 Then pantalla.ComboBox1.SelectedIndex = tipo - 1
-        contestar.Start()
-        Try
-            pantalla.cmdIntegrar.PerformClick()
-        Finally
-            contestar.Stop()
-        End Try
-        Correr = dialogos & pantalla.WinPopup1.WinPopupMensaje
+        Correr = Apretar(pantalla.cmdIntegrar, respuesta) & pantalla.WinPopup1.WinPopupMensaje
         pantalla.Close()
     End Function
 
@@ -184,7 +142,7 @@ Public Class Pantallas9Tests
         Correr(New frmIntegracionContableBancos, New Date(2039, 5, 1), New Date(2039, 5, 31), tipo:=2)
 
         Assert.Equal("1 600 600", Asientos("CODCREDITO", 9301))
-        Assert.Equal(Ejecutar("SELECT CODASIENTO FROM MOVIASIENTOMOVI WHERE CODCREDITO = 9301"), Ejecutar("SELECT CODASIENTO FROM MOVIASIENTOMOVI WHERE CODCREDITO = 9304"))
+        Assert.Equal(Valor("SELECT CODASIENTO FROM MOVIASIENTOMOVI WHERE CODCREDITO = 9301"), Valor("SELECT CODASIENTO FROM MOVIASIENTOMOVI WHERE CODCREDITO = 9304"))
     End Sub
 
     <Fact>
@@ -303,7 +261,7 @@ Public Class Pantallas9Tests
             9301, "T9301", 1, 9301, 9301, 9301, Moneda, 1, 1, New Date(2039, 11, 10))
         Fila("TRANSFERENCIASDETALLE", "CODTRANSFERENCIA,CODPRODUCTO,COSTOPROMEDIO,CANTIDADTRANFERENCIA", 9301, 9301, 60, 5)
         ' The company's production settings are shared with other tests: they are put back at the end.
-        Dim polloFaenado As Object = Ejecutar("SELECT CUENTAPOLLOFAENADO FROM CONFIGURACION WHERE CODEMPRESA = 1")
+        Dim polloFaenado As Object = Valor("SELECT CUENTAPOLLOFAENADO FROM CONFIGURACION WHERE CODEMPRESA = 1")
         Fila("PRODUCCIONCONFIG", "CODEMPRESA,CODPOLLITO,CODPOLLO", 1, 9302, 9303)
         Ejecutar("UPDATE CONFIGURACION SET CUENTAPOLLOFAENADO = 9326 WHERE CODEMPRESA = 1")
         Try
@@ -365,7 +323,7 @@ Public Class Pantallas9Tests
 
         Assert.Equal(0, Contar("SELECT COUNT(*) FROM CONCOMPRAS WHERE CODCONCOMPRA = 9304"))
         Assert.Equal(0, Contar("SELECT COUNT(*) FROM CONCOMPRASDETALLE WHERE CODCONCOMPRA = 9304"))
-        Assert.Equal(DBNull.Value, Ejecutar("SELECT CODCONCOMPRA FROM COMPRAS WHERE CODCOMPRA = 9304"))
+        Assert.Equal(DBNull.Value, Valor("SELECT CODCONCOMPRA FROM COMPRAS WHERE CODCOMPRA = 9304"))
     End Sub
 
     <Fact>
@@ -397,7 +355,7 @@ Public Class Pantallas9Tests
             Dim codigo As Long = 9302 + asiento
             Dim contable As Long = 9300 + mes * 10 + asiento
             Ejecutar("DELETE FROM MOVIASIENTOMOVI WHERE " & clave & " = @0", codigo)
-            Dim movimiento As Long = CLng(Ejecutar("SELECT ISNULL(MAX(CODASIENTO), 0) + 1 FROM MOVIASIENTO"))
+            Dim movimiento As Long = CLng(Valor("SELECT ISNULL(MAX(CODASIENTO), 0) + 1 FROM MOVIASIENTO"))
             Fila(tabla, clave & "," & fecha & "," & If(tabla = "VENTAS", "ESTADO", "CODEMPRESA"), codigo, dia, If(tabla = "VENTAS", 0, 1))
             Fila("MOVIASIENTO", "CODASIENTO,CODSUCURSAL,CODEMPRESA,FECHAASIENTO,CODASIENTOCONTA", movimiento, 9301, 1, dia.AddDays(asiento), contable)
             Fila("MOVIASIENTOMOVI", "CODASIENTO," & clave, movimiento, codigo)
@@ -409,7 +367,7 @@ Public Class Pantallas9Tests
 
         Assert.Equal(0, Contar("SELECT COUNT(*) FROM ASIENTOS WHERE CODASIENTO = @0", 9300 + mes * 10))
         Assert.Equal(0, Contar("SELECT COUNT(*) FROM DETASIENTO WHERE CODASIENTO = @0", 9300 + mes * 10))
-        Assert.Equal(DBNull.Value, Ejecutar("SELECT MAX(CODASIENTOCONTA) FROM MOVIASIENTO M INNER JOIN MOVIASIENTOMOVI V ON V.CODASIENTO = M.CODASIENTO WHERE V." & clave & " = 9302"))
+        Assert.Equal(DBNull.Value, Valor("SELECT MAX(CODASIENTOCONTA) FROM MOVIASIENTO M INNER JOIN MOVIASIENTOMOVI V ON V.CODASIENTO = M.CODASIENTO WHERE V." & clave & " = 9302"))
         Assert.Equal(1, Contar("SELECT COUNT(*) FROM ASIENTOS WHERE CODASIENTO = @0", 9301 + mes * 10))
     End Sub
 

@@ -3,8 +3,8 @@ Imports System.Data.SqlClient
 <Assembly: Xunit.CollectionBehavior(DisableTestParallelization:=True)>
 
 ''' <summary>
-''' Órdenes sueltas contra la base de prueba para preparar y revisar las filas de cada prueba. Las
-''' pruebas usan la empresa 81 y claves 81xx, que borran antes de cargarlas.
+''' Órdenes sueltas contra la base de prueba para preparar y revisar las filas de cada prueba. Cada
+''' proyecto de pruebas usa sus propias claves (aquí la empresa 81 y claves 81xx), que borra antes de cargarlas.
 ''' </summary>
 Module Base
 

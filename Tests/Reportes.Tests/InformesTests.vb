@@ -1,8 +1,5 @@
-Imports System.Data.SqlClient
 Imports System.Windows.Forms
 Imports Xunit
-
-<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
 
 ''' <summary>
 ''' Datos de los informes (TalnoTec.Informes) pedidos como los piden las pantallas, contra la base de
@@ -11,27 +8,6 @@ Imports Xunit
 Public Class InformesTests
 
     Private informe As New TalnoTec.Informes
-
-    ''' <summary>Ejecuta la orden con los valores dados en @0, @1...</summary>
-    Private Shared Sub Ejecutar(ByVal sql As String, ByVal ParamArray valores() As Object)
-        Dim ser As New BD.ABD
-        Dim cnn As SqlConnection = ser.Abrir
-        Dim cmd As New SqlCommand(sql, cnn)
-        For i As Integer = 0 To valores.Length - 1
-            cmd.Parameters.AddWithValue("@" & i, If(valores(i), DBNull.Value))
-        Next
-        Try
-            cmd.ExecuteNonQuery()
-        Finally
-            ser.Cerrar(cnn)
-        End Try
-    End Sub
-
-    ''' <summary>Borra la fila con esa clave (primera columna) y la vuelve a cargar con los valores dados.</summary>
-    Private Shared Sub Fila(ByVal tabla As String, ByVal columnas As String, ByVal ParamArray valores() As Object)
-        Dim nombres() As String = columnas.Split(","c)
-        Ejecutar("DELETE FROM " & tabla & " WHERE " & nombres(0) & " = @0; INSERT INTO " & tabla & " (" & columnas & ") VALUES (@" & String.Join(", @", Enumerable.Range(0, nombres.Length)) & ")", valores)
-    End Sub
 
     Private Shared Function Total(ByVal tabla As DataTable, ByVal columna As String) As Decimal
         Return tabla.AsEnumerable.Sum(Function(r) r.Field(Of Decimal)(columna))

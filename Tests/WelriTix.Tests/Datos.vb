@@ -1,7 +1,4 @@
-Imports System.Data.SqlClient
 Imports System.Windows.Forms
-
-<Assembly: Xunit.CollectionBehavior(DisableTestParallelization:=True)>
 
 ''' <summary>
 ''' Filas de prueba y lectura de lo que dejan los procesos. Cada prueba graba con claves, fechas y
@@ -17,31 +14,10 @@ Module Datos
         Next
     End Sub
 
-    ''' <summary>Corre el lote con los valores como @p0, @p1... y devuelve su resultado.</summary>
-    Public Function Tabla(ByVal sql As String, ByVal ParamArray valores() As Object) As DataTable
-        Dim ser As New BD.ABD
-        Dim cnn As SqlConnection = ser.Abrir()
-        Try
-            Dim da As New SqlDataAdapter(sql, cnn)
-            For i As Integer = 0 To valores.Length - 1
-                da.SelectCommand.Parameters.AddWithValue("@p" & i, valores(i))
-            Next
-            Dim dt As New DataTable
-            da.Fill(dt)
-            Return dt
-        Finally
-            ser.Cerrar(cnn)
-        End Try
-    End Function
-
     ''' <summary>El resultado como texto: filas separadas por "|", valores por " ", números sin ceros de más.</summary>
     Public Function Texto(ByVal sql As String, ByVal ParamArray valores() As Object) As String
-        Return String.Join("|", Tabla(sql, valores).Rows.Cast(Of DataRow).Select(Function(fila) String.Join(" ", fila.ItemArray.Select( _
+        Return String.Join("|", Consultar(sql, valores).Cast(Of DataRow).Select(Function(fila) String.Join(" ", fila.ItemArray.Select( _
             Function(v) If(TypeOf v Is Decimal OrElse TypeOf v Is Double, CDec(v).ToString("0.#####", Globalization.CultureInfo.InvariantCulture), v.ToString())))))
-    End Function
-
-    Public Function Valor(ByVal sql As String, ByVal ParamArray valores() As Object) As Object
-        Return Tabla(sql, valores).Rows(0)(0)
     End Function
 
     ''' <summary>
@@ -49,7 +25,7 @@ Module Datos
     ''' ejercicio y no arranca con la tabla de asientos vacía.
     ''' </summary>
     Public Sub Apertura()
-        Tabla("IF NOT EXISTS (SELECT * FROM ASIENTOS WHERE NUMASIENTO = 1) INSERT INTO ASIENTOS(CODASIENTO, NUMASIENTO, FECHAASIENTO, CODEMPRESA, CODSUCURSAL, CODMONEDA, " & _
+        Ejecutar("IF NOT EXISTS (SELECT * FROM ASIENTOS WHERE NUMASIENTO = 1) INSERT INTO ASIENTOS(CODASIENTO, NUMASIENTO, FECHAASIENTO, CODEMPRESA, CODSUCURSAL, CODMONEDA, " & _
             "COTIZACION1, COTIZACION2, CODUSUARIO, FECGRA, MARCACIERRE, GENERADO, HISTORICO, ELIMINADO) SELECT ISNULL(MAX(CODASIENTO), 0) + 1, 1, '01/01/2026', 1, 1, 1, 1, 1, 1, GETDATE(), 0, 0, 0, 0 FROM ASIENTOS")
     End Sub
 
@@ -65,7 +41,7 @@ Module Datos
     ''' 401 cheque (1106), y la sucursal del número dado con su centro de costo.
     ''' </summary>
     Public Sub Maestros(ByVal codSucursal As Long)
-        Tabla("IF NOT EXISTS (SELECT * FROM MONEDA WHERE CODMONEDA = 2) BEGIN " & _
+        Ejecutar("IF NOT EXISTS (SELECT * FROM MONEDA WHERE CODMONEDA = 2) BEGIN " & _
             "INSERT INTO MONEDA(CODMONEDA, CODEMPRESA, NUMMONEDA, DESMONEDA, DECIMALES) VALUES(2, 1, '2', 'DOLAR', 2) " & _
             "INSERT INTO COTIZACION(CODEMPRESA, CODMONEDA, FACTORVENTA, FACTORCOBRO, FECHAMOVIMIENTO) VALUES(1, 2, 7000, 7000, '01/01/2026') END " & _
             "IF NOT EXISTS (SELECT * FROM IVA WHERE CODIVA = 410) BEGIN " & _
@@ -93,31 +69,31 @@ Module Datos
             "INSERT INTO CENTROCOSTO(CODCENTRO, CODEMPRESA, CODSUCURSAL, NUMCENTRO, DESCENTRO) VALUES(399, 1, 399, '399', 'CENTRAL') END " & _
             "INSERT INTO SISTEMAS(CODSISTEMAS, CODEMPRESA, NUMSISTEMAS, DESSISTEMAS) SELECT 400 + N, 1, CONVERT(VARCHAR, N), 'SISTEMA ' + CONVERT(VARCHAR, N) " & _
             "FROM (SELECT 2 AS N UNION SELECT 3 UNION SELECT 4 UNION SELECT 5 UNION SELECT 7 UNION SELECT 8) S WHERE NOT EXISTS (SELECT * FROM SISTEMAS WHERE NUMSISTEMAS = CONVERT(VARCHAR, N)) " & _
-            "IF NOT EXISTS (SELECT * FROM SUCURSAL WHERE CODSUCURSAL = @p0) BEGIN " & _
-            "INSERT INTO SUCURSAL(CODSUCURSAL, CODEMPRESA, NUMSUCURSAL, DESSUCURSAL, INTEGRATRANSFERENCIA) VALUES(@p0, 1, CONVERT(VARCHAR, @p0), 'SUCURSAL ' + CONVERT(VARCHAR, @p0), 0) " & _
-            "INSERT INTO CENTROCOSTO(CODCENTRO, CODEMPRESA, CODSUCURSAL, NUMCENTRO, DESCENTRO) VALUES(@p0, 1, @p0, CONVERT(VARCHAR, @p0), 'CENTRO') END", codSucursal)
+            "IF NOT EXISTS (SELECT * FROM SUCURSAL WHERE CODSUCURSAL = @0) BEGIN " & _
+            "INSERT INTO SUCURSAL(CODSUCURSAL, CODEMPRESA, NUMSUCURSAL, DESSUCURSAL, INTEGRATRANSFERENCIA) VALUES(@0, 1, CONVERT(VARCHAR, @0), 'SUCURSAL ' + CONVERT(VARCHAR, @0), 0) " & _
+            "INSERT INTO CENTROCOSTO(CODCENTRO, CODEMPRESA, CODSUCURSAL, NUMCENTRO, DESCENTRO) VALUES(@0, 1, @0, CONVERT(VARCHAR, @0), 'CENTRO') END", codSucursal)
     End Sub
 
     ''' <summary>Una venta del producto 400 (IVA 10 %, costo promedio 600) por cantidad x precio con IVA incluido.</summary>
     Public Sub Venta(ByVal codVenta As Long, ByVal codSucursal As Long, ByVal dia As String, ByVal codMoneda As Long, ByVal cotizacion As Decimal, _
         ByVal modalidadPago As Integer, ByVal cantidad As Decimal, ByVal precio As Decimal)
-        Tabla("INSERT INTO VENTAS(CODVENTA, CODEMPRESA, CODSUCURSAL, CODCLIENTE, CODCOMPROBANTE, NUMVENTA, FECHAVENTA, CODMONEDA, COTIZACION1, COTIZACION2, MODALIDADPAGO, ESTADO, " & _
-            "TIPOVENTA, CODUSUARIO) VALUES(@p0, 1, @p1, 400, 400, CONVERT(VARCHAR, @p0), @p2, @p3, @p4, 1, @p5, 0, 1, 1) " & _
-            "INSERT INTO VENTASDETALLE(CODVENTA, CODPRODUCTO, CANTIDADVENTA, PRECIOVENTABRUTO, IVA, [DESC], COSTOPROMEDIO, CANTIDADMINIMA, CANTIDADENVASE) VALUES(@p0, 400, @p6, @p7, 10, 0, 600, 0, 0)", _
+        Ejecutar("INSERT INTO VENTAS(CODVENTA, CODEMPRESA, CODSUCURSAL, CODCLIENTE, CODCOMPROBANTE, NUMVENTA, FECHAVENTA, CODMONEDA, COTIZACION1, COTIZACION2, MODALIDADPAGO, ESTADO, " & _
+            "TIPOVENTA, CODUSUARIO) VALUES(@0, 1, @1, 400, 400, CONVERT(VARCHAR, @0), @2, @3, @4, 1, @5, 0, 1, 1) " & _
+            "INSERT INTO VENTASDETALLE(CODVENTA, CODPRODUCTO, CANTIDADVENTA, PRECIOVENTABRUTO, IVA, [DESC], COSTOPROMEDIO, CANTIDADMINIMA, CANTIDADENVASE) VALUES(@0, 400, @6, @7, 10, 0, 600, 0, 0)", _
             codVenta, codSucursal, dia, codMoneda, cotizacion, modalidadPago, cantidad, precio)
     End Sub
 
     ''' <summary>Un recibo de cobro del cliente 400 en efectivo; tipo 1 cancela facturas, 0 es un anticipo.</summary>
     Public Sub Cobranza(ByVal codigo As Long, ByVal codSucursal As Long, ByVal dia As String, ByVal codMoneda As Long, ByVal cotizacion As Decimal, ByVal importe As Decimal, ByVal tipo As Integer)
-        Tabla("INSERT INTO COBRANZAS(CODCOBRANZA, CODEMPRESA, CODSUCURSAL, CODCLIENTE, CODCOMPROBANTE, NUMCOMPROBANTE, CODFORCOBRO, FECHACOBRO, CODMONEDA, IMPORTECOBRO, " & _
-            "COTIZACION1, IMPORTERECIBO, COTIZACION1MR, TIPCOBRO) VALUES(@p0, 1, @p1, 400, 400, CONVERT(VARCHAR, @p0), 400, @p2, @p3, @p5, @p4, @p5, @p4, @p6)", _
+        Ejecutar("INSERT INTO COBRANZAS(CODCOBRANZA, CODEMPRESA, CODSUCURSAL, CODCLIENTE, CODCOMPROBANTE, NUMCOMPROBANTE, CODFORCOBRO, FECHACOBRO, CODMONEDA, IMPORTECOBRO, " & _
+            "COTIZACION1, IMPORTERECIBO, COTIZACION1MR, TIPCOBRO) VALUES(@0, 1, @1, 400, 400, CONVERT(VARCHAR, @0), 400, @2, @3, @5, @4, @5, @4, @6)", _
             codigo, codSucursal, dia, codMoneda, cotizacion, importe, tipo)
     End Sub
 
     ''' <summary>Un recibo de pago al proveedor 400 en efectivo; tipo 1 cancela facturas, 0 es un anticipo.</summary>
     Public Sub Pago(ByVal codigo As Long, ByVal codSucursal As Long, ByVal dia As String, ByVal codMoneda As Long, ByVal cotizacion As Decimal, ByVal importe As Decimal, ByVal tipo As Integer)
-        Tabla("INSERT INTO PAGANZAS(CODPAGANZAS, CODEMPRESA, CODSUCURSAL, CODPROVEEDOR, CODCOMPROBANTE, NUMCOMPROBANTE, CODTIPOPAGO, FECHAPAGO, CODMONEDA, IMPORTE, " & _
-            "COTIZACION1, IMPORTERECIBO, COTIZACION1MR, TIPPAGO) VALUES(@p0, 1, @p1, 400, 400, CONVERT(VARCHAR, @p0), 400, @p2, @p3, @p5, @p4, @p5, @p4, @p6)", _
+        Ejecutar("INSERT INTO PAGANZAS(CODPAGANZAS, CODEMPRESA, CODSUCURSAL, CODPROVEEDOR, CODCOMPROBANTE, NUMCOMPROBANTE, CODTIPOPAGO, FECHAPAGO, CODMONEDA, IMPORTE, " & _
+            "COTIZACION1, IMPORTERECIBO, COTIZACION1MR, TIPPAGO) VALUES(@0, 1, @1, 400, 400, CONVERT(VARCHAR, @0), 400, @2, @3, @5, @4, @5, @4, @6)", _
             codigo, codSucursal, dia, codMoneda, cotizacion, importe, tipo)
     End Sub
 
@@ -136,19 +112,64 @@ Module Datos
     ''' Falla si el debe total no iguala al haber.
     ''' </summary>
     Public Function Propuesta(ByVal codSucursal As Long) As String
-        Return Propuesta("M.CODSUCURSAL = @p0", codSucursal)
+        Return Propuesta("M.CODSUCURSAL = @0", codSucursal)
     End Function
 
     ''' <summary>Lo mismo para las propuestas unidas (MOVIASIENTOMOVI) al documento, p. ej. PropuestaDe("CODVENTA", 4200).</summary>
     Public Function PropuestaDe(ByVal columna As String, ByVal codigo As Long) As String
-        Return Propuesta("M.CODASIENTO IN (SELECT CODASIENTO FROM MOVIASIENTOMOVI WHERE " & columna & " = @p0)", codigo)
+        Return Propuesta("M.CODASIENTO IN (SELECT CODASIENTO FROM MOVIASIENTOMOVI WHERE " & columna & " = @0)", codigo)
     End Function
 
     Private Function Propuesta(ByVal condicion As String, ByVal valor As Long) As String
         Dim sumas As String = "ROUND(SUM(D.IMPORTEDEBE), 2), ROUND(SUM(D.IMPORTEHABER), 2) FROM MOVIASIENTODET D INNER JOIN MOVIASIENTO M ON D.CODASIENTO = M.CODASIENTO WHERE " & condicion
-        Dim total As DataRow = Tabla("SELECT " & sumas, valor).Rows(0)
+        Dim total As DataRow = Consultar("SELECT " & sumas, valor)(0)
         Xunit.Assert.Equal(total(0), total(1))
         Return Texto("SELECT D.CODPLANCUENTA, " & sumas & " GROUP BY D.CODPLANCUENTA ORDER BY D.CODPLANCUENTA", valor)
     End Function
 
 End Module
+
+''' <summary>
+''' Antes de las pruebas de cada clase borra lo que dejó una corrida anterior: las propuestas y asientos
+''' de 2026 de la empresa 1 (las otras pruebas usan otros años u otra empresa) y los de la sucursal central
+''' 001 (399), cuyo traspaso toma todas las de la sucursal; los libros y documentos con claves 4100 a 5119;
+''' y las cajas, bancos, tipos, productos, empleados y la configuración de sueldos que las pruebas cargan
+''' con el número de su sucursal.
+''' </summary>
+Public Class Limpieza
+
+    Sub New()
+        Dim propuestas As String = "MOVIASIENTO WHERE CODEMPRESA = 1 AND (CODSUCURSAL = 399 OR FECHAASIENTO BETWEEN '01/01/2026' AND '31/12/2026')"
+        Dim sql As String = "DELETE FROM DETASIENTO WHERE CODASIENTO IN (SELECT CODASIENTOCONTA FROM " & propuestas & ")" & _
+            " DELETE FROM ASIENTOS WHERE CODASIENTO IN (SELECT CODASIENTOCONTA FROM " & propuestas & ")" & _
+            " DELETE FROM MOVIASIENTODET WHERE CODASIENTO IN (SELECT CODASIENTO FROM " & propuestas & ")" & _
+            " DELETE FROM MOVIASIENTOMOVI WHERE CODASIENTO IN (SELECT CODASIENTO FROM " & propuestas & ") DELETE FROM " & propuestas & _
+            " DELETE FROM CONCOMPRASDETALLE WHERE CODCONCOMPRA IN (SELECT CODCONCOMPRA FROM CONCOMPRAS WHERE CODCOMPRA BETWEEN 4100 AND 5119)" & _
+            " DELETE FROM CONVENTASDETALLE WHERE CODCONVENTAS IN (SELECT CODCONVENTAS FROM CONVENTAS WHERE CODVENTA BETWEEN 4100 AND 5119)" & _
+            " DELETE FROM CUENTACAJA WHERE NUMCAJA IN (SELECT NUMCAJA FROM CAJA WHERE CODSUCURSAL BETWEEN 402 AND 699)" & _
+            " DELETE FROM CAJA WHERE CODSUCURSAL BETWEEN 402 AND 699 DELETE FROM SUELDOCONFIG WHERE CODEMPRESA = 1"
+        ' Cada grupo: la columna de la clave y las tablas que la tienen.
+        Dim borrar = Sub(rango As String, grupos As String())
+                         For Each grupo As String In grupos
+                             Dim nombres() As String = grupo.Split(" "c)
+                             For Each tabla As String In nombres.Skip(1)
+                                 sql &= " DELETE FROM " & tabla & " WHERE " & nombres(0) & " BETWEEN " & rango
+                             Next
+                         Next
+                     End Sub
+        borrar("4100 AND 5119", {"CODAJUSTE AJUSTE AJUSTEDETALLE", "CODAPLICACION APLICACIONRECIBO APLICACIONRECIBOPAGO", "CODEGRESO CAJAEGRESOS PRESTAMOCAJAEGRESO", _
+            "CODINGRESO CAJAFACTURASCOBRADAS CAJAFORMACOBRO CAJAINGRESOS PRESTAMOCAJAINGRESOCAB PRESTAMOCAJAINGRESODET", "CODCOBRANZA CAJAFACTURASCREDITO COBRANZAS", _
+            "CODCOMPRA COMPRAS COMPRASDETALLE CONCOMPRAS MAGICIVA", "CODVENTA VENTAS VENTASDETALLE CONVENTAS MAGICIVA PRESTAMOVENTAS PRESTAMOVENTASDETALLE", _
+            "CODCREDITO CREDITOS", "CODDEBITO DEBITOS", "CODDEVOLUCION DEVOLUCION DEVOLUCIONDETALLE DEVOLUCIONCOMPRA DEVOLUCIONCOMPRADETALLE", _
+            "CODLIQUIDACION LIQUIDACIONBANCO", "CODORDENPROD ORDENPRODCOCINADO ORDENPRODCOCINADOMP", "CODORDENPRODUCCION ORDENPRODUCCION ORDENPRODUCCIONMATERIAPRIMA " & _
+            "ORDENPRODUCCIONDERIVADO ORDENPRODUCCIONDERIVADOMATERIAPRIMA ORDENPRODUCCIONFABRICA ORDENPRODUCCIONDETALLEFABRICA ORDENPRODUCCIONMATERIAPRIMAFABRICA", _
+            "CODPAGANZAS PAGANZAS", "CODRETEN PAGORETENCION", "CODCIERRE PROCESOCIERRE", "CODPRODUCCIONSUB PRODUCCIONMATADEROSUB PRODUCCIONMATADEROSUBINGRESO", _
+            "CODPRODUCCION PRODUCCIONHUEVO PRODUCCIONHUEVOINGRESO PRODUCCIONHUEVOSALIDA PRODUCCIONMATADERO PRODUCCIONMATADEROINGRESO", _
+            "CODTRANSFERENCIA TRANFERENCIA TRANSFERENCIASDETALLE PRODUCCIONPOLLODETALLE", "CODPROVEEDOR PROVEEDOR"})
+        ' Los maestros comunes 400 y 401 de Maestros quedan.
+        borrar("402 AND 699", {"CODBANCO BANCO CUENTABANCARIA", "CODTIPOCREDITO TIPOCREDITO", "CODTIPODEBITO TIPODEBITO", "CODFAMILIA FAMILIA", "CODPRODUCTO PRODUCTOS", _
+            "CODTIPOEGRESO TIPOEGRESO", "CODDEPARTAMENTO DEPARTAMENTOEMPRESA", "CODEMPLEADO EMPLEADO", "CODTIPOMOV TIPOMOVIMIENTOSUELDO"})
+        Ejecutar(sql)
+    End Sub
+
+End Class

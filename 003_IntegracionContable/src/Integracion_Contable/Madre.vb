@@ -6,8 +6,8 @@ Namespace Integracion_Contable
 ''' <summary>
 ''' Pantalla modelo del programa: el degradado de los dos selectores de color, el estado de la
 ''' ventana y sus colores en ElriVo.xml bajo el nombre del formulario (Madre, MadreColor1,
-''' MadreColor2), Esc para salir y los avisos de WinPopup1. Las pantallas de Configuración,
-''' Monedas y Usuarios la heredan.
+''' MadreColor2), Esc para salir y los avisos de WinPopup1. La heredan las pantallas de Configuración,
+''' Monedas y Usuarios, las de informes (PantallaInforme) y las de integración (frmIntegracionContable).
 ''' </summary>
 Public Class Madre
 

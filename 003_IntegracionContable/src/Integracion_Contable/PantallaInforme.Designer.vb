@@ -1,6 +1,5 @@
 Namespace Integracion_Contable
 Partial Class PantallaInforme
-    Inherits System.Windows.Forms.Form
 
     'Form reemplaza a Dispose para limpiar la lista de componentes.
     Protected Overrides Sub Dispose(ByVal disposing As Boolean)
@@ -15,40 +14,24 @@ Partial Class PantallaInforme
     'Requerido por el Diseñador de Windows Forms
     Private components As System.ComponentModel.IContainer
 
-    Friend WithEvents WinPopup1 As WinPopup.WinPopup
     Friend WithEvents Label1 As System.Windows.Forms.Label
     Friend WithEvents Label2 As System.Windows.Forms.Label
     Friend WithEvents Fecha1 As Fecha.Fecha
     Friend WithEvents Fecha2 As Fecha.Fecha
     Friend WithEvents cmdMostrar As System.Windows.Forms.Button
     Friend WithEvents cmdLimpiar As System.Windows.Forms.Button
-    Friend WithEvents TopLeftColor As LaMarvin.Windows.Forms.ColorPicker
-    Friend WithEvents BottomRightColor As LaMarvin.Windows.Forms.ColorPicker
     Friend WithEvents ToolTip1 As System.Windows.Forms.ToolTip
     <System.Diagnostics.DebuggerStepThrough()> _
     Private Sub InitializeComponent()
         Me.components = New System.ComponentModel.Container
-        Me.WinPopup1 = New WinPopup.WinPopup
         Me.Label1 = New System.Windows.Forms.Label
         Me.Label2 = New System.Windows.Forms.Label
         Me.Fecha1 = New Fecha.Fecha
         Me.Fecha2 = New Fecha.Fecha
         Me.cmdMostrar = New System.Windows.Forms.Button
         Me.cmdLimpiar = New System.Windows.Forms.Button
-        Me.TopLeftColor = New LaMarvin.Windows.Forms.ColorPicker
-        Me.BottomRightColor = New LaMarvin.Windows.Forms.ColorPicker
         Me.ToolTip1 = New System.Windows.Forms.ToolTip(Me.components)
         Me.SuspendLayout()
-        '
-        'WinPopup1
-        '
-        Me.WinPopup1.Anchor = CType((System.Windows.Forms.AnchorStyles.Bottom Or System.Windows.Forms.AnchorStyles.Right), System.Windows.Forms.AnchorStyles)
-        Me.WinPopup1.BackColor = System.Drawing.SystemColors.ActiveCaption
-        Me.WinPopup1.Location = New System.Drawing.Point(504, 168)
-        Me.WinPopup1.Name = "WinPopup1"
-        Me.WinPopup1.Size = New System.Drawing.Size(230, 100)
-        Me.WinPopup1.TabIndex = 22
-        Me.WinPopup1.Visible = False
         '
         'Label1
         '
@@ -106,42 +89,19 @@ Partial Class PantallaInforme
         Me.cmdLimpiar.TabIndex = 21
         Me.cmdLimpiar.Text = "&Limpiar"
         '
-        'TopLeftColor
-        '
-        Me.TopLeftColor.Color = System.Drawing.SystemColors.Control
-        Me.TopLeftColor.Location = New System.Drawing.Point(0, 0)
-        Me.TopLeftColor.Name = "TopLeftColor"
-        Me.TopLeftColor.Size = New System.Drawing.Size(12, 12)
-        Me.TopLeftColor.TabStop = False
-        Me.TopLeftColor.TextDisplayed = False
-        '
-        'BottomRightColor
-        '
-        Me.BottomRightColor.Anchor = CType((System.Windows.Forms.AnchorStyles.Bottom Or System.Windows.Forms.AnchorStyles.Right), System.Windows.Forms.AnchorStyles)
-        Me.BottomRightColor.Color = System.Drawing.SystemColors.Control
-        Me.BottomRightColor.Location = New System.Drawing.Point(733, 267)
-        Me.BottomRightColor.Name = "BottomRightColor"
-        Me.BottomRightColor.Size = New System.Drawing.Size(12, 12)
-        Me.BottomRightColor.TabStop = False
-        Me.BottomRightColor.TextDisplayed = False
-        '
         'PantallaInforme
         '
         Me.AutoScaleBaseSize = New System.Drawing.Size(5, 13)
         Me.ClientSize = New System.Drawing.Size(744, 278)
-        Me.Controls.Add(Me.WinPopup1)
+        Me.WinPopup1.Location = New System.Drawing.Point(504, 168)
+        Me.BottomRightColor.Location = New System.Drawing.Point(733, 267)
         Me.Controls.Add(Me.Label1)
         Me.Controls.Add(Me.Label2)
         Me.Controls.Add(Me.Fecha1)
         Me.Controls.Add(Me.Fecha2)
         Me.Controls.Add(Me.cmdMostrar)
         Me.Controls.Add(Me.cmdLimpiar)
-        Me.Controls.Add(Me.TopLeftColor)
-        Me.Controls.Add(Me.BottomRightColor)
-        Me.KeyPreview = True
         Me.Name = "PantallaInforme"
-        Me.ShowInTaskbar = False
-        Me.StartPosition = System.Windows.Forms.FormStartPosition.CenterScreen
         Me.ResumeLayout(False)
 
     End Sub

@@ -1,16 +1,13 @@
-Imports System.IO
-Imports System.Xml
-
 Namespace Integracion_Contable
 ''' <summary>
 ''' Report screen shared by the Informes menu entries that had none: number ranges over tables and
 ''' a date range, checked and turned into the condiciones that a TalnoTec.Informes function appends
-''' to its query, with the gradient, the window state and colours kept in ElriVo.xml under the form's
-''' Name, Escape to close and '*' to search. ControlMovimiento and RangoConCta add their inputs;
-''' each screen names its title, ranges, date column, and the function and report class it shows.
+''' to its query, in the frame of Madre, with '*' to search. ControlMovimiento and RangoConCta add
+''' their inputs; each screen names its title, ranges, date column, and the function and report
+''' class it shows.
 ''' </summary>
 Public MustInherit Class PantallaInforme
-    Inherits System.Windows.Forms.Form
+    Inherits Madre
 
     ''' <summary>A range of numbers over one table: its boxes, their description labels, the
     ''' column the query filters on, and the table that '*' searches.</summary>
@@ -22,8 +19,6 @@ Public MustInherit Class PantallaInforme
 
     Protected TalnoTec As New TalnoTec.Informes
     Dim sentFuncion As New Funcion.Funcion
-    Dim Color1 As String
-    Dim Color2 As String
     Protected condiciones As String = ""
     Dim campoFecha As String
     Dim rangos As New List(Of Rango)
@@ -57,83 +52,10 @@ Public MustInherit Class PantallaInforme
         Next
     End Sub
 
-    Private Sub ColorChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles TopLeftColor.ColorChanged, BottomRightColor.ColorChanged
-        Me.Refresh()
-        Color1 = TopLeftColor.Color.Name.ToString
-        Color2 = BottomRightColor.Color.Name.ToString
-    End Sub
-
-    Protected Overrides Sub OnPaintBackground(ByVal e As System.Windows.Forms.PaintEventArgs)
-        Dim br As Brush
-        Try
-            br = New Drawing2D.LinearGradientBrush(Me.ClientRectangle, TopLeftColor.Color, BottomRightColor.Color, Drawing2D.LinearGradientMode.ForwardDiagonal)
-            e.Graphics.FillRectangle(br, Me.ClientRectangle)
-        Catch
-        Finally
-            If Not br Is Nothing Then br.Dispose()
-        End Try
-    End Sub
-
-    Private Sub _Resize(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.Resize
-        Me.Refresh()
-    End Sub
-
-    ''' <summary>
-    ''' Reads the window state and the two colours kept in ElriVo.xml under the form's Name; with
-    ''' guardar, writes them back to the keys that already exist and saves the file.
-    ''' </summary>
-    Private Sub Configuraciones(Optional ByVal guardar As Boolean = False)
-        Dim ElriVoXML As New FileInfo(Path.GetDirectoryName(Reflection.Assembly.GetExecutingAssembly.Location) & "\ElriVo.xml")
-        Dim ElriVoXMLDoc As New XmlDocument
-        ElriVoXMLDoc.Load(ElriVoXML.FullName)
-        For Each hijoNode As XmlNode In ElriVoXMLDoc("configuration")("Usuario")
-            If hijoNode.Name = "add" Then
-                Dim valor As XmlNode = hijoNode.Attributes.GetNamedItem("value")
-                Select Case hijoNode.Attributes.GetNamedItem("key").Value
-                    Case Me.Name
-                        If guardar Then
-                            valor.Value = IIf(Me.WindowState = FormWindowState.Maximized, "1", "0")
-                        ElseIf valor.Value = "1" Then
-                            Me.WindowState = FormWindowState.Maximized
-                        Else
-                            Me.WindowState = FormWindowState.Normal
-                        End If
-                    Case Me.Name & "Color1"
-                        If guardar Then valor.Value = Color1 Else TopLeftColor.Color = Color.FromName(valor.Value)
-                    Case Me.Name & "Color2"
-                        If guardar Then valor.Value = Color2 Else BottomRightColor.Color = Color.FromName(valor.Value)
-                End Select
-            End If
-        Next
-        If guardar Then ElriVoXMLDoc.Save(ElriVoXML.FullName)
-    End Sub
-
     Private Sub _Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.Load
-        AsignarEventos(Me)
         ToolTip1.SetToolTip(cmdMostrar, "Muestra el Informe")
         ToolTip1.SetToolTip(cmdLimpiar, "Limpia todos los criterios de seleccion")
         Limpiar()
-        Configuraciones()
-    End Sub
-
-    Private Sub _Closing(ByVal sender As Object, ByVal e As System.ComponentModel.CancelEventArgs) Handles MyBase.Closing
-        Configuraciones(True)
-    End Sub
-
-    ' KeyPreview is set, so Escape closes the form from any control.
-    Private Sub Salir(ByVal sender As Object, ByVal e As System.Windows.Forms.KeyPressEventArgs) Handles MyBase.KeyPress
-        If Asc(e.KeyChar) = 27 Then Me.Close()
-    End Sub
-
-    Public Sub Mensaje(ByVal mensaje_desplegar As String)
-        If mensaje_desplegar <> "0" Then
-            WinPopup1.WinPopupTitulo = "ElriVo"
-            WinPopup1.WinPopupMensaje = mensaje_desplegar
-            WinPopup1.WinPopupAutoHide = True
-            WinPopup1.WinPopupGosthSpeed = 25
-            WinPopup1.WinPopupAutoShow = True
-            WinPopup1.WinPopupGosth = True
-        End If
     End Sub
 
     ''' <summary>Empties the ranges and the "desde" date; the "hasta" date is today.</summary>

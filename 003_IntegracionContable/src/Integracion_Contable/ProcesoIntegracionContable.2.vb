@@ -421,7 +421,7 @@ Partial Public Class ProcesoIntegracionContable
         If CheckBox18.Checked = True Then
             ' Comprobantes de Ajustes
             MakeTable()
-            dt = VerificaCuentasContables.VerificaComprobantesAjustes(Principal.EmpCodigo, condiciones.Replace("FECHA", "A.FECHAAJUSTE"))
+            dt = VerificaCuentasContables.VerificaComprobantesAjustes(Principal.EmpCodigo, condiciones.Replace("FECHA", "AJ.FECHAAJUSTE"))
             If dt.Rows.Count > 0 Then
                 frm.Text = "Tipos de Comprobantes" : frm.lblAtencion.Text = "Estos Tipos de Comprobantes no poseen una cuenta contable asignada, y sus movimientos no se incluiran en este proceso..." : frm.lblMensaje.Text = "Desea continuar?" : frm.dgSaldo.CaptionText = "Tipos de Comprobantes" : frm.MakeStyleSaldo() : frm.dgSaldo.DataSource = dt
                 frm.ShowDialog() : dt.Rows.Clear()
@@ -429,7 +429,7 @@ Partial Public Class ProcesoIntegracionContable
             End If
 
             ' Cuentas de Productos
-            dt = VerificaCuentasContables.VerificaCuentaMercaderiaProductosAjustes(Principal.EmpCodigo, condiciones.Replace("FECHA", "A.FECHAAJUSTE"))
+            dt = VerificaCuentasContables.VerificaCuentaMercaderiaProductosAjustes(Principal.EmpCodigo, condiciones.Replace("FECHA", "AJ.FECHAAJUSTE"))
             If dt.Rows.Count > 0 Then
                 frm.Text = "Productos" : frm.lblAtencion.Text = "Estos Productos no poseen una Cuenta de Mercaderia asignada, y sus movimientos no se incluiran en este proceso..." : frm.lblMensaje.Text = "Desea continuar?" : frm.dgSaldo.CaptionText = "Productos sin Cuenta Mercaderia" : frm.MakeStyleSaldo() : frm.dgSaldo.DataSource = dt
                 frm.ShowDialog() : dt.Rows.Clear()
@@ -437,7 +437,7 @@ Partial Public Class ProcesoIntegracionContable
             End If
 
             ' Cuentas de Productos
-            dt = VerificaCuentasContables.VerificaCuentaCOSTOProductosAjustes(Principal.EmpCodigo, condiciones.Replace("FECHA", "A.FECHAAJUSTE"))
+            dt = VerificaCuentasContables.VerificaCuentaCOSTOProductosAjustes(Principal.EmpCodigo, condiciones.Replace("FECHA", "AJ.FECHAAJUSTE"))
             If dt.Rows.Count > 0 Then
                 frm.Text = "Productos" : frm.lblAtencion.Text = "Estos Productos no poseen una Cuenta de Costo asignada, y sus movimientos no se incluiran en este proceso..." : frm.lblMensaje.Text = "Desea continuar?" : frm.dgSaldo.CaptionText = "Productos sin Cuenta Costo" : frm.MakeStyleSaldo() : frm.dgSaldo.DataSource = dt
                 frm.ShowDialog() : dt.Rows.Clear()
@@ -445,7 +445,7 @@ Partial Public Class ProcesoIntegracionContable
             End If
 
             ' Conceptos 
-            dt = VerificaCuentasContables.VerificaCuentaConceptodeAjustes(Principal.EmpCodigo, condiciones.Replace("FECHA", "A.FECHAAJUSTE"))
+            dt = VerificaCuentasContables.VerificaCuentaConceptodeAjustes(Principal.EmpCodigo, condiciones.Replace("FECHA", "AJ.FECHAAJUSTE"))
             If dt.Rows.Count > 0 Then
                 frm.Text = "Concepto de Ajuste" : frm.lblAtencion.Text = "Estos Conceptos de Ajustes no poseen una Cuenta Contable asignada, y sus movimientos no se incluiran en este proceso..." : frm.lblMensaje.Text = "Desea continuar?" : frm.dgSaldo.CaptionText = "Concepto de Ajuste sin Cta Contable" : frm.MakeStyleSaldo() : frm.dgSaldo.DataSource = dt
                 frm.ShowDialog() : dt.Rows.Clear()

@@ -2,7 +2,7 @@ Namespace Integracion_Contable
 <Global.Microsoft.VisualBasic.CompilerServices.DesignerGenerated()> _
 Partial Class frmIntegracionContable
 #Region "Código generado por el Diseñador de Windows Forms "
-    Inherits System.Windows.Forms.Form
+    Inherits Madre
 
     'Form reemplaza a Dispose para limpiar la lista de componentes.
     <System.Diagnostics.DebuggerNonUserCode()> _
@@ -16,7 +16,6 @@ Partial Class frmIntegracionContable
     End Sub
     'Requerido por el Diseñador de Windows Forms
     Private components As System.ComponentModel.IContainer
-    Friend WithEvents WinPopup1 As WinPopup.WinPopup
     Friend WithEvents Label2 As System.Windows.Forms.Label
     Friend WithEvents Label3 As System.Windows.Forms.Label
     Friend WithEvents Label1 As System.Windows.Forms.Label
@@ -28,8 +27,6 @@ Partial Class frmIntegracionContable
     Friend WithEvents Fecha3 As Fecha.Fecha
     Friend WithEvents TextBox5 As System.Windows.Forms.TextBox
     Friend WithEvents ComboBox1 As System.Windows.Forms.ComboBox
-    Friend WithEvents TopLeftColor As LaMarvin.Windows.Forms.ColorPicker
-    Friend WithEvents BottomRightColor As LaMarvin.Windows.Forms.ColorPicker
     Friend WithEvents cmdIntegrar As System.Windows.Forms.Button
     Friend WithEvents cmdLimpiar As System.Windows.Forms.Button
 
@@ -37,7 +34,6 @@ Partial Class frmIntegracionContable
     'Puede modificarse en el Diseñador de Windows Forms.
     'No lo modifique en el editor de código.
     <System.Diagnostics.DebuggerStepThrough()> Private Sub InitializeComponent()
-        Me.WinPopup1 = New WinPopup.WinPopup
         Me.Label2 = New System.Windows.Forms.Label
         Me.Label3 = New System.Windows.Forms.Label
         Me.Label1 = New System.Windows.Forms.Label
@@ -49,25 +45,9 @@ Partial Class frmIntegracionContable
         Me.Fecha3 = New Fecha.Fecha
         Me.TextBox5 = New System.Windows.Forms.TextBox
         Me.ComboBox1 = New System.Windows.Forms.ComboBox
-        Me.TopLeftColor = New LaMarvin.Windows.Forms.ColorPicker
-        Me.BottomRightColor = New LaMarvin.Windows.Forms.ColorPicker
         Me.cmdIntegrar = New System.Windows.Forms.Button
         Me.cmdLimpiar = New System.Windows.Forms.Button
         Me.SuspendLayout()
-        '
-        'WinPopup1
-        '
-        Me.WinPopup1.Anchor = CType((System.Windows.Forms.AnchorStyles.Bottom Or System.Windows.Forms.AnchorStyles.Right), System.Windows.Forms.AnchorStyles)
-        Me.WinPopup1.BackColor = System.Drawing.SystemColors.ActiveCaption
-        Me.WinPopup1.Location = New System.Drawing.Point(502, 158)
-        Me.WinPopup1.Name = "WinPopup1"
-        Me.WinPopup1.Size = New System.Drawing.Size(230, 100)
-        Me.WinPopup1.TabIndex = 140
-        Me.WinPopup1.Visible = False
-        Me.WinPopup1.WinPopupAutoHide = False
-        Me.WinPopup1.WinPopupAutoShow = False
-        Me.WinPopup1.WinPopupGosth = False
-        Me.WinPopup1.WinPopupGosthSpeed = 25
         '
         'Label2
         '
@@ -163,25 +143,6 @@ Partial Class frmIntegracionContable
         Me.ComboBox1.Size = New System.Drawing.Size(260, 21)
         Me.ComboBox1.TabIndex = 4
         '
-        'TopLeftColor
-        '
-        Me.TopLeftColor.Color = System.Drawing.SystemColors.Control
-        Me.TopLeftColor.Location = New System.Drawing.Point(0, 0)
-        Me.TopLeftColor.Name = "TopLeftColor"
-        Me.TopLeftColor.Size = New System.Drawing.Size(12, 12)
-        Me.TopLeftColor.TabIndex = 8
-        Me.TopLeftColor.TextDisplayed = False
-        '
-        'BottomRightColor
-        '
-        Me.BottomRightColor.Anchor = CType((System.Windows.Forms.AnchorStyles.Bottom Or System.Windows.Forms.AnchorStyles.Right), System.Windows.Forms.AnchorStyles)
-        Me.BottomRightColor.Color = System.Drawing.SystemColors.Control
-        Me.BottomRightColor.Location = New System.Drawing.Point(733, 267)
-        Me.BottomRightColor.Name = "BottomRightColor"
-        Me.BottomRightColor.Size = New System.Drawing.Size(12, 12)
-        Me.BottomRightColor.TabIndex = 7
-        Me.BottomRightColor.TextDisplayed = False
-        '
         'cmdIntegrar
         '
         Me.cmdIntegrar.Anchor = CType((System.Windows.Forms.AnchorStyles.Top Or System.Windows.Forms.AnchorStyles.Right), System.Windows.Forms.AnchorStyles)
@@ -211,6 +172,8 @@ Partial Class frmIntegracionContable
         Me.AutoScaleBaseSize = New System.Drawing.Size(5, 13)
         Me.BackColor = System.Drawing.SystemColors.Control
         Me.ClientSize = New System.Drawing.Size(744, 278)
+        Me.WinPopup1.Location = New System.Drawing.Point(502, 158)
+        Me.BottomRightColor.Location = New System.Drawing.Point(733, 267)
         Me.Controls.Add(Me.cmdLimpiar)
         Me.Controls.Add(Me.cmdIntegrar)
         Me.Controls.Add(Me.ComboBox1)
@@ -224,12 +187,7 @@ Partial Class frmIntegracionContable
         Me.Controls.Add(Me.Label1)
         Me.Controls.Add(Me.Label3)
         Me.Controls.Add(Me.Label2)
-        Me.Controls.Add(Me.BottomRightColor)
-        Me.Controls.Add(Me.TopLeftColor)
-        Me.Controls.Add(Me.WinPopup1)
         Me.Name = "frmIntegracionContable"
-        Me.ShowInTaskbar = False
-        Me.StartPosition = System.Windows.Forms.FormStartPosition.CenterScreen
         Me.Text = "Integración Contable"
         Me.ResumeLayout(False)
 

@@ -1,9 +1,9 @@
 Namespace Integracion_Contable
 ''' <summary>
-''' Forma común de las pantallas de integración y de reversión del menú: rango de fechas, centro de
-''' costo, tipo de asiento y fecha del asiento. Cada pantalla hija da su nombre y título, el módulo
-''' (DESMODULO), qué entradas usa, las verificaciones de cuentas (Verificar) y la llamada a
-''' WelriTix.IntegracionContable (Integrar). Sin Verificar propio, pide confirmar la eliminación.
+''' Forma común de las pantallas de integración y de reversión del menú, en el marco de Madre: rango
+''' de fechas, centro de costo, tipo de asiento y fecha del asiento. Cada pantalla hija da su nombre
+''' y título, el módulo (DESMODULO), qué entradas usa, las verificaciones de cuentas (Verificar) y la
+''' llamada a WelriTix.IntegracionContable (Integrar). Sin Verificar propio, pide confirmar la eliminación.
 ''' </summary>
 Public MustInherit Class frmIntegracionContable
 
@@ -11,8 +11,6 @@ Public MustInherit Class frmIntegracionContable
     Protected VerificaCuentasContables As New sentVerificaCuentasContables.VerificaCuentasContables
     Dim sentFuncion As New Funcion.Funcion
 
-    Dim Color1 As String
-    Dim Color2 As String
     Protected codMonedaPrincipal As Long
     Protected CodModulo As Long
 
@@ -21,98 +19,6 @@ Public MustInherit Class frmIntegracionContable
     Protected Tipos() As String
     Protected ConCentroCosto As Boolean = True
     Protected ConFechaAsiento As Boolean = False
-
-    Private Sub ColorChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles BottomRightColor.ColorChanged, TopLeftColor.ColorChanged
-        Me.Refresh()
-        Color1 = Me.TopLeftColor.Color.Name.ToString
-        Color2 = Me.BottomRightColor.Color.Name.ToString
-    End Sub
-
-    Protected Overrides Sub OnPaintBackground(ByVal e As System.Windows.Forms.PaintEventArgs)
-        Dim linearBrush As System.Drawing.Brush
-        Try
-            linearBrush = New System.Drawing.Drawing2D.LinearGradientBrush( _
-            Me.ClientRectangle, TopLeftColor.Color, BottomRightColor.Color, _
-            System.Drawing.Drawing2D.LinearGradientMode.ForwardDiagonal)
-            e.Graphics.FillRectangle(linearBrush, Me.ClientRectangle)
-        Catch
-        Finally
-            If Not (linearBrush Is Nothing) Then
-                linearBrush.Dispose()
-            End If
-        End Try
-    End Sub
-
-    ''' <summary>
-    ''' Lee de ElriVo.xml, bajo configuration/Usuario, el estado de la ventana (clave Me.Name, "1" =
-    ''' maximizada) y los colores (Me.Name &amp; "Color1" y "Color2").
-    ''' </summary>
-    Public Sub Configuraciones()
-        Dim nodolista As Xml.XmlNode
-        Dim direccion As String = IO.Path.GetDirectoryName(System.Reflection.Assembly.GetExecutingAssembly.Location)
-        Dim docxml As New Xml.XmlDocument
-        docxml.Load(New IO.FileInfo(direccion + "\ElriVo.xml").FullName)
-
-        For Each nodolista In docxml("configuration")("Usuario")
-            If nodolista.Name = "add" Then
-                If (nodolista.Attributes.GetNamedItem("key").Value = Me.Name) Then
-                    If (nodolista.Attributes.GetNamedItem("value").Value = "1") Then
-                        Me.WindowState = FormWindowState.Maximized
-                    Else
-                        Me.WindowState = FormWindowState.Normal
-                    End If
-                End If
-                If (nodolista.Attributes.GetNamedItem("key").Value = Me.Name & "Color1") Then
-                    Me.TopLeftColor.Color = Color.FromName(nodolista.Attributes.GetNamedItem("value").Value.ToString)
-                End If
-                If (nodolista.Attributes.GetNamedItem("key").Value = Me.Name & "Color2") Then
-                    Me.BottomRightColor.Color = Color.FromName(nodolista.Attributes.GetNamedItem("value").Value.ToString)
-                End If
-            End If
-        Next
-    End Sub
-
-    Public Sub Mensaje(ByVal mensaje_desplegar As String)
-        ' "0" means there is nothing to show.
-        If mensaje_desplegar = "0" Then Exit Sub
-        Me.WinPopup1.WinPopupTitulo = "ElriVo"
-        Me.WinPopup1.WinPopupMensaje = mensaje_desplegar
-        Me.WinPopup1.WinPopupAutoHide = True
-        Me.WinPopup1.WinPopupGosthSpeed = 25
-        Me.WinPopup1.WinPopupAutoShow = True
-        Me.WinPopup1.WinPopupGosth = True
-    End Sub
-
-    Private Sub AsignarEventos(ByVal elControl As Control)
-        Dim MetFuncion As New Funcion.Funcion
-        Dim objControl As Control
-        Dim TamCaja, TamLetra, TamBoton As Single
-
-        TamCaja = CDbl(Principal.TAMANO1) + 0.25
-        TamLetra = CDbl(Principal.TAMANO2) + 0.25
-        TamBoton = CDbl(Principal.TAMANO3) + 0.25
-
-        For Each objControl In elControl.Controls
-            AddHandler objControl.KeyPress, AddressOf Salir
-
-            If objControl.GetType.Name = "TextBox" Or objControl.GetType.Name = "ComboBox" Then
-                objControl.Font = New Font("Microsoft Sans Serif", TamCaja, FontStyle.Regular, GraphicsUnit.Point, CType(0, Byte))
-                objControl.ForeColor = Color.FromArgb(CType(MetFuncion.ColorRed(Principal.CONCOLOR1), Byte), CType(MetFuncion.ColorGreen(Principal.CONCOLOR1), Byte), CType(MetFuncion.ColorBlue(Principal.CONCOLOR1), Byte))
-            End If
-            If objControl.GetType.Name = "Label" Then
-                objControl.Font = New Font("Microsoft Sans Serif", TamLetra, FontStyle.Regular, GraphicsUnit.Point, CType(0, Byte))
-                objControl.ForeColor = Color.FromArgb(CType(MetFuncion.ColorRed(Principal.CONCOLOR2), Byte), CType(MetFuncion.ColorGreen(Principal.CONCOLOR2), Byte), CType(MetFuncion.ColorBlue(Principal.CONCOLOR2), Byte))
-            End If
-            If objControl.GetType.Name = "Button" Then
-                objControl.Font = New Font("Microsoft Sans Serif", TamBoton, FontStyle.Regular, GraphicsUnit.Point, CType(0, Byte))
-                objControl.ForeColor = Color.FromArgb(CType(MetFuncion.ColorRed(Principal.CONCOLOR3), Byte), CType(MetFuncion.ColorGreen(Principal.CONCOLOR3), Byte), CType(MetFuncion.ColorBlue(Principal.CONCOLOR3), Byte))
-            End If
-        Next
-    End Sub
-
-    Private Sub Salir(ByVal sender As Object, ByVal e As System.Windows.Forms.KeyPressEventArgs)
-        If Asc(e.KeyChar) = 27 Then Me.Close()
-    End Sub
 
     Public Sub Limpiar()
         Fecha1.Text = ""
@@ -136,8 +42,6 @@ Public MustInherit Class frmIntegracionContable
         Label5.Visible = Tipos IsNot Nothing : ComboBox1.Visible = Tipos IsNot Nothing
         If Tipos IsNot Nothing Then ComboBox1.Items.AddRange(Tipos)
         Limpiar()
-        Configuraciones()
-        AsignarEventos(Me)
     End Sub
 
     ''' <summary>

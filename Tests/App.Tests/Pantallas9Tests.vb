@@ -253,6 +253,31 @@ Public Class Pantallas9Tests
     End Sub
 
     <Fact>
+    Public Sub LiquidacionDeAnticipoSeAbreDelMenuYAsientaLosAnticiposDeDosEmpleados()
+        Empleado()
+        Banco()
+        Fila("EMPLEADO", "CODEMPLEADO,NUMEMPLEADO,APELLIDO,NOMBRE,CODDEPARTAMENTO", 9302, "E94", "Empleado", "Diez", 9301)
+        Desintegrar("CODLIQUIDACION", 9302, 9303)
+        For Each anticipo As Object() In New Object()() {New Object() {9302, 9301, 400}, New Object() {9303, 9302, 600}}
+            Fila("LIQUIDACIONBANCO", "CODLIQUIDACION,CODEMPLEADO,CODBANCO,NUMCUENTA,TIPO,IMPORTE,CODMONEDA,COTIZACION1,COTIZACION2,FECHADESDE,FECHAHASTA,CODEMPRESA", _
+                anticipo(0), anticipo(1), 9301, "C93", 2, anticipo(2), Moneda, 1, 1, New Date(2041, 2, 1), New Date(2041, 2, 15), 1)
+        Next
+        Integracion = New MDIIntegracion
+        Using Integracion
+            Integracion.Show()
+            Dim pantalla As frmIntegracionLiquidacionActicipo = Abrir(Of frmIntegracionLiquidacionActicipo)(Integracion.LiquidaciónDeAnticipoToolStripMenuItem)
+            pantalla.Fecha1.Text = "01/02/2041"
+            pantalla.Fecha2.Text = "15/02/2041"
+            Apretar(pantalla.cmdIntegrar, DialogResult.Yes)
+        End Using
+
+        ' One entry for the month: the advances to the department's account, paid from the bank's.
+        Assert.Equal("1 1000 1000", Asientos("CODLIQUIDACION", 9302))
+        Assert.Equal(Valor("SELECT CODASIENTO FROM MOVIASIENTOMOVI WHERE CODLIQUIDACION = 9302"), Valor("SELECT CODASIENTO FROM MOVIASIENTOMOVI WHERE CODLIQUIDACION = 9303"))
+        Assert.Equal(1000, Contar("SELECT SUM(D.IMPORTEDEBE) FROM MOVIASIENTOMOVI M INNER JOIN MOVIASIENTODET D ON D.CODASIENTO = M.CODASIENTO WHERE M.CODLIQUIDACION = 9302 AND D.CODPLANCUENTA = 9324"))
+    End Sub
+
+    <Fact>
     Public Sub TransferenciasDeProductosSeAsientanPorMovimiento()
         Sesion()
         Desintegrar("CODTRANSFERENCIA", 9301)

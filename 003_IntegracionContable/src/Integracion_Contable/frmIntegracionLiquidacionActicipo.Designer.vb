@@ -1,4 +1,5 @@
 Namespace Integracion_Contable
+<Global.Microsoft.VisualBasic.CompilerServices.DesignerGenerated()> _
 Partial Class frmIntegracionLiquidacionActicipo
     Inherits System.Windows.Forms.Form
 

@@ -113,6 +113,29 @@ Public Class Pantallas7Tests
     End Sub
 
     <Fact>
+    Public Sub RevertirAsientosDeUnModuloSinPrestamosBorraLosDelRangoDeNumeros()
+        Dim principal As MDIIntegracion = Menu()
+        Fila("MODULOS", "CODMODULO,DESMODULO,CODSISTEMAS,CODEMPRESA", 9702, "Costos de Ventas 97", 9701, 1)
+        ' Two proposals of a sale passed to the accounts as entries 9781 and 9782.
+        For Each asiento As Integer In {9781, 9782}
+            Fila("MOVIASIENTO", "CODASIENTO,CODSUCURSAL,CODSISTEMAS,CODMODULO,FECHAASIENTO,CODASIENTOCONTA,CODEMPRESA", asiento, 9701, 9701, 9702, New Date(2037, 10, 10), asiento, 1)
+            Ejecutar("DELETE FROM MOVIASIENTOMOVI WHERE CODASIENTO = @0; INSERT INTO MOVIASIENTOMOVI (CODASIENTO,CODVENTA) VALUES (@0, @0)", asiento)
+            Fila("ASIENTOS", "CODASIENTO,NUMASIENTO,FECHAASIENTO,CODEMPRESA", asiento, asiento, New Date(2037, 10, 10), 1)
+            Fila("DETASIENTO", "CODASIENTO,CODDETASIENTO,CODPLANCUENTA,IMPORTED,IMPORTEH", asiento, 1, 9701, 100, 0)
+        Next
+        Dim revertir As ReversionAsientos = Abrir(Of ReversionAsientos)(principal.ReversiónDeAsientosToolStripMenuItem)
+        revertir.Fecha1.Text = "01/10/2037" : revertir.Fecha2.Text = "31/10/2037"
+        revertir.FlatComboBox1.SelectedValue = 9702D
+        revertir.TextBox7.Text = "9781" : revertir.TextBox8.Text = "9781"
+
+        Assert.Equal("Registros eliminados", Confirmar(revertir.cmdRevertir))
+        Assert.Equal(0, CInt(Valor("SELECT COUNT(*) FROM ASIENTOS WHERE CODASIENTO = 9781")) + CInt(Valor("SELECT COUNT(*) FROM DETASIENTO WHERE CODASIENTO = 9781")))
+        Assert.Equal(DBNull.Value, Valor("SELECT CODASIENTOCONTA FROM MOVIASIENTO WHERE CODASIENTO = 9781"))
+        Assert.Equal(9782, CInt(Valor("SELECT CODASIENTOCONTA FROM MOVIASIENTO WHERE CODASIENTO = 9782")))
+        Assert.Equal(1, CInt(Valor("SELECT COUNT(*) FROM DETASIENTO WHERE CODASIENTO = 9782")))
+    End Sub
+
+    <Fact>
     Public Sub PropuestasDeAsientosMuestraLasDelRango()
         Dim principal As MDIIntegracion = Menu()
         Propuesta(9731, New Date(2037, 5, 10))

@@ -76,6 +76,20 @@ Public Class Pantallas9Tests
     End Sub
 
     <Fact>
+    Public Sub LaVerificacionDeImportacionesNoMuestraLosProductosDeComprasLocales()
+        Sesion()
+        Fila("PRODUCTOS", "CODPRODUCTO,DESPRODUCTO,CUENTAMERCADERIA,CODEMPRESA", 9303, "Sin cuenta 9", Nothing, 1)
+        Fila("COMPRAS", "CODCOMPRA,NUMCOMPRA,CODEMPRESA,CODSUCURSAL,CODPROVEEDOR,CODCOMPROBANTE,FECHACOMPRA,MODALIDADPAGO,CODMONEDA,COTIZACION1,COTIZACION2,IMPORTACION,TOTALCOMPRA", _
+            9305, "C9305", 1, 9301, 9301, 9301, New Date(2041, 1, 10), 1, Moneda, 1, 1, 0, 1000)
+        Fila("COMPRASDETALLE", "CODCOMPRA,CODPRODUCTO,COSTOBRUTO,[DESC],CANTIDADCOMPRA,IVA", 9305, 9303, 1000, 0, 1, 0)
+
+        Principal.comprasLocales = 0 : Principal.comprasImportaciones = 1
+        Assert.DoesNotContain("Productos;", Correr(New frmIntegracionContableCompras, New Date(2041, 1, 1), New Date(2041, 1, 31), respuesta:=DialogResult.Cancel))
+        Principal.comprasLocales = 1 : Principal.comprasImportaciones = 0
+        Assert.StartsWith("Productos;", Correr(New frmIntegracionContableCompras, New Date(2041, 1, 1), New Date(2041, 1, 31), respuesta:=DialogResult.Cancel))
+    End Sub
+
+    <Fact>
     Public Sub ComprasDeProveedoresPasanAlLibroDeCompras()
         Sesion()
         Ejecutar("DELETE FROM CONCOMPRAS WHERE CODCOMPRA = 9303")

@@ -147,19 +147,30 @@ Public Class Pantallas10Tests
     End Sub
 
     <Fact>
-    Public Sub MadreGuardaSusColoresEnElriVo()
+    Public Sub UnColorElegidoEnMadreSeGuardaEnElriVoYVuelveAlAbrirla()
         Dim archivo As String = IO.Path.Combine(IO.Path.GetDirectoryName(GetType(Madre).Assembly.Location), "ElriVo.xml")
         Dim original As String = IO.File.ReadAllText(archivo)
         Try
             Using pantalla As New Madre
                 pantalla.Show()
                 Assert.Equal(Drawing.Color.White, pantalla.TopLeftColor.Color)
-                pantalla.BottomRightColor.Color = Drawing.Color.Red
+                ' The colour dialog, answered at once, hands back its colour without a name.
+                pantalla.BottomRightColor.Color = Drawing.Color.FromArgb(250, 5, 5)
+                Contestar(Function()
+                              Dim dialogo As Form = Application.OpenForms.Cast(Of Form).FirstOrDefault(Function(f) f.Modal)
+                              If dialogo IsNot Nothing Then dialogo.DialogResult = DialogResult.OK
+                              Return dialogo IsNot Nothing
+                          End Function)
+                GetType(Control).GetMethod("OnClick", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(pantalla.BottomRightColor, {EventArgs.Empty})
                 pantalla.Close()
             End Using
             Dim xml As New Xml.XmlDocument
             xml.Load(archivo)
             Assert.Equal("Red", xml.SelectSingleNode("configuration/Usuario/add[@key='MadreColor2']/@value").Value)
+            Using pantalla As New Madre
+                pantalla.Show()
+                Assert.Equal(Drawing.Color.Red, pantalla.BottomRightColor.Color)
+            End Using
         Finally
             IO.File.WriteAllText(archivo, original)
         End Try

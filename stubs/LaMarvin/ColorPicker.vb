@@ -1,5 +1,5 @@
 ' Stand-in for LaMarvin.Windows.Forms.ColorPicker: a small colour swatch; a click opens the colour
-' dialog and a new choice raises ColorChanged.
+' dialog and a new choice, the known colour nearest to it, raises ColorChanged.
 
 ''' <summary>Stand-in: colour swatch with Color, TextDisplayed and ColorChanged.</summary>
 Public Class ColorPicker
@@ -49,8 +49,15 @@ Public Class ColorPicker
         MyBase.OnClick(e)
         Using dialogo As New System.Windows.Forms.ColorDialog
             dialogo.Color = colorElegido
-            If dialogo.ShowDialog() = System.Windows.Forms.DialogResult.OK Then Color = dialogo.Color
+            If dialogo.ShowDialog() = System.Windows.Forms.DialogResult.OK Then Color = Nombrado(dialogo.Color)
         End Using
     End Sub
+
+    ''' <summary>The known colour nearest to the one chosen: the screens keep Color.Name and read it back with Color.FromName.</summary>
+    Private Shared Function Nombrado(ByVal elegido As Color) As Color
+        Return [Enum].GetValues(GetType(KnownColor)).Cast(Of KnownColor).Select(AddressOf Color.FromKnownColor) _
+            .Where(Function(c) Not c.IsSystemColor AndAlso c.A = 255) _
+            .OrderBy(Function(c) (CInt(c.R) - elegido.R) ^ 2 + (CInt(c.G) - elegido.G) ^ 2 + (CInt(c.B) - elegido.B) ^ 2).First()
+    End Function
 
 End Class

@@ -123,6 +123,43 @@ Public Class InicioTests
     End Sub
 
     <Fact>
+    Public Sub VerificarActualizacionesDescargaLaActualizacionDelServidor()
+        ' The update server's stand-in serves a folder of its own, as the proxy of the program's HTTP requests.
+        Dim carpeta As String = IO.Directory.CreateDirectory(IO.Path.Combine(IO.Path.GetTempPath(), "actualizaciones")).FullName
+        IO.File.WriteAllText(IO.Path.Combine(carpeta, "IntegracionContable.rar"), "versión nueva")
+        Dim programa As String = IO.Path.GetDirectoryName(GetType(MDIIntegracion).Assembly.Location)
+        Dim servidor As New Process With {.StartInfo = New ProcessStartInfo("dotnet", String.Format("""{0}"" ""{1}"" 8089", _
+            IO.Path.Combine(programa, "..", "..", "..", "..", "stubs", "UpdateServer", "bin", "UpdateServer.dll"), carpeta)) With {.UseShellExecute = False, .RedirectStandardOutput = True}}
+        servidor.Start()
+        servidor.StandardOutput.ReadLine()
+        Net.WebRequest.DefaultWebProxy = New Net.WebProxy("http://127.0.0.1:8089")
+        Dim dialogos As String = ""
+        Dim reloj As Timer = Contestar(Function()
+                                           For Each dialogo As Form In Application.OpenForms.Cast(Of Form).Where(Function(f) f.Modal).ToArray
+                                               dialogos = dialogos & dialogo.Text & ";"
+                                               dialogo.DialogResult = DialogResult.Yes
+                                           Next
+                                           Return False
+                                       End Function)
+        EmpCodigo = 1 : UsuCodigo = 1 : NumSistemas = "9" : UsuNivel = 1
+        EmpDescripcion = "EMPRESA" : SucDescripcion = "" : UsuDescripcion = USUARIO : IpMaquina = ""
+        Integracion = New MDIIntegracion
+        Try
+            Integracion.Show()
+            Integracion.VerificarActualizacionesToolStripMenuItem.PerformClick()
+
+            Assert.Equal("versión nueva", IO.File.ReadAllText(IO.Path.Combine(programa, "IntegracionContable.rar")))
+            ' Download offered, waiting, completed; then the Windows tool that unpacks it is not here.
+            Assert.Equal("IntegracionContable;Update;IntegracionContable;Sistema;", dialogos)
+        Finally
+            reloj.Stop()
+            Integracion.Dispose()
+            servidor.Kill()
+            IO.File.Delete(IO.Path.Combine(programa, "IntegracionContable.rar"))
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub LaBusquedaDevuelveLaFilaElegida()
         EmpCodigo = 1
         Dim descripcion As String = Valor("SELECT MAX(DESSUCURSAL) FROM SUCURSAL WHERE CODEMPRESA = 1")

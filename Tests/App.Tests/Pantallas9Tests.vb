@@ -76,6 +76,20 @@ Public Class Pantallas9Tests
     End Sub
 
     <Fact>
+    Public Sub LaVerificacionDeImportacionesNoMuestraLosProductosDeComprasLocales()
+        Sesion()
+        Fila("PRODUCTOS", "CODPRODUCTO,DESPRODUCTO,CUENTAMERCADERIA,CODEMPRESA", 9303, "Sin cuenta 9", Nothing, 1)
+        Fila("COMPRAS", "CODCOMPRA,NUMCOMPRA,CODEMPRESA,CODSUCURSAL,CODPROVEEDOR,CODCOMPROBANTE,FECHACOMPRA,MODALIDADPAGO,CODMONEDA,COTIZACION1,COTIZACION2,IMPORTACION,TOTALCOMPRA", _
+            9305, "C9305", 1, 9301, 9301, 9301, New Date(2041, 1, 10), 1, Moneda, 1, 1, 0, 1000)
+        Fila("COMPRASDETALLE", "CODCOMPRA,CODPRODUCTO,COSTOBRUTO,[DESC],CANTIDADCOMPRA,IVA", 9305, 9303, 1000, 0, 1, 0)
+
+        Principal.comprasLocales = 0 : Principal.comprasImportaciones = 1
+        Assert.DoesNotContain("Productos;", Correr(New frmIntegracionContableCompras, New Date(2041, 1, 1), New Date(2041, 1, 31), respuesta:=DialogResult.Cancel))
+        Principal.comprasLocales = 1 : Principal.comprasImportaciones = 0
+        Assert.StartsWith("Productos;", Correr(New frmIntegracionContableCompras, New Date(2041, 1, 1), New Date(2041, 1, 31), respuesta:=DialogResult.Cancel))
+    End Sub
+
+    <Fact>
     Public Sub ComprasDeProveedoresPasanAlLibroDeCompras()
         Sesion()
         Ejecutar("DELETE FROM CONCOMPRAS WHERE CODCOMPRA = 9303")
@@ -250,6 +264,31 @@ Public Class Pantallas9Tests
         Correr(New frmIntegracionLiquidacionMensual, New Date(2039, 10, 1), New Date(2039, 10, 31))
 
         Assert.Equal("1 1500 1500", Asientos("CODLIQUIDACION", 9301))
+    End Sub
+
+    <Fact>
+    Public Sub LiquidacionDeAnticipoSeAbreDelMenuYAsientaLosAnticiposDeDosEmpleados()
+        Empleado()
+        Banco()
+        Fila("EMPLEADO", "CODEMPLEADO,NUMEMPLEADO,APELLIDO,NOMBRE,CODDEPARTAMENTO", 9302, "E94", "Empleado", "Diez", 9301)
+        Desintegrar("CODLIQUIDACION", 9302, 9303)
+        For Each anticipo As Object() In New Object()() {New Object() {9302, 9301, 400}, New Object() {9303, 9302, 600}}
+            Fila("LIQUIDACIONBANCO", "CODLIQUIDACION,CODEMPLEADO,CODBANCO,NUMCUENTA,TIPO,IMPORTE,CODMONEDA,COTIZACION1,COTIZACION2,FECHADESDE,FECHAHASTA,CODEMPRESA", _
+                anticipo(0), anticipo(1), 9301, "C93", 2, anticipo(2), Moneda, 1, 1, New Date(2041, 2, 1), New Date(2041, 2, 15), 1)
+        Next
+        Integracion = New MDIIntegracion
+        Using Integracion
+            Integracion.Show()
+            Dim pantalla As frmIntegracionLiquidacionActicipo = Abrir(Of frmIntegracionLiquidacionActicipo)(Integracion.LiquidaciónDeAnticipoToolStripMenuItem)
+            pantalla.Fecha1.Text = "01/02/2041"
+            pantalla.Fecha2.Text = "15/02/2041"
+            Apretar(pantalla.cmdIntegrar, DialogResult.Yes)
+        End Using
+
+        ' One entry for the month: the advances to the department's account, paid from the bank's.
+        Assert.Equal("1 1000 1000", Asientos("CODLIQUIDACION", 9302))
+        Assert.Equal(Valor("SELECT CODASIENTO FROM MOVIASIENTOMOVI WHERE CODLIQUIDACION = 9302"), Valor("SELECT CODASIENTO FROM MOVIASIENTOMOVI WHERE CODLIQUIDACION = 9303"))
+        Assert.Equal(1000, Contar("SELECT SUM(D.IMPORTEDEBE) FROM MOVIASIENTOMOVI M INNER JOIN MOVIASIENTODET D ON D.CODASIENTO = M.CODASIENTO WHERE M.CODLIQUIDACION = 9302 AND D.CODPLANCUENTA = 9324"))
     End Sub
 
     <Fact>

@@ -1,11 +1,16 @@
--- Rows a new database needs for the program to start: company 1 with its branch and currency (the
--- guarani), user ADMIN with password admin holding every module of system 9 (Integración Contable) with all
--- permissions, the configuration row and the fiscal year 2026 (CONPARAMETRO).
+-- Rows a new database needs for the program to start: company 1 with its central branch 001 (the number
+-- the integration looks it up by), its cost centre and its currency (the guarani), user ADMIN with
+-- password admin holding every module of system 9 (Integración Contable) with all permissions, the
+-- configuration row and the fiscal year 2026 (CONPARAMETRO).
 INSERT INTO EMPRESA (CODEMPRESA, DESEMPRESA, NOMFANTASIA, NOMCONTRIBUYENTE, RUCCONTRIBUYENTE, DIRECCION, TELEFONO)
 VALUES (1, 'EMPRESA DE PRUEBA S.A.', 'EMPRESA DE PRUEBA', 'EMPRESA DE PRUEBA S.A.', '80000000-1', 'ASUNCION', '021 000 000')
 
 INSERT INTO SUCURSAL (CODSUCURSAL, CODEMPRESA, NUMSUCURSAL, DESSUCURSAL, TIPO, CODSUCURSALPERTENECE, INTEGRATRANSFERENCIA)
-VALUES (1, 1, '01', 'CASA CENTRAL', 1, 1, 0)
+VALUES (1, 1, '001', 'CASA CENTRAL', 1, 1, 0)
+
+-- The integration screens propose the cost centre with PRIORIDAD 1.
+INSERT INTO CENTROCOSTO (CODCENTRO, CODEMPRESA, CODSUCURSAL, NUMCENTRO, DESCENTRO, PRIORIDAD)
+VALUES (1, 1, 1, '001', 'CASA CENTRAL', 1)
 
 INSERT INTO MONEDA (CODMONEDA, CODEMPRESA, NUMMONEDA, DESMONEDA, SIMBOLO, DECIMALES, PRIORIDAD, CODUSUARIO, FECGRA)
 VALUES (1, 1, '1', 'GUARANI', 'Gs.', 0, 1, 1, GETDATE())

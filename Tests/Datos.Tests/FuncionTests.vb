@@ -25,7 +25,7 @@ Public Class FuncionTests
     <Fact>
     Public Sub LasBusquedasDevuelvenCeroCuandoNoEncuentranNada()
         Dim funcion As New Funcion.Funcion
-        Assert.Equal("CASA CENTRAL", funcion.Descripcion_Tabla("DESSUCURSAL", "SUCURSAL", "NUMSUCURSAL", "01", 1))
+        Assert.Equal("CASA CENTRAL", funcion.Descripcion_Tabla("DESSUCURSAL", "SUCURSAL", "NUMSUCURSAL", "001", 1))
         Assert.Equal("0", funcion.Descripcion_Tabla("DESSUCURSAL", "SUCURSAL", "NUMSUCURSAL", "8199", 1))
         Assert.Equal(9L, funcion.Validar_Tabla("CODSISTEMAS", "SISTEMAS", "NUMSISTEMAS", "9", CStr(1)))
         Assert.Equal(0L, funcion.Validar_Tabla("CODSISTEMAS", "SISTEMAS", "NUMSISTEMAS", "9", 81))

@@ -35,7 +35,7 @@ Module Datos
     ''' (1301, anticipos 2301), el producto 400 (venta 4301, mercadería 1401, costo 5301) y la materia
     ''' prima 401 (mercadería 1402, extra 1403), la retención (2201), las cuentas de los parámetros contables
     ''' (ventas exentas 4305 y gravadas 4301, IVA 1410/2410 y de notas de crédito 1411/2411) y de la configuración
-    ''' (exentas 4306/4307, a rendir 1110, pollo faenado 1404), la sucursal central 001 con su centro de costo, el comprobante 402 de ajustes negativos (5601), el
+    ''' (exentas 4306/4307, a rendir 1110, pollo faenado 1404), el comprobante 402 de ajustes negativos (5601), el
     ''' comprobante 400 (1104) y el 401 de diferencias de cambio, los tipos de gasto 400 (5501), 401 pérdida (5401) y
     ''' 402 ganancia (4401) por diferencia de cambio, el tipo de pago 400 (1105), los sistemas 2 a 8 de las propuestas, las formas de cobro 400 efectivo (1105) y
     ''' 401 cheque (1106), y la sucursal del número dado con su centro de costo.
@@ -64,9 +64,7 @@ Module Datos
             "INSERT INTO TIPOGASTODET(CODTIPOGASTODET, CODEMPRESA, NUMTIPOGASTODET, DESTIPOGASTODET, CODPLANCUENTA) VALUES(402, 1, 'DCN', 'GANANCIA POR DIFERENCIA DE CAMBIO', 4401) " & _
             "INSERT INTO TIPOPAGO(CODTIPOPAGO, CODEMPRESA, NUMTIPOPAGO, DESTIPOPAGO, CODPLANCUENTA, CODPLANCUENTA2) VALUES(400, 1, 'EFE', 'EFECTIVO', 1105, 1105) " & _
             "INSERT INTO TIPOFORMACOBRO(CODFORCOBRO, CODEMPRESA, NUMFORCOBRO, DESFORCOBRO, CODPLANCUENTA) VALUES(400, 1, 'EFE', 'EFECTIVO', 1105) " & _
-            "INSERT INTO TIPOFORMACOBRO(CODFORCOBRO, CODEMPRESA, NUMFORCOBRO, DESFORCOBRO, CODPLANCUENTA) VALUES(401, 1, 'CHE', 'CHEQUE', 1106) " & _
-            "INSERT INTO SUCURSAL(CODSUCURSAL, CODEMPRESA, NUMSUCURSAL, DESSUCURSAL, INTEGRATRANSFERENCIA) VALUES(399, 1, '001', 'CENTRAL', 0) " & _
-            "INSERT INTO CENTROCOSTO(CODCENTRO, CODEMPRESA, CODSUCURSAL, NUMCENTRO, DESCENTRO) VALUES(399, 1, 399, '399', 'CENTRAL') END " & _
+            "INSERT INTO TIPOFORMACOBRO(CODFORCOBRO, CODEMPRESA, NUMFORCOBRO, DESFORCOBRO, CODPLANCUENTA) VALUES(401, 1, 'CHE', 'CHEQUE', 1106) END " & _
             "INSERT INTO SISTEMAS(CODSISTEMAS, CODEMPRESA, NUMSISTEMAS, DESSISTEMAS) SELECT 400 + N, 1, CONVERT(VARCHAR, N), 'SISTEMA ' + CONVERT(VARCHAR, N) " & _
             "FROM (SELECT 2 AS N UNION SELECT 3 UNION SELECT 4 UNION SELECT 5 UNION SELECT 7 UNION SELECT 8) S WHERE NOT EXISTS (SELECT * FROM SISTEMAS WHERE NUMSISTEMAS = CONVERT(VARCHAR, N)) " & _
             "IF NOT EXISTS (SELECT * FROM SUCURSAL WHERE CODSUCURSAL = @0) BEGIN " & _
@@ -132,14 +130,14 @@ End Module
 ''' <summary>
 ''' Antes de las pruebas de cada clase borra lo que dejó una corrida anterior: las propuestas y asientos
 ''' de 2026 de la empresa 1 (las otras pruebas usan otros años u otra empresa) y los de la sucursal central
-''' 001 (399), cuyo traspaso toma todas las de la sucursal; los libros y documentos con claves 4100 a 5119;
+''' 001 (1), cuyo traspaso toma todas las de la sucursal; los libros y documentos con claves 4100 a 5119;
 ''' y las cajas, bancos, tipos, productos, empleados y la configuración de sueldos que las pruebas cargan
 ''' con el número de su sucursal.
 ''' </summary>
 Public Class Limpieza
 
     Sub New()
-        Dim propuestas As String = "MOVIASIENTO WHERE CODEMPRESA = 1 AND (CODSUCURSAL = 399 OR FECHAASIENTO BETWEEN '01/01/2026' AND '31/12/2026')"
+        Dim propuestas As String = "MOVIASIENTO WHERE CODEMPRESA = 1 AND (CODSUCURSAL = 1 OR FECHAASIENTO BETWEEN '01/01/2026' AND '31/12/2026')"
         Dim sql As String = "DELETE FROM DETASIENTO WHERE CODASIENTO IN (SELECT CODASIENTOCONTA FROM " & propuestas & ")" & _
             " DELETE FROM ASIENTOS WHERE CODASIENTO IN (SELECT CODASIENTOCONTA FROM " & propuestas & ")" & _
             " DELETE FROM MOVIASIENTODET WHERE CODASIENTO IN (SELECT CODASIENTO FROM " & propuestas & ")" & _

@@ -72,9 +72,13 @@ Public Class IntegracionContableTests
             "INSERT INTO DEBITOS(CODDEBITO, CODEMPRESA, CODBANCO, NUMCUENTA, CODTIPODEBITO, FECHA, FECHAVENCIMIENTO, IMPORTE, COTIZACION1, COTIZACION2, ANULADO, NOMBREBENE, NUMBOLETA) " & _
             "VALUES(5031, 1, 503, '503-1', 503, '03/04/2026', '03/04/2026', 5, 7000, 1, 0, 'PROVEEDOR UNO', '5031')")
         Assert.Equal("Registros Generados...", integracion.Depositos(1, 1, 20, 0, 1, 503, 0, Dia("C.FECHA", "03/04/2026"), 1))
-        Assert.Equal("Registros Generados...", integracion.Cheques(1, 1, 21, 0, 1, 503, 0, Dia("D.FECHAVENCIMIENTO", "03/04/2026"), 1))
+        ' El centro de costo que propone la pantalla: el de prioridad 1, que la base nueva da a la sucursal central.
+        Dim centro As Long = CLng(Valor("SELECT MAX(CODCENTRO) FROM CENTROCOSTO WHERE PRIORIDAD = 1 AND CODEMPRESA = 1"))
+        Assert.Equal("Registros Generados...", integracion.Cheques(1, 1, 21, 0, 1, 503, centro, Dia("D.FECHAVENCIMIENTO", "03/04/2026"), 1))
         Assert.Equal("1105 0 100000|1116 100000 0", PropuestaDe("CODCREDITO", 5030))
         Assert.Equal("1116 0 35000|2101 35000 0", PropuestaDe("CODDEBITO", 5031))
+        Assert.Equal("001 001", Texto("SELECT S.NUMSUCURSAL, C.NUMCENTRO FROM MOVIASIENTO M INNER JOIN SUCURSAL S ON M.CODSUCURSAL = S.CODSUCURSAL " & _
+            "INNER JOIN CENTROCOSTO C ON M.CODCENTRO = C.CODCENTRO AND C.CODSUCURSAL = S.CODSUCURSAL WHERE M.CODASIENTO IN (SELECT CODASIENTO FROM MOVIASIENTOMOVI WHERE CODDEBITO = 5031)"))
         Assert.Equal(" Registros eliminados correctamente", TraspasarYRevertir("503", Function() integracion.EliminarAsientosBancosCreditos(1, 1, "", Dia("C.FECHA", "03/04/2026"))))
         ' Los cheques se proponen en la sucursal central 001.
         Assert.Equal(" Registros eliminados correctamente", TraspasarYRevertir("001", Function() integracion.EliminarAsientosBancosDebitos(1, 1, "", Dia("D.FECHAVENCIMIENTO", "03/04/2026"))))

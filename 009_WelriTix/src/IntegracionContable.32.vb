@@ -235,9 +235,7 @@ Partial Public Class IntegracionContable
         sql = sql & " FROM COMPRASDETALLE COD, PRODUCTOS PR " & vbCrLf
         sql = sql & " WHERE COD.CODPRODUCTO = PR.CODPRODUCTO " & vbCrLf
         sql = sql & " AND COD.IVA = 0 AND COD.CODCOMPRA IN(SELECT INCLUYE FROM @TABLA WHERE CODCOMPRA = @CODCOMPRA) " & vbCrLf
-        ' OBS. --------------------------------------------------------------------------------------------+++++
-        '       PRODROGAR
-        sql = sql & " /* AND PR.CUENTAMERCADERIA = CS.CUENTAMERCADERIA */ ), 0) AS IMPORTEEXENTA, " & vbCrLf
+        sql = sql & " AND PR.CUENTAMERCADERIA = P.CUENTAMERCADERIA), 0) AS IMPORTEEXENTA, " & vbCrLf
         sql = sql & " 0 AS IMPORTEGRAVADA " & vbCrLf
         sql = sql & " FROM COMPRASDETALLE CD " & vbCrLf
         sql = sql & " INNER JOIN PRODUCTOS P  ON CD.CODPRODUCTO = P.CODPRODUCTO " & vbCrLf
@@ -313,16 +311,12 @@ Partial Public Class IntegracionContable
         sql = sql & " FROM COMPRASDETALLE COD, PRODUCTOS PR " & vbCrLf
         sql = sql & " WHERE COD.CODPRODUCTO = PR.CODPRODUCTO " & vbCrLf
         sql = sql & " AND COD.IVA = 0 AND COD.CODCOMPRA IN(SELECT INCLUYE FROM @TABLA WHERE CODCOMPRA = @CODCOMPRA) " & vbCrLf
-        ' OBS. ------------------------------------------------------------ ++++++++++++++++++++++++++++++++
-        '      PRODROGAR
-        sql = sql & " /* AND PR.CUENTAMERCADERIA = CS.CUENTAMERCADERIA */ ), 0) AS IMPORTEEXENTA, " & vbCrLf
+        sql = sql & " AND PR.CUENTAMERCADERIA = P.CUENTAMERCADERIA), 0) AS IMPORTEEXENTA, " & vbCrLf
         sql = sql & " ISNULL((SELECT SUM(((COD.COSTOBRUTO - ((COD.COSTOBRUTO*COD.[DESC])/100 ))* COD.CANTIDADCOMPRA) / I.COHEFICIENTE) " & vbCrLf
-        sql = sql & " FROM COMPRASDETALLE COD, IVA I " & vbCrLf
-        sql = sql & " WHERE COD.IVA <> 0 AND COD.IVA = I.PORCENTAJEIVA AND I.CODEMPRESA = @EMPRESA " & vbCrLf
+        sql = sql & " FROM COMPRASDETALLE COD, IVA I, PRODUCTOS PR " & vbCrLf
+        sql = sql & " WHERE COD.CODPRODUCTO = PR.CODPRODUCTO AND COD.IVA <> 0 AND COD.IVA = I.PORCENTAJEIVA AND I.CODEMPRESA = @EMPRESA " & vbCrLf
         sql = sql & " AND COD.CODCOMPRA IN(SELECT INCLUYE FROM @TABLA WHERE CODCOMPRA = @CODCOMPRA) " & vbCrLf
-        ' OBS. -----------++++
-        ' PRODROGAR
-        sql = sql & " /* AND CSP.CUENTAMERCADERIA = CS.CUENTAMERCADERIA */ ), 0) AS IMPORTEGRAVADA " & vbCrLf
+        sql = sql & " AND PR.CUENTAMERCADERIA = P.CUENTAMERCADERIA), 0) AS IMPORTEGRAVADA " & vbCrLf
         sql = sql & "" & vbCrLf
         sql = sql & " FROM COMPRASDETALLE CD " & vbCrLf
         sql = sql & " INNER JOIN PRODUCTOS P  ON CD.CODPRODUCTO = P.CODPRODUCTO " & vbCrLf
@@ -381,16 +375,12 @@ Partial Public Class IntegracionContable
         sql = sql & " FROM COMPRASDETALLE COD, PRODUCTOS PR " & vbCrLf
         sql = sql & " WHERE COD.CODPRODUCTO = PR.CODPRODUCTO " & vbCrLf
         sql = sql & " AND COD.IVA = 0 AND COD.CODCOMPRA IN(SELECT INCLUYE FROM @TABLA WHERE CODCOMPRA = @CODCOMPRA) " & vbCrLf
-        ' OBS. ---------------------------------------------------------------- ++++++++++++++++++++++++++++++++++
-        '       PRODROGAR
-        sql = sql & " /* AND PR.CUENTAMERCADERIA = CS.CUENTAMERCADERIA */ ), 0) AS IMPORTEEXENTA, " & vbCrLf
+        sql = sql & " AND PR.CUENTAMERCADERIA = P.CUENTAMERCADERIA), 0) AS IMPORTEEXENTA, " & vbCrLf
         sql = sql & " ISNULL((SELECT SUM(((COD.COSTOBRUTO - ((COD.COSTOBRUTO*COD.[DESC])/100 ))* COD.CANTIDADCOMPRA) / I.COHEFICIENTE) " & vbCrLf
-        sql = sql & " FROM COMPRASDETALLE COD, IVA I " & vbCrLf
-        sql = sql & " WHERE COD.IVA <> 0 AND COD.IVA = I.PORCENTAJEIVA AND I.CODEMPRESA = @EMPRESA " & vbCrLf
-        ' OBS. -----++++
-        '  PRODROGAR
+        sql = sql & " FROM COMPRASDETALLE COD, IVA I, PRODUCTOS PR " & vbCrLf
+        sql = sql & " WHERE COD.CODPRODUCTO = PR.CODPRODUCTO AND COD.IVA <> 0 AND COD.IVA = I.PORCENTAJEIVA AND I.CODEMPRESA = @EMPRESA " & vbCrLf
         sql = sql & " AND COD.CODCOMPRA IN(SELECT INCLUYE FROM @TABLA WHERE CODCOMPRA = @CODCOMPRA) " & vbCrLf
-        sql = sql & " /* AND CSP.CUENTAMERCADERIA = CS.CUENTAMERCADERIA */ ), 0) AS IMPORTEGRAVADA " & vbCrLf
+        sql = sql & " AND PR.CUENTAMERCADERIA = P.CUENTAMERCADERIA), 0) AS IMPORTEGRAVADA " & vbCrLf
         sql = sql & " " & vbCrLf
         sql = sql & " FROM COMPRASDETALLE CD " & vbCrLf
         sql = sql & " INNER JOIN PRODUCTOS P  ON CD.CODPRODUCTO = P.CODPRODUCTO " & vbCrLf

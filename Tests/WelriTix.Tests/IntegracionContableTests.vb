@@ -47,6 +47,32 @@ Public Class IntegracionContableTests
         Assert.Equal("0", Texto("SELECT COUNT(*) FROM CONCOMPRAS WHERE CODCOMPRA IN (5010, 5011)"))
     End Sub
 
+    ''' <summary>
+    ''' Una compra del proveedor 400 con el producto 400 (mercadería 1401) y la materia prima 401 (1402), IVA 10 %
+    ''' incluido en el costo; integrada como la pantalla Compras › Stock, devuelve el libro "cuenta importe movimiento|...".
+    ''' </summary>
+    Private Function CompraDeStock(ByVal codCompra As Long, ByVal fecha As String, ByVal importacion As Integer, ByVal codMoneda As Long, ByVal cotizacion As Decimal, _
+        ByVal costo400 As Decimal, ByVal costo401 As Decimal, ByVal iva As Decimal, ByVal total As Decimal) As String
+        Maestros(512)
+        Ejecutar("UPDATE CONFIGURACION SET CUENTAIMPORTACION = 2102 WHERE CODEMPRESA = 1 " & _
+            "INSERT INTO COMPRAS(CODCOMPRA, CODEMPRESA, CODSUCURSAL, CODPROVEEDOR, CODCOMPROBANTE, NUMCOMPRA, FECHACOMPRA, MODALIDADPAGO, CODMONEDA, COTIZACION1, COTIZACION2, " & _
+            "TOTALCOMPRA, TOTALIVA, BASEIMPONIBLE, TOTALEXENTA, IMPORTACION) VALUES(@0, 1, 512, 400, 400, CONVERT(VARCHAR, @0), @1, 1, @3, @4, 1, @8, @7, @5 + @6 - @7, 0, @2) " & _
+            "INSERT INTO COMPRASDETALLE(CODCOMPRA, CODPRODUCTO, CANTIDADCOMPRA, COSTOBRUTO, IVA, [DESC], FACTORPROMEDIO) VALUES(@0, 400, 1, @5, 10, 0, 1) " & _
+            "INSERT INTO COMPRASDETALLE(CODCOMPRA, CODPRODUCTO, CANTIDADCOMPRA, COSTOBRUTO, IVA, [DESC], FACTORPROMEDIO) VALUES(@0, 401, 1, @6, 10, 0, 1)", _
+            codCompra, fecha, importacion, codMoneda, cotizacion, costo400, costo401, iva, total)
+        Assert.Equal("Se ha Integrado 1 Comprobante ...", integracion.ComprasStock(1, 1, 0, Dia("C.FECHACOMPRA", fecha) & _
+            If(importacion = 1, "AND C.IMPORTACION = 1 ", "AND ISNULL(C.IMPORTACION, 0) <> 1 ")))
+        Return Texto("SELECT D.CODPLANCUENTA, D.IMPORTENETOGRAVADO, D.TIPOMOVIMIENTO FROM CONCOMPRAS C INNER JOIN CONCOMPRASDETALLE D ON C.CODCONCOMPRA = D.CODCONCOMPRA " & _
+            "WHERE C.CODCOMPRA = @0 ORDER BY D.CONLINEA", codCompra)
+    End Function
+
+    <Fact>
+    Public Sub ComprasStockLocalesLlevaACadaCuentaDeMercaderiaSoloSusProductos()
+        ' 550.000 y 440.000 con IVA: 500.000 y 400.000 a sus cuentas, el proveedor por el total.
+        Assert.Equal("1401 500000 0|1402 400000 0|2101 990000 1", CompraDeStock(5120, "13/04/2026", 0, 1, 1, 550000, 440000, 90000, 990000))
+        Assert.Equal("90000", Texto("SELECT IMPORTEIVA FROM CONCOMPRAS WHERE CODCOMPRA = 5120"))
+    End Sub
+
     <Fact>
     Public Sub CobrosAClientesProponenLaCajaAlDebeYElClienteAlHaber()
         Maestros(502)

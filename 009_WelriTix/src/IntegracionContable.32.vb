@@ -441,9 +441,9 @@ Partial Public Class IntegracionContable
         sql = sql & " DEALLOCATE CURSORDETALLE " & vbCrLf
         sql = sql & " IF @TBASEIMPONIBLE > 0 " & vbCrLf
         sql = sql & " BEGIN " & vbCrLf
-        sql = sql & " /*(Haber)conventas detalle por la diferencia entre el costo total importado y el total de la factura de origen */ " & vbCrLf
+        sql = sql & " /*(Haber)conventas detalle por la diferencia entre el costo total importado y el total de la factura de origen, más el IVA */ " & vbCrLf
         sql = sql & " SET @CUENTACOMPRADETALLE = (SELECT CUENTAIMPORTACION FROM CONFIGURACION WHERE CODEMPRESA = @EMPRESA) " & vbCrLf
-        sql = sql & " SET @IMPORTEGRAVADADETALLE =   @TOTALGRA - @TCOMPRA " & vbCrLf
+        sql = sql & " SET @IMPORTEGRAVADADETALLE =   @TOTALGRA + @TOTALIVA - @TCOMPRA " & vbCrLf
         sql = sql & " SET @TOTALEXE = 0 " & vbCrLf
         sql = sql & " SET @CONLINEA = @CONLINEA + 1 " & vbCrLf
         sql = sql & " INSERT INTO CONCOMPRASDETALLE(CODCONCOMPRA, CONLINEA, CODPLANCUENTA, IMPORTEEXENTO, " & vbCrLf

@@ -74,6 +74,14 @@ Public Class IntegracionContableTests
     End Sub
 
     <Fact>
+    Public Sub ComprasStockImportacionesCuadraConElIvaDelDespacho()
+        ' Una factura de US$ 2.000 que con los gastos cuesta 2.000 + 1.000 sin IVA, más US$ 300 de IVA: la cuenta de
+        ' importación (2102) toma la diferencia y el IVA, 1.300, para que el debe (3.000 + 300) iguale al haber.
+        Assert.Equal("1401 2000 0|1402 1000 0|2102 1300 1|2101 2000 1", CompraDeStock(5121, "14/04/2026", 1, 2, 7000, 2200, 1100, 300, 2000))
+        Assert.Equal("300", Texto("SELECT IMPORTEIVA FROM CONCOMPRAS WHERE CODCOMPRA = 5121"))
+    End Sub
+
+    <Fact>
     Public Sub CobrosAClientesProponenLaCajaAlDebeYElClienteAlHaber()
         Maestros(502)
         Ejecutar("INSERT INTO CAJA(NUMCAJA, CODSUCURSAL, CODPLANCUENTA) VALUES('502', 502, 1107) " & _

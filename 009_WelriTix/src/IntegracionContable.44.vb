@@ -147,7 +147,7 @@ Partial Public Class IntegracionContable
         & " " & condicionesCostos & " " & vbCrLf _
         & " AND P.CUENTAMERCADERIA IS NOT NULL " & vbCrLf _
         & " AND P.CUENTACOSTO IS NOT NULL " & vbCrLf _
-        & " AND MONTH(V.FECHAVENTA) = @MES  " & vbCrLf _
+        & " AND MONTH(V.FECHAVENTA) = MONTH(@FECHAVENTA) " & vbCrLf _
         & " AND V.ESTADO = 0 " & vbCrLf _
         & " AND ISNULL((SELECT (M.CODVENTA) FROM MOVIASIENTOMOVI M WHERE M.CODVENTA = V.CODVENTA),0) = 0 " & vbCrLf _
         & " AND (SELECT COUNT(VDD.CODPRODUCTO) FROM VENTASDETALLE VDD WHERE VDD.COSTOPROMEDIO = 0 AND VDD.CODVENTA = V.CODVENTA) = 0  " _

@@ -195,6 +195,22 @@ Public Class IntegracionContableTests
     End Sub
 
     <Fact>
+    Public Sub CostosDeVentasUneCadaVentaALaPropuestaDeSuMes()
+        Maestros(513)
+        ' Marzo, abril y mayo: una, dos y tres unidades a costo 600.
+        For mes As Integer = 3 To 5
+            Venta(5127 + mes, 513, "15/0" & mes & "/2026", 1, 1, 1, mes - 2, 55000)
+        Next
+        integracion.fechaasiento = "31/05/2026"
+        Assert.Equal("Registros Generados...", integracion.CostosDeVentas(1, 1, 22, 0, 1, 513, 0, "AND V.FECHAVENTA >= CAST('01/03/2026' AS DATETIME) " & _
+            "AND V.FECHAVENTA <= CAST('31/05/2026' AS DATETIME) AND S.NUMSUCURSAL BETWEEN '513' AND '513' ", 1))
+        ' Una propuesta por mes, al último día del mes, unida a las ventas de ese mes.
+        Assert.Equal("1401 0 1200|5301 1200 0", PropuestaDe("CODVENTA", 5131))
+        Assert.Equal("1401 0 1800|5301 1800 0", PropuestaDe("CODVENTA", 5132))
+        Assert.Equal(#4/30/2026#, Valor("SELECT M.FECHAASIENTO FROM MOVIASIENTO M INNER JOIN MOVIASIENTOMOVI MM ON M.CODASIENTO = MM.CODASIENTO WHERE MM.CODVENTA = 5131"))
+    End Sub
+
+    <Fact>
     Public Sub SueldosProponenAnticiposLiquidacionesYProvision()
         Maestros(509)
         Ejecutar("INSERT INTO CUENTABANCARIA(CODBANCO, NUMCUENTA, CODMONEDA, CODPLANCUENTA) VALUES(509, '509-1', 1, 1119) " & _

@@ -25,6 +25,19 @@ Partial Public Class IntegracionContable
         cotizacion2 = cotizacion2.Replace(",", ".")
         sql = ""
         Dim cont As Long
+        ' Después del ciclo, el último asiento se cuadra como los anteriores al empezar el siguiente.
+        Dim cuadrarUltimo As String = " IF @SUMADEBE > @SUMAHABER " & vbCrLf & _
+                  " BEGIN " & vbCrLf & _
+                  " SET @DIFERENCIA = @SUMADEBE  - @SUMAHABER " & vbCrLf & _
+                  " UPDATE MOVIASIENTODET SET IMPORTEHABER = IMPORTEHABER + @DIFERENCIA " & vbCrLf & _
+                  " WHERE CODASIENTO = @CODASIENTO AND CODDETASIENTO = @ULTIMALINEAHABER " & vbCrLf & _
+                  " END " & vbCrLf & _
+                  " IF @SUMADEBE < @SUMAHABER " & vbCrLf & _
+                  " BEGIN " & vbCrLf & _
+                  " SET @DIFERENCIA = @SUMAHABER  - @SUMADEBE " & vbCrLf & _
+                  " UPDATE MOVIASIENTODET SET IMPORTEDEBE = IMPORTEDEBE + @DIFERENCIA " & vbCrLf & _
+                  " WHERE CODASIENTO = @CODASIENTO AND CODDETASIENTO = @ULTIMALINEADEBE " & vbCrLf & _
+                  " END " & vbCrLf
 
         If Tipo = 1 Then
             sql = " DECLARE @CODEMPRESA NUMERIC(9) " & vbCrLf & _
@@ -165,7 +178,7 @@ Partial Public Class IntegracionContable
                   " @COTIZACION1, @COTIZACION2, @CODSUCURSALAJUSTE, @IMPORTE, @CODPLANCUENTA, @ORDENFECHA " & vbCrLf & _
                   " END " & vbCrLf & _
                   " CLOSE CURSORAJUSTES " & vbCrLf & _
-                  " DEALLOCATE CURSORAJUSTES " & vbCrLf & _
+                  " DEALLOCATE CURSORAJUSTES " & vbCrLf & cuadrarUltimo & _
                   " SELECT @CONTADOR AS CONTADOR "
 
         ElseIf Tipo = 2 Then
@@ -339,7 +352,7 @@ Partial Public Class IntegracionContable
                   " @COTIZACION1, @COTIZACION2, @CODSUCURSALAJUSTE, @DESSUCURSALPERTENECE, @IMPORTE, @CODPLANCUENTA, @ORDENFECHA " & vbCrLf & _
                   " END " & vbCrLf & _
                   " CLOSE CURSORAJUSTES " & vbCrLf & _
-                  " DEALLOCATE CURSORAJUSTES " & vbCrLf & _
+                  " DEALLOCATE CURSORAJUSTES " & vbCrLf & cuadrarUltimo & _
                   " IF @CONTADOR > 0 " & vbCrLf & _
                   " BEGIN " & vbCrLf & _
                   " DECLARE CURSORMOVIASIENTOMOVI CURSOR  FOR " & vbCrLf & _
@@ -543,7 +556,7 @@ Partial Public Class IntegracionContable
                   " @COTIZACION1, @COTIZACION2, @CODSUCURSALAJUSTE, @DESSUCURSALPERTENECE, @IMPORTE, @CODPLANCUENTA, @ORDENFECHA " & vbCrLf & _
                   " END " & vbCrLf & _
                   " CLOSE CURSORAJUSTES " & vbCrLf & _
-                  " DEALLOCATE CURSORAJUSTES " & vbCrLf & _
+                  " DEALLOCATE CURSORAJUSTES " & vbCrLf & cuadrarUltimo & _
                   " IF @CONTADOR > 0 " & vbCrLf & _
                   " BEGIN " & vbCrLf & _
                   " DECLARE CURSORMOVIASIENTOMOVI CURSOR  FOR " & vbCrLf & _

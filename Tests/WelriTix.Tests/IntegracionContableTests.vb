@@ -211,6 +211,21 @@ Public Class IntegracionContableTests
     End Sub
 
     <Fact>
+    Public Sub AjustesCuadranElUltimoAsientoDeCadaCorrida()
+        Maestros(514)
+        Ejecutar("UPDATE SUCURSAL SET CODSUCURSALPERTENECE = 514 WHERE CODSUCURSAL = 514")
+        ' Por movimiento, diario y mensual: un ajuste con costos con decimales, cuyas líneas redondeadas (101 + 101) no dan el total (201).
+        For Each ajuste As Object() In New Object()() {New Object() {1, 5140, "16/04/2026"}, New Object() {2, 5141, "17/04/2026"}, New Object() {3, 5142, "18/05/2026"}}
+            Ejecutar("INSERT INTO AJUSTE(CODAJUSTE, CODEMPRESA, CODSUCURSAL, CODCOMPROBANTE, NUMAJUSTE, FECHAAJUSTE, CODMONEDA, COTIZACION1, COTIZACION2, TIPOAJUSTE) " & _
+                "VALUES(@0, 1, 514, 402, @0, @1, 1, 1, 1, 0) " & _
+                "INSERT INTO AJUSTEDETALLE(CODAJUSTE, CODPRODUCTO, CANTIDADAJUSTE, COSTOPROMEDIO) VALUES(@0, 400, 1, 100.5) " & _
+                "INSERT INTO AJUSTEDETALLE(CODAJUSTE, CODPRODUCTO, CANTIDADAJUSTE, COSTOPROMEDIO) VALUES(@0, 401, 1, 100.5)", ajuste(1), ajuste(2))
+            Assert.Equal("Registros Generados...", integracion.Ajustes(1, 1, 17, 0, 1, 514, 0, Dia("AJ.FECHAAJUSTE", ajuste(2)), ajuste(0)))
+            Assert.Equal("1401 0 101|1402 0 101|5601 202 0", PropuestaDe("CODAJUSTE", ajuste(1)))
+        Next
+    End Sub
+
+    <Fact>
     Public Sub SueldosProponenAnticiposLiquidacionesYProvision()
         Maestros(509)
         Ejecutar("INSERT INTO CUENTABANCARIA(CODBANCO, NUMCUENTA, CODMONEDA, CODPLANCUENTA) VALUES(509, '509-1', 1, 1119) " & _

@@ -32,6 +32,8 @@ Partial Public Class IntegracionContable
               " INNER JOIN SUCURSAL S ON C.CODSUCURSAL = S.CODSUCURSAL " & vbCrLf & _
               " INNER JOIN TIPOCOMPROBANTE TC ON C.CODCOMPROBANTE = TC.CODCOMPROBANTE " & vbCrLf & _
               " WHERE C.ESTADO = 5 AND C.CODEMPRESA =  " & empCodigo & "  " & condiciones & " )"
+        ' El IVA del libro (MAGICIVA) se borra con el mismo filtro que su detalle.
+        sql = sql.Substring(0, sql.IndexOf(" UPDATE COMPRAS")).Replace("CONCOMPRASDETALLE", "MAGICIVA") & sql
         Dim nro As Integer
         Try
             myTrans = cnn.BeginTransaction(IsolationLevel.ReadCommitted, "EliminarIntegComprasProv")
@@ -93,6 +95,8 @@ Partial Public Class IntegracionContable
               " INNER JOIN SUCURSAL S ON C.CODSUCURSAL = S.CODSUCURSAL " & vbCrLf & _
               " INNER JOIN TIPOCOMPROBANTE TC ON C.CODCOMPROBANTE = TC.CODCOMPROBANTE " & vbCrLf & _
               " WHERE (C.ESTADO IS NULL or C.ESTADO = 7) AND C.CODEMPRESA =  " & empCodigo & "  " & condiciones & " )"
+        ' El IVA del libro (MAGICIVA) se borra con el mismo filtro que su detalle.
+        sql = sql.Substring(0, sql.IndexOf(" UPDATE COMPRAS")).Replace("CONCOMPRASDETALLE", "MAGICIVA") & sql
         Dim nro As Integer
         Try
             myTrans = cnn.BeginTransaction(IsolationLevel.Snapshot, "EliminarIntegComprasStock")
@@ -139,6 +143,8 @@ Partial Public Class IntegracionContable
               " INNER JOIN TIPOCOMPROBANTE TC ON VE.CODCOMPROBANTE = TC.CODCOMPROBANTE " & vbCrLf & _
               " WHERE VE.ESTADO = 5  AND (SELECT COUNT(CODVENTA) FROM VENTASDETALLE WHERE CODVENTA = VE.CODVENTA ) = 0 " & vbCrLf & _
               " AND VE.CODEMPRESA =  " & empCodigo & " " & condiciones & " ))"
+        ' El IVA del libro (MAGICIVA) se borra con el mismo filtro que su detalle.
+        sql = sql.Replace("CONVENTASDETALLE", "MAGICIVA") & sql
 
         sql = sql + " DELETE FROM CONVENTAS " & vbCrLf & _
               " WHERE CODVENTA IS NOT NULL " & vbCrLf & _
@@ -193,6 +199,8 @@ Partial Public Class IntegracionContable
               " AND V.CODASIENTO IS NULL   " & vbCrLf & _
               " AND VE.ESTADO  <> 5  " & vbCrLf & _
               " AND V.CODEMPRESA =     " & empCodigo & " " & condiciones & "  "
+        ' El IVA del libro (MAGICIVA) se borra con el mismo filtro que su detalle.
+        sql = sql.Replace("CONVENTASDETALLE", "MAGICIVA") & sql
 
         sql = sql + " DELETE FROM CONVENTAS  " & vbCrLf & _
               " FROM CONVENTAS V  with (nolock) " & vbCrLf & _

@@ -130,7 +130,7 @@ End Module
 ''' <summary>
 ''' Antes de las pruebas de cada clase borra lo que dejó una corrida anterior: las propuestas y asientos
 ''' de 2026 de la empresa 1 (las otras pruebas usan otros años u otra empresa) y los de la sucursal central
-''' 001 (1), cuyo traspaso toma todas las de la sucursal; los libros y documentos con claves 4100 a 5149;
+''' 001 (1), cuyo traspaso toma todas las de la sucursal; los libros, con su IVA, y documentos con claves 4100 a 5149;
 ''' y las cajas, bancos, tipos, productos, empleados y la configuración de sueldos que las pruebas cargan
 ''' con el número de su sucursal.
 ''' </summary>
@@ -143,7 +143,9 @@ Public Class Limpieza
             " DELETE FROM MOVIASIENTODET WHERE CODASIENTO IN (SELECT CODASIENTO FROM " & propuestas & ")" & _
             " DELETE FROM MOVIASIENTOMOVI WHERE CODASIENTO IN (SELECT CODASIENTO FROM " & propuestas & ") DELETE FROM " & propuestas & _
             " DELETE FROM CONCOMPRASDETALLE WHERE CODCONCOMPRA IN (SELECT CODCONCOMPRA FROM CONCOMPRAS WHERE CODCOMPRA BETWEEN 4100 AND 5149)" & _
+            " DELETE FROM MAGICIVA WHERE CODCONCOMPRA IN (SELECT CODCONCOMPRA FROM CONCOMPRAS WHERE CODCOMPRA BETWEEN 4100 AND 5149)" & _
             " DELETE FROM CONVENTASDETALLE WHERE CODCONVENTAS IN (SELECT CODCONVENTAS FROM CONVENTAS WHERE CODVENTA BETWEEN 4100 AND 5149)" & _
+            " DELETE FROM MAGICIVA WHERE CODCONVENTAS IN (SELECT CODCONVENTAS FROM CONVENTAS WHERE CODVENTA BETWEEN 4100 AND 5149)" & _
             " DELETE FROM CUENTACAJA WHERE NUMCAJA IN (SELECT NUMCAJA FROM CAJA WHERE CODSUCURSAL BETWEEN 402 AND 699)" & _
             " DELETE FROM CAJA WHERE CODSUCURSAL BETWEEN 402 AND 699 DELETE FROM SUELDOCONFIG WHERE CODEMPRESA = 1"
         ' Cada grupo: la columna de la clave y las tablas que la tienen.

@@ -41,10 +41,12 @@ Public Class IntegracionContableTests
         ' Stock: mercadería sin IVA al debe, proveedor al haber; proveedores: el tipo de gasto al debe.
         Assert.Equal("5010 1401 100000 0|5010 2101 110000 1|5011 5501 50000 0|5011 2101 55000 1", Texto("SELECT C.CODCOMPRA, D.CODPLANCUENTA, D.IMPORTENETOGRAVADO, " & _
             "D.TIPOMOVIMIENTO FROM CONCOMPRAS C INNER JOIN CONCOMPRASDETALLE D ON C.CODCONCOMPRA = D.CODCONCOMPRA WHERE C.CODCOMPRA IN (5010, 5011) ORDER BY C.CODCOMPRA, D.CONLINEA"))
-        ' Las reversiones del libro quitan lo que aún no pasó a asientos.
+        Dim libro As String = Texto("SELECT CODCONCOMPRA FROM CONCOMPRAS WHERE CODCOMPRA IN (5010, 5011)").Replace("|", ", ")
+        Assert.Equal("15000", Texto("SELECT SUM(IMPUESTO) FROM MAGICIVA WHERE CODCONCOMPRA IN (" & libro & ")"))
+        ' Las reversiones del libro quitan lo que aún no pasó a asientos, con su IVA.
         Assert.Equal(" Registros eliminados correctamente", integracion.EliminarIntegracionComprasStock(1, fecha))
         Assert.Equal(" Registros eliminados correctamente", integracion.EliminarIntegracionComprasProveedores(1, fecha))
-        Assert.Equal("0", Texto("SELECT COUNT(*) FROM CONCOMPRAS WHERE CODCOMPRA IN (5010, 5011)"))
+        Assert.Equal("0 0", Texto("SELECT COUNT(*), (SELECT COUNT(*) FROM MAGICIVA WHERE CODCONCOMPRA IN (" & libro & ")) FROM CONCOMPRAS WHERE CODCOMPRA IN (5010, 5011)"))
     End Sub
 
     ''' <summary>
@@ -188,10 +190,12 @@ Public Class IntegracionContableTests
         Assert.Equal("5080 4301 100000 1|5080 1301 110000 0|5081 1301 110000 0|5081 4301 100000 1", Texto("SELECT C.CODVENTA, D.CODPLANCUENTA, D.IMPORTENETOGRAVADO, " & _
             "D.TIPOMOVIMIENTO FROM CONVENTAS C INNER JOIN CONVENTASDETALLE D ON C.CODCONVENTAS = D.CODCONVENTAS WHERE C.CODVENTA IN (5080, 5081) ORDER BY C.CODVENTA, D.CONLINEA"))
         Assert.Equal("1401 0 1200|5301 1200 0", PropuestaDe("CODVENTA", 5080))
-        ' Las reversiones del libro de ventas que llama la pantalla, con el alias VE.
+        Dim libro As String = Texto("SELECT CODCONVENTAS FROM CONVENTAS WHERE CODVENTA IN (5080, 5081)").Replace("|", ", ")
+        Assert.Equal("20000", Texto("SELECT SUM(IMPUESTO) FROM MAGICIVA WHERE CODCONVENTAS IN (" & libro & ")"))
+        ' Las reversiones del libro de ventas que llama la pantalla, con el alias VE, quitan también su IVA.
         Assert.Equal(" Registros eliminados correctamente", integracion.EliminarIntegracionVentasClientes(1, Dia("VE.FECHAVENTA", "08/04/2026")))
         Assert.Equal(" Registros eliminados correctamente", integracion.EliminarIntegracionVentasStock(1, Dia("VE.FECHAVENTA", "08/04/2026")))
-        Assert.Equal("0", Texto("SELECT COUNT(*) FROM CONVENTAS WHERE CODVENTA IN (5080, 5081)"))
+        Assert.Equal("0 0", Texto("SELECT COUNT(*), (SELECT COUNT(*) FROM MAGICIVA WHERE CODCONVENTAS IN (" & libro & ")) FROM CONVENTAS WHERE CODVENTA IN (5080, 5081)"))
     End Sub
 
     <Fact>

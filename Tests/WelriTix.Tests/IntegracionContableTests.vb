@@ -41,10 +41,46 @@ Public Class IntegracionContableTests
         ' Stock: mercadería sin IVA al debe, proveedor al haber; proveedores: el tipo de gasto al debe.
         Assert.Equal("5010 1401 100000 0|5010 2101 110000 1|5011 5501 50000 0|5011 2101 55000 1", Texto("SELECT C.CODCOMPRA, D.CODPLANCUENTA, D.IMPORTENETOGRAVADO, " & _
             "D.TIPOMOVIMIENTO FROM CONCOMPRAS C INNER JOIN CONCOMPRASDETALLE D ON C.CODCONCOMPRA = D.CODCONCOMPRA WHERE C.CODCOMPRA IN (5010, 5011) ORDER BY C.CODCOMPRA, D.CONLINEA"))
-        ' Las reversiones del libro quitan lo que aún no pasó a asientos.
+        Dim libro As String = Texto("SELECT CODCONCOMPRA FROM CONCOMPRAS WHERE CODCOMPRA IN (5010, 5011)").Replace("|", ", ")
+        Assert.Equal("15000", Texto("SELECT SUM(IMPUESTO) FROM MAGICIVA WHERE CODCONCOMPRA IN (" & libro & ")"))
+        ' Las reversiones del libro quitan lo que aún no pasó a asientos, con su IVA.
         Assert.Equal(" Registros eliminados correctamente", integracion.EliminarIntegracionComprasStock(1, fecha))
         Assert.Equal(" Registros eliminados correctamente", integracion.EliminarIntegracionComprasProveedores(1, fecha))
-        Assert.Equal("0", Texto("SELECT COUNT(*) FROM CONCOMPRAS WHERE CODCOMPRA IN (5010, 5011)"))
+        Assert.Equal("0 0", Texto("SELECT COUNT(*), (SELECT COUNT(*) FROM MAGICIVA WHERE CODCONCOMPRA IN (" & libro & ")) FROM CONCOMPRAS WHERE CODCOMPRA IN (5010, 5011)"))
+    End Sub
+
+    ''' <summary>
+    ''' Una compra del proveedor 400 con el producto 400 (mercadería 1401) y la materia prima 401 (1402), IVA 10 %
+    ''' incluido en el costo; integrada como la pantalla Compras › Stock, devuelve el libro "cuenta importe movimiento|...".
+    ''' </summary>
+    Private Function CompraDeStock(ByVal codCompra As Long, ByVal fecha As String, ByVal importacion As Integer, ByVal codMoneda As Long, ByVal cotizacion As Decimal, _
+        ByVal costo400 As Decimal, ByVal costo401 As Decimal, ByVal iva As Decimal, ByVal total As Decimal) As String
+        Maestros(512)
+        Ejecutar("UPDATE CONFIGURACION SET CUENTAIMPORTACION = 2102 WHERE CODEMPRESA = 1 " & _
+            "INSERT INTO COMPRAS(CODCOMPRA, CODEMPRESA, CODSUCURSAL, CODPROVEEDOR, CODCOMPROBANTE, NUMCOMPRA, FECHACOMPRA, MODALIDADPAGO, CODMONEDA, COTIZACION1, COTIZACION2, " & _
+            "TOTALCOMPRA, TOTALIVA, BASEIMPONIBLE, TOTALEXENTA, IMPORTACION) VALUES(@0, 1, 512, 400, 400, CONVERT(VARCHAR, @0), @1, 1, @3, @4, 1, @8, @7, @5 + @6 - @7, 0, @2) " & _
+            "INSERT INTO COMPRASDETALLE(CODCOMPRA, CODPRODUCTO, CANTIDADCOMPRA, COSTOBRUTO, IVA, [DESC], FACTORPROMEDIO) VALUES(@0, 400, 1, @5, 10, 0, 1) " & _
+            "INSERT INTO COMPRASDETALLE(CODCOMPRA, CODPRODUCTO, CANTIDADCOMPRA, COSTOBRUTO, IVA, [DESC], FACTORPROMEDIO) VALUES(@0, 401, 1, @6, 10, 0, 1)", _
+            codCompra, fecha, importacion, codMoneda, cotizacion, costo400, costo401, iva, total)
+        Assert.Equal("Se ha Integrado 1 Comprobante ...", integracion.ComprasStock(1, 1, 0, Dia("C.FECHACOMPRA", fecha) & _
+            If(importacion = 1, "AND C.IMPORTACION = 1 ", "AND ISNULL(C.IMPORTACION, 0) <> 1 ")))
+        Return Texto("SELECT D.CODPLANCUENTA, D.IMPORTENETOGRAVADO, D.TIPOMOVIMIENTO FROM CONCOMPRAS C INNER JOIN CONCOMPRASDETALLE D ON C.CODCONCOMPRA = D.CODCONCOMPRA " & _
+            "WHERE C.CODCOMPRA = @0 ORDER BY D.CONLINEA", codCompra)
+    End Function
+
+    <Fact>
+    Public Sub ComprasStockLocalesLlevaACadaCuentaDeMercaderiaSoloSusProductos()
+        ' 550.000 y 440.000 con IVA: 500.000 y 400.000 a sus cuentas, el proveedor por el total.
+        Assert.Equal("1401 500000 0|1402 400000 0|2101 990000 1", CompraDeStock(5120, "13/04/2026", 0, 1, 1, 550000, 440000, 90000, 990000))
+        Assert.Equal("90000", Texto("SELECT IMPORTEIVA FROM CONCOMPRAS WHERE CODCOMPRA = 5120"))
+    End Sub
+
+    <Fact>
+    Public Sub ComprasStockImportacionesCuadraConElIvaDelDespacho()
+        ' Una factura de US$ 2.000 que con los gastos cuesta 2.000 + 1.000 sin IVA, más US$ 300 de IVA: la cuenta de
+        ' importación (2102) toma la diferencia y el IVA, 1.300, para que el debe (3.000 + 300) iguale al haber.
+        Assert.Equal("1401 2000 0|1402 1000 0|2102 1300 1|2101 2000 1", CompraDeStock(5121, "14/04/2026", 1, 2, 7000, 2200, 1100, 300, 2000))
+        Assert.Equal("300", Texto("SELECT IMPORTEIVA FROM CONCOMPRAS WHERE CODCOMPRA = 5121"))
     End Sub
 
     <Fact>
@@ -72,9 +108,13 @@ Public Class IntegracionContableTests
             "INSERT INTO DEBITOS(CODDEBITO, CODEMPRESA, CODBANCO, NUMCUENTA, CODTIPODEBITO, FECHA, FECHAVENCIMIENTO, IMPORTE, COTIZACION1, COTIZACION2, ANULADO, NOMBREBENE, NUMBOLETA) " & _
             "VALUES(5031, 1, 503, '503-1', 503, '03/04/2026', '03/04/2026', 5, 7000, 1, 0, 'PROVEEDOR UNO', '5031')")
         Assert.Equal("Registros Generados...", integracion.Depositos(1, 1, 20, 0, 1, 503, 0, Dia("C.FECHA", "03/04/2026"), 1))
-        Assert.Equal("Registros Generados...", integracion.Cheques(1, 1, 21, 0, 1, 503, 0, Dia("D.FECHAVENCIMIENTO", "03/04/2026"), 1))
+        ' El centro de costo que propone la pantalla: el de prioridad 1, que la base nueva da a la sucursal central.
+        Dim centro As Long = CLng(Valor("SELECT MAX(CODCENTRO) FROM CENTROCOSTO WHERE PRIORIDAD = 1 AND CODEMPRESA = 1"))
+        Assert.Equal("Registros Generados...", integracion.Cheques(1, 1, 21, 0, 1, 503, centro, Dia("D.FECHAVENCIMIENTO", "03/04/2026"), 1))
         Assert.Equal("1105 0 100000|1116 100000 0", PropuestaDe("CODCREDITO", 5030))
         Assert.Equal("1116 0 35000|2101 35000 0", PropuestaDe("CODDEBITO", 5031))
+        Assert.Equal("001 001", Texto("SELECT S.NUMSUCURSAL, C.NUMCENTRO FROM MOVIASIENTO M INNER JOIN SUCURSAL S ON M.CODSUCURSAL = S.CODSUCURSAL " & _
+            "INNER JOIN CENTROCOSTO C ON M.CODCENTRO = C.CODCENTRO AND C.CODSUCURSAL = S.CODSUCURSAL WHERE M.CODASIENTO IN (SELECT CODASIENTO FROM MOVIASIENTOMOVI WHERE CODDEBITO = 5031)"))
         Assert.Equal(" Registros eliminados correctamente", TraspasarYRevertir("503", Function() integracion.EliminarAsientosBancosCreditos(1, 1, "", Dia("C.FECHA", "03/04/2026"))))
         ' Los cheques se proponen en la sucursal central 001.
         Assert.Equal(" Registros eliminados correctamente", TraspasarYRevertir("001", Function() integracion.EliminarAsientosBancosDebitos(1, 1, "", Dia("D.FECHAVENCIMIENTO", "03/04/2026"))))
@@ -150,10 +190,43 @@ Public Class IntegracionContableTests
         Assert.Equal("5080 4301 100000 1|5080 1301 110000 0|5081 1301 110000 0|5081 4301 100000 1", Texto("SELECT C.CODVENTA, D.CODPLANCUENTA, D.IMPORTENETOGRAVADO, " & _
             "D.TIPOMOVIMIENTO FROM CONVENTAS C INNER JOIN CONVENTASDETALLE D ON C.CODCONVENTAS = D.CODCONVENTAS WHERE C.CODVENTA IN (5080, 5081) ORDER BY C.CODVENTA, D.CONLINEA"))
         Assert.Equal("1401 0 1200|5301 1200 0", PropuestaDe("CODVENTA", 5080))
-        ' Las reversiones del libro de ventas que llama la pantalla, con el alias VE.
+        Dim libro As String = Texto("SELECT CODCONVENTAS FROM CONVENTAS WHERE CODVENTA IN (5080, 5081)").Replace("|", ", ")
+        Assert.Equal("20000", Texto("SELECT SUM(IMPUESTO) FROM MAGICIVA WHERE CODCONVENTAS IN (" & libro & ")"))
+        ' Las reversiones del libro de ventas que llama la pantalla, con el alias VE, quitan también su IVA.
         Assert.Equal(" Registros eliminados correctamente", integracion.EliminarIntegracionVentasClientes(1, Dia("VE.FECHAVENTA", "08/04/2026")))
         Assert.Equal(" Registros eliminados correctamente", integracion.EliminarIntegracionVentasStock(1, Dia("VE.FECHAVENTA", "08/04/2026")))
-        Assert.Equal("0", Texto("SELECT COUNT(*) FROM CONVENTAS WHERE CODVENTA IN (5080, 5081)"))
+        Assert.Equal("0 0", Texto("SELECT COUNT(*), (SELECT COUNT(*) FROM MAGICIVA WHERE CODCONVENTAS IN (" & libro & ")) FROM CONVENTAS WHERE CODVENTA IN (5080, 5081)"))
+    End Sub
+
+    <Fact>
+    Public Sub CostosDeVentasUneCadaVentaALaPropuestaDeSuMes()
+        Maestros(513)
+        ' Marzo, abril y mayo: una, dos y tres unidades a costo 600.
+        For mes As Integer = 3 To 5
+            Venta(5127 + mes, 513, "15/0" & mes & "/2026", 1, 1, 1, mes - 2, 55000)
+        Next
+        integracion.fechaasiento = "31/05/2026"
+        Assert.Equal("Registros Generados...", integracion.CostosDeVentas(1, 1, 22, 0, 1, 513, 0, "AND V.FECHAVENTA >= CAST('01/03/2026' AS DATETIME) " & _
+            "AND V.FECHAVENTA <= CAST('31/05/2026' AS DATETIME) AND S.NUMSUCURSAL BETWEEN '513' AND '513' ", 1))
+        ' Una propuesta por mes, al último día del mes, unida a las ventas de ese mes.
+        Assert.Equal("1401 0 1200|5301 1200 0", PropuestaDe("CODVENTA", 5131))
+        Assert.Equal("1401 0 1800|5301 1800 0", PropuestaDe("CODVENTA", 5132))
+        Assert.Equal(#4/30/2026#, Valor("SELECT M.FECHAASIENTO FROM MOVIASIENTO M INNER JOIN MOVIASIENTOMOVI MM ON M.CODASIENTO = MM.CODASIENTO WHERE MM.CODVENTA = 5131"))
+    End Sub
+
+    <Fact>
+    Public Sub AjustesCuadranElUltimoAsientoDeCadaCorrida()
+        Maestros(514)
+        Ejecutar("UPDATE SUCURSAL SET CODSUCURSALPERTENECE = 514 WHERE CODSUCURSAL = 514")
+        ' Por movimiento, diario y mensual: un ajuste con costos con decimales, cuyas líneas redondeadas (101 + 101) no dan el total (201).
+        For Each ajuste As Object() In New Object()() {New Object() {1, 5140, "16/04/2026"}, New Object() {2, 5141, "17/04/2026"}, New Object() {3, 5142, "18/05/2026"}}
+            Ejecutar("INSERT INTO AJUSTE(CODAJUSTE, CODEMPRESA, CODSUCURSAL, CODCOMPROBANTE, NUMAJUSTE, FECHAAJUSTE, CODMONEDA, COTIZACION1, COTIZACION2, TIPOAJUSTE) " & _
+                "VALUES(@0, 1, 514, 402, @0, @1, 1, 1, 1, 0) " & _
+                "INSERT INTO AJUSTEDETALLE(CODAJUSTE, CODPRODUCTO, CANTIDADAJUSTE, COSTOPROMEDIO) VALUES(@0, 400, 1, 100.5) " & _
+                "INSERT INTO AJUSTEDETALLE(CODAJUSTE, CODPRODUCTO, CANTIDADAJUSTE, COSTOPROMEDIO) VALUES(@0, 401, 1, 100.5)", ajuste(1), ajuste(2))
+            Assert.Equal("Registros Generados...", integracion.Ajustes(1, 1, 17, 0, 1, 514, 0, Dia("AJ.FECHAAJUSTE", ajuste(2)), ajuste(0)))
+            Assert.Equal("1401 0 101|1402 0 101|5601 202 0", PropuestaDe("CODAJUSTE", ajuste(1)))
+        Next
     End Sub
 
     <Fact>

@@ -261,7 +261,7 @@ public sealed class Session : IDisposable
                 DefineModule(p.ProcedureReference.Name.BaseIdentifier.Value, "P", p, p is not CreateProcedureStatement || p is CreateOrAlterProcedureStatement);
                 return Flow.Next;
             case FunctionStatementBody fn:
-                if (fn.ReturnType is not ScalarFunctionReturnType) throw new SqlError(50000, "only scalar functions are supported by the stand-in");
+                if (fn.ReturnType is not (ScalarFunctionReturnType or TableValuedFunctionReturnType)) throw new SqlError(50000, "only scalar and multi-statement table-valued functions are supported by the stand-in");
                 DefineModule(fn.Name.BaseIdentifier.Value, "FN", fn, fn is not CreateFunctionStatement || fn is CreateOrAlterFunctionStatement);
                 return Flow.Next;
             case DropProcedureStatement or DropFunctionStatement:
@@ -636,15 +636,28 @@ public sealed class Session : IDisposable
         return m != null && m.Type == "FN" ? m : throw new SqlError(4121, $"Cannot find either column \"dbo\" or the user-defined function or aggregate \"dbo.{name}\", or the name is ambiguous.");
     }
 
+    /// <summary>Runs a function; a table-valued one leaves its rows in the temporary table that FunctionTable names.</summary>
     public object CallFunction(Module m, IList<ScalarExpression> args)
     {
         var values = args.Select(a => Eval(a, out _)).ToList();
-        var rt = SqlType.From(((ScalarFunctionReturnType)((FunctionStatementBody)m.Def).ReturnType).DataType);
         var f = Enter(m, values.Select(v => ((string)null, v, false)).ToList(), out var _);
         var saved = F; F = f;
-        try { Run(m.Body.Statements); }
+        try
+        {
+            if (ReturnTable(m) is { } t) DeclareTable(t.VariableName.Value, t.Definition);
+            Run(m.Body.Statements);
+        }
         finally { F = saved; }
-        return Conv.To(f.ReturnValue, rt);
+        return ((FunctionStatementBody)m.Def).ReturnType is ScalarFunctionReturnType s ? Conv.To(f.ReturnValue, SqlType.From(s.DataType)) : 0;
+    }
+
+    static DeclareTableVariableBody ReturnTable(Module m) => (((FunctionStatementBody)m.Def).ReturnType as TableValuedFunctionReturnType)?.DeclareTableVariableBody;
+
+    /// <summary>A multi-statement table-valued function read in FROM: its RETURNS table as the call declares it, one frame down.</summary>
+    public TableInfo FunctionTable(Module m)
+    {
+        var t = ReturnTable(m);
+        return new TableInfo(m.Name, Tr.Q($"tv{F.Depth + 1}_{t.VariableName.Value.TrimStart('@')}"), ColumnsOf(t.Definition, out _));
     }
 
     Frame Enter(Module m, List<(string name, object value, bool isDefault)> args, out List<ProcedureParameter> ps)

@@ -377,6 +377,17 @@ public sealed class Tr(Session s)
                         _ => $"{l} LEFT JOIN LATERAL {r} ON true"
                     };
                 }
+            case SchemaObjectFunctionTableReference fn:
+                {
+                    var m = S.UserFunction(fn.SchemaObject.BaseIdentifier.Value);
+                    var tab = S.FunctionTable(m);
+                    var args = fn.Parameters.ToList();
+                    // The call fills the table when the statement's values are bound, before PostgreSQL reads it.
+                    slots.Add(new Slot(SqlType.Int, () => S.CallFunction(m, args)));
+                    var alias = fn.Alias?.Value ?? m.Name;
+                    scope.Sources.Add(new Source(alias, tab.Columns, tab));
+                    return $"{tab.Pg} AS {Q(alias)}";
+                }
             case JoinParenthesisTableReference p: return "(" + TableRef(p.Join, scope) + ")";
             case QueryDerivedTable d:
                 {

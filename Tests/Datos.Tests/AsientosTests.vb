@@ -1,3 +1,4 @@
+Imports System.Windows.Forms
 Imports Xunit
 
 ''' <summary>
@@ -17,6 +18,91 @@ Public Class AsientosTests
         Return Consultar("SELECT M.FECHAASIENTO, COUNT(*), SUM(D.IMPORTEDEBE), SUM(D.IMPORTEHABER) FROM MOVIASIENTO M " & _
                          "INNER JOIN MOVIASIENTODET D ON D.CODASIENTO = M.CODASIENTO WHERE M.CODEMPRESA = @0 GROUP BY M.CODASIENTO, M.FECHAASIENTO", 81)
     End Function
+
+    ''' <summary>Renglones del asiento del movimiento (columna de MOVIASIENTOMOVI y código) en su orden: "cuenta debe haber|...".</summary>
+    Private Shared Function Renglones(ByVal columna As String, ByVal codigo As Integer) As String
+        Return String.Join("|", Consultar("SELECT D.CODPLANCUENTA, D.IMPORTEDEBE, D.IMPORTEHABER FROM MOVIASIENTODET D INNER JOIN MOVIASIENTOMOVI M ON M.CODASIENTO = D.CODASIENTO " & _
+            "WHERE M." & columna & " = @0 ORDER BY D.CODDETASIENTO", codigo).Cast(Of DataRow).Select(Function(r) String.Format(Globalization.CultureInfo.InvariantCulture, "{0:0} {1:0.#####} {2:0.#####}", r.ItemArray)))
+    End Function
+
+    ''' <summary>Corre el proceso cerrando el MsgBox de su camino de error, para que la prueba falle y no se cuelgue.</summary>
+    Private Shared Function SinMensajes(Of T)(ByVal proceso As Func(Of T)) As T
+        Using reloj As New Threading.Timer(Sub(estado) Array.ForEach(Application.OpenForms.Cast(Of Form).ToArray, Sub(f) f.BeginInvoke(New MethodInvoker(AddressOf f.Close))), Nothing, 300, 300)
+            Return proceso()
+        End Using
+    End Function
+
+    ''' <summary>
+    ''' Los préstamos 8101 y 8102 de la clienta 8101 (cuenta 8131), con gastos administrativos (concepto
+    ''' 8103, cuenta 8133) y la cuota 1; la solicitud del 8102 tiene un detalle de 300.000 al concepto 8104
+    ''' (cuenta 8134). El concepto 86 (cobro de cuotas) va a la caja 8141; la configuración de préstamos y el IVA 10 % (8145).
+    ''' </summary>
+    Private Shared Sub Prestamos()
+        Fila("PRESTAMOCLIENTE", "CODCLIENTE,CODEMPRESA,NOMBRE,APELLIDO,CODPLANCUENTA", 8101, 81, "ANA", "PRUEBA", 8131)
+        For Each concepto As Object() In New Object()() {New Object() {86, 8141, "COBRO DE CUOTAS"}, New Object() {8102, 8132, "ENTREGA"}, _
+                                                          New Object() {8103, 8133, "GASTOS ADMINISTRATIVOS"}, New Object() {8104, 8134, "SEGURO"}}
+            Fila("PRESTAMOCAJACONCEPTO", "CODCONCEPTO,CODEMPRESA,CODPLANCUENTA,DESCONCEPTO", concepto(0), 81, concepto(1), concepto(2))
+        Next
+        Fila("PRESTAMOCONFIGURACION", "CODEMPRESA,CTAINTERESAVENCER,CTAINTERESADEVENGAR,CTAINTERESMORATORIO,CTAINTERESCOBRADO,CTAGASTOSADMINISTRATIVOS,CONCEPTOGASTOSADMINISTRATIVOS", _
+             81, 8125, 8126, 8127, 8128, 8129, 8103)
+        Fila("IVA", "CODIVA,CODEMPRESA,PORCENTAJEIVA,CUENTADEBE", 8101, 81, 10, 8145)
+        Fila("PRESTAMOSOLICITUDDETALLE", "CODSOLICITUD,CODCONCEPTO,IMPORTE", 8102, 8104, 300000)
+        For Each prestamo As Integer In New Integer() {8101, 8102}
+            Dim veces As Integer = prestamo - 8100
+            Fila("PRESTAMOSOLICITUD", "CODSOLICITUD", prestamo)
+            Fila("PRESTAMOCABECERA", "CODPRESTAMO,CODCLIENTE,CODSOLICITUD,NUMPRESTAMO,CAPITAL,INTERES,GASTOADMINISTRATIVO,COTIZACION1,ELIMINADO", _
+                 prestamo, 8101, prestamo, prestamo, veces * 1000000, veces * 200000, veces * 50000, 1, 0)
+            Fila("PRESTAMODETALLE", "CODPRESTAMO,NUMCUOTA,GASTOADMINISTRATIVO", prestamo, "1", veces * 55000)
+        Next
+    End Sub
+
+    <Fact>
+    Public Sub LaEntregaDeUnPrestamoConDetalleEnLaSolicitudDaSuAsientoConLosDemas()
+        Preparar()
+        Prestamos()
+        For Each prestamo As Integer In New Integer() {8101, 8102}
+            Fila("PRESTAMOCAJAEGRESO", "CODEGRESO,CODEMPRESA,CODSUCURSAL,CODPRESTAMOPER,CODCONCEPTO,CODMONEDA,COTIZACION1,COTIZACION2,ELIMINADO,FECHAEGRESO,IMPORTE", _
+                 prestamo, 81, 8101, prestamo, 8102, 1, 1, 1, 0, New Date(2026, 3, 10), (prestamo - 8100) * 1000000)
+            Ejecutar("DELETE FROM MOVIASIENTOMOVI WHERE CODEGRESO = @0", prestamo)
+        Next
+        Dim condicion As String = "AND S.NUMSUCURSAL >= '81' AND S.NUMSUCURSAL <= '81' " & _
+            " AND CE.FECHAEGRESO >= CAST('10/03/2026 00:00:00 ' AS DATETIME) AND CE.FECHAEGRESO <= CAST('10/03/2026 23:59:59 ' AS DATETIME) "
+
+        Dim asientos As New SentAsientosPer.SentAsientosPer
+        Assert.Equal(5L, SinMensajes(Function() asientos.EntregaPrestamoPer(condicion, 1, 1, 8101, "0", 1, 81)))
+        ' Al debe la clienta por capital más interés; al haber el interés a devengar, la caja por lo
+        ' entregado menos los gastos administrativos y los gastos; el detalle de la solicitud sale de la caja a su cuenta.
+        Assert.Equal("8131 1200000 0|8126 0 200000|8132 0 950000|8133 0 50000", Renglones("CODEGRESO", 8101))
+        Assert.Equal("8131 2400000 0|8126 0 400000|8132 0 1600000|8133 0 100000|8134 0 300000", Renglones("CODEGRESO", 8102))
+        Assert.Equal("Préstamo Personal Concedido Nro. 8102 - ANA PRUEBA", _
+            Valor("SELECT MAX(RTRIM(D.COMENTARIO)) FROM MOVIASIENTODET D INNER JOIN MOVIASIENTOMOVI M ON M.CODASIENTO = D.CODASIENTO WHERE M.CODEGRESO = @0", 8102))
+    End Sub
+
+    <Fact>
+    Public Sub ElCobroDeUnaCuotaDeUnPrestamoConDetalleEnLaSolicitudDaSuAsientoConLosDemas()
+        Preparar()
+        Prestamos()
+        ' La venta del cobro del 8102 factura los gastos administrativos: pasan de no devengados a ganados.
+        Fila("PRESTAMOVENTAS", "CODVENTA,CODINGRESO", 8101, 8112)
+        Fila("PRESTAMOVENTASDETALLE", "CODVENTA,CODCONCEPTO", 8101, 8103)
+        For Each prestamo As Integer In New Integer() {8101, 8102}
+            Dim ingreso As Integer = prestamo + 10, veces As Integer = prestamo - 8100
+            Fila("PRESTAMOCAJAINGRESOCAB", "CODINGRESO,CODEMPRESA,CODSUCURSAL,CODMONEDA,COTIZACION1,ELIMINADO,FECHAINGRESO,IMPORTE", _
+                 ingreso, 81, 8101, 1, 1, 0, New Date(2026, 3, 25), veces * 555000)
+            Fila("PRESTAMOCAJAINGRESODET", "CODINGRESO,CODINGRESODET,CODCONCEPTO,CODPRESTAMO,IMPORTE", ingreso, 1, 86, prestamo, veces * 555000)
+            Fila("PRESTAMOCOBRO", "CODINGRESO,CODPRESTAMO,NUMCUOTA,INTERES,MORA,PUNITORIO", ingreso, prestamo, "1", veces * 55000, 0, 0)
+            Ejecutar("DELETE FROM MOVIASIENTOMOVI WHERE CODINGRESO = @0", ingreso)
+        Next
+        Dim condicion As String = "AND S.NUMSUCURSAL >= '81' AND S.NUMSUCURSAL <= '81' " & _
+            " AND I.FECHAINGRESO >= CAST('25/03/2026 00:00:00 ' AS DATETIME) AND I.FECHAINGRESO <= CAST('25/03/2026 23:59:59 ' AS DATETIME) "
+
+        Dim asientos As New SentAsientosPer.SentAsientosPer
+        Assert.Equal("10", SinMensajes(Function() asientos.CobroPrestamoPer(condicion, 1, 1, 8101, "0", 1, 81)))
+        ' Al debe el interés a devengar (y los gastos no devengados) y la caja; al haber la clienta por la
+        ' cuota, los gastos administrativos y su IVA, el interés cobrado y su IVA.
+        Assert.Equal("8126 55000 0|8141 555000 0|8131 0 555000|8128 0 50000|8145 0 5000", Renglones("CODINGRESO", 8111))
+        Assert.Equal("8126 110000 0|8133 110000 0|8141 1110000 0|8131 0 1110000|8129 0 100000|8145 0 10000|8128 0 100000|8145 0 10000", Renglones("CODINGRESO", 8112))
+    End Sub
 
     <Fact>
     Public Sub ElDevengadoDePlanillaDeUnaAsociacionDaUnAsientoBalanceadoUnaSolaVez()

@@ -561,13 +561,16 @@ public sealed class Session : IDisposable
     void DeclareTable(string name, TableDefinition def)
     {
         if (F.Tables.ContainsKey(name)) return;
-        var pg = Tr.Q($"tv{F.Depth}_{name.TrimStart('@')}");
+        var pg = TableVariable(F.Depth, name);
         var cols = ColumnsOf(def, out var ddl);
         Exec($"DROP TABLE IF EXISTS {pg}");
         Exec($"CREATE TEMP TABLE {pg} {ddl}");
         tempTables.Add(pg);
         F.Tables[name] = new TableInfo(name, pg, cols);
     }
+
+    /// <summary>PostgreSQL name of a table variable declared at that frame depth.</summary>
+    static string TableVariable(int depth, string name) => Tr.Q($"tv{depth}_{name.TrimStart('@')}");
 
     void Exec(string sql)
     {
@@ -657,7 +660,7 @@ public sealed class Session : IDisposable
     public TableInfo FunctionTable(Module m)
     {
         var t = ReturnTable(m);
-        return new TableInfo(m.Name, Tr.Q($"tv{F.Depth + 1}_{t.VariableName.Value.TrimStart('@')}"), ColumnsOf(t.Definition, out _));
+        return new TableInfo(m.Name, TableVariable(F.Depth + 1, t.VariableName.Value), ColumnsOf(t.Definition, out _));
     }
 
     Frame Enter(Module m, List<(string name, object value, bool isDefault)> args, out List<ProcedureParameter> ps)

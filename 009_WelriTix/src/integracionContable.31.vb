@@ -317,6 +317,9 @@ Partial Public Class IntegracionContable
                   " AND S.CODSUCURSALPERTENECE = @CODSUCURSALAJUSTE " & vbCrLf & _
                   " " & condicionesAjustes & " " & vbCrLf & _
                   " AND (SELECT COUNT(CODAJUSTE) FROM MOVIASIENTOMOVI WHERE CODAJUSTE = AJ.CODAJUSTE) = 0 " & vbCrLf & _
+                  " AND AJ.TIPOAJUSTE = 0 " & vbCrLf & _
+                  " AND (SELECT COUNT(D.CODPRODUCTO) FROM AJUSTEDETALLE D INNER JOIN PRODUCTOS PP ON D.CODPRODUCTO = PP.CODPRODUCTO " & vbCrLf & _
+                  " WHERE PP.CUENTAMERCADERIA IS NULL AND D.CODAJUSTE = AJ.CODAJUSTE) = 0 " & vbCrLf & _
                   " OPEN CURSORMOVIASIENTOMOVI " & vbCrLf & _
                   " FETCH NEXT FROM CURSORMOVIASIENTOMOVI INTO @CODAJ " & vbCrLf & _
                   " WHILE @@FETCH_STATUS = 0 " & vbCrLf & _
@@ -370,6 +373,8 @@ Partial Public Class IntegracionContable
                   " AND S.CODSUCURSALPERTENECE = @SUCURSALPERTENECE " & vbCrLf & _
                   " " & condicionesAjustes & " " & vbCrLf & _
                   " AND (SELECT COUNT(CODAJUSTE) FROM MOVIASIENTOMOVI WHERE CODAJUSTE = AJ.CODAJUSTE) = 0 " & vbCrLf & _
+                  " AND (SELECT COUNT(D.CODPRODUCTO) FROM AJUSTEDETALLE D INNER JOIN PRODUCTOS PP ON D.CODPRODUCTO = PP.CODPRODUCTO " & vbCrLf & _
+                  " WHERE PP.CUENTAMERCADERIA IS NULL AND D.CODAJUSTE = AJ.CODAJUSTE) = 0 " & vbCrLf & _
                   " OPEN CURSORMOVIASIENTOMOVI " & vbCrLf & _
                   " FETCH NEXT FROM CURSORMOVIASIENTOMOVI INTO @CODAJ " & vbCrLf & _
                   " WHILE @@FETCH_STATUS = 0 " & vbCrLf & _
@@ -521,6 +526,9 @@ Partial Public Class IntegracionContable
                   " AND S.CODSUCURSALPERTENECE = @CODSUCURSALAJUSTE " & vbCrLf & _
                   " " & condicionesAjustes & " " & vbCrLf & _
                   " AND (SELECT COUNT(CODAJUSTE) FROM MOVIASIENTOMOVI WHERE CODAJUSTE = AJ.CODAJUSTE) = 0 " & vbCrLf & _
+                  " AND AJ.TIPOAJUSTE = 0 " & vbCrLf & _
+                  " AND (SELECT COUNT(D.CODPRODUCTO) FROM AJUSTEDETALLE D INNER JOIN PRODUCTOS PP ON D.CODPRODUCTO = PP.CODPRODUCTO " & vbCrLf & _
+                  " WHERE PP.CUENTAMERCADERIA IS NULL AND D.CODAJUSTE = AJ.CODAJUSTE) = 0 " & vbCrLf & _
                   " OPEN CURSORMOVIASIENTOMOVI " & vbCrLf & _
                   " FETCH NEXT FROM CURSORMOVIASIENTOMOVI INTO @CODAJ " & vbCrLf & _
                   " WHILE @@FETCH_STATUS = 0 " & vbCrLf & _
@@ -574,6 +582,8 @@ Partial Public Class IntegracionContable
                   " AND S.CODSUCURSALPERTENECE = @SUCURSALPERTENECE " & vbCrLf & _
                   " " & condicionesAjustes & " " & vbCrLf & _
                   " AND (SELECT COUNT(CODAJUSTE) FROM MOVIASIENTOMOVI WHERE CODAJUSTE = AJ.CODAJUSTE) = 0 " & vbCrLf & _
+                  " AND (SELECT COUNT(D.CODPRODUCTO) FROM AJUSTEDETALLE D INNER JOIN PRODUCTOS PP ON D.CODPRODUCTO = PP.CODPRODUCTO " & vbCrLf & _
+                  " WHERE PP.CUENTAMERCADERIA IS NULL AND D.CODAJUSTE = AJ.CODAJUSTE) = 0 " & vbCrLf & _
                   " OPEN CURSORMOVIASIENTOMOVI " & vbCrLf & _
                   " FETCH NEXT FROM CURSORMOVIASIENTOMOVI INTO @CODAJ " & vbCrLf & _
                   " WHILE @@FETCH_STATUS = 0 " & vbCrLf & _

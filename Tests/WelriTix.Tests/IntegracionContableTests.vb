@@ -230,6 +230,31 @@ Public Class IntegracionContableTests
     End Sub
 
     <Fact>
+    Public Sub AjustesDiarioYMensualNoUnenLosAjustesQueDejanFuera()
+        Maestros(515)
+        Ejecutar("UPDATE SUCURSAL SET CODSUCURSALPERTENECE = 515 WHERE CODSUCURSAL = 515 " & _
+            "INSERT INTO PRODUCTOS(CODPRODUCTO, CODEMPRESA, DESPRODUCTO, CODIVA, CUENTACOSTO) VALUES(515, 1, 'SIN MERCADERIA', 410, 5302)")
+        ' Por día y por mes, el mismo día: un ajuste con todas sus cuentas, uno con el producto 515 sin cuenta de mercadería y uno que no es ajuste (tipo 1).
+        For Each corrida As Object() In New Object()() {New Object() {2, 5143, "19/04/2026"}, New Object() {3, 5146, "19/06/2026"}}
+            Dim codigo As Long = corrida(1)
+            For tipo As Integer = 0 To 2
+                Ejecutar("INSERT INTO AJUSTE(CODAJUSTE, CODEMPRESA, CODSUCURSAL, CODCOMPROBANTE, NUMAJUSTE, FECHAAJUSTE, CODMONEDA, COTIZACION1, COTIZACION2, TIPOAJUSTE) " & _
+                    "VALUES(@0, 1, 515, 402, @0, @1, 1, 1, 1, @2) INSERT INTO AJUSTEDETALLE(CODAJUSTE, CODPRODUCTO, CANTIDADAJUSTE, COSTOPROMEDIO) VALUES(@0, 400, 2, 600)", _
+                    codigo + tipo, corrida(2), If(tipo = 2, 1, 0))
+            Next
+            Ejecutar("INSERT INTO AJUSTEDETALLE(CODAJUSTE, CODPRODUCTO, CANTIDADAJUSTE, COSTOPROMEDIO) VALUES(@0, 515, 1, 300)", codigo + 1)
+            Assert.Equal("Registros Generados...", integracion.Ajustes(1, 1, 17, 0, 1, 515, 0, Dia("AJ.FECHAAJUSTE", corrida(2)), corrida(0)))
+            Assert.Equal("1401 0 1200|5601 1200 0", PropuestaDe("CODAJUSTE", codigo))
+            Assert.Equal("0", Texto("SELECT COUNT(*) FROM MOVIASIENTOMOVI WHERE CODAJUSTE IN (@0, @1)", codigo + 1, codigo + 2))
+            ' Con su cuenta de mercadería, otra corrida lo propone.
+            Ejecutar("UPDATE PRODUCTOS SET CUENTAMERCADERIA = 1402 WHERE CODPRODUCTO = 515")
+            Assert.Equal("Registros Generados...", integracion.Ajustes(1, 1, 17, 0, 1, 515, 0, Dia("AJ.FECHAAJUSTE", corrida(2)), corrida(0)))
+            Assert.Equal("1401 0 1200|1402 0 300|5601 1500 0", PropuestaDe("CODAJUSTE", codigo + 1))
+            Ejecutar("UPDATE PRODUCTOS SET CUENTAMERCADERIA = NULL WHERE CODPRODUCTO = 515")
+        Next
+    End Sub
+
+    <Fact>
     Public Sub SueldosProponenAnticiposLiquidacionesYProvision()
         Maestros(509)
         Ejecutar("INSERT INTO CUENTABANCARIA(CODBANCO, NUMCUENTA, CODMONEDA, CODPLANCUENTA) VALUES(509, '509-1', 1, 1119) " & _

@@ -90,12 +90,11 @@ Public Class Cotizacion
                 Else
                     Return False
                 End If
-            Catch
             Finally
                 dr.Close()
-                ser.Cerrar(cnn)
             End Try
         Finally
+            ser.Cerrar(cnn)
         End Try
     End Function
     Public Function Eliminar(ByVal fecha_movimiento As String,
@@ -176,11 +175,14 @@ Public Class Cotizacion
               " AND CODMONEDA = " & codigo_moneda &
               " ORDER BY CAST(FECHAMOVIMIENTO AS DATETIME) DESC"
 
-        da = New SqlClient.SqlDataAdapter(sql, cnn)
-        ds = New DataSet
-        da.Fill(ds)
-        ' The DataSet stays usable after the connection is closed.
-        ser.Cerrar(cnn)
+        Try
+            da = New SqlClient.SqlDataAdapter(sql, cnn)
+            ds = New DataSet
+            da.Fill(ds)
+        Finally
+            ' The DataSet stays usable after the connection is closed.
+            ser.Cerrar(cnn)
+        End Try
         Return ds
     End Function
 
@@ -190,10 +192,13 @@ Public Class Cotizacion
         cnn = ser.Abrir
         da = New SqlClient.SqlDataAdapter
         ' Returns every parameter column for the company, with an empty table if there is none.
-        da = New SqlClient.SqlDataAdapter("SELECT * FROM CONPARAMETRO WHERE CODEMPRESA = " & codigo_de_empresa & "", cnn)
-        ds = New DataSet
-        da.Fill(ds)
-        ser.Cerrar(cnn)
+        Try
+            da = New SqlClient.SqlDataAdapter("SELECT * FROM CONPARAMETRO WHERE CODEMPRESA = " & codigo_de_empresa & "", cnn)
+            ds = New DataSet
+            da.Fill(ds)
+        Finally
+            ser.Cerrar(cnn)
+        End Try
         Return ds
     End Function
 #End Region

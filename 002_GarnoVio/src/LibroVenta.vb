@@ -197,6 +197,7 @@ Public Class LibroVenta
                 Return Retorno
             Finally
                 dr.Close()
+                ser.Cerrar(cnn)
             End Try
 
         Finally
@@ -645,6 +646,7 @@ Public Class LibroVenta
             Try
                 ' The rollback uses the same name given to BeginTransaction. If the rollback
                 ' itself fails with a SqlException, 0 is still returned.
+                If Not dr Is Nothing AndAlso Not dr.IsClosed Then dr.Close()
                 tran.Rollback("AsientosContablesEliminar")
             Catch ex2 As SqlClient.SqlException
                 If Not tran.Connection Is Nothing Then

@@ -357,7 +357,7 @@ Public Class CobroPrestamoAso
     Private Sub TextBox6_KeyPress(ByVal sender As Object, ByVal e As System.Windows.Forms.KeyPressEventArgs) Handles TextBox6.KeyPress
         Dim keyascii As Long = Asc(e.KeyChar)
         Dim Numeros As String = "0123456789" & vbBack & vbCr
-        If InStr(StringCadena, Chr(keyascii)) = 0 Then
+        If InStr(Numeros, Chr(keyascii)) = 0 Then
             keyascii = 0
         Else
             If keyascii = 13 Then Fecha3.Focus()

@@ -6,6 +6,7 @@ Public Class EntregaPrestamos
     Dim SentAsientosAso As New SentAsientosAso.SentAsientosAso
     Dim condicion As String
     Dim codMonedaPrincipal As Long
+    Dim continuarProceso As Boolean
     Dim Color1 As String, Color2 As String
     ''' <summary>
     ''' Keeps the colour names in Color1 and Color2 so _Closing can write them to the settings file.
@@ -177,7 +178,9 @@ Public Class EntregaPrestamos
         If Validaciones() Then
             ArmarCondicion()
             ControlCtaCte()
-            GenerarAsientos()
+            If continuarProceso Then
+                GenerarAsientos()
+            End If
         End If
     End Sub
     Private Sub cmdLimpiar_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles cmdLimpiar.Click
@@ -374,6 +377,7 @@ Public Class EntregaPrestamos
     Private Sub ControlCtaCte()
         Dim dato As New DataTable
         Dim IntegracionContable As New frmConfirmaIntegracion
+        continuarProceso = True
         ' Each returned row is a ledger account that is not set up. An empty table means the
         ' warning dialog is skipped.
         dato = SentAsientosPer.VerificaPrestamoConfiguracion(EmpCodigo)
@@ -388,11 +392,13 @@ Public Class EntregaPrestamos
             IntegracionContable.ShowDialog()
             dato.Rows.Clear()
             If IntegracionContable.DialogResult = Windows.Forms.DialogResult.Cancel Then
+                continuarProceso = False
                 IntegracionContable.Dispose()
             Else
             End If
         Else
         End If
+        IntegracionContable.Dispose()
     End Sub
     Private Sub ArmarCondicion()
         ' Rebuilt from empty on every run so filters from an earlier run do not carry over. Every

@@ -423,7 +423,7 @@ Public Class MovimientosBancarios
                 condicion = condicion & " AND D.FECHAVENCIMIENTO >= CAST('" & Fecha1.FechaCadena & " 00:00:00 ' AS DATETIME) "
             End If
             If Fecha1.FechaCadena = "" And Fecha2.FechaCadena <> "" Then
-                condicion = condicion & " AND CE.FECHAVENCIMIENTO <= CAST('" & Fecha2.FechaCadena & " 23:59:59 ' AS DATETIME) "
+                condicion = condicion & " AND D.FECHAVENCIMIENTO <= CAST('" & Fecha2.FechaCadena & " 23:59:59 ' AS DATETIME) "
             End If
 
         End If

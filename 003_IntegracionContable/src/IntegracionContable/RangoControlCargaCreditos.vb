@@ -224,6 +224,7 @@ Public Class RangoControlCargaCreditos
             dtdatos = funcion.Moneda_Cotizacion(EmpCodigo, TextBox5.Tag, Fecha2.FechaCadena).Tables("Table")
             TxtMoneda1.TextoSQL(dtdatos.Rows(0)("COTIZACION1VENTA"))
         Catch ex As Exception
+            TxtMoneda1.Text = "0"
         Finally
             If TxtMoneda1.Text = 0 Or TxtMoneda1.Text = "" Then
                 Mensaje("No existe una cotización cargada para la fecha " & Fecha2.FechaCadena & " , por favor ingrese una")

@@ -705,9 +705,9 @@ Public Class RangoControlCargaDebitos
         condiciones = ""
         Select Case Me.FlatComboBox1.SelectedItem
             Case "DEBITADO"
-                condiciones = condiciones & " AND DEBITADO = 0 "
-            Case "NO DEBITADO"
                 condiciones = condiciones & " AND DEBITADO = 1 "
+            Case "NO DEBITADO"
+                condiciones = condiciones & " AND DEBITADO = 0 "
         End Select
 
         If Me.TextBox1.Text.Trim <> "" Then

@@ -179,6 +179,7 @@ Public Class RangoCtaContableAsociacion
         ' without accounts.
         Me.FlatCheckBox1.Checked = True
         Me.RadioButton1.Checked = True
+        Me.FlatCheckBox2.Checked = False
         Me.FlatCheckBox3.Checked = True
         TextBox1.Focus()
     End Sub
@@ -581,7 +582,7 @@ Public Class RangoCtaContableAsociacion
             Case 38
                 Fecha1.Focus()
                 e.Handled = True
-            Case 40 : Fecha1.Focus()
+            Case 40 : cmdMostrar.Focus()
                 e.Handled = True
 
         End Select

@@ -414,7 +414,8 @@ Public Class RangoEgresosVarios
             TextBox3.DataBindings.Add(New Binding("Tag", ds_Predeterminado, "Table.CODMONEDA"))
             'Cargamos la cotizacion
             MonedaCotizacion()
-        Catch
+        Catch ex As Exception
+            MsgBox("Error" & vbNewLine & ex.Message)
         Finally
             If TextBox3.Text = "" Then Mensaje("No existe una moneda predeterminada, por favor ingrese una")
         End Try

@@ -434,6 +434,7 @@ Public Class TraspasoContabilidad
                 End If
 
             End If
+            frmConfirmar.Dispose()
         End If
     End Sub
     ''' <summary>

@@ -233,7 +233,7 @@ Public Class ConfigTransferencias
             Mensaje("El registro no se ha grabado, vuelva a intentarlo")
         Else
             Mensaje("Registro grabado correctamente")
-            CheckedListBox1.ClearSelected() 'Limpio el listado de las Sucursales Elegidas
+            CheckedListBox1.Items.Clear() 'Limpio el listado de las Sucursales Elegidas
             Limpiar()
         End If
 

@@ -544,9 +544,9 @@ Public Class ControlLiquidacion2
                 ' through either CODCIERRESUELDOLIQ or CODCIERRESUELDO.
                 FlatComboBox1.Tag = " AND ((SELECT COUNT(MA.CODCIERRESUELDOLIQ) FROM MOVIASIENTOMOVI MA WHERE MA.CODCIERRESUELDOLIQ = PC.CODCIERRE) > 0 OR (SELECT COUNT(MA.CODCIERRESUELDO) FROM MOVIASIENTOMOVI MA WHERE MA.CODCIERRESUELDO = PC.CODCIERRE) > 0 )"
             Case 2
-                ' "No Integrada": the closing is kept when at least one of those two columns has
-                ' no reference to PC.CODCIERRE.
-                FlatComboBox1.Tag = " AND ((SELECT COUNT(MA.CODCIERRESUELDOLIQ) FROM MOVIASIENTOMOVI MA WHERE MA.CODCIERRESUELDOLIQ = PC.CODCIERRE) = 0 OR (SELECT COUNT(MA.CODCIERRESUELDO) FROM MOVIASIENTOMOVI MA WHERE MA.CODCIERRESUELDO = PC.CODCIERRE) = 0 )"
+                ' "No Integrada": the closing is kept when neither of those two columns has
+                ' a reference to PC.CODCIERRE.
+                FlatComboBox1.Tag = " AND ((SELECT COUNT(MA.CODCIERRESUELDOLIQ) FROM MOVIASIENTOMOVI MA WHERE MA.CODCIERRESUELDOLIQ = PC.CODCIERRE) = 0 AND (SELECT COUNT(MA.CODCIERRESUELDO) FROM MOVIASIENTOMOVI MA WHERE MA.CODCIERRESUELDO = PC.CODCIERRE) = 0 )"
         End Select
 
     End Sub

@@ -48,7 +48,7 @@ Partial Public Class MDIIntegracion
 
     Private Sub Timer1_Tick(sender As Object, e As EventArgs) Handles Timer1.Tick
         If Me.MdiChildren.Length = 0 Then
-            Panel2.Visible = False
+            Panel2.Visible = True
         Else
             Panel2.Visible = False
         End If

@@ -200,6 +200,7 @@ Partial Public Class MDIIntegracion
                     HTTPRequest.Abort()
                 End Try
             Catch ex As Exception
+                MsgBox(ex.Message, MsgBoxStyle.Critical, "Update")
             Finally
                 Me.Enabled = True
                 Me.Cursor = Cursors.Default

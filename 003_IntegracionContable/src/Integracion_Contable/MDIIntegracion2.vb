@@ -707,6 +707,7 @@ Public Class MDIIntegracion2
             End Try
 
         Catch ex As Exception
+            MsgBox(ex.Message, MsgBoxStyle.Critical, "Update")
         Finally
             Me.Enabled = True
             Me.Cursor = Cursors.Default

@@ -188,11 +188,13 @@ Module Principal
                     DESCUEDIFCAMPAGO = dr("DESDIFCAMPAGO")
                     DESCUEDIFCAMCOBRO = dr("DESDIFCAMCOBRO")
                 End While
-            Catch
+            Catch ex As Exception
+                MsgBox("Error al cargar las configuraciones: " & ex.Message)
             Finally
                 dr.Close()
             End Try
-        Catch
+        Catch ex As Exception
+            MsgBox("Error al cargar las configuraciones: " & ex.Message)
         End Try
     End Sub
 
@@ -369,7 +371,7 @@ Module Principal
 
             If sub_ctrl.GetType().Name = "DataGrid" Then
                 sub_ctrl.Font = New Font("Microsoft Sans Serif", tam05, FontStyle.Regular, GraphicsUnit.Point, CType(0, Byte))
-                sub_ctrl.ForeColor = Color.FromArgb(funw.ColorRed(CONCOLOR3), funw.ColorGreen(CONCOLOR3), funw.ColorBlue(CONCOLOR3))
+                sub_ctrl.ForeColor = Color.FromArgb(funw.ColorRed(CONCOLOR5), funw.ColorGreen(CONCOLOR5), funw.ColorBlue(CONCOLOR5))
             End If
 
         Next

@@ -37,7 +37,7 @@ Partial Public Class ProcesoIntegracionContable
         Dim ds As New DataSet
         ' One dialog instance is reused for every check. Each block sets its title, both messages,
         ' the grid caption, the style and the data source before showing it again. It is disposed
-        ' only on the Cancel exits.
+        ' on the Cancel exits and before processing starts.
         Dim frm As New frmConfirmaIntegracion
 
         MakeTable()
@@ -572,6 +572,7 @@ Partial Public Class ProcesoIntegracionContable
         End If
         ' Reached only when no dialog was cancelled and the exchange-difference check returned no
         ' rows.
+        frm.Dispose()
         ProcesarIntegracion()
         ' Focus goes back to Fecha1 once ProcesarIntegracion returns.
         Fecha1.Focus()

@@ -46,7 +46,7 @@ Partial Public Class ProcesoIntegracionContable
     ''' <summary>
     ''' Runs every checked area in this fixed order on the UI thread and appends each result to
     ''' label4. An exception ends the run at the failing area and skips every later area. The Catch
-    ''' only restores the form, so the log stops where the failure happened.
+    ''' restores the form and shows the error message, and the log stops where the failure happened.
     ''' </summary>
     Public Sub ProcesarIntegracion()
 
@@ -508,6 +508,7 @@ Partial Public Class ProcesoIntegracionContable
             ' the whole form disabled with a wait cursor.
             Me.Enabled = True
             Me.Cursor = Cursors.Default
+            MsgBox(ex.Message)
 
         End Try
 

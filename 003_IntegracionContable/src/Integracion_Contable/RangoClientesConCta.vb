@@ -337,13 +337,12 @@ Public Class RangoClientesConCta
     End Sub
 
     Public Function validaciones() As Boolean
-        ' These are text comparisons. "10" > "9" is False, and a filled From with an empty To is
-        ' rejected, because any text sorts after "".
-        If TextBox1.Text > TextBox2.Text Then
+        ' Text comparisons, as in the query. An empty To leaves the range open at the top.
+        If TextBox2.Text.Trim <> "" And TextBox1.Text > TextBox2.Text Then
             Mensaje("El Hasta no puede ser menor al desde. Favor Verifique....")
             TextBox2.Focus()
             Return False
-        ElseIf TextBox3.Text > TextBox4.Text Then
+        ElseIf TextBox4.Text.Trim <> "" And TextBox3.Text > TextBox4.Text Then
             Mensaje("El Hasta no puede ser menor al desde. Favor Verifique....")
             TextBox4.Focus()
             Return False

@@ -308,6 +308,7 @@ Public Class ReversionAsientosBancos
                     Mensaje(WelriTix.EliminarAsientosBancosDebitos(EmpCodigo, UsuCodigo, condiciones, condicionesFecha))
                     Me.TextBox2.Focus()
                 End If
+                frm.Dispose()
             ElseIf Me.CheckBox10.Checked = True Then
                 Dim frm As New frmMensaje
                 frm.lblMensaje.Text = "Esta seguro de eliminar los registros?"
@@ -316,6 +317,7 @@ Public Class ReversionAsientosBancos
                     Mensaje(WelriTix.EliminarAsientosBancosCreditos(EmpCodigo, UsuCodigo, condiciones, condicionesFecha))
                     Me.TextBox2.Focus()
                 End If
+                frm.Dispose()
             End If
         End If
     End Sub

@@ -405,7 +405,7 @@ Partial Public Class VentasContabilidad
             e.Handled = True
         End If
     End Sub
-    Private Sub TextBox1_KeyDown(ByVal sender As System.Object, ByVal e As System.Windows.Forms.KeyEventArgs)
+    Private Sub TextBox1_KeyDown(ByVal sender As System.Object, ByVal e As System.Windows.Forms.KeyEventArgs) Handles Fecha1.KeyDown
         Select Case e.KeyCode
             Case Keys.Up
                 TextBox4.Focus()
@@ -413,7 +413,7 @@ Partial Public Class VentasContabilidad
                 Fecha2.Focus()
         End Select
     End Sub
-    Private Sub TextBox2_KeyDown(ByVal sender As System.Object, ByVal e As System.Windows.Forms.KeyEventArgs)
+    Private Sub TextBox2_KeyDown(ByVal sender As System.Object, ByVal e As System.Windows.Forms.KeyEventArgs) Handles Fecha2.KeyDown
         Select Case e.KeyCode
             Case Keys.Up
                 Fecha1.Focus()

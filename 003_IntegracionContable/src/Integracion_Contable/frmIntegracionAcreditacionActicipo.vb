@@ -405,6 +405,7 @@ Public Class frmIntegracionAcreditacionActicipo
             End If
         End If
 
+        frmConfirman.Dispose()
         Dim pasajeCuentaContable As Integer
         ' The cost center is passed as the key kept in Tag, not the number shown in the box. The
         ' returned text is shown as a popup, and "0" shows nothing.

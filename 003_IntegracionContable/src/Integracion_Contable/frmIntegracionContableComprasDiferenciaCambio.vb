@@ -305,7 +305,7 @@ Public Class frmIntegracionContableComprasDiferenciaCambio
             FRMCONFIRMAINTEGRACION.Text = "Tipos de Gastos"
             FRMCONFIRMAINTEGRACION.lblAtencion.Text = "Estos Tipos de Gastos no poseen una cuenta contable asignada, y sus facturas no se incluiran en este proceso..."
             FRMCONFIRMAINTEGRACION.lblMensaje.Text = "Desea continuar?"
-            FRMCONFIRMAINTEGRACION.dgSaldo.CaptionText = "Proveedores"
+            FRMCONFIRMAINTEGRACION.dgSaldo.CaptionText = "Tipos de Gastos"
             FRMCONFIRMAINTEGRACION.MakeStyleSaldo()
             FRMCONFIRMAINTEGRACION.dgSaldo.DataSource = dt
 
@@ -320,21 +320,24 @@ Public Class frmIntegracionContableComprasDiferenciaCambio
 
         End If
 
+        FRMCONFIRMAINTEGRACION.Dispose()
+
         Me.Refresh()
         ' The form stays disabled while posting, so a second click cannot start another run.
         Me.Enabled = False
         Me.Cursor = Cursors.WaitCursor
-
-        ' CheckBox1 selects daily posting. When it is unchecked, even if CheckBox2 is also
-        ' unchecked, the monthly posting runs. When both are checked, daily wins.
-        If (CheckBox1.Checked = True) Then
-            MsgBox(welriTix.DiferenciaCambioCompraProv(EmpCodigo, UsuCodigo, CodModulo, CANDECIMALESIMPORTE, codMonedaPrincipal, SucCodigo, condiciones), MsgBoxStyle.Information, "Diferencia de Cambio")
-        Else
-            MsgBox(welriTix.DiferenciaCambioMES(EmpCodigo, UsuCodigo, CodModulo, CANDECIMALESIMPORTE, codMonedaPrincipal, SucCodigo, condiciones), MsgBoxStyle.Information, "Diferencia de Cambio")
-        End If
-
-        Me.Enabled = True
-        Me.Cursor = Cursors.Default
+        Try
+            ' CheckBox1 selects daily posting. When it is unchecked, even if CheckBox2 is also
+            ' unchecked, the monthly posting runs. When both are checked, daily wins.
+            If (CheckBox1.Checked = True) Then
+                MsgBox(welriTix.DiferenciaCambioCompraProv(EmpCodigo, UsuCodigo, CodModulo, CANDECIMALESIMPORTE, codMonedaPrincipal, SucCodigo, condiciones), MsgBoxStyle.Information, "Diferencia de Cambio")
+            Else
+                MsgBox(welriTix.DiferenciaCambioMES(EmpCodigo, UsuCodigo, CodModulo, CANDECIMALESIMPORTE, codMonedaPrincipal, SucCodigo, condiciones), MsgBoxStyle.Information, "Diferencia de Cambio")
+            End If
+        Finally
+            Me.Enabled = True
+            Me.Cursor = Cursors.Default
+        End Try
         Fecha1.Focus()
 
     End Sub

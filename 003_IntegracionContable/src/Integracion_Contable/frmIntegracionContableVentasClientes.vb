@@ -163,7 +163,7 @@ Public Class frmIntegracionContableVentasClientes
             Me.CheckBox2.Enabled = False
             Me.CheckBox9.Enabled = False
         End If
-        CheckBox2.Checked = True
+        CheckBox2.Checked = CheckBox2.Enabled
         CheckBox1.Checked = False
         CheckBox9.Checked = False
         TextBox5.Visible = False
@@ -396,7 +396,7 @@ Public Class frmIntegracionContableVentasClientes
                 End If
             Else
                 Mensaje("La fecha está mal escrita")
-                TextBox3.Text = ""
+                TextBox3.Text = Now.ToShortDateString
             End If
         Else
             ' An empty range end defaults to today, so the range is never open-ended at the top.
@@ -452,6 +452,12 @@ Public Class frmIntegracionContableVentasClientes
                 Validaciones = False
                 Exit Function
             End If
+        End If
+        If CheckBox1.Checked And Not IsDate(TextBox5.Text) Then
+            Mensaje("Ingrese una fecha para el asiento")
+            TextBox5.Focus()
+            Validaciones = False
+            Exit Function
         End If
         Validaciones = True
 
@@ -525,6 +531,7 @@ Public Class frmIntegracionContableVentasClientes
             ' here, not values from an earlier run.
             ArmarCondicion(2)
             datosIntegracion.ShowDialog()
+            datosIntegracion.Dispose()
         End If
 
         If CheckBox9.Checked Then
@@ -533,6 +540,7 @@ Public Class frmIntegracionContableVentasClientes
             datosIntegracion.integracion = 3
             ArmarCondicion(3)
             datosIntegracion.ShowDialog()
+            datosIntegracion.Dispose()
         End If
 
         If CheckBox1.Checked Then
@@ -546,6 +554,7 @@ Public Class frmIntegracionContableVentasClientes
             datosIntegracion.fecha_asiento = CDate(TextBox5.Text)
             ArmarCondicion(7)
             datosIntegracion.ShowDialog()
+            datosIntegracion.Dispose()
 
         End If
 

@@ -387,6 +387,7 @@ Public Class frmIntegracionLiquidacionActicipo
                 Exit Sub
             End If
         End If
+        frmConfirma.Dispose()
 
         ' This local hides the class field of the same name, so the posting never touches the
         ' field.

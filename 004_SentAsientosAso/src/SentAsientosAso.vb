@@ -29,18 +29,17 @@ Public Class SentAsientosAso
         cmd.Connection = sqlc
         cmd.Transaction = myTrans
 
-        dt = New DataTable
-        dt = funcion.Moneda_Cotizacion(codEmpresa, codMonedaPrincipal, Now.ToShortDateString).Tables("Table")
-
-        Dim cotVenta1 As String = dt.Rows(0).Item("Cotizacion1venta")
-        cotVenta1 = cotVenta1.Replace(".", "")
-        cotVenta1 = cotVenta1.Replace(",", ".")
-
-        Dim cotVenta2 As String = dt.Rows(0).Item("Cotizacion2venta")
-        cotVenta2 = cotVenta2.Replace(".", "")
-        cotVenta2 = cotVenta2.Replace(",", ".")
-
         Try
+            dt = New DataTable
+            dt = funcion.Moneda_Cotizacion(codEmpresa, codMonedaPrincipal, Now.ToShortDateString).Tables("Table")
+
+            Dim cotVenta1 As String = dt.Rows(0).Item("Cotizacion1venta")
+            cotVenta1 = cotVenta1.Replace(".", "")
+            cotVenta1 = cotVenta1.Replace(",", ".")
+
+            Dim cotVenta2 As String = dt.Rows(0).Item("Cotizacion2venta")
+            cotVenta2 = cotVenta2.Replace(".", "")
+            cotVenta2 = cotVenta2.Replace(",", ".")
 
             sql = ""
 
@@ -300,7 +299,7 @@ Public Class SentAsientosAso
                 dr.Read()
                 contador = dr.Item("CONTADOR")
             Catch ex As Exception
-
+                Throw
             Finally
                 dr.Close()
             End Try
@@ -341,18 +340,17 @@ Public Class SentAsientosAso
         cmd.Connection = sqlc
         cmd.Transaction = myTrans
 
-        dt = New DataTable
-        dt = funcion.Moneda_Cotizacion(codEmpresa, codMonedaPrincipal, Now.ToShortDateString).Tables("Table")
-
-        Dim cotVenta1 As String = dt.Rows(0).Item("Cotizacion1venta")
-        cotVenta1 = cotVenta1.Replace(".", "")
-        cotVenta1 = cotVenta1.Replace(",", ".")
-
-        Dim cotVenta2 As String = dt.Rows(0).Item("Cotizacion2venta")
-        cotVenta2 = cotVenta2.Replace(".", "")
-        cotVenta2 = cotVenta2.Replace(",", ".")
-
         Try
+            dt = New DataTable
+            dt = funcion.Moneda_Cotizacion(codEmpresa, codMonedaPrincipal, Now.ToShortDateString).Tables("Table")
+
+            Dim cotVenta1 As String = dt.Rows(0).Item("Cotizacion1venta")
+            cotVenta1 = cotVenta1.Replace(".", "")
+            cotVenta1 = cotVenta1.Replace(",", ".")
+
+            Dim cotVenta2 As String = dt.Rows(0).Item("Cotizacion2venta")
+            cotVenta2 = cotVenta2.Replace(".", "")
+            cotVenta2 = cotVenta2.Replace(",", ".")
 
             sql = ""
 
@@ -670,7 +668,7 @@ Public Class SentAsientosAso
                 dr.Read()
                 contador = dr.Item("CONTADOR")
             Catch ex As Exception
-
+                Throw
             Finally
                 dr.Close()
             End Try
@@ -713,18 +711,17 @@ Public Class SentAsientosAso
         cmd.Connection = sqlc
         cmd.Transaction = myTrans
 
-        dt = New DataTable
-        dt = funcion.Moneda_Cotizacion(codEmpresa, codMonedaPrincipal, Now.ToShortDateString).Tables("Table")
-
-        Dim cotVenta1 As String = dt.Rows(0).Item("Cotizacion1venta")
-        cotVenta1 = cotVenta1.Replace(".", "")
-        cotVenta1 = cotVenta1.Replace(",", ".")
-
-        Dim cotVenta2 As String = dt.Rows(0).Item("Cotizacion2venta")
-        cotVenta2 = cotVenta2.Replace(".", "")
-        cotVenta2 = cotVenta2.Replace(",", ".")
-
         Try
+            dt = New DataTable
+            dt = funcion.Moneda_Cotizacion(codEmpresa, codMonedaPrincipal, Now.ToShortDateString).Tables("Table")
+
+            Dim cotVenta1 As String = dt.Rows(0).Item("Cotizacion1venta")
+            cotVenta1 = cotVenta1.Replace(".", "")
+            cotVenta1 = cotVenta1.Replace(",", ".")
+
+            Dim cotVenta2 As String = dt.Rows(0).Item("Cotizacion2venta")
+            cotVenta2 = cotVenta2.Replace(".", "")
+            cotVenta2 = cotVenta2.Replace(",", ".")
 
             sql = ""
 
@@ -954,7 +951,7 @@ Public Class SentAsientosAso
                 dr.Read()
                 contador = dr.Item("CONTADOR")
             Catch ex As Exception
-
+                Throw
             Finally
                 dr.Close()
             End Try

@@ -34,17 +34,23 @@ Public Class Usuario
         cnn = New SqlConnection
         cnn = ser.Abrir
         Dim sqlcommand As SqlCommand = cnn.CreateCommand
-        b = Date.Parse(CStr(Now), formato)
-        strFecha = CStr(b)
-        ''Obtener Nuevo Código
-        tempUsuario = sentFuncion.MaximoMas1("CODUSUARIO", "USUARIO", cnn)
+        Dim trans As SqlTransaction = Nothing
+        Try
+            b = Date.Parse(CStr(Now), formato)
+            strFecha = CStr(b)
+            ''Obtener Nuevo Código
+            tempUsuario = sentFuncion.MaximoMas1("CODUSUARIO", "USUARIO", cnn)
 
-        If tempUsuario = 0 Then
-            tempUsuario = 1
-        End If
+            If tempUsuario = 0 Then
+                tempUsuario = 1
+            End If
 
-        'Inicia la transacción
-        Dim trans As SqlTransaction = cnn.BeginTransaction(IsolationLevel.ReadCommitted, "InsertarUsuario")
+            'Inicia la transacción
+            trans = cnn.BeginTransaction(IsolationLevel.ReadCommitted, "InsertarUsuario")
+        Catch
+            ser.Cerrar(cnn)
+            Throw
+        End Try
         sqlcommand.Connection = cnn
         sqlcommand.Transaction = trans
 
@@ -375,14 +381,15 @@ Public Class Usuario
         cnn = ser.Abrir
         sql = ""
         sql = "SELECT DISTINCT DESUSUARIO AS Descripcion, RTRIM(PASSUSUARIO) AS PASSWORD, NIVELCUENTA AS NIVEL " & _
-                "FROM USUARIO  GROUP BY DESUSUARIO, PASSUSUARIO, NIVELCUENTA ORDER BY DESUSUARIO "
+                "FROM USUARIO WHERE CODEMPRESA = @CODEMPRESA GROUP BY DESUSUARIO, PASSUSUARIO, NIVELCUENTA ORDER BY DESUSUARIO "
 
         Try
             'Creando Comando SQL
             cmd = New SqlCommand(sql, cnn)
+            cmd.Parameters.AddWithValue("@CODEMPRESA", Codigo_De_Empresa)
 
             ''Ejecutando el datareader
-            dr = cmd.ExecuteReader()
+            dr = cmd.ExecuteReader(CommandBehavior.CloseConnection)
 
             Return dr
 

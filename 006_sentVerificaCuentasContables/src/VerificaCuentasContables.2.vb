@@ -18,7 +18,6 @@ Public Class VerificaCuentasContables
         ser = New ABD
         cnn = New SqlConnection
         cnn = ser.Abrir
-        cnn = ser.Abrir
         da = New SqlDataAdapter
         sql = ""
         sql = " SELECT RTRIM(M.DESMODULO) AS DESMODULO, M.CODMODULO AS CODMODULO " & _
@@ -33,6 +32,7 @@ Public Class VerificaCuentasContables
             da = New SqlDataAdapter(cmd)
             da.Fill(ds)
         Catch ex As Exception
+            Throw
         Finally
             ser.Cerrar(cnn)
         End Try
@@ -57,6 +57,7 @@ Public Class VerificaCuentasContables
             da = New SqlDataAdapter(sql, cnn)
             da.Fill(dt)
         Catch ex As Exception
+            Throw
         Finally
             ser.Cerrar(cnn)
         End Try
@@ -82,6 +83,7 @@ Public Class VerificaCuentasContables
             dt.Rows.Clear()
             da.Fill(dt)
         Catch ex As Exception
+            Throw
         Finally
             ser.Cerrar(cnn)
         End Try
@@ -106,6 +108,7 @@ Public Class VerificaCuentasContables
             dt.Rows.Clear()
             da.Fill(dt)
         Catch ex As Exception
+            Throw
         Finally
             ser.Cerrar(cnn)
         End Try
@@ -132,6 +135,7 @@ Public Class VerificaCuentasContables
             dt.Rows.Clear()
             da.Fill(dt)
         Catch ex As Exception
+            Throw
         Finally
             ser.Cerrar(cnn)
         End Try
@@ -158,6 +162,7 @@ Public Class VerificaCuentasContables
             dt.Rows.Clear()
             da.Fill(dt)
         Catch ex As Exception
+            Throw
         Finally
             ser.Cerrar(cnn)
         End Try
@@ -185,6 +190,7 @@ Public Class VerificaCuentasContables
             dt.Rows.Clear()
             da.Fill(dt)
         Catch ex As Exception
+            Throw
         Finally
             ser.Cerrar(cnn)
         End Try
@@ -211,6 +217,7 @@ Public Class VerificaCuentasContables
             dt.Rows.Clear()
             da.Fill(dt)
         Catch ex As Exception
+            Throw
         Finally
             ser.Cerrar(cnn)
         End Try
@@ -238,6 +245,7 @@ Public Class VerificaCuentasContables
             dt.Rows.Clear()
             da.Fill(dt)
         Catch ex As Exception
+            Throw
         Finally
             ser.Cerrar(cnn)
         End Try
@@ -264,6 +272,7 @@ Public Class VerificaCuentasContables
             dt.Rows.Clear()
             da.Fill(dt)
         Catch ex As Exception
+            Throw
         Finally
             ser.Cerrar(cnn)
         End Try
@@ -289,6 +298,7 @@ Public Class VerificaCuentasContables
             dt.Rows.Clear()
             da.Fill(dt)
         Catch ex As Exception
+            Throw
         Finally
             ser.Cerrar(cnn)
         End Try
@@ -313,6 +323,7 @@ Public Class VerificaCuentasContables
             da = New SqlDataAdapter(sql, cnn)
             da.Fill(dt)
         Catch ex As Exception
+            Throw
         Finally
             ser.Cerrar(cnn)
         End Try
@@ -336,6 +347,7 @@ Public Class VerificaCuentasContables
             da = New SqlDataAdapter(sql, cnn)
             da.Fill(dt)
         Catch ex As Exception
+            Throw
         Finally
             ser.Cerrar(cnn)
         End Try
@@ -359,6 +371,7 @@ Public Class VerificaCuentasContables
             da = New SqlDataAdapter(sql, cnn)
             da.Fill(dt)
         Catch ex As Exception
+            Throw
         Finally
             ser.Cerrar(cnn)
         End Try
@@ -383,6 +396,7 @@ Public Class VerificaCuentasContables
             dt.Rows.Clear()
             da.Fill(dt)
         Catch ex As Exception
+            Throw
         Finally
             ser.Cerrar(cnn)
         End Try
@@ -408,6 +422,7 @@ Public Class VerificaCuentasContables
             dt.Rows.Clear()
             da.Fill(dt)
         Catch ex As Exception
+            Throw
         Finally
             ser.Cerrar(cnn)
         End Try
@@ -435,6 +450,7 @@ Public Class VerificaCuentasContables
             dt.Rows.Clear()
             da.Fill(dt)
         Catch ex As Exception
+            Throw
         Finally
             ser.Cerrar(cnn)
         End Try
@@ -457,6 +473,7 @@ Public Class VerificaCuentasContables
             da = New SqlDataAdapter(sql, cnn)
             da.Fill(dt)
         Catch ex As Exception
+            Throw
         Finally
             ser.Cerrar(cnn)
         End Try
@@ -480,6 +497,7 @@ Public Class VerificaCuentasContables
             da = New SqlDataAdapter(sql, cnn)
             da.Fill(dt)
         Catch ex As Exception
+            Throw
         Finally
             ser.Cerrar(cnn)
         End Try
@@ -504,6 +522,7 @@ Public Class VerificaCuentasContables
             dt.Rows.Clear()
             da.Fill(dt)
         Catch ex As Exception
+            Throw
         Finally
             ser.Cerrar(cnn)
         End Try
@@ -528,6 +547,7 @@ Public Class VerificaCuentasContables
             da = New SqlDataAdapter(sql, cnn)
             da.Fill(dt)
         Catch ex As Exception
+            Throw
         Finally
             ser.Cerrar(cnn)
         End Try
@@ -552,6 +572,7 @@ Public Class VerificaCuentasContables
             dt.Rows.Clear()
             da.Fill(dt)
         Catch ex As Exception
+            Throw
         Finally
             ser.Cerrar(cnn)
         End Try
@@ -575,6 +596,7 @@ Public Class VerificaCuentasContables
             dt.Rows.Clear()
             da.Fill(dt)
         Catch ex As Exception
+            Throw
         Finally
             ser.Cerrar(cnn)
         End Try
@@ -599,6 +621,7 @@ Public Class VerificaCuentasContables
             dt.Rows.Clear()
             da.Fill(dt)
         Catch ex As Exception
+            Throw
         Finally
             ser.Cerrar(cnn)
         End Try
@@ -624,6 +647,7 @@ Public Class VerificaCuentasContables
             dt.Rows.Clear()
             da.Fill(dt)
         Catch ex As Exception
+            Throw
         Finally
             ser.Cerrar(cnn)
         End Try
@@ -647,6 +671,7 @@ Public Class VerificaCuentasContables
             dt.Rows.Clear()
             da.Fill(dt)
         Catch ex As Exception
+            Throw
         Finally
             ser.Cerrar(cnn)
         End Try
@@ -670,6 +695,7 @@ Public Class VerificaCuentasContables
             dt.Rows.Clear()
             da.Fill(dt)
         Catch ex As Exception
+            Throw
         Finally
             ser.Cerrar(cnn)
         End Try
@@ -692,6 +718,7 @@ Public Class VerificaCuentasContables
             da = New SqlDataAdapter(sql, cnn)
             da.Fill(dt)
         Catch ex As Exception
+            Throw
         Finally
             ser.Cerrar(cnn)
         End Try
@@ -717,6 +744,7 @@ Public Class VerificaCuentasContables
             dt.Rows.Clear()
             da.Fill(dt)
         Catch ex As Exception
+            Throw
         Finally
             ser.Cerrar(cnn)
         End Try
@@ -742,6 +770,7 @@ Public Class VerificaCuentasContables
             dt.Rows.Clear()
             da.Fill(dt)
         Catch ex As Exception
+            Throw
         Finally
             ser.Cerrar(cnn)
         End Try
@@ -767,6 +796,7 @@ Public Class VerificaCuentasContables
             dt.Rows.Clear()
             da.Fill(dt)
         Catch ex As Exception
+            Throw
         Finally
             ser.Cerrar(cnn)
         End Try
@@ -793,6 +823,7 @@ Public Class VerificaCuentasContables
             dt.Rows.Clear()
             da.Fill(dt)
         Catch ex As Exception
+            Throw
         Finally
             ser.Cerrar(cnn)
         End Try
@@ -819,6 +850,7 @@ Public Class VerificaCuentasContables
             dt.Rows.Clear()
             da.Fill(dt)
         Catch ex As Exception
+            Throw
         Finally
             ser.Cerrar(cnn)
         End Try
@@ -844,6 +876,7 @@ Public Class VerificaCuentasContables
             dt.Rows.Clear()
             da.Fill(dt)
         Catch ex As Exception
+            Throw
         Finally
             ser.Cerrar(cnn)
         End Try
@@ -868,6 +901,7 @@ Public Class VerificaCuentasContables
             dt.Rows.Clear()
             da.Fill(dt)
         Catch ex As Exception
+            Throw
         Finally
             ser.Cerrar(cnn)
         End Try
@@ -893,6 +927,7 @@ Public Class VerificaCuentasContables
             dt.Rows.Clear()
             da.Fill(dt)
         Catch ex As Exception
+            Throw
         Finally
             ser.Cerrar(cnn)
         End Try
@@ -917,6 +952,7 @@ Public Class VerificaCuentasContables
             dt.Rows.Clear()
             da.Fill(dt)
         Catch ex As Exception
+            Throw
         Finally
             ser.Cerrar(cnn)
         End Try
@@ -942,6 +978,7 @@ Public Class VerificaCuentasContables
             dt.Rows.Clear()
             da.Fill(dt)
         Catch ex As Exception
+            Throw
         Finally
             ser.Cerrar(cnn)
         End Try
@@ -965,6 +1002,7 @@ Public Class VerificaCuentasContables
             da = New SqlDataAdapter(sql, cnn)
             da.Fill(dt)
         Catch ex As Exception
+            Throw
         Finally
             ser.Cerrar(cnn)
         End Try
@@ -990,6 +1028,7 @@ Public Class VerificaCuentasContables
             dt.Rows.Clear()
             da.Fill(dt)
         Catch ex As Exception
+            Throw
         Finally
             ser.Cerrar(cnn)
         End Try
@@ -1014,6 +1053,7 @@ Public Class VerificaCuentasContables
             dt.Rows.Clear()
             da.Fill(dt)
         Catch ex As Exception
+            Throw
         Finally
             ser.Cerrar(cnn)
         End Try
@@ -1039,6 +1079,7 @@ Public Class VerificaCuentasContables
             dt.Rows.Clear()
             da.Fill(dt)
         Catch ex As Exception
+            Throw
         Finally
             ser.Cerrar(cnn)
         End Try
@@ -1063,6 +1104,7 @@ Public Class VerificaCuentasContables
             dt.Rows.Clear()
             da.Fill(dt)
         Catch ex As Exception
+            Throw
         Finally
             ser.Cerrar(cnn)
         End Try
@@ -1088,6 +1130,7 @@ Public Class VerificaCuentasContables
             dt.Rows.Clear()
             da.Fill(dt)
         Catch ex As Exception
+            Throw
         Finally
             ser.Cerrar(cnn)
         End Try
@@ -1113,6 +1156,7 @@ Public Class VerificaCuentasContables
             dt.Rows.Clear()
             da.Fill(dt)
         Catch ex As Exception
+            Throw
         Finally
             ser.Cerrar(cnn)
         End Try
@@ -1153,8 +1197,11 @@ Public Class VerificaCuentasContables
         Try
             If dtSucursal.Rows.Count > 0 Then
                 sql = ""
-                sql = " UPDATE SUCURSAL  SET INTEGRATRANSFERENCIA = 0 "
+                sql = " UPDATE SUCURSAL  SET INTEGRATRANSFERENCIA = 0 " & _
+                "  WHERE CODEMPRESA = @CODEMPRESA "
                 cmd.CommandText = sql
+                cmd.Parameters.Clear()
+                cmd.Parameters.AddWithValue("@CODEMPRESA", codEmpresa)
                 cmd.ExecuteNonQuery()
                 For i = 0 To dtSucursal.Rows.Count - 1
                     sql = ""
@@ -1194,8 +1241,8 @@ Public Class VerificaCuentasContables
         sql = " SELECT DISTINCT RTRIM(E.NUMEMPLEADO) AS NUMERO, RTRIM(E.APELLIDO)+', '+RTRIM(E.NOMBRE)  AS DESCRIPCION " & vbCrLf & _
               " FROM EMPLEADO E " & vbCrLf & _
               " INNER JOIN PROCESOCIERRE PC ON PC.CODEMPLEADO = E.CODEMPLEADO " & vbCrLf & _
-              " WHERE E.CUENTASUELDO IS NULL " & condiciones & " " & vbCrLf & _
-              " AND (CUENTAEXTRAS IS NULL OR CUENTAPREAVISO IS NULL OR CUENTAINDEMNIZACION IS NULL OR " & vbCrLf & _
+              " WHERE 1 = 1 " & condiciones & " " & vbCrLf & _
+              " AND (E.CUENTASUELDO IS NULL OR CUENTAEXTRAS IS NULL OR CUENTAPREAVISO IS NULL OR CUENTAINDEMNIZACION IS NULL OR " & vbCrLf & _
               " CUENTAAGUINALDO IS NULL OR CUENTAVACACION IS NULL OR CUENTAAPORTE IS NULL OR " & vbCrLf & _
               " CUENTACOMISION IS NULL OR CUENTAADELANTO IS NULL)  " & vbCrLf & _
               " AND PC.CODEMPRESA =  " & codEmpresa & " " & vbCrLf & _
@@ -1205,6 +1252,7 @@ Public Class VerificaCuentasContables
             dt.Rows.Clear()
             da.Fill(dt)
         Catch ex As Exception
+            Throw
         Finally
             ser.Cerrar(cnn)
         End Try
@@ -1231,6 +1279,7 @@ Public Class VerificaCuentasContables
             dt.Rows.Clear()
             da.Fill(dt)
         Catch ex As Exception
+            Throw
         Finally
             ser.Cerrar(cnn)
         End Try
@@ -1257,6 +1306,7 @@ Public Class VerificaCuentasContables
             dt.Rows.Clear()
             da.Fill(dt)
         Catch ex As Exception
+            Throw
         Finally
             ser.Cerrar(cnn)
         End Try
@@ -1280,6 +1330,7 @@ Public Class VerificaCuentasContables
             da = New SqlDataAdapter(sql, cnn)
             da.Fill(dt)
         Catch ex As Exception
+            Throw
         Finally
             ser.Cerrar(cnn)
         End Try
@@ -1305,6 +1356,7 @@ Public Class VerificaCuentasContables
             da = New SqlDataAdapter(sql, cnn)
             da.Fill(dt)
         Catch ex As Exception
+            Throw
         Finally
             ser.Cerrar(cnn)
         End Try
@@ -1332,6 +1384,7 @@ Public Class VerificaCuentasContables
             da = New SqlDataAdapter(sql, cnn)
             da.Fill(dt)
         Catch ex As Exception
+            Throw
         Finally
             ser.Cerrar(cnn)
         End Try
@@ -1360,6 +1413,7 @@ Public Class VerificaCuentasContables
             da = New SqlDataAdapter(sql, cnn)
             da.Fill(dt)
         Catch ex As Exception
+            Throw
         Finally
             ser.Cerrar(cnn)
         End Try
@@ -1391,6 +1445,7 @@ Public Class VerificaCuentasContables
             da = New SqlDataAdapter(sql, cnn)
             da.Fill(dt)
         Catch ex As Exception
+            Throw
         Finally
             ser.Cerrar(cnn)
         End Try
@@ -1413,6 +1468,7 @@ Public Class VerificaCuentasContables
             dt.Rows.Clear()
             da.Fill(dt)
         Catch ex As Exception
+            Throw
         Finally
             ser.Cerrar(cnn)
         End Try
@@ -1442,6 +1498,7 @@ Public Class VerificaCuentasContables
             da = New SqlDataAdapter(sql, cnn)
             da.Fill(dt)
         Catch ex As Exception
+            Throw
         Finally
             ser.Cerrar(cnn)
         End Try
@@ -1467,6 +1524,7 @@ Public Class VerificaCuentasContables
             da = New SqlDataAdapter(sql, cnn)
             da.Fill(dt)
         Catch ex As Exception
+            Throw
         Finally
             ser.Cerrar(cnn)
         End Try

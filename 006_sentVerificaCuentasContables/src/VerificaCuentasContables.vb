@@ -16,7 +16,6 @@ Public Class VerificaCuentasContables
         ser = New BD.ABD
         cnn = New SqlConnection
         cnn = ser.Abrir
-        cnn = ser.Abrir
         da = New SqlDataAdapter
 
         sql = ""
@@ -34,6 +33,7 @@ Public Class VerificaCuentasContables
             da = New SqlDataAdapter(cmd)
             da.Fill(ds)
         Catch ex As Exception
+            Throw
 
         Finally
             ser.Cerrar(cnn)
@@ -54,6 +54,7 @@ Public Class VerificaCuentasContables
             da = New SqlDataAdapter(sql, cnn)
             da.Fill(dt)
         Catch ex As Exception
+            Throw
 
         Finally
             ser.Cerrar(cnn)
@@ -114,6 +115,7 @@ Public Class VerificaCuentasContables
             dt.Rows.Clear()
             da.Fill(dt)
         Catch ex As Exception
+            Throw
 
         Finally
             ser.Cerrar(cnn)
@@ -888,6 +890,7 @@ Public Class VerificaCuentasContables
             dt.Rows.Clear()
             da.Fill(dt)
         Catch ex As Exception
+            Throw
 
         Finally
             ser.Cerrar(cnn)
@@ -1008,6 +1011,7 @@ Public Class VerificaCuentasContables
             dt.Rows.Clear()
             da.Fill(dt)
         Catch ex As Exception
+            Throw
 
         Finally
             ser.Cerrar(cnn)

@@ -196,12 +196,15 @@ Public Class Moneda
         sql = "select * from moneda where codempresa =  " & Codigo_de_Empresa & ""
         Try
             cmd = New SqlCommand(sql, cnn)
-            ' The reader needs the connection to stay open, so the caller must close the reader
-            ' and connection.
-            dr = cmd.ExecuteReader()
+            ' The reader needs the connection to stay open, so the caller must close the reader,
+            ' which also closes the connection.
+            dr = cmd.ExecuteReader(System.Data.CommandBehavior.CloseConnection)
 
             Return dr
 
+        Catch
+            ser.Cerrar(cnn)
+            Throw
         Finally
 
         End Try

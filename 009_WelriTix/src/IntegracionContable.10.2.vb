@@ -44,7 +44,7 @@ Partial Public Class IntegracionContable
                 sql = ""
                 sql = "INSERT INTO MOVIASIENTO(CODASIENTO, CODSUCURSAL, CODSISTEMAS, CODMODULO, " & _
                 "CODUSUARIO, CODEMPRESA, CODCENTRO, NUMMOVIMIENTO, FECGRA, CODMONEDA, FECHAASIENTO, COTIZACION1, COTIZACION2) " & _
-                "VALUES(" & codAsiento & ", " & sucursal & ", " & sistema & ", 1, " & codUsuario & ", " & codEmpresa & ", " & cenCosto & ", " & numMovimiento & ", GETDATE(), " & codMonedaPrincipal & ", '" & fecha_asiento & "', " & cotizacion1 & ", " & cotizacion2 & ") " & vbCrLf
+                "VALUES(" & codAsiento & ", " & sucursal & ", " & sistema & ", 1, " & codUsuario & ", " & codEmpresa & ", " & cenCosto & ", " & numMovimiento & ", GETDATE(), " & codMonedaPrincipal & ", '" & fecha_asiento.Replace("'", "''") & "', " & cotizacion1 & ", " & cotizacion2 & ") " & vbCrLf
 
             Else
                 sql = ""
@@ -100,6 +100,7 @@ Partial Public Class IntegracionContable
                 Loop
             Catch exp As Exception
                 MsgBox(exp.ToString)
+                Return "Ha ocurrido un error al iniciar la integración. Verifique los parametros!"
             Finally
                 dr1.Close()
             End Try
@@ -256,6 +257,7 @@ Partial Public Class IntegracionContable
                     Loop
                 Catch exp As Exception
                     MsgBox(exp.ToString)
+                    Return "Ha ocurrido un error al iniciar la integración. Verifique los parametros!"
                 Finally
                     dr1.Close()
                 End Try
@@ -272,6 +274,7 @@ Partial Public Class IntegracionContable
             End If
 
             Try
+                ser.Cerrar(cnn)
                 ser = New ABD
                 cnn = New SqlConnection
                 cnn = ser.Abrir
@@ -328,6 +331,7 @@ Partial Public Class IntegracionContable
             da = New SqlDataAdapter(sql, cnn)
             da.Fill(dt)
         Catch exp As Exception
+            MsgBox(exp.ToString)
         Finally
             ser.Cerrar(cnn)
         End Try

@@ -43,6 +43,7 @@ Partial Public Class IntegracionContable
             dt.Rows.Clear()
             da.Fill(dt)
         Catch ex As Exception
+            MsgBox(ex.ToString)
 
         Finally
             ser.Cerrar(cnn)
@@ -70,6 +71,7 @@ Partial Public Class IntegracionContable
             dt.Rows.Clear()
             da.Fill(dt)
         Catch ex As Exception
+            MsgBox(ex.ToString)
 
         Finally
             ser.Cerrar(cnn)
@@ -98,6 +100,7 @@ Partial Public Class IntegracionContable
             dt.Rows.Clear()
             da.Fill(dt)
         Catch ex As Exception
+            MsgBox(ex.ToString)
 
         Finally
             ser.Cerrar(cnn)
@@ -124,6 +127,7 @@ Partial Public Class IntegracionContable
             da = New SqlDataAdapter(sql, cnn)
             da.Fill(dt)
         Catch ex As Exception
+            MsgBox(ex.ToString)
 
         Finally
             ser.Cerrar(cnn)
@@ -198,6 +202,7 @@ Partial Public Class IntegracionContable
             dt.Rows.Clear()
             da.Fill(dt)
         Catch ex As Exception
+            MsgBox(ex.ToString)
 
         Finally
             ser.Cerrar(cnn)
@@ -284,6 +289,7 @@ Partial Public Class IntegracionContable
             da = New SqlDataAdapter(sql, cnn)
             da.Fill(dt)
         Catch ex As Exception
+            MsgBox(ex.ToString)
 
         Finally
             ser.Cerrar(cnn)
@@ -433,7 +439,7 @@ Partial Public Class IntegracionContable
         sql = ""
 
 
-        sql = "SELECT MAX(CONVERT(VARCHAR(10), P.FECHAPP, 103)) AS FECHAPP " & _
+        sql = "SELECT CONVERT(VARCHAR(10), MAX(P.FECHAPP), 103) AS FECHAPP " & _
                 "FROM PRODUCTOS P WHERE P.CODEMPRESA = " & codEmpresa & ""
         Try
 
@@ -442,10 +448,11 @@ Partial Public Class IntegracionContable
             dr1 = cmd.ExecuteReader
 
             While dr1.Read
-                Return CStr(dr1.Item("FECHAPP"))
+                If Not IsDBNull(dr1.Item("FECHAPP")) Then Return CStr(dr1.Item("FECHAPP"))
             End While
 
         Catch ex As Exception
+            MsgBox(ex.ToString)
 
         Finally
             ser.Cerrar(cnn)

@@ -50,7 +50,7 @@ Partial Public Class IntegracionContable
             & " AND (SELECT COUNT(M.CODPAGANZAS) FROM MOVIASIENTOMOVI M WHERE M.CODPAGANZAS = P.CODPAGANZAS) = 0  " & condiciones & " " & vbCrLf _
             & " GROUP BY P.CODPAGANZAS " & vbCrLf _
             & " UNION ALL " & vbCrLf _
-            & " SELECT P.CODPAGANZAS AS CODPAGANZAS, SUM(P.IMPORTE * P.COTIZACION1) AS IMPORTEDEBE, " & vbCrLf _
+            & " SELECT P.CODPAGANZAS AS CODPAGANZAS, MAX(P.IMPORTE * P.COTIZACION1) AS IMPORTEDEBE, " & vbCrLf _
             & " MAX(PR.CODPLANCUENTA) AS CUENTADEBE, " & vbCrLf _
             & " MAX(P.NUMCOMPROBANTE) AS NUMCOMPROBANTE, MAX(P.FECHAPAGO) AS FECHAPAGO, MAX(P.CODSUCURSAL) AS CODSUCURSAL " & vbCrLf _
             & " FROM PAGANZAS P, PROVEEDOR PR, TIPOPAGO TP, SUCURSAL SU, CHEQUEEMITIDO CH, DEBITOS D " & vbCrLf _
@@ -367,6 +367,7 @@ Partial Public Class IntegracionContable
                 End If
 
             Catch ex As Exception
+                Throw
             Finally
                 dr1.Close()
             End Try

@@ -99,10 +99,6 @@ Partial Public Class IntegracionContable
             Return "Los asientos no fueron generados"
         Finally
             dr.Close()
-            If sql1 <> "" Then
-                auditoria.InsertarMovimiento("ASIENTO", sentFuncion.Descripcion_Tabla("DESSUCURSAL", "SUCURSAL", "CODSUCURSAL", CodSucursal, empCodigo), "GENERACION", "", "", cotizacion1, cotizacion2, fechaasiento, Date.Now, fechaDesde + " - " + fechaHasta, "", "", 1, 0, 0, usuCodigo, empCodigo, cmd)
-
-            End If
             ser.Cerrar(cnn)
             ser.Cerrar(cnn1)
         End Try
@@ -120,6 +116,8 @@ Partial Public Class IntegracionContable
                 cmd.Transaction = myTrans
                 cmd.CommandText = sql1
                 cmd.ExecuteNonQuery()
+
+                auditoria.InsertarMovimiento("ASIENTO", sentFuncion.Descripcion_Tabla("DESSUCURSAL", "SUCURSAL", "CODSUCURSAL", CodSucursal, empCodigo), "GENERACION", "", "", cotizacion1, cotizacion2, fechaasiento, Date.Now, fechaDesde + " - " + fechaHasta, "", "", 1, 0, 0, usuCodigo, empCodigo, cmd)
 
                 myTrans.Commit()
             Catch ex As Exception

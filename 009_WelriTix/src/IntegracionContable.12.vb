@@ -65,6 +65,7 @@ Partial Public Class IntegracionContable
             da = New SqlDataAdapter(sql, cnn)
             da.Fill(dt)
         Catch ex As Exception
+            MsgBox(ex.ToString)
         Finally
             ser.Cerrar(cnn)
         End Try

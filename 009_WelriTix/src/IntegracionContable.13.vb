@@ -176,7 +176,7 @@ Partial Public Class IntegracionContable
                         "VALUES(" & dr1("CODIVA") & ", " & importeIva & ", " & CodConVentas & ", " & vbCrLf & "" & impuesto & ") " & vbCrLf
                     End While
                 Catch ex As Exception
-
+                    Throw
                 Finally
                     dr1.Close()
                 End Try
@@ -226,6 +226,7 @@ Partial Public Class IntegracionContable
                     End While
                 Catch ex As Exception
                     MsgBox(ex.ToString)
+                    Throw
                 Finally
                     dr1.Close()
                 End Try
@@ -238,7 +239,7 @@ Partial Public Class IntegracionContable
                 End If
                 sql = sql & "INSERT INTO CONVENTASDETALLE  ( codconventas, conlinea, codplancuenta,importeexento,importenetogravado, tipomovimiento, comentario) " & vbCrLf & _
                              " VALUES ( " & CodConVentas & ", " & correlativo & ", " & CuentaD & ", " & _
-                             "" & ImporteExentaT & " , " & ImporteGravadaT & " , 0 , '" & Replace(comentarioH, "'", "''") & "' )" & vbCrLf
+                             "" & ImporteExentaT.ToString(System.Globalization.CultureInfo.InvariantCulture) & " , " & ImporteGravadaT.ToString(System.Globalization.CultureInfo.InvariantCulture) & " , 0 , '" & Replace(comentarioH, "'", "''") & "' )" & vbCrLf
 
                 CodConVentas = CodConVentas + 1
                 codConcepto = codConcepto + 1
@@ -253,6 +254,7 @@ Partial Public Class IntegracionContable
             Exit Function
         Finally
             ser.Cerrar(cnn)
+            ser.Cerrar(cnn1)
         End Try
         Try
             ser = New BD.ABD

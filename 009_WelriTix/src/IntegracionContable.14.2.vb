@@ -25,6 +25,7 @@ Partial Public Class IntegracionContable
             da = New SqlDataAdapter(sql, cnn)
             da.Fill(dt)
         Catch ex As Exception
+            MsgBox(ex.ToString)
 
         Finally
             ser.Cerrar(cnn)

@@ -22,14 +22,14 @@ Partial Public Class IntegracionContable
               "AND COD.CODPRODUCTO = PR.CODPRODUCTO " & vbCrLf & _
               "AND COD.IVA = 0 " & vbCrLf & _
               "AND CO.CODCOMPRA = MAX(C.CODCOMPRA) " & vbCrLf & _
-              "AND PR.CUENTAMERCADERIA = MAX(P.CUENTAMERCADERIA) ), 0) AS IMPORTEEXENTA, " & vbCrLf & _
+              "), 0) AS IMPORTEEXENTA, " & vbCrLf & _
               "ISNULL((SELECT SUM(COD.COSTOBRUTO * COD.CANTIDADCOMPRA) " & vbCrLf & _
               "FROM COMPRAS CO, COMPRASDETALLE COD, PRODUCTOS PR " & vbCrLf & _
               "WHERE CO.CODCOMPRA = COD.CODCOMPRA " & vbCrLf & _
               "AND COD.CODPRODUCTO = PR.CODPRODUCTO " & vbCrLf & _
               "AND COD.IVA <> 0 " & vbCrLf & _
               "AND CO.CODCOMPRA = MAX(C.CODCOMPRA) " & vbCrLf & _
-              "AND PR.CUENTAMERCADERIA = MAX(P.CUENTAMERCADERIA) ), 0) AS IMPORTEGRAVADA, " & vbCrLf & _
+              "), 0) AS IMPORTEGRAVADA, " & vbCrLf & _
               "ISNULL((SELECT SUM(P.IMPMONEDACOMPRA) FROM PAGORETENFACTURA P " & vbCrLf & _
               "WHERE P.CODCOMPRA = C.CODCOMPRA GROUP BY P.CODCOMPRA), 0) AS IMPORTERETENCION, " & vbCrLf & _
               "ISNULL((SELECT SUM(((COD.COSTOBRUTO * COD.CANTIDADCOMPRA)  / I.COHEFICIENTE) * COD.IVA / 100) " & vbCrLf & _
@@ -39,7 +39,7 @@ Partial Public Class IntegracionContable
               "AND PR.CODIVA = I.CODIVA " & vbCrLf & _
               "AND COD.IVA <> 0 " & vbCrLf & _
               "AND CO.CODCOMPRA = MAX(C.CODCOMPRA) " & vbCrLf & _
-              "AND PR.CUENTAMERCADERIA = MAX(P.CUENTAMERCADERIA)), 0) AS IMPORTEIVA, " & vbCrLf & _
+              "), 0) AS IMPORTEIVA, " & vbCrLf & _
               "ISNULL((SELECT SUM((COD.COSTOBRUTO * COD.CANTIDADCOMPRA) / I.COHEFICIENTE) " & vbCrLf & _
               "FROM COMPRAS CO, COMPRASDETALLE COD, PRODUCTOS PR, IVA I " & vbCrLf & _
               "WHERE CO.CODCOMPRA = COD.CODCOMPRA " & vbCrLf & _
@@ -94,6 +94,8 @@ Partial Public Class IntegracionContable
 
             Dim codCompra As Long = 0
             Dim numCompra As String = ""
+            Dim cenCostoInicial As Long = cenCosto
+            Dim codTipoGastoDetInicial As Long = codTipoGastoDet
 
             While dr.Read
 
@@ -154,10 +156,14 @@ Partial Public Class IntegracionContable
 
                 If Not dr("CODTIPOGASTODET") = 0 Then
                     codTipoGastoDet = dr("CODTIPOGASTODET")
+                Else
+                    codTipoGastoDet = codTipoGastoDetInicial
                 End If
 
                 If Not dr("CODCENTRO") = 0 Then
                     cenCosto = dr("CODCENTRO")
+                Else
+                    cenCosto = cenCostoInicial
                 End If
 
                 numCompra = dr("NUMCOMPROBANTE")
@@ -189,8 +195,7 @@ Partial Public Class IntegracionContable
                        "AND CD.IVA <> 0 " & vbCrLf & _
                        "AND C.CODCOMPRA = " & codCompra & " " & vbCrLf & _
                        "AND P.CODIVA = I.CODIVA " & vbCrLf & _
-                       "AND P.CUENTAMERCADERIA = " & dr("CUENTADEBE") & " " & vbCrLf & _
-                       "GROUP BY C.CODCOMPRA, P.CUENTAMERCADERIA, CD.IVA "
+                       "GROUP BY C.CODCOMPRA, CD.IVA "
 
                 Try
                     cmd1.Connection = cnn1
@@ -215,6 +220,7 @@ Partial Public Class IntegracionContable
                     End While
                 Catch ex As Exception
                     MsgBox(ex.ToString)
+                    Return "Ha ocurrido un error al iniciar la integración. Verifique los parametros!"
                 Finally
                     dr1.Close()
                 End Try
@@ -283,6 +289,7 @@ Partial Public Class IntegracionContable
                     End While
                 Catch ex As Exception
                     MsgBox(ex.ToString)
+                    Return "Ha ocurrido un error al iniciar la integración. Verifique los parametros!"
                 Finally
                     dr1.Close()
                 End Try
@@ -302,8 +309,8 @@ Partial Public Class IntegracionContable
                 sql = sql & _
                         "INSERT INTO CONCOMPRASDETALLE  ( codConCompra, conlinea, codplancuenta,importeexento,importenetogravado, tipomovimiento, comentario) " & vbCrLf & _
                         " VALUES ( " & codconcompra & ", " & contadorLinea & ", " & _
-                        "" & codPlanCuenta & ", " & importeExentaCero2 & " , " & _
-                        "" & importeGravadaCero2 & " , 1 , '" & Replace(comentarioH, "'", "''") & "' )" & vbCrLf
+                        "" & codPlanCuenta & ", " & importeExentaCero2.ToString(Globalization.CultureInfo.InvariantCulture) & " , " & _
+                        "" & importeGravadaCero2.ToString(Globalization.CultureInfo.InvariantCulture) & " , 1 , '" & Replace(comentarioH, "'", "''") & "' )" & vbCrLf
 
 
                 'Incremento de Código de compras integradas

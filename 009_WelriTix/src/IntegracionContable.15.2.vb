@@ -151,6 +151,7 @@ Partial Public Class IntegracionContable
                               "VALUES(" & dr1.Item("CODIVA") & ", " & importeIva & ", " & maIdCabeceraVenta & ", " & "" & impuesto & ") " & vbCrLf
                     End While
                 Catch ex As Exception
+                    Throw
                 Finally
                     dr1.Close()
                 End Try
@@ -159,10 +160,10 @@ Partial Public Class IntegracionContable
                 sql1 = ""
                 sql1 = "SELECT MAX(P.CUENTAVENTA) AS CUENTAVENTA, ISNULL((SELECT SUM((VED.PRECIOVENTABRUTO * VED.CANTIDADVENTA)-(VED.PRECIOVENTABRUTO * VED.CANTIDADVENTA * VED.[DESC] / 100)) " & _
                     "FROM VENTAS VE, VENTASDETALLE VED, PRODUCTOS PR WHERE VE.CODVENTA = VED.CODVENTA AND VED.CODPRODUCTO = PR.CODPRODUCTO " & _
-                    "AND PR.CUENTAVENTA = MAX(P.CUENTAVENTA) AND PR.CODPRODUCTO = MAX(P.CODPRODUCTO) AND VE.CODVENTA = MAX(V.CODVENTA) AND VED.IVA = 0 ), 0) AS IMPORTEEXENTA, " & _
+                    "AND PR.CUENTAVENTA = MAX(P.CUENTAVENTA) AND VE.CODVENTA = MAX(V.CODVENTA) AND VED.IVA = 0 ), 0) AS IMPORTEEXENTA, " & _
                     "ISNULL((SELECT SUM(((VED.PRECIOVENTABRUTO * VED.CANTIDADVENTA)-(VED.PRECIOVENTABRUTO * VED.CANTIDADVENTA * VED.[DESC] / 100))  / I.COHEFICIENTE) " & _
                     "FROM VENTAS VE, VENTASDETALLE VED, PRODUCTOS PR, IVA I WHERE VE.CODVENTA = VED.CODVENTA AND VED.CODPRODUCTO = PR.CODPRODUCTO " & _
-                    "AND PR.CUENTAVENTA = MAX(P.CUENTAVENTA) AND PR.CODPRODUCTO = MAX(P.CODPRODUCTO) AND PR.CODIVA = I.CODIVA AND VE.CODVENTA = MAX(V.CODVENTA) AND VED.IVA <> 0 ), 0) AS IMPORTEGRAVADA " & _
+                    "AND PR.CUENTAVENTA = MAX(P.CUENTAVENTA) AND PR.CODIVA = I.CODIVA AND VE.CODVENTA = MAX(V.CODVENTA) AND VED.IVA <> 0 ), 0) AS IMPORTEGRAVADA " & _
                     "FROM VENTAS V, VENTASDETALLE VD, PRODUCTOS P, IVA I WHERE V.CODVENTA = VD.CODVENTA AND VD.CODPRODUCTO = P.CODPRODUCTO " & _
                     "AND V.CODVENTA = " & codVentaAnterior & " AND P.CODIVA = I.CODIVA GROUP BY V.CODVENTA, P.CUENTAVENTA "
 
@@ -186,6 +187,7 @@ Partial Public Class IntegracionContable
                     End While
                 Catch ex As Exception
                     MsgBox(ex.ToString)
+                    Throw
                 Finally
                     dr1.Close()
                 End Try
@@ -211,6 +213,7 @@ Partial Public Class IntegracionContable
             Return "Ha ocurrido un error al iniciar la integración. Verifique los parametros!"
         Finally
             ser.Cerrar(cnn)
+            ser.Cerrar(cnn1)
         End Try
         Try
             ser = New BD.ABD
@@ -225,8 +228,8 @@ Partial Public Class IntegracionContable
         Catch ex As Exception
             Try
                 myTrans.Rollback("IntegracionContableVentas")
-            Catch ex1 As SqlException
-                If Not myTrans.Connection Is Nothing Then
+            Catch ex1 As Exception
+                If myTrans IsNot Nothing AndAlso Not myTrans.Connection Is Nothing Then
                     Return "Ha ocurrido un error al iniciar la integración. Verifique los parametros!"
                 End If
             Finally

@@ -36,16 +36,16 @@ Partial Public Class IntegracionContable
                 "MAX(C.MODALIDADPAGO) AS MODALIDADPAGO," & _
                 "ISNULL((SELECT SUM(COD.COSTOBRUTO * COD.CANTIDADCOMPRA) FROM COMPRAS CO, COMPRASDETALLE COD, PRODUCTOS PR " & _
                         "WHERE CO.CODCOMPRA = COD.CODCOMPRA AND COD.CODPRODUCTO = PR.CODPRODUCTO AND COD.IVA = 0 AND CO.CODCOMPRA = MAX(C.CODCOMPRA) " & _
-                        "AND PR.CUENTAMERCADERIA = MAX(P.CUENTAMERCADERIA) ), 0) AS IMPORTEEXENTA, " & _
+                        "), 0) AS IMPORTEEXENTA, " & _
                 "ISNULL((SELECT SUM(COD.COSTOBRUTO * COD.CANTIDADCOMPRA) FROM COMPRAS CO, COMPRASDETALLE COD, PRODUCTOS PR " & _
                         "WHERE CO.CODCOMPRA = COD.CODCOMPRA AND COD.CODPRODUCTO = PR.CODPRODUCTO AND COD.IVA <> 0 AND CO.CODCOMPRA = MAX(C.CODCOMPRA) " & _
-                        "AND PR.CUENTAMERCADERIA = MAX(P.CUENTAMERCADERIA) ), 0) AS IMPORTEGRAVADA, " & _
+                        "), 0) AS IMPORTEGRAVADA, " & _
                 "ISNULL((SELECT SUM(P.IMPMONEDACOMPRA) FROM PAGORETENFACTURA P WHERE P.CODCOMPRA = C.CODCOMPRA GROUP BY P.CODCOMPRA), 0) " & _
                         "AS IMPORTERETENCION, " & _
                 "ISNULL((SELECT SUM(((COD.COSTOBRUTO * COD.CANTIDADCOMPRA)  / I.COHEFICIENTE) * COD.IVA / 100) FROM COMPRAS CO, COMPRASDETALLE COD, " & _
                         "PRODUCTOS PR, IVA I " & _
                         "WHERE CO.CODCOMPRA = COD.CODCOMPRA AND COD.CODPRODUCTO = PR.CODPRODUCTO AND PR.CODIVA = I.CODIVA AND COD.IVA <> 0 AND CO.CODCOMPRA " & _
-                        "= MAX(C.CODCOMPRA) AND PR.CUENTAMERCADERIA = MAX(P.CUENTAMERCADERIA)), 0) AS IMPORTEIVA, " & _
+                        "= MAX(C.CODCOMPRA)), 0) AS IMPORTEIVA, " & _
                 "ISNULL((SELECT SUM((COD.COSTOBRUTO * COD.CANTIDADCOMPRA) / I.COHEFICIENTE) FROM COMPRAS CO, COMPRASDETALLE COD, PRODUCTOS PR, IVA I WHERE CO.CODCOMPRA = COD.CODCOMPRA AND COD.CODPRODUCTO = PR.CODPRODUCTO AND PR.CODIVA = I.CODIVA AND CO.CODCOMPRA = MAX(C.CODCOMPRA) AND COD.IVA <> 0 ), 0) AS IMPORTEBASEIMPONIBLE, " & _
                 "MAX(C.COTIZACION1) AS COTIZACION1, " & _
                 "MAX(C.COTIZACION2) AS COTIZACION2, " & _
@@ -102,6 +102,7 @@ Partial Public Class IntegracionContable
             coheficienteIva = coheficienteIva.Replace(".", "")
             coheficienteIva = coheficienteIva.Replace(",", ".")
             Dim codCompra As Long = 0, numComprobante As String = ""
+            Dim codTipoGastoDetBase = codTipoGastoDet, cenCostoBase = cenCosto
             While dr.Read() ' Se ubica en el primer registro
                 ' Obtenemos la cantidad de decimales para mostrar
                 If sentFuncion.Descripcion_Tabla("DECIMALES", "MONEDA", "CODMONEDA", dr("CODMONEDA"), codEmpresa) = 0 Then
@@ -149,8 +150,8 @@ Partial Public Class IntegracionContable
                 cotizacion2 = cotizacion2.Replace(".", "")
                 cotizacion2 = cotizacion2.Replace(",", ".")
 
-                If Not dr("CODTIPOGASTODET") = 0 Then codTipoGastoDet = dr("CODTIPOGASTODET")
-                If Not dr("CODCENTRO") = 0 Then cenCosto = dr("CODCENTRO")
+                If Not dr("CODTIPOGASTODET") = 0 Then codTipoGastoDet = dr("CODTIPOGASTODET") Else codTipoGastoDet = codTipoGastoDetBase
+                If Not dr("CODCENTRO") = 0 Then cenCosto = dr("CODCENTRO") Else cenCosto = cenCostoBase
 
                 numComprobante = dr("NUMCOMPROBANTE")
                 codCompra = dr("CODCOMPRA")
@@ -192,8 +193,8 @@ Partial Public Class IntegracionContable
                 sql1 = "SELECT MAX(P.CODIVA) AS CODIVA, SUM(CD.COSTOBRUTO * CD.CANTIDADCOMPRA) AS IMPORTE, " &
                     "SUM(((CD.COSTOBRUTO * CD.CANTIDADCOMPRA) / I.COHEFICIENTE) * CD.IVA / 100) AS IMPUESTO FROM COMPRAS C, COMPRASDETALLE CD, " &
                     "PRODUCTOS P, IVA I WHERE C.CODCOMPRA = CD.CODCOMPRA AND CD.CODPRODUCTO = P.CODPRODUCTO AND CD.IVA <> 0 AND C.CODCOMPRA = " & codCompra &
-                    " AND P.CODIVA = I.CODIVA AND P.CUENTAMERCADERIA = " & dr("CUENTADEBE") & " " &
-                    "GROUP BY C.CODCOMPRA, P.CUENTAMERCADERIA, CD.IVA "
+                    " AND P.CODIVA = I.CODIVA " &
+                    "GROUP BY C.CODCOMPRA, CD.IVA "
 
                 Try
                     cmd1.Connection = cnn1
@@ -216,8 +217,9 @@ Partial Public Class IntegracionContable
                     End While
                 Catch ex As Exception
                     MsgBox(ex.ToString)
+                    Throw
                 Finally
-                    dr1.Close()
+                    If dr1 IsNot Nothing Then dr1.Close()
                 End Try
 
                 Dim numLinea As Integer = 0
@@ -266,8 +268,9 @@ Partial Public Class IntegracionContable
                     End While
                 Catch ex As Exception
                     MsgBox(ex.ToString)
+                    Throw
                 Finally
-                    dr1.Close()
+                    If dr1 IsNot Nothing Then dr1.Close()
                 End Try
 
                 numLinea = numLinea + 1
@@ -309,6 +312,7 @@ Partial Public Class IntegracionContable
             ser.Cerrar(cnn1)
         End Try
 
+        myTrans = Nothing
         Try
 
             'Iniciamos la transaccion global
@@ -329,8 +333,8 @@ Partial Public Class IntegracionContable
             myTrans.Commit()
         Catch ex As Exception
             Try
-                myTrans.Rollback("IntegracionContableCompras")
-            Catch ex2 As SqlException
+                If myTrans IsNot Nothing Then myTrans.Rollback("IntegracionContableCompras")
+            Catch ex2 As Exception
                 If myTrans.Connection IsNot Nothing Then
                     Return "Ha ocurrido un error al iniciar la integración. Verifique los parametros!"
                 End If

@@ -64,6 +64,9 @@ Partial Public Class IntegracionContable
 
         Catch ex As Exception
             MsgBox(ex.ToString)
+            ser.Cerrar(cnn)
+            ser.Cerrar(cnn1)
+            Return "Registros no fueron eliminados!"
         Finally
             dr1.Close()
 
@@ -91,6 +94,10 @@ Partial Public Class IntegracionContable
                 da = New SqlDataAdapter(cmd)
                 da.Fill(dt)
             Catch ex As Exception
+                MsgBox(ex.ToString)
+                ser.Cerrar(cnn)
+                ser.Cerrar(cnn1)
+                Return "Registros no fueron eliminados!"
 
             Finally
 
@@ -227,6 +234,10 @@ Partial Public Class IntegracionContable
                 da = New SqlDataAdapter(cmd3)
                 da.Fill(dt)
             Catch ex As Exception
+                MsgBox(ex.ToString)
+                ser.Cerrar(cnn2)
+                ser.Cerrar(cnn1)
+                Return "Registros no fueron eliminados!"
 
             Finally
 

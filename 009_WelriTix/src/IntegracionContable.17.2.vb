@@ -326,6 +326,9 @@ Partial Public Class IntegracionContable
             blnExisten = dr1.HasRows
         Catch ex As Exception
             MsgBox(ex.ToString)
+            ser.Cerrar(cnn)
+            ser.Cerrar(cnn1)
+            Return "Registros no fueron eliminados!"
         Finally
             dr1.Close()
         End Try
@@ -359,7 +362,10 @@ Partial Public Class IntegracionContable
             da.Fill(dtAsientos)
 
         Catch ex As Exception
-
+            MsgBox(ex.ToString)
+            ser.Cerrar(cnn)
+            ser.Cerrar(cnn1)
+            Return "Registros no fueron eliminados!"
         Finally
 
         End Try

@@ -88,6 +88,11 @@ Partial Public Class IntegracionContable
             da.Fill(miTabla)
 
         Catch ex As Exception
+            MsgBox(ex.ToString)
+            ser.Cerrar(cnn)
+            ser.Cerrar(cnn1)
+            retorno = ("Registros no fueron eliminados!")
+            Return retorno
         Finally
         End Try
 
@@ -215,6 +220,11 @@ Partial Public Class IntegracionContable
             da.Fill(miTabla)
 
         Catch ex As Exception
+            MsgBox(ex.ToString)
+            ser.Cerrar(cnn2)
+            ser.Cerrar(cnn1)
+            retorno = ("Registros no fueron eliminados!")
+            Return retorno
         Finally
         End Try
 

@@ -148,6 +148,8 @@ Partial Public Class IntegracionContable
             da.Fill(dt)
         Catch ex As Exception
             MsgBox(ex.ToString)
+            VentasStockFormaPago = "Ha ocurrido un error al iniciar la integración. Verifique los parametros!"
+            Exit Function
         Finally
             ser.Cerrar(cnn)
         End Try
@@ -338,11 +340,11 @@ Partial Public Class IntegracionContable
                 " " & candecimalesimporte & " , " & vbCrLf & _
                 " @NUMTIPOCLIENTE, " & vbCrLf & _
                 " " & CodCentroCosto & ", '' "
-                cmd.Parameters.AddWithValue("@SUCURSALDESDE", SucursalDesde)
-                cmd.Parameters.AddWithValue("@SUCURSALHASTA", SucursalHasta)
+                cmd.Parameters.AddWithValue("@SUCURSALDESDE", If(SucursalDesde = "NULL", CObj(DBNull.Value), CObj(SucursalDesde)))
+                cmd.Parameters.AddWithValue("@SUCURSALHASTA", If(SucursalHasta = "NULL", CObj(DBNull.Value), CObj(SucursalHasta)))
             End If
-            cmd.Parameters.AddWithValue("@FECHADESDE", FechaDesde & " 00:00:00")
-            cmd.Parameters.AddWithValue("@FECHAHASTA", FechaHasta & " 23:59:59")
+            cmd.Parameters.AddWithValue("@FECHADESDE", If(FechaDesde = "NULL", CObj(DBNull.Value), CObj(FechaDesde & " 00:00:00")))
+            cmd.Parameters.AddWithValue("@FECHAHASTA", If(FechaHasta = "NULL", CObj(DBNull.Value), CObj(FechaHasta & " 23:59:59")))
             cmd.Parameters.AddWithValue("@NUMTIPOCLIENTE", If(numTipoCliente, ""))
             cmd.CommandText = sql
             cmd.CommandTimeout = 600000000

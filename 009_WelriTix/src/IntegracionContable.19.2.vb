@@ -238,6 +238,7 @@ Partial Public Class IntegracionContable
                 dr.Read()
                 contador = dr("CONTADOR")
             Catch ex As Exception
+                Throw
 
             Finally
                 dr.Close()

@@ -376,6 +376,7 @@ Partial Public Class IntegracionContable
                     "COMENTARIO, IMPORTEDEBE, IMPORTEHABER) " + vbCrLf + _
                     "VALUES(" & codDetAsiento & ", " & codAsiento & ", " & cuentaH & ", " + vbCrLf + _
                     "'" & comentarioD.Replace("'", "''") & "' , 0, " & importeHaber & ") " + vbCrLf
+                    codDetAsiento = codDetAsiento + 1
                 End If
                 flagCobranza = flagCobranza + 1
             Loop
@@ -387,8 +388,9 @@ Partial Public Class IntegracionContable
                "AND CO.CODEMPRESA = " & codEmpresa & " " + vbCrLf + _
                "AND CO.CODSUCURSAL = " & sucursal & " " + vbCrLf + _
                "AND C.CODPLANCUENTA IS NOT NULL  " + vbCrLf + _
+               "AND CO.CODFORCOBRO = TC.CODFORCOBRO " + vbCrLf + _
                "AND TC.CODPLANCUENTA IS NOT NULL " + vbCrLf + _
-               "AND (SELECT COUNT(M.CODCOBRANZA) FROM MOVIASIENTOMOVI M WHERE M.CODCOBRANZA = CO.CODCOBRANZA) = 0  " & condiciones & "GROUP BY CO.CODCOBRANZA "
+               "AND (SELECT COUNT(M.CODCOBRANZA) FROM MOVIASIENTOMOVI M WHERE M.CODCOBRANZA = CO.CODCOBRANZA) = 0  " & condiciones & "GROUP BY CO.CODCOBRANZA ORDER BY MAX(CO.FECHACOBRO), CO.CODCOBRANZA "
 
             Try
                 cmd1.Connection = cnn1
@@ -405,6 +407,7 @@ Partial Public Class IntegracionContable
                     End If
                 Loop
             Catch ex As Exception
+                Throw
             Finally
                 dr1.Close()
             End Try

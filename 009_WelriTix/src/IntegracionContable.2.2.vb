@@ -476,7 +476,7 @@ Partial Public Class IntegracionContable
         & " SET @RETEN =  (SELECT LTRIM(RTRIM(MAX(R.NUMRETEN))) FROM PAGORETENCION R " _
         & " INNER JOIN PAGORETENFACTURA FR ON FR.CODRETEN = R.CODRETEN " _
         & " WHERE FR.CODCOMPRA = @CODCOMPRA) " _
-        & " SET @CHENRO = (SELECT LTRIM(LTRIM(MAX(D.NUMBOLETA))) FROM COMPRASCHEQUESEMITIDOS CCH " _
+        & " SET @CHENRO = (SELECT LTRIM(RTRIM(MAX(D.NUMBOLETA))) FROM COMPRASCHEQUESEMITIDOS CCH " _
         & " INNER JOIN DEBITOS D ON D.CODDEBITO = CCH.CODDEBITO  " _
         & " WHERE CCH.CODCOMPRA = @CODCOMPRA) " _
         & " IF @TIPOPAGO = 'RET' " _
@@ -577,7 +577,7 @@ Partial Public Class IntegracionContable
                 dr.Read()
                 Integrados = dr.Item("CONTADOR")
             Catch ex As Exception
-
+                Throw
             Finally
                 dr.Close()
             End Try
@@ -601,8 +601,8 @@ Partial Public Class IntegracionContable
             MsgBox(ex.ToString)
             Try
                 myTrans.Rollback("IntegracionContableCompras")
-            Catch ex2 As SqlException
-                If Not myTrans.Connection Is Nothing Then
+            Catch ex2 As Exception
+                If myTrans IsNot Nothing AndAlso Not myTrans.Connection Is Nothing Then
                     ComprasStockUltimo = "Ha ocurrido un error al iniciar la integración. Verifique los parametros!"
                     Exit Function
                 End If

@@ -84,6 +84,7 @@ Partial Public Class IntegracionContable
                 End While
 
             Catch ex As Exception
+                Throw
 
             Finally
                 dr1.Close()
@@ -194,6 +195,7 @@ Partial Public Class IntegracionContable
                                   "" & impuesto & ") " & vbCrLf
                         End While
                     Catch ex As Exception
+                        Throw
                     Finally
                         dr1.Close()
                     End Try
@@ -202,26 +204,26 @@ Partial Public Class IntegracionContable
 
                 Dim lineap As Integer = 0
                 lineap = lineap + 1
-                sql = sql + " if exists (select * from dbo.sysobjects where id = object_id(N'[dbo].[CONCOMPRASDETALLE]') and OBJECTPROPERTY(id, N'IsUserTable') = 1) " & vbCrLf & _
+                sql = sql + " if exists (select * from dbo.sysobjects where id = object_id(N'[dbo].[CONVENTASDETALLE]') and OBJECTPROPERTY(id, N'IsUserTable') = 1) " & vbCrLf & _
                             " INSERT INTO CONVENTASDETALLE  ( codconventas, conlinea, codplancuenta,importeexento,importenetogravado, tipomovimiento, comentario) " & vbCrLf & _
                             " VALUES ( " + CStr(codConventa) + ", " + CStr(lineap) + ", " & dr.Item("CUENTADEBE") & "," & importeExenta & " , " & importeGravada & " , 0 , '" & comentarioD & "' )" & vbCrLf
 
                 If dr.Item("IMPORTEEXENTA") <> 0 Then
                     lineap = lineap + 1
-                    sql = sql + " if exists (select * from dbo.sysobjects where id = object_id(N'[dbo].[CONCOMPRASDETALLE]') and OBJECTPROPERTY(id, N'IsUserTable') = 1) " & vbCrLf & _
+                    sql = sql + " if exists (select * from dbo.sysobjects where id = object_id(N'[dbo].[CONVENTASDETALLE]') and OBJECTPROPERTY(id, N'IsUserTable') = 1) " & vbCrLf & _
                                 " INSERT INTO CONVENTASDETALLE  ( codConventas, conlinea, codplancuenta,importeexento,importenetogravado, tipomovimiento, comentario) " & vbCrLf & _
                                 " VALUES ( " + CStr(codConventa) + ", " + CStr(lineap) + ", " + Parametros + ", " + importeExenta + " , 0, 1 , '" + comentarioH + "' )" & vbCrLf
                 End If
                 If dr.Item("IMPORTEGRAVADA") <> 0 Then
                     lineap = lineap + 1
-                    sql = sql + " if exists (select * from dbo.sysobjects where id = object_id(N'[dbo].[CONCOMPRASDETALLE]') and OBJECTPROPERTY(id, N'IsUserTable') = 1) " & vbCrLf & _
+                    sql = sql + " if exists (select * from dbo.sysobjects where id = object_id(N'[dbo].[CONVENTASDETALLE]') and OBJECTPROPERTY(id, N'IsUserTable') = 1) " & vbCrLf & _
                                 " INSERT INTO CONVENTASDETALLE  ( codConventas, conlinea, codplancuenta,importeexento,importenetogravado, tipomovimiento, comentario) " & vbCrLf & _
                                 " VALUES ( " + CStr(codConventa) + ", " + CStr(lineap) + ", " + Parametros2 + ", 0 , " + importeBaseImponible + " , 1 , '" + comentarioH + "' )" & vbCrLf
                 End If
                 If dr.Item("MAGICIVA") = 0 And dr.Item("IMPORTEGRAVADA") <> 0 Then
                     comentarioH = ""
                     lineap = lineap + 1
-                    sql = sql + " if exists (select * from dbo.sysobjects where id = object_id(N'[dbo].[CONCOMPRASDETALLE]') and OBJECTPROPERTY(id, N'IsUserTable') = 1) " & vbCrLf & _
+                    sql = sql + " if exists (select * from dbo.sysobjects where id = object_id(N'[dbo].[CONVENTASDETALLE]') and OBJECTPROPERTY(id, N'IsUserTable') = 1) " & vbCrLf & _
                                 " INSERT INTO CONVENTASDETALLE  ( codConventas, conlinea, codplancuenta,importeexento,importenetogravado, tipomovimiento, comentario) " & vbCrLf & _
                                 " VALUES ( " + CStr(codConventa) + ", " + CStr(lineap) + ", " + cuentaIva + ", 0 , " + importeIva + " , 1 , '" + comentarioH + "' )" & vbCrLf
 
@@ -241,6 +243,7 @@ Partial Public Class IntegracionContable
 
         Finally
             ser.Cerrar(cnn)
+            ser.Cerrar(cnn1)
         End Try
 
         Try
@@ -260,8 +263,8 @@ Partial Public Class IntegracionContable
 
             Try
                 myTrans.Rollback("IntegracionContableClientes")
-            Catch ex1 As SqlException
-                If Not myTrans.Connection Is Nothing Then
+            Catch ex1 As Exception
+                If Not myTrans Is Nothing AndAlso Not myTrans.Connection Is Nothing Then
                     Return "Ha ocurrido un error al iniciar la integración. Verifique los parametros!"
                 End If
             Finally

@@ -46,7 +46,7 @@ Partial Public Class IntegracionContable
             " AND (SELECT COUNT(M.CODCOBRANZA) " & _
             " FROM MOVIASIENTOMOVI M WHERE M.CODCOBRANZA = CO.CODCOBRANZA) = 0 " & _
             " " & condiciones & " " & _
-            " GROUP BY CO.CODCOBRANZA, TC.CODPLANCUENTA ORDER BY FECHACOBRO, CO.CODCOBRANZA, CUENTADEBE "
+            " GROUP BY CO.CODCOBRANZA, TC.CODPLANCUENTA ORDER BY MAX(CO.FECHACOBRO), CO.CODCOBRANZA, CUENTADEBE "
         Else
             sql = " /*COBRANZAS*/ " & _
             " DECLARE @IMPORTEDEBE NUMERIC(18,5) " & _
@@ -379,6 +379,7 @@ Partial Public Class IntegracionContable
                     cuentaH = dr("CUENTAHABER")
                     sql = sql & "INSERT INTO MOVIASIENTODET(CODDETASIENTO, CODASIENTO, CODPLANCUENTA, COMENTARIO, IMPORTEDEBE, IMPORTEHABER) " & _
                             "VALUES(" & codigoMovimiento & ", " & codigoAsiento & ", " & cuentaH & ", '" & comentarioD.Replace("'", "''") & "' , 0, " & importeHaber & ") " & vbCrLf
+                    codigoMovimiento = codigoMovimiento + 1
                 End If
                 auto2 = auto2 + 1
             Loop
@@ -388,12 +389,12 @@ Partial Public Class IntegracionContable
             sql1 = ""
             sql1 = "SELECT SUM(CO.IMPORTECOBRO * CO.COTIZACION1) AS IMPORTEHABER, " & _
                    " MAX(CO.CODCOBRANZA) AS CODCOBRANZA FROM COBRANZAS CO, CLIENTES C, " & _
-                   " TIPOFORMACOBRO TC WHERE CO.CODCLIENTE = C.CODCLIENTE " & _
+                   " TIPOFORMACOBRO TC WHERE CO.CODCLIENTE = C.CODCLIENTE AND CO.CODFORCOBRO = TC.CODFORCOBRO " & _
                    " AND CO.CODEMPRESA = " & codEmpresa & " AND CO.CODSUCURSAL = " & sucursal & _
                    " AND C.CODPLANCUENTA IS NOT NULL " & _
                    " AND TC.CODPLANCUENTA IS NOT NULL AND (SELECT COUNT(M.CODCOBRANZA)" & _
                    " FROM MOVIASIENTOMOVI M WHERE M.CODCOBRANZA = CO.CODCOBRANZA) = 0 " & _
-                   " " & condiciones & "GROUP BY CO.CODCOBRANZA "
+                   " " & condiciones & "GROUP BY CO.CODCOBRANZA ORDER BY MAX(CO.FECHACOBRO), CO.CODCOBRANZA "
             Try
                 cmd1.Connection = cnn1
                 cmd1.CommandText = sql1
@@ -408,7 +409,7 @@ Partial Public Class IntegracionContable
                     End If
                 Loop
             Catch ex As Exception
-
+                Throw
             Finally
                 dr1.Close()
 

@@ -48,6 +48,10 @@ Partial Public Class IntegracionContable
             existenAsientos = dr1.HasRows
         Catch ex As Exception
             MsgBox(ex.ToString)
+            ser.Cerrar(cnn)
+            ser.Cerrar(cnn1)
+            resultado = "Registros no fueron eliminados!"
+            Return resultado
         Finally
             If dr1 IsNot Nothing Then dr1.Close()
         End Try
@@ -74,6 +78,11 @@ Partial Public Class IntegracionContable
                 da = New SqlClient.SqlDataAdapter(cmd)
                 da.Fill(ds)
             Catch ex As Exception
+                MsgBox(ex.ToString)
+                ser.Cerrar(cnn)
+                ser.Cerrar(cnn1)
+                resultado = "Registros no fueron eliminados!"
+                Return resultado
 
             Finally
 

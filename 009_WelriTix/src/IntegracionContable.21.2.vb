@@ -52,6 +52,9 @@ Partial Public Class IntegracionContable
             afectados = dr1.HasRows
         Catch ex As Exception
             MsgBox(ex.ToString)
+            ser.Cerrar(cnn)
+            ser.Cerrar(cnn1)
+            Return "Registros no fueron eliminados!"
         Finally
             dr1.Close()
         End Try
@@ -117,6 +120,7 @@ Partial Public Class IntegracionContable
                 Return "Registros no fueron eliminados!"
             Finally
                 ser.Cerrar(cnn)
+                ser.Cerrar(cnn1)
             End Try
 
         Else

@@ -320,6 +320,7 @@ Partial Public Class IntegracionContable
                     MsgBox(excp.ToString)
                     Return "Ha ocurrido un error al iniciar la integración. Verifique los parametros!"
                 End If
+            Catch excpTrans As Exception
             Finally
             End Try
             Return "Ha ocurrido un error al iniciar la integración. Verifique los parametros!"

@@ -337,7 +337,7 @@ Partial Public Class IntegracionContable
         Catch ex As Exception
             MsgBox(ex.ToString)
             Try
-                myTrans.Rollback("IntegracionContableCompras")
+                myTrans.Rollback("IntegracionContableVentas")
             Catch ex2 As SqlException
                 If Not myTrans.Connection Is Nothing Then
                     MsgBox(ex2.ToString)

@@ -487,6 +487,7 @@ Partial Public Class IntegracionContable
                   " ISNULL((SELECT SUM(ROUND(((DDE.PRECIOBRUTO * DDE.CANTIDADDEVUELTA * DE.COTIZACION1)-(DDE.PRECIOBRUTO * DDE.CANTIDADDEVUELTA * DE.COTIZACION1 * DDE.[DESC] / 100)), @CANDECIMALES)) " & vbCrLf & _
                   " FROM DEVOLUCION DE, DEVOLUCIONDETALLE DDE, PRODUCTOS PP,  TIPOCOMPROBANTE TT, SUCURSAL SS, CLIENTES CLL " & vbCrLf & _
                   " WHERE DE.CODDEVOLUCION = DDE.CODDEVOLUCION " & vbCrLf & _
+                  " AND TT.CODPLANCUENTA = T.CODPLANCUENTA " & vbCrLf & _
                   " AND DE.FECHADEVOLUCION = D.FECHADEVOLUCION " & vbCrLf & _
                   " AND DDE.CODPRODUCTO = PP.CODPRODUCTO " & vbCrLf & _
                   " AND DE.CODCOMPROBANTE = TT.CODCOMPROBANTE " & vbCrLf & _
@@ -504,6 +505,7 @@ Partial Public Class IntegracionContable
                   " ISNULL((SELECT SUM(ROUND((((DDE.PRECIOBRUTO * DDE.CANTIDADDEVUELTA * DE.COTIZACION1)-(DDE.PRECIOBRUTO * DDE.CANTIDADDEVUELTA * DE.COTIZACION1 * DDE.[DESC] / 100))  / I.COHEFICIENTE),@CANDECIMALES)) " & vbCrLf & _
                   " FROM DEVOLUCION DE, DEVOLUCIONDETALLE DDE, IVA I, PRODUCTOS PP,  TIPOCOMPROBANTE TT, SUCURSAL SS, CLIENTES CLL " & vbCrLf & _
                   " WHERE DE.CODDEVOLUCION = DDE.CODDEVOLUCION " & vbCrLf & _
+                  " AND TT.CODPLANCUENTA = T.CODPLANCUENTA " & vbCrLf & _
                   " AND DE.FECHADEVOLUCION = D.FECHADEVOLUCION " & vbCrLf & _
                   " AND DDE.CODPRODUCTO = PP.CODPRODUCTO " & vbCrLf & _
                   " AND DE.CODCOMPROBANTE = TT.CODCOMPROBANTE " & vbCrLf & _
@@ -592,6 +594,7 @@ Partial Public Class IntegracionContable
                   " ISNULL((SELECT SUM(((DDE.PRECIOBRUTO * DDE.CANTIDADDEVUELTA * DE.COTIZACION1 )-(DDE.PRECIOBRUTO * DDE.CANTIDADDEVUELTA * DE.COTIZACION1 * DDE.[DESC] / 100))) " & vbCrLf & _
                   " FROM DEVOLUCION DE, DEVOLUCIONDETALLE DDE, PRODUCTOS PP, CLIENTES CLL, TIPOCOMPROBANTE TT, SUCURSAL SS " & vbCrLf & _
                   " WHERE DE.CODDEVOLUCION = DDE.CODDEVOLUCION " & vbCrLf & _
+                  " AND CLL.CODPLANCUENTA = CL.CODPLANCUENTA " & vbCrLf & _
                   " AND DE.FECHADEVOLUCION = D.FECHADEVOLUCION " & vbCrLf & _
                   " AND DDE.CODPRODUCTO = PP.CODPRODUCTO " & vbCrLf & _
                   " AND DE.CODCLIENTE = CLL.CODCLIENTE " & vbCrLf & _
@@ -609,6 +612,7 @@ Partial Public Class IntegracionContable
                   " ISNULL((SELECT SUM(((DDE.PRECIOBRUTO * DDE.CANTIDADDEVUELTA * DE.COTIZACION1 )-(DDE.PRECIOBRUTO * DDE.CANTIDADDEVUELTA * DE.COTIZACION1 * DDE.[DESC] / 100))) " & vbCrLf & _
                   " FROM DEVOLUCION DE, DEVOLUCIONDETALLE DDE, IVA I, PRODUCTOS PP, CLIENTES CLL, TIPOCOMPROBANTE TT, SUCURSAL SS " & vbCrLf & _
                   " WHERE DE.CODDEVOLUCION = DDE.CODDEVOLUCION " & vbCrLf & _
+                  " AND CLL.CODPLANCUENTA = CL.CODPLANCUENTA " & vbCrLf & _
                   " AND DE.FECHADEVOLUCION = D.FECHADEVOLUCION " & vbCrLf & _
                   " AND DDE.CODPRODUCTO = PP.CODPRODUCTO " & vbCrLf & _
                   " AND DE.CODCLIENTE = CLL.CODCLIENTE " & vbCrLf & _
@@ -658,6 +662,7 @@ Partial Public Class IntegracionContable
                   " DECLARE @MOVI TABLE( " & vbCrLf & _
                   " CODDEVOLUCION NUMERIC(18), " & vbCrLf & _
                   " CODASIENTO NUMERIC(18)) " & vbCrLf & _
+                  " DELETE FROM @MOVI " & vbCrLf & _
                   " /* TABLA PARA MOVIASIENTOMOVI*/ " & vbCrLf & _
                   " INSERT INTO @MOVI " & vbCrLf & _
                   " SELECT D.CODDEVOLUCION, @CODASIENTO " & vbCrLf & _
@@ -888,6 +893,7 @@ Partial Public Class IntegracionContable
                 contador = dr("CONTADOR")
             Catch ex As Exception
                 MsgBox(ex.ToString)
+                Throw
             Finally
                 ' The reader must be closed before Commit, because SqlClient will not commit while
                 ' a reader is still open on the connection.
@@ -914,7 +920,9 @@ Partial Public Class IntegracionContable
             MsgBox(ex.ToString)
             Try
                 ' The rollback names the transaction given to BeginTransaction.
-                myTrans.Rollback("IntegracionVentasDevol")
+                If myTrans IsNot Nothing AndAlso myTrans.Connection IsNot Nothing Then
+                    myTrans.Rollback("IntegracionVentasDevol")
+                End If
             Catch ex1 As SqlException
                 ' Only a SqlException from the rollback is absorbed here. The same message is
                 ' returned whether or not the connection still exists.

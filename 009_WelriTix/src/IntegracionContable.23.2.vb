@@ -474,6 +474,7 @@ Partial Public Class IntegracionContable
                   " TIPOCOMPROBANTE TT, SUCURSAL SS, CLIENTES CLL " & _
                   " WHERE DE.CODDEVOLUCION = DDE.CODDEVOLUCION " & _
                   " AND DE.FECHADEVOLUCION = D.FECHADEVOLUCION " & _
+                  " AND TT.CODPLANCUENTA = T.CODPLANCUENTA " & _
                   " AND DDE.CODPRODUCTO = PP.CODPRODUCTO " & _
                   " AND DE.CODCOMPROBANTE = TT.CODCOMPROBANTE " & _
                   " AND DE.CODCLIENTE = CLL.CODCLIENTE " & _
@@ -492,6 +493,7 @@ Partial Public Class IntegracionContable
                   " TIPOCOMPROBANTE TT, SUCURSAL SS, CLIENTES CLL " & _
                   " WHERE DE.CODDEVOLUCION = DDE.CODDEVOLUCION " & _
                   " AND DE.FECHADEVOLUCION = D.FECHADEVOLUCION " & _
+                  " AND TT.CODPLANCUENTA = T.CODPLANCUENTA " & _
                   " AND DDE.CODPRODUCTO = PP.CODPRODUCTO " & _
                   " AND DE.CODCOMPROBANTE = TT.CODCOMPROBANTE " & _
                   " AND DE.CODCLIENTE = CLL.CODCLIENTE " & _
@@ -583,6 +585,7 @@ Partial Public Class IntegracionContable
                   " FROM DEVOLUCION DE, DEVOLUCIONDETALLE DDE, PRODUCTOS PP, CLIENTES CLL, TIPOCOMPROBANTE TT, SUCURSAL SS " & _
                   " WHERE DE.CODDEVOLUCION = DDE.CODDEVOLUCION " & _
                   " AND DE.FECHADEVOLUCION = D.FECHADEVOLUCION " & _
+                  " AND CLL.CODPLANCUENTA = CL.CODPLANCUENTA " & _
                   " AND DDE.CODPRODUCTO = PP.CODPRODUCTO " & _
                   " AND DE.CODCLIENTE = CLL.CODCLIENTE " & _
                   " AND DE.CODSUCURSAL = SS.CODSUCURSAL " & _
@@ -600,6 +603,7 @@ Partial Public Class IntegracionContable
                   " FROM DEVOLUCION DE, DEVOLUCIONDETALLE DDE, IVA I, PRODUCTOS PP, CLIENTES CLL, TIPOCOMPROBANTE TT, SUCURSAL SS " & _
                   " WHERE DE.CODDEVOLUCION = DDE.CODDEVOLUCION " & _
                   " AND DE.FECHADEVOLUCION = D.FECHADEVOLUCION " & _
+                  " AND CLL.CODPLANCUENTA = CL.CODPLANCUENTA " & _
                   " AND DDE.CODPRODUCTO = PP.CODPRODUCTO " & _
                   " AND DE.CODCLIENTE = CLL.CODCLIENTE " & _
                   " AND DE.CODSUCURSAL = SS.CODSUCURSAL " & _
@@ -648,6 +652,7 @@ Partial Public Class IntegracionContable
                   " DECLARE @MOVI TABLE( " & _
                   " CODDEVOLUCION NUMERIC(18), " & _
                   " CODASIENTO NUMERIC(18)) " & _
+                  " DELETE FROM @MOVI " & _
                   " /* TABLA PARA MOVIASIENTOMOVI*/ " & _
                   " INSERT INTO @MOVI " & _
                   " SELECT D.CODDEVOLUCION, @CODASIENTO " & _
@@ -865,6 +870,7 @@ Partial Public Class IntegracionContable
         End If
 
         Try
+            myTrans = Nothing
             ser = New BD.ABD
             cnn = New SqlConnection
             cnn = ser.Abrir()
@@ -882,6 +888,7 @@ Partial Public Class IntegracionContable
                 cont = dr("CONTADOR")
             Catch ex As Exception
                 MsgBox(ex.ToString)
+                Throw
             Finally
                 dr.Close()
             End Try
@@ -900,7 +907,7 @@ Partial Public Class IntegracionContable
         Catch ex As Exception
             MsgBox(ex.ToString)
             Try
-                myTrans.Rollback("IntegracionVentasDevol")
+                If Not myTrans Is Nothing Then myTrans.Rollback("IntegracionVentasDevol")
             Catch ex1 As SqlException
                 If Not myTrans.Connection Is Nothing Then
                     DevolucionesVentas = "Ha ocurrido un error al iniciar la integración. Verifique los parametros!"

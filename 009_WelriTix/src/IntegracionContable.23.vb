@@ -54,8 +54,11 @@ Partial Public Class IntegracionContable
             End While
         Catch ex As Exception
             MsgBox(ex.ToString)
+            ser.Cerrar(cnn2)
+            ser.Cerrar(cnn1)
+            Return "Registros no fueron eliminados!"
         Finally
-            dr1.Close()
+            If dr1 IsNot Nothing Then dr1.Close()
         End Try
         sql = sql & " UPDATE MOVIASIENTO SET CODASIENTOCONTA = NULL " & vbNewLine & _
                 " WHERE CODASIENTO  IN " & vbNewLine & _
@@ -82,6 +85,10 @@ Partial Public Class IntegracionContable
             da = New SqlClient.SqlDataAdapter(cmd3)
             da.Fill(dt)
         Catch ex As Exception
+            MsgBox(ex.ToString)
+            ser.Cerrar(cnn2)
+            ser.Cerrar(cnn1)
+            Return "Registros no fueron eliminados!"
         Finally
 
         End Try

@@ -78,6 +78,11 @@ Partial Public Class IntegracionContable
             da = New SqlDataAdapter(cmd3)
             da.Fill(DTasientos)
         Catch ex As Exception
+            MsgBox(ex.ToString)
+            'cerrar conexiones
+            ser.Cerrar(cnn2)
+            ser.Cerrar(cnn1)
+            Return "Registros no fueron eliminados!"
         Finally
 
         End Try

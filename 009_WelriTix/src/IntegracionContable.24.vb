@@ -413,7 +413,7 @@ Partial Public Class IntegracionContable
                     " MAX(CO.NUMCOMPROBANTE) AS NUMCOMPROBANTE, MAX(CO.FECHACOBRO) AS FECHACOBRO, " & vbCrLf & _
                     " CASE WHEN (SELECT SUM((B.IMPORTECOBRO * B.COTIZACION1)) FROM COBRANZAS B WHERE B.CODCOBRANZA = CO.CODCOBRANZA) >  MAX((CO.IMPORTERECIBO * CO.COTIZACION1MR)) " & vbCrLf & _
                     " THEN  MAX((CO.IMPORTERECIBO  * CO.COTIZACION1MR))  " & vbCrLf & _
-                    " ELSE SUM(CO.IMPORTERECIBO * CO.COTIZACION1MR) END AS DIF, " & vbCrLf & _
+                    " ELSE SUM(CO.IMPORTECOBRO * CO.COTIZACION1) END AS DIF, " & vbCrLf & _
                     " CO.CODSUCURSAL AS CODSUCURSAL, MAX(RTRIM(SU.NUMSUCURSAL)) AS NUMSUCURSAL " & vbCrLf & _
                     " FROM COBRANZAS CO, CLIENTES C, TIPOFORMACOBRO TC, SUCURSAL SU " & vbCrLf & _
                     " WHERE CO.CODFORCOBRO = TC.CODFORCOBRO " & vbCrLf & _
@@ -476,6 +476,8 @@ Partial Public Class IntegracionContable
                             fec_asiento_aux = CDate(dr("FECHACOBRO"))
                             codAsiento = codAsiento + 1
                             codMovimiento = num_movs(codAsiento) + 1
+                        Else
+                            codMovimiento += 1
                         End If
                     End If
                     If dr("IMPORTEREALHABER") > dr("IMPORTERECIBO") Then
@@ -506,6 +508,8 @@ Partial Public Class IntegracionContable
                             sucursal_aux1 = CLng(dr("CODSUCURSAL"))
                             codAsiento = codAsiento + 1
                             codMovimiento = num_movs(codAsiento) + 1
+                        Else
+                            codMovimiento += 1
                         End If
                     End If
                     If dr("IMPORTEHABER") > dr("IMPORTERECIBO") Then
@@ -620,6 +624,7 @@ Partial Public Class IntegracionContable
             ser.Cerrar(cnn1)
         End Try
         Try
+            myTrans = Nothing
             ser = New ABD
             cnn = New SqlConnection
             cnn = ser.Abrir
@@ -637,7 +642,7 @@ Partial Public Class IntegracionContable
             MsgBox(exc.ToString)
             Try
 
-                myTrans.Rollback("IntegracionContableCobranzas")
+                If myTrans IsNot Nothing Then myTrans.Rollback("IntegracionContableCobranzas")
             Catch ex As SqlException
                 If myTrans.Connection Is Nothing Then
 

@@ -435,7 +435,7 @@ Partial Public Class IntegracionContable
                         " MAX((CO.IMPORTERECIBO * CO.COTIZACION1MR)) " & _
                         " THEN " & _
                         " MAX((CO.IMPORTERECIBO  * CO.COTIZACION1MR))  " & _
-                        " ELSE SUM(CO.IMPORTERECIBO * CO.COTIZACION1MR) END AS DIF, " & _
+                        " ELSE SUM(CO.IMPORTECOBRO * CO.COTIZACION1) END AS DIF, " & _
                         " CO.CODSUCURSAL AS CODSUCURSAL, MAX(RTRIM(SU.NUMSUCURSAL)) AS NUMSUCURSAL " & _
                         " FROM COBRANZAS CO, CLIENTES C, TIPOFORMACOBRO TC, SUCURSAL SU " & _
                         " WHERE CO.CODFORCOBRO = TC.CODFORCOBRO " & _
@@ -680,8 +680,8 @@ Partial Public Class IntegracionContable
             MsgBox(ex.ToString)
             Try
                 myTrans.Rollback("IntegracionContableCobranzas")
-            Catch ex1 As SqlException
-                If myTrans.Connection Is Nothing Then
+            Catch ex1 As Exception
+                If myTrans Is Nothing OrElse myTrans.Connection Is Nothing Then
                 Else
                     MsgBox(ex1.ToString)
                     CobranzasCliente = "Ha ocurrido un error al iniciar la integración. Verifique los parametros!"

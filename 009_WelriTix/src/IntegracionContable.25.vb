@@ -223,6 +223,7 @@ Partial Public Class IntegracionContable
                 Exit Function
             Else
                 Try
+                    ser.Cerrar(cnn)
                     ser = New BD.ABD
                     cnn = New SqlConnection
                     cnn = ser.Abrir()

@@ -184,6 +184,7 @@ Partial Public Class IntegracionContable
 				Return "No existen comprobantes para la integración!"
 			Else
 				Try
+					ser.Cerrar(cnn)
 					ser = New BD.ABD
 					cnn = New SqlConnection
 					cnn = ser.Abrir()

@@ -364,7 +364,7 @@ Partial Public Class IntegracionContable
                             sql = sql & "INSERT INTO MOVIASIENTO(CODASIENTO, CODSUCURSAL, CODSISTEMAS, CODMODULO, " & vbCrLf &
                         "CODUSUARIO, CODEMPRESA, CODCENTRO, NUMMOVIMIENTO, FECGRA, CODMONEDA, FECHAASIENTO, " & vbCrLf &
                         "COTIZACION1, COTIZACION2) " & vbCrLf &
-                        "VALUES(" & codAsiento & ", " & sucursal & ", " & codSistema & ", 1, " & vbCrLf &
+                        "VALUES(" & codAsiento & ", " & codSuc & ", " & codSistema & ", 1, " & vbCrLf &
                         "" & codUsuario & ", " & codEmpresa & ", " & cenCosto & ", '" & NumMovimientoIni & "', GETDATE(), " & vbCrLf &
                         "" & codMonedaPrincipal & ", '" & fecha_asiento & "', " & cotizacion1 & ", " & cotizacion2 & ") " & vbCrLf
                                 nummovimiento = 1
@@ -696,6 +696,8 @@ Partial Public Class IntegracionContable
                                     fechaHaber = dr("FECHACOBRO")
                                     codAsiento = codAsiento + 1
                                 nummovimiento = arrayNumMov(codAsiento) + 1
+                                Else
+                                    nummovimiento = nummovimiento + 1
                                 End If
                             End If
                             sql = sql & "INSERT INTO MOVIASIENTODET(CODDETASIENTO, CODASIENTO, CODPLANCUENTA, " & vbCrLf & _
@@ -716,6 +718,8 @@ Partial Public Class IntegracionContable
                                     codSucHaber = dr("CODSUCURSAL")
                                     codAsiento = codAsiento + 1
                                 nummovimiento = arrayNumMov(codAsiento) + 1
+                                Else
+                                    nummovimiento = nummovimiento + 1
                                 End If
                             End If
                             sql = sql & "INSERT INTO MOVIASIENTODET(CODDETASIENTO, CODASIENTO, CODPLANCUENTA, " & vbCrLf & _
@@ -787,6 +791,8 @@ Partial Public Class IntegracionContable
                         " FROM COBRANZAS CO, CLIENTES C,  TIPOFORMACOBRO TC, SUCURSAL SU " & vbCrLf & _
                         " WHERE  CO.CODFORCOBRO = TC.CODFORCOBRO " & vbCrLf & _
                         " AND CO.CODCLIENTE = C.CODCLIENTE " & vbCrLf & _
+                        " AND CO.CODCOMPROBANTE IS NOT NULL " & vbCrLf & _
+                        " AND CO.NUMCOMPROBANTE IS NOT NULL " & vbCrLf & _
                         " AND CO.CODEMPRESA =   " & codEmpresa & " " & vbCrLf & _
                         " AND CO.CODSUCURSAL = SU.CODSUCURSAL " & vbCrLf & _
                         " AND C.CODPLANCUENTA IS NOT NULL " & vbCrLf & _
@@ -830,6 +836,7 @@ Partial Public Class IntegracionContable
                 End Try
 
                 Try
+                    myTrans = Nothing
                     ser = New BD.ABD
                     cnn = New SqlClient.SqlConnection
                     cnn = ser.Abrir()
@@ -843,7 +850,9 @@ Partial Public Class IntegracionContable
                 Catch ex As Exception
                     MsgBox(ex.ToString)
                     Try
-                        myTrans.Rollback("IntegracionContableCobranzas")
+                        If Not myTrans Is Nothing AndAlso Not myTrans.Connection Is Nothing Then
+                            myTrans.Rollback("IntegracionContableCobranzas")
+                        End If
                     Catch ex1 As SqlClient.SqlException
                         If Not myTrans.Connection Is Nothing Then
                             MsgBox(ex1.ToString)

@@ -845,6 +845,8 @@ Partial Public Class IntegracionContable
                       " FROM COBRANZAS CO, CLIENTES C, " & _
                       " TIPOFORMACOBRO TC, SUCURSAL SU " & _
                       " WHERE  CO.CODFORCOBRO = TC.CODFORCOBRO " & _
+                      " AND CO.CODCOMPROBANTE IS NOT NULL " & _
+                      " AND CO.NUMCOMPROBANTE IS NOT NULL " & _
                       " AND CO.CODCLIENTE = C.CODCLIENTE " & _
                       " AND CO.CODEMPRESA =   " & codEmpresa & " " & _
                       " AND CO.CODSUCURSAL = SU.CODSUCURSAL " & _

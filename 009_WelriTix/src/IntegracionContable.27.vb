@@ -372,7 +372,7 @@ Partial Public Class IntegracionContable
                   " AND ISNULL((SELECT (M.CODORDENPRODUCCION) FROM MOVIASIENTOMOVI M WHERE M.CODORDENPRODUCCION = (OP.CODORDENPRODUCCION)),0) = 0 " & vbCrLf & _
                   " AND (SELECT COUNT(MP.CODPRODUCTO) FROM ORDENPRODUCCIONMATERIAPRIMA MP INNER JOIN PRODUCTOS PP ON MP.CODPRODUCTOMATERIAPRIMA = PP.CODPRODUCTO " & vbCrLf & _
                   " WHERE PP.CUENTAMERCADERIA IS NULL AND MP.CODORDENPRODUCCION = OP.CODORDENPRODUCCION) = 0 " & vbCrLf & _
-                  " GROUP BY MONTH(OP.FECHAOP), OP.CODSUCURSAL " & vbCrLf & _
+                  " GROUP BY YEAR(OP.FECHAOP), MONTH(OP.FECHAOP), OP.CODSUCURSAL " & vbCrLf & _
                   " ORDER BY ORDENFECHA, NUMSUCURSALOP " & vbCrLf & _
                   " SET @CODASIENTO = (SELECT ISNULL(MAX(CODASIENTO),0) + 1 FROM MOVIASIENTO) " & vbCrLf & _
                   " SET @NUMMOVIMIENTO = (SELECT ISNULL(MAX(NUMMOVIMIENTO),0) + 1 FROM MOVIASIENTO) " & vbCrLf & _
@@ -404,7 +404,7 @@ Partial Public Class IntegracionContable
                   " INNER JOIN PRODUCTOS P ON OPM.CODPRODUCTO = P.CODPRODUCTO " & vbCrLf & _
                   " INNER JOIN SUCURSAL S ON  OP.CODSUCURSAL = S.CODSUCURSAL " & vbCrLf & _
                   " WHERE OP.CODEMPRESA = @CODEMPRESA " & vbCrLf & _
-                  " AND MONTH(OP.FECHAOP) = MONTH(@FECHAOP) " & vbCrLf & _
+                  " AND MONTH(OP.FECHAOP) = MONTH(@FECHAOP) AND YEAR(OP.FECHAOP) = YEAR(@FECHAOP) " & vbCrLf & _
                   " AND OP.CODSUCURSAL = @CODSUCURSALOP " & vbCrLf & _
                   " " & condicionesProduccion & " " & vbCrLf & _
                   " AND P.CUENTAMERCADERIA IS NOT NULL " & vbCrLf & _
@@ -420,7 +420,7 @@ Partial Public Class IntegracionContable
                   " INNER JOIN PRODUCTOS P ON OPM.CODPRODUCTOMATERIAPRIMA = P.CODPRODUCTO " & vbCrLf & _
                   " INNER JOIN SUCURSAL S ON  OP.CODSUCURSAL = S.CODSUCURSAL " & vbCrLf & _
                   " WHERE OP.CODEMPRESA = @CODEMPRESA " & vbCrLf & _
-                  " AND MONTH(OP.FECHAOP) = MONTH(@FECHAOP) " & vbCrLf & _
+                  " AND MONTH(OP.FECHAOP) = MONTH(@FECHAOP) AND YEAR(OP.FECHAOP) = YEAR(@FECHAOP) " & vbCrLf & _
                   " AND OP.CODSUCURSAL = @CODSUCURSALOP " & vbCrLf & _
                   " " & condicionesProduccion & " " & vbCrLf & _
                   " AND P.CUENTAMERCADERIA IS NOT NULL " & vbCrLf & _
@@ -480,7 +480,7 @@ Partial Public Class IntegracionContable
                   " WHERE OP.CODEMPRESA =   @CODEMPRESA " & vbCrLf & _
                   " AND P.CUENTAMERCADERIA IS NOT NULL " & vbCrLf & _
                   " AND PP.CUENTAMERCADERIA IS NOT NULL " & vbCrLf & _
-                  " AND MONTH(OP.FECHAOP) = MONTH(@FECHAOP) " & vbCrLf & _
+                  " AND MONTH(OP.FECHAOP) = MONTH(@FECHAOP) AND YEAR(OP.FECHAOP) = YEAR(@FECHAOP) " & vbCrLf & _
                   " AND OP.CODSUCURSAL = @CODSUCURSALOP " & vbCrLf & _
                   " " & condicionesProduccion & " " & vbCrLf & _
                   " AND (SELECT COUNT(CODORDENPRODUCCION) FROM MOVIASIENTOMOVI WHERE CODORDENPRODUCCION = OP.CODORDENPRODUCCION) = 0 " & vbCrLf & _
@@ -518,7 +518,7 @@ Partial Public Class IntegracionContable
                 dr.Read()
                 contador = dr("CONTADOR")
             Catch ex As Exception
-                MsgBox(ex.ToString)
+                Throw
             Finally
                 dr.Close()
             End Try
@@ -538,7 +538,7 @@ Partial Public Class IntegracionContable
         Catch ex As Exception
             MsgBox(ex.ToString)
             Try
-                myTrans.Rollback("IntegracionOrdenProd")
+                myTrans.Rollback("IntegracionOrdenProd.")
             Catch ex3 As SqlException
                 If myTrans.Connection IsNot Nothing Then
                     Return "Ha ocurrido un error al iniciar la integración. Verifique los parametros!"

@@ -434,7 +434,7 @@ Partial Public Class IntegracionContable
                 & " OP.CODSUCURSAL = S.CODSUCURSAL " _
                 & " WHERE OP.CODEMPRESA = @CODEMPRESA " _
                 & " AND MONTH(OP.FECHAOP) = MONTH(@FECHAOP) " _
-                & " AND YEAR(OP.FECHAOP) = @ANO " _
+                & " AND YEAR(OP.FECHAOP) = YEAR(@FECHAOP) " _
                 & " AND OP.CODSUCURSAL = @CODSUCURSALOP " _
                 & " " & condicionesProduccion & " " _
                 & " AND P.CUENTAMERCADERIA IS NOT NULL " _
@@ -452,7 +452,7 @@ Partial Public Class IntegracionContable
                 & " OP.CODSUCURSAL = S.CODSUCURSAL " _
                 & " WHERE OP.CODEMPRESA = @CODEMPRESA " _
                 & " AND MONTH(OP.FECHAOP) = MONTH(@FECHAOP) " _
-                & " AND YEAR(OP.FECHAOP) = @ANO " _
+                & " AND YEAR(OP.FECHAOP) = YEAR(@FECHAOP) " _
                 & " AND OP.CODSUCURSAL = @CODSUCURSALOP " _
                 & " " & condicionesProduccion & " " _
                 & " AND P.CUENTAMERCADERIA IS NOT NULL " _
@@ -514,7 +514,7 @@ Partial Public Class IntegracionContable
                 & " AND P.CUENTAMERCADERIA IS NOT NULL " _
                 & " AND PP.CUENTAMERCADERIA IS NOT NULL " _
                 & " AND MONTH(OP.FECHAOP) = MONTH(@FECHAOP) " _
-                & " AND YEAR(OP.FECHAOP) = @ANO " _
+                & " AND YEAR(OP.FECHAOP) = YEAR(@FECHAOP) " _
                 & " AND OP.CODSUCURSAL = @CODSUCURSALOP " _
                 & " " & condicionesProduccion & " " _
                 & " AND (SELECT COUNT(CODORDENPRODUCCION) FROM MOVIASIENTOMOVI WHERE CODORDENPRODUCCION = OP.CODORDENPRODUCCION) = 0 " _
@@ -575,7 +575,7 @@ Partial Public Class IntegracionContable
         Catch ex As Exception
             MsgBox(ex.ToString)
             Try
-                myTrans.Rollback("IntegracionOrdenProd")
+                myTrans.Rollback("IntegracionOrdenProd.")
             Catch ex1 As SqlException
                 If myTrans.Connection IsNot Nothing Then
                     Return "Ha ocurrido un error al iniciar la integración. Verifique los parametros!"

@@ -538,7 +538,7 @@ Partial Public Class IntegracionContable
                    " WHERE TRD.CODTRANSFERENCIA = TR.CODTRANSFERENCIA  AND  P.CUENTAMERCADERIA = PP.CUENTAMERCADERIA ) > 0 " & vbCrLf & _
                    " AND  (SELECT COUNT(TRD.CODPRODUCTO) FROM TRANSFERENCIASDETALLE TRD INNER JOIN PRODUCTOS P ON TRD.CODPRODUCTO = P.CODPRODUCTO " & vbCrLf & _
                    " WHERE TRD.CODTRANSFERENCIA = TR.CODTRANSFERENCIA  AND  P.CUENTAMERCADERIA <> PP.CUENTAMERCADERIA ) > 0 )) " & vbCrLf & _
-                   " GROUP BY MONTH(TR.FECHATRANSFERENCIA), TR.SUCURSALDESTINO " & vbCrLf & _
+                   " GROUP BY YEAR(TR.FECHATRANSFERENCIA), MONTH(TR.FECHATRANSFERENCIA), TR.SUCURSALDESTINO " & vbCrLf & _
                    " ORDER BY FECHATRANSFERENCIA, NUMSUCURSALDESTINO " & vbCrLf & _
                    " SET @CODASIENTO = (SELECT ISNULL(MAX(CODASIENTO),0) + 1 FROM MOVIASIENTO) " & vbCrLf & _
                    " SET @NUMMOVIMIENTO = (SELECT ISNULL(MAX(NUMMOVIMIENTO),0) + 1 FROM MOVIASIENTO) " & vbCrLf & _
@@ -580,7 +580,7 @@ Partial Public Class IntegracionContable
                    " AND P.CUENTAMERCADERIA IS NULL) = 0 " & vbCrLf & _
                    " AND (SELECT COUNT(M.CODTRANSFERENCIA) " & vbCrLf & _
                    " FROM MOVIASIENTOMOVI M WHERE M.CODTRANSFERENCIA = TR.CODTRANSFERENCIA) = 0 " & vbCrLf & _
-                   " AND MONTH(TR.FECHATRANSFERENCIA) = @MES AND TR.SUCURSALDESTINO = @CODSUCURSALDESTINO " & vbCrLf & _
+                   " AND MONTH(TR.FECHATRANSFERENCIA) = @MES AND YEAR(TR.FECHATRANSFERENCIA) = YEAR(@FECHATRANSFERENCIA) AND TR.SUCURSALDESTINO = @CODSUCURSALDESTINO " & vbCrLf & _
                    " " & condicionesTransferencias & " " & vbCrLf & _
                    " AND ((SELECT COUNT(TRD.CODPRODUCTO) FROM TRANSFERENCIASDETALLE TRD INNER JOIN PRODUCTOS P ON TRD.CODPRODUCTO = P.CODPRODUCTO " & vbCrLf & _
                    " WHERE TRD.CODTRANSFERENCIA = TR.CODTRANSFERENCIA  AND  P.CUENTAMERCADERIA = PP.CUENTAMERCADERIA ) = 0 " & vbCrLf & _
@@ -1035,7 +1035,7 @@ Partial Public Class IntegracionContable
                   " WHERE TRD.CODTRANSFERENCIA = TR.CODTRANSFERENCIA  AND  P.CUENTAMERCADERIA = PP.CUENTAMERCADERIA ) > 0 " & vbCrLf & _
                   " AND  (SELECT COUNT(TRD.CODPRODUCTO) FROM TRANSFERENCIASDETALLE TRD INNER JOIN PRODUCTOS P ON TRD.CODPRODUCTO = P.CODPRODUCTO " & vbCrLf & _
                   " WHERE TRD.CODTRANSFERENCIA = TR.CODTRANSFERENCIA  AND  P.CUENTAMERCADERIA <> PP.CUENTAMERCADERIA ) > 0 )) " & vbCrLf & _
-                  " GROUP BY MONTH(TR.FECHATRANSFERENCIA), SD.CODSUCURSALPERTENECE" & vbCrLf & _
+                  " GROUP BY YEAR(TR.FECHATRANSFERENCIA), MONTH(TR.FECHATRANSFERENCIA), SD.CODSUCURSALPERTENECE" & vbCrLf & _
                   " ORDER BY FECHATRANSFERENCIA, NUMSUCURSALDESTINO " & vbCrLf & _
                   " SET @CODASIENTO = (SELECT ISNULL(MAX(CODASIENTO),0) + 1 FROM MOVIASIENTO) " & vbCrLf & _
                   " SET @NUMMOVIMIENTO = (SELECT ISNULL(MAX(NUMMOVIMIENTO),0) + 1 FROM MOVIASIENTO) " & vbCrLf & _
@@ -1077,7 +1077,7 @@ Partial Public Class IntegracionContable
                   " AND P.CUENTAMERCADERIA IS NULL) = 0 " & vbCrLf & _
                   " AND (SELECT COUNT(M.CODTRANSFERENCIA) " & vbCrLf & _
                   " FROM MOVIASIENTOMOVI M WHERE M.CODTRANSFERENCIA = TR.CODTRANSFERENCIA) = 0 " & vbCrLf & _
-                  " AND MONTH(TR.FECHATRANSFERENCIA) = @MES AND SD.CODSUCURSALPERTENECE = @CODSUCURSALDESTINO " & vbCrLf & _
+                  " AND MONTH(TR.FECHATRANSFERENCIA) = @MES AND YEAR(TR.FECHATRANSFERENCIA) = YEAR(@FECHATRANSFERENCIA) AND SD.CODSUCURSALPERTENECE = @CODSUCURSALDESTINO " & vbCrLf & _
                   " " & condicionesTransferencias & " " & vbCrLf & _
                   " AND ((SELECT COUNT(TRD.CODPRODUCTO) FROM TRANSFERENCIASDETALLE TRD INNER JOIN PRODUCTOS P ON TRD.CODPRODUCTO = P.CODPRODUCTO " & vbCrLf & _
                   " WHERE TRD.CODTRANSFERENCIA = TR.CODTRANSFERENCIA  AND  P.CUENTAMERCADERIA = PP.CUENTAMERCADERIA ) = 0 " & vbCrLf & _
@@ -1254,7 +1254,7 @@ Partial Public Class IntegracionContable
                 dr.Read()
                 vcontador = dr("CONTADOR")
             Catch ex As Exception
-                MsgBox(ex.ToString)
+                Throw
             Finally
                 dr.Close()
             End Try
@@ -1273,8 +1273,8 @@ Partial Public Class IntegracionContable
             MsgBox(ex.ToString)
             Try
                 myTrans.Rollback("IntegracionTransferencias")
-            Catch excRoll As SqlException
-                If myTrans.Connection IsNot Nothing Then
+            Catch excRoll As Exception
+                If myTrans IsNot Nothing AndAlso myTrans.Connection IsNot Nothing Then
                     estado = "Ha ocurrido un error al iniciar la integración. Verifique los parametros!"
                     Return estado
                 End If

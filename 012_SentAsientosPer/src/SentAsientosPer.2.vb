@@ -21,18 +21,15 @@ Partial Public Class SentAsientosPer
         cmd.Transaction = myTrans
 
 
-        dt = New DataTable
-        dt = funcion.Moneda_Cotizacion(codEmpresa, codMonedaPrincipal, Now.ToShortDateString).Tables("Table")
-        cotizacion1Principal = dt.Rows(0)!Cotizacion1venta
-        cotizacion1Principal = cotizacion1Principal.Replace(".", "")
-        cotizacion1Principal = cotizacion1Principal.Replace(",", ".")
-        cotizacion2Principal = dt.Rows(0)!Cotizacion2venta
-        cotizacion2Principal = cotizacion2Principal.Replace(".", "")
-        cotizacion2Principal = cotizacion2Principal.Replace(",", ".")
-
-
-
         Try
+            dt = New DataTable
+            dt = funcion.Moneda_Cotizacion(codEmpresa, codMonedaPrincipal, Now.ToShortDateString).Tables("Table")
+            cotizacion1Principal = dt.Rows(0)!Cotizacion1venta
+            cotizacion1Principal = cotizacion1Principal.Replace(".", "")
+            cotizacion1Principal = cotizacion1Principal.Replace(",", ".")
+            cotizacion2Principal = dt.Rows(0)!Cotizacion2venta
+            cotizacion2Principal = cotizacion2Principal.Replace(".", "")
+            cotizacion2Principal = cotizacion2Principal.Replace(",", ".")
 
             sql = ""
             sql = " DECLARE @CODEMPRESA NUMERIC(9) " + vbCrLf +
@@ -266,6 +263,7 @@ Partial Public Class SentAsientosPer
                 dr.Read()
                 contadorCabecera = dr!CONTADOR
             Catch ex As Exception
+                Throw
             Finally
                 dr.Close()
             End Try
@@ -352,6 +350,7 @@ Partial Public Class SentAsientosPer
                 dr.Read()
                 contadorDetalle = dr!CONTADOR
             Catch ex As Exception
+                Throw
             Finally
                 dr.Close()
             End Try

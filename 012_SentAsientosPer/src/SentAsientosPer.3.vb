@@ -25,17 +25,15 @@ Partial Public Class SentAsientosPer
         cmd.Connection = sqlc
         cmd.Transaction = myTrans
 
-        dt = New DataTable
-        dt = funcion.Moneda_Cotizacion(codEmpresa, codMonedaPrincipal, Now.ToShortDateString()).Tables("Table")
-        cotiz1 = dt.Rows(0)("Cotizacion1venta")
-        cot1 = cotiz1.Replace(".", "")
-        cotiz1 = cot1.Replace(",", ".")
-        cotiz2 = dt.Rows(0)("Cotizacion2venta")
-        cot2 = cotiz2.Replace(".", "")
-        cotiz2 = cot2.Replace(",", ".")
-
-
         Try
+            dt = New DataTable
+            dt = funcion.Moneda_Cotizacion(codEmpresa, codMonedaPrincipal, Now.ToShortDateString()).Tables("Table")
+            cotiz1 = dt.Rows(0)("Cotizacion1venta")
+            cot1 = cotiz1.Replace(".", "")
+            cotiz1 = cot1.Replace(",", ".")
+            cotiz2 = dt.Rows(0)("Cotizacion2venta")
+            cot2 = cotiz2.Replace(".", "")
+            cotiz2 = cot2.Replace(",", ".")
             sql = ""
             sql = sql & " DECLARE @CODEMPRESA NUMERIC(9) " & vbCrLf _
                     & " DECLARE @CODUSUARIO NUMERIC(9) " & vbCrLf _
@@ -583,6 +581,7 @@ Partial Public Class SentAsientosPer
                 dr.Read()
                 cantidadAsientos = dr("CONTADOR")
             Catch ex As Exception
+                Throw
 
             Finally
                 dr.Close()
@@ -665,6 +664,7 @@ Partial Public Class SentAsientosPer
                 dr.Read()
                 cantidadAsientosS = dr("CONTADOR")
             Catch ex As Exception
+                Throw
 
             Finally
                 dr.Close()

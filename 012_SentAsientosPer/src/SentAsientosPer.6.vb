@@ -12,16 +12,16 @@ Partial Public Class SentAsientosPer
         myTrans = sqlc.BeginTransaction(IsolationLevel.ReadCommitted, "CobroPorCancelacion")
         cmd.Connection = sqlc
         cmd.Transaction = myTrans
-        dt = New DataTable
-        dt = funcion.Moneda_Cotizacion(codEmpresa, codMonedaPrincipal, Now().ToShortDateString).Tables("Table")
         Dim bandera As Long
-        Dim cotizacionPrincipal1 As String = dt.Rows(0).Item("Cotizacion1venta")
-        cotizacionPrincipal1 = cotizacionPrincipal1.Replace(".", "")
-        cotizacionPrincipal1 = cotizacionPrincipal1.Replace(",", ".")
-        Dim cotizacionPrincipal2 As String = dt.Rows(0).Item("Cotizacion2venta")
-        cotizacionPrincipal2 = cotizacionPrincipal2.Replace(".", "")
-        cotizacionPrincipal2 = cotizacionPrincipal2.Replace(",", ".")
         Try
+            dt = New DataTable
+            dt = funcion.Moneda_Cotizacion(codEmpresa, codMonedaPrincipal, Now().ToShortDateString).Tables("Table")
+            Dim cotizacionPrincipal1 As String = dt.Rows(0).Item("Cotizacion1venta")
+            cotizacionPrincipal1 = cotizacionPrincipal1.Replace(".", "")
+            cotizacionPrincipal1 = cotizacionPrincipal1.Replace(",", ".")
+            Dim cotizacionPrincipal2 As String = dt.Rows(0).Item("Cotizacion2venta")
+            cotizacionPrincipal2 = cotizacionPrincipal2.Replace(".", "")
+            cotizacionPrincipal2 = cotizacionPrincipal2.Replace(",", ".")
             sql = ""
             sql = " DECLARE @CODEMPRESA NUMERIC(9) " + vbCrLf +
                   " DECLARE @CODUSUARIO NUMERIC(9) " + vbCrLf +
@@ -194,6 +194,7 @@ Partial Public Class SentAsientosPer
                 dr.Read()
                 cantidad = dr("CONTADOR")
             Catch ex As Exception
+                Throw
             Finally
                 dr.Close()
             End Try

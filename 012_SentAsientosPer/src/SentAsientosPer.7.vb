@@ -21,20 +21,19 @@ Partial Public Class SentAsientosPer
         Dim cantidad As Long
 
 
-        dt = New DataTable()
-        dt = funcion.Moneda_Cotizacion(codEmpresa, codMonedaPrincipal, Now.ToShortDateString).Tables("Table")
-        Dim cot1 As String = dt.Rows(0)("Cotizacion1venta")
-        cot1 = cot1.Replace(".", "")
-        cot1 = cot1.Replace(",", ".")
-
-        Dim cot2 As String = dt.Rows(0)("Cotizacion2venta")
-        cot2 = cot2.Replace(".", "")
-        cot2 = cot2.Replace(",", ".")
-
-
         Dim resultado As String
 
         Try
+            dt = New DataTable()
+            dt = funcion.Moneda_Cotizacion(codEmpresa, codMonedaPrincipal, Now.ToShortDateString).Tables("Table")
+            Dim cot1 As String = dt.Rows(0)("Cotizacion1venta")
+            cot1 = cot1.Replace(".", "")
+            cot1 = cot1.Replace(",", ".")
+
+            Dim cot2 As String = dt.Rows(0)("Cotizacion2venta")
+            cot2 = cot2.Replace(".", "")
+            cot2 = cot2.Replace(",", ".")
+
             sql = ""
 
             If tipo = 1 Then
@@ -394,6 +393,7 @@ Partial Public Class SentAsientosPer
                 cantidad = dr.Item("CONTADOR")
 
             Catch ex As Exception
+                Throw
 
             Finally
 

@@ -26,7 +26,7 @@ Public Class AsientosTests
     End Function
 
     ''' <summary>Corre el proceso cerrando el MsgBox de su camino de error, para que la prueba falle y no se cuelgue.</summary>
-    Private Shared Function SinMensajes(Of T)(ByVal proceso As Func(Of T)) As T
+    Friend Shared Function SinMensajes(Of T)(ByVal proceso As Func(Of T)) As T
         Using reloj As New Threading.Timer(Sub(estado) Array.ForEach(Application.OpenForms.Cast(Of Form).ToArray, Sub(f) f.BeginInvoke(New MethodInvoker(AddressOf f.Close))), Nothing, 300, 300)
             Return proceso()
         End Using

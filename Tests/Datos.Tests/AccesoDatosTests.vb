@@ -3,7 +3,8 @@ Imports Xunit
 
 ''' <summary>
 ''' Las clases de acceso a datos (cotizaciones, libro de ventas, usuarios y módulos, monedas,
-''' configuración, auditoría) llamadas como las llama el programa, contra la base de prueba.
+''' sucursales que integran transferencias, configuración, auditoría) llamadas como las llama el
+''' programa, contra la base de prueba.
 ''' </summary>
 Public Class AccesoDatosTests
 
@@ -58,6 +59,8 @@ Public Class AccesoDatosTests
             Consultar("SELECT CODASIENTO, NUMASIENTO, COTIZACION1, FECHAASIENTO, USUELIMINADO, ELIMINADO FROM ASIENTOSELI WHERE CODASIENTOELI = @0", codigoEliminado)(0).ItemArray)
         Assert.Equal(New Object() {2, 110000.5D, 110000.5D}, _
             Consultar("SELECT COUNT(*), SUM(IMPORTED), SUM(IMPORTEH) FROM DETASIENTOELI WHERE CODASIENTOELI = @0 AND CODASIENTO = @1", codigoEliminado, 8101)(0).ItemArray)
+        ' Un asiento que no existe no se archiva: se deshace y devuelve 0.
+        Assert.Equal(0L, AsientosTests.SinMensajes(Function() libro.EliminarAsiento(8199, 1, 81, 1)))
     End Sub
 
     <Fact>
@@ -98,6 +101,15 @@ Public Class AccesoDatosTests
 
         Assert.True(moneda.Eliminar(CStr(dolar)))
         Assert.Equal(1, moneda.DsRecorrerCodigo(81).Tables(0).Rows.Count)
+    End Sub
+
+    <Fact>
+    Public Sub LasSucursalesQueIntegranTransferenciasSeGrabanSoloEnLaEmpresa()
+        Fila("SUCURSAL", "CODSUCURSAL,CODEMPRESA,NUMSUCURSAL,DESSUCURSAL,INTEGRATRANSFERENCIA", 8101, 81, "81", "SUCURSAL PRUEBA", 0)
+        Fila("SUCURSAL", "CODSUCURSAL,CODEMPRESA,NUMSUCURSAL,DESSUCURSAL,INTEGRATRANSFERENCIA", 8102, 82, "82", "SUCURSAL OTRA EMPRESA", 1)
+        Dim verifica As New sentVerificaCuentasContables.VerificaCuentasContables
+        Assert.True(verifica.ActualizarSucursales(verifica.Sucursal("", 81), 1, 81))
+        Assert.Equal(New Object() {1D, 1D}, Consultar("SELECT INTEGRATRANSFERENCIA FROM SUCURSAL WHERE CODSUCURSAL IN (8101, 8102) ORDER BY CODSUCURSAL").Cast(Of DataRow).Select(Function(r) r(0)).ToArray)
     End Sub
 
     Private Shared Function Grabar(ByVal configuracion As SentConfiguracion.Configuracion, ByVal codigo As Long, ByVal color As String, ByVal tamano As String) As Object

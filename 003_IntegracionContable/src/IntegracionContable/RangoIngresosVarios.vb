@@ -525,11 +525,11 @@ Public Class RangoIngresosVarios
             TextBox3.DataBindings.Add(New Windows.Forms.Binding("Text", Predeterminado, "Table.NUMMONEDA"))
             TextBox3.DataBindings.Add(New Windows.Forms.Binding("Tag", Predeterminado, "Table.CODMONEDA"))
             Call MonedaCotizacion()
-        Catch
-
+        Catch er As Exception
+            MsgBox("Error" & vbCrLf & er.Message)
         Finally
-            ' This sits in Finally after an empty Catch, so any failure in the lookup or binding
-            ' ends here as the "no default currency" warning when TextBox3 stayed empty.
+            ' This sits in Finally, so after a failure in the lookup or binding the "no default
+            ' currency" warning also shows when TextBox3 stayed empty.
             If TextBox3.Text = "" Then
                 Mensaje("No existe una moneda predeterminada, por favor ingrese una")
             End If

@@ -631,8 +631,8 @@ Public Class RangoPropuestaAsiento
             TextBox3.DataBindings.Add(New System.Windows.Forms.Binding("Text", ds8, "Table.NUMMONEDA"))
             TextBox3.DataBindings.Add(New System.Windows.Forms.Binding("Tag", ds8, "Table.CODMONEDA"))
             MonedaCotizacion()
-        Catch
-
+        Catch exc As Exception
+            MsgBox("Error" & vbCrLf & exc.Message)
         Finally
             ' Runs even after an exception, so a missing default currency is always reported.
             If TextBox3.Text = "" Then Mensaje("No existe una moneda predeterminada, por favor ingrese una")

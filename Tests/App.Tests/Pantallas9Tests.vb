@@ -187,6 +187,27 @@ Public Class Pantallas9Tests
         Assert.Equal("1 400 400", Asientos("CODDEBITO", 9301))
     End Sub
 
+    ''' <summary>Movimientos Bancarios with only the to-date, as Limpiar leaves it: the debits up to that due date.</summary>
+    <Fact>
+    Public Sub MovimientosBancariosAsientaLosDebitosHastaLaFecha()
+        Banco()
+        Desintegrar("CODDEBITO", 9302)
+        Fila("DEBITOS", "CODDEBITO,CODBANCO,NUMCUENTA,CODTIPODEBITO,ANULADO,CODEMPRESA,IMPORTE,COTIZACION1,COTIZACION2,FECHA,FECHAVENCIMIENTO", _
+            9302, 9301, "C93", 9301, 0, 1, 400, 1, 1, New Date(1999, 6, 10), New Date(1999, 6, 10))
+        Integracion = New MDIIntegracion
+        Using Integracion
+            Integracion.Show()
+            Dim pantalla As New IntegracionContable.MovimientosBancarios
+            pantalla.Show()
+            pantalla.FlatCheckBox2.Checked = True
+            pantalla.Fecha2.Text = "30/06/1999"
+            Apretar(pantalla.cmdProcesar, DialogResult.OK)
+            pantalla.Close()
+        End Using
+
+        Assert.Equal("1 400 400", Asientos("CODDEBITO", 9302))
+    End Sub
+
     <Fact>
     Public Sub PagosAProveedoresSeAsientanSalvoQueFalteLaCuentaDeDiferenciaDeCambio()
         Sesion()

@@ -148,6 +148,43 @@ Public Class Pantallas8Tests
         pantalla.Close()
     End Sub
 
+    ''' <summary>El control de carga de débitos, que ningún menú abre, filtrado por su estado.</summary>
+    <Fact>
+    Public Sub ControlDeCargaDeDebitosMuestraLosDebitadosOLosNoDebitados()
+        Menu()
+        ' En junio: 9831 debitado y 9832 no.
+        For Each debito As Object() In {New Object() {9831, 1}, New Object() {9832, 0}}
+            Fila("DEBITOS", "CODDEBITO,CODBANCO,NUMCUENTA,CODTIPODEBITO,NUMBOLETA,IMPORTE,COTIZACION1,FECHA,FECHAVENCIMIENTO,DEBITADO,CODEMPRESA", _
+                 debito(0), 9801, "CTA98", 9801, debito(0), 400, 1, New Date(2038, 6, 10), New Date(2038, 6, 10), debito(1), 1)
+        Next
+        Dim pantalla As New RangoControlCargaDebitos
+        pantalla.Show()
+        pantalla.Fecha1.Text = "01/06/2038" : pantalla.Fecha2.Text = "30/06/2038"
+
+        pantalla.FlatComboBox1.SelectedItem = "DEBITADO"
+        Assert.Equal({"9831"}, Informe(pantalla.cmdMostrar, "Campo6"))
+        pantalla.FlatComboBox1.SelectedItem = "NO DEBITADO"
+        Assert.Equal({"9832"}, Informe(pantalla.cmdMostrar, "Campo6"))
+        pantalla.Close()
+    End Sub
+
+    ''' <summary>Las cuentas contables de asociaciones, que ningún menú abre: Limpiar vuelve a las que no tienen cuenta.</summary>
+    <Fact>
+    Public Sub CuentasDeAsociacionesMuestranLasSinCuentaDespuesDeLimpiar()
+        Menu()
+        Fila("ASOCIACION", "CODASOCIACION,NUMASOCIACION,DESCRIPCION,CODEMPRESA,ELIMINADO,CTACLIENTE", 9841, "A9841", "Sin cuenta", 1, 0, Nothing)
+        Fila("ASOCIACION", "CODASOCIACION,NUMASOCIACION,DESCRIPCION,CODEMPRESA,ELIMINADO,CTACLIENTE,CTAINTERESAVENCER,CTABONIFIPAGADA,CTAINTDOCADEVENGAR,CTAINTERESCOBRADO,CTADEUDORESVARIOS", _
+             9842, "A9842", "Con cuenta", 1, 0, 9801, 9801, 9801, 9801, 9801, 9801)
+        Dim pantalla As New RangoCtaContableAsociacion
+        pantalla.Show()
+        pantalla.FlatCheckBox2.Checked = True
+        pantalla.cmdLimpiar.PerformClick()
+        pantalla.TextBox1.Text = "A9841" : pantalla.TextBox2.Text = "A9842"
+
+        Assert.Equal({"A9841"}, Informe(pantalla.cmdMostrar, "Campo1"))
+        pantalla.Close()
+    End Sub
+
     ''' <summary>Tres filas de la tabla de la pantalla, T98A con cuenta, T98B sin cuenta y T98C fuera del rango, dadas de alta el 10/01/2001.</summary>
     Private Shared Function Cuentas(ByVal principal As MDIIntegracion, ByVal pantalla As String) As ToolStripMenuItem
         Fila("PLANCUENTAS", "CODPLANCUENTA,NUMPLANCUENTA,DESPLANCUENTA,CODEMPRESA", 9801, "1.98", "Cuenta 98", 1)

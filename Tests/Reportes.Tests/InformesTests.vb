@@ -85,16 +85,16 @@ Public Class InformesTests
         Fila("TIPODEBITO", "CODTIPODEBITO,NUMTIPODEBITO,DESTIPODEBITO,CODEMPRESA", 9101, "91", "Cheque prueba", 1)
         Fila("DEBITOS", "CODDEBITO,CODBANCO,NUMCUENTA,CODTIPODEBITO,CODEMPRESA,IMPORTE,COTIZACION1,FECHA,FECHAVENCIMIENTO,NUMBOLETA,NOMBREBENE,DEBITADO", 9101, 9101, "C91", 9101, 1, 80, 7000, New Date(2031, 2, 20), New Date(2031, 3, 10), "5001", "Proveedor prueba", 1)
         Fila("DEBITOS", "CODDEBITO,CODBANCO,NUMCUENTA,CODTIPODEBITO,CODEMPRESA,IMPORTE,COTIZACION1,FECHA,FECHAVENCIMIENTO,NUMBOLETA,NOMBREBENE,DEBITADO", 9102, 9101, "C91", 9101, 1, 30, 7000, New Date(2031, 2, 21), New Date(2031, 3, 11), "5002", "Proveedor prueba", 0)
-        ' "NO DEBITADO" con fechas de vencimiento, como la pantalla con la casilla marcada.
+        ' "DEBITADO" con fechas de vencimiento, como la pantalla con la casilla marcada.
         Dim condiciones As String = " AND DEBITADO = 1  AND B.NUMBANCO = 'B91 ' AND D.FECHAVENCIMIENTO >= CAST('01/03/2031' AS DATETIME) AND D.FECHAVENCIMIENTO <= CAST('31/03/2031' AS DATETIME)"
 
-        Dim ds As DataSet = informe.infRangoControlCargaDebito("Banco prueba", "", "", "", "", "", "", "01/03/2031", "31/03/2031", 1, "Guaranies", "1", 0, condiciones, "NO DEBITADO", 0)
+        Dim ds As DataSet = informe.infRangoControlCargaDebito("Banco prueba", "", "", "", "", "", "", "01/03/2031", "31/03/2031", 1, "Guaranies", "1", 0, condiciones, "DEBITADO", 0)
 
         Dim detalle As DataTable = ds.Tables("Detalle")
         Assert.Equal(New String() {"5001"}, Columna(detalle, "Campo6"))
         Assert.Equal(80D, CDec(detalle.Rows(0)("Numero1")))
         Assert.Equal(560000D, CDec(detalle.Rows(0)("Numero2")))
-        Assert.Equal("NO DEBITADO", ds.Tables("Cabecera").Rows(0)("Campo10"))
+        Assert.Equal("DEBITADO", ds.Tables("Cabecera").Rows(0)("Campo10"))
     End Sub
 
     <Fact>

@@ -35,7 +35,7 @@ End Class
 Public Class frmIntegracionContableVentas
     Inherits frmIntegracionContableVentasClientes
     Private Sub Opcion(ByVal sender As Object, ByVal e As EventArgs) Handles MyBase.Load, cmdLimpiar.Click
-        CheckBox9.Checked = True
+        CheckBox9.Checked = CheckBox9.Enabled
     End Sub
 End Class
 

@@ -480,13 +480,14 @@ Public Class frmTraspasoContabilidadCaja
             Me.Refresh()
             Me.Enabled = False
             Me.Cursor = Cursors.WaitCursor
-
-            MsgBox(welriTix.TraspasoContabilidadCajaResumen(EmpCodigo, UsuCodigo, _
-            Me.Fecha1.Text, Me.Fecha2.Text, _
-            Me.TextBox2.Text, Me.TextBox3.Text, Me.FlatComboBox1.SelectedValue), MsgBoxStyle.Information, "Generación de Asientos")
-
-            Me.Enabled = True
-            Me.Cursor = Cursors.Default
+            Try
+                MsgBox(welriTix.TraspasoContabilidadCajaResumen(EmpCodigo, UsuCodigo, _
+                Me.Fecha1.Text, Me.Fecha2.Text, _
+                Me.TextBox2.Text, Me.TextBox3.Text, Me.FlatComboBox1.SelectedValue), MsgBoxStyle.Information, "Generación de Asientos")
+            Finally
+                Me.Enabled = True
+                Me.Cursor = Cursors.Default
+            End Try
         End If
     End Sub
 

@@ -179,6 +179,7 @@ Public Class EliminaPropuestaAsiento
                     Mensaje(WelriTix.EliminaPropuestaAsiento(condicion, EmpCodigo))
                     Limpiar()
                 End If
+                .Dispose()
             End With
         End If
     End Sub

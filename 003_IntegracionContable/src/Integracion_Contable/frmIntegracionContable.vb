@@ -155,7 +155,8 @@ Public MustInherit Class frmIntegracionContable
         Dim frm As New frmMensaje
         frm.lblMensaje.Text = "Esta seguro de eliminar los registros?"
         frm.ShowDialog()
-        Return frm.DialogResult = DialogResult.Yes
+        Verificar = frm.DialogResult = DialogResult.Yes
+        frm.Dispose()
     End Function
 
     ''' <summary>Runs the screen's WelriTix method and returns its message.</summary>

@@ -99,7 +99,8 @@ Public Class Madre
         Dim frm As New frmMensaje
         frm.lblMensaje.Text = pregunta
         frm.ShowDialog()
-        Return frm.DialogResult = DialogResult.Yes
+        Confirmar = frm.DialogResult = DialogResult.Yes
+        frm.Dispose()
     End Function
 
     Private Sub _Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.Load

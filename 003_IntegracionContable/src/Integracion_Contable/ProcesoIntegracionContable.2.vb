@@ -92,7 +92,7 @@ Partial Public Class ProcesoIntegracionContable
             ' Cuentas de Tipos de Gastos
             dt = VerificaCuentasContables.VerificaTipoGastoCompra(Principal.EmpCodigo, condiciones.Replace("FECHA", "C.FECHACOMPRA"))
             If dt.Rows.Count > 0 Then
-                frm.Text = "Tipos de Gastos" : frm.lblAtencion.Text = "Estos Tipos de Gastos no poseen una cuenta contable asignada, y sus facturas no se incluiran en este proceso..." : frm.lblMensaje.Text = "Desea continuar?" : frm.dgSaldo.CaptionText = "Proveedores- Compras de Proveedores" : frm.MakeStyleSaldo() : frm.dgSaldo.DataSource = dt
+                frm.Text = "Tipos de Gastos" : frm.lblAtencion.Text = "Estos Tipos de Gastos no poseen una cuenta contable asignada, y sus facturas no se incluiran en este proceso..." : frm.lblMensaje.Text = "Desea continuar?" : frm.dgSaldo.CaptionText = "Tipos de Gastos - Compras de Proveedores" : frm.MakeStyleSaldo() : frm.dgSaldo.DataSource = dt
                 frm.ShowDialog() : dt.Rows.Clear()
                 If frm.DialogResult = DialogResult.Cancel Then frm.Dispose() : Exit Sub
             End If
@@ -367,7 +367,7 @@ Partial Public Class ProcesoIntegracionContable
             ' Cuentas de Gastos
             dt = VerificaCuentasContables.VerificaTipoGastoCompra(Principal.EmpCodigo, condiciones.Replace("FECHA", "C.FECHACOMPRA"))
             If dt.Rows.Count > 0 Then
-                frm.Text = "Tipos de Gastos" : frm.lblAtencion.Text = "Estos Tipos de Gastos no poseen una cuenta contable asignada, y sus facturas no se incluiran en este proceso..." : frm.lblMensaje.Text = "Desea continuar?" : frm.dgSaldo.CaptionText = "Proveedores" : frm.MakeStyleSaldo() : frm.dgSaldo.DataSource = dt
+                frm.Text = "Tipos de Gastos" : frm.lblAtencion.Text = "Estos Tipos de Gastos no poseen una cuenta contable asignada, y sus facturas no se incluiran en este proceso..." : frm.lblMensaje.Text = "Desea continuar?" : frm.dgSaldo.CaptionText = "Tipos de Gastos" : frm.MakeStyleSaldo() : frm.dgSaldo.DataSource = dt
                 frm.ShowDialog() : dt.Rows.Clear()
                 If frm.DialogResult = DialogResult.Cancel Then frm.Dispose() : Exit Sub
             End If

@@ -191,6 +191,9 @@ Public Class Pantallas7Tests
         clientes.TextBox1.Text = "C9741" : clientes.TextBox2.Text = "C9742"
         clientes.CheckBox2.Checked = True
         Assert.Equal({"C9742"}, Informe(clientes.cmdMostrar, "Campo1"))
+        ' Sin Hasta, el rango queda abierto hacia arriba (la zona deja fuera los clientes de otras pruebas).
+        clientes.TextBox2.Text = "" : clientes.TextBox3.Text = "Z97" : clientes.TextBox4.Text = "Z97"
+        Assert.Equal({"C9742"}, Informe(clientes.cmdMostrar, "Campo1"))
 
         Dim productos As RangoProductosCuentaContable = Abrir(Of RangoProductosCuentaContable)(principal.ProductosToolStripMenuItem)
         productos.TextBox1.Text = "B9751" : productos.TextBox2.Text = "B9751"
@@ -227,6 +230,13 @@ Public Class Pantallas7Tests
         Assert.Equal(1, Integradas("CONVENTAS", 9772))
         IntegrarVentas(principal.CostosToolStripMenuItem)
         Assert.Equal({0, 1}, {Integradas("MOVIASIENTOMOVI", 9771), Integradas("MOVIASIENTOMOVI", 9772)})
+
+        ' Costos sin fecha de asiento la pide en vez de abrir el diálogo.
+        Dim costos As frmIntegracionContableVentasClientes = Abrir(Of frmIntegracionContableVentasClientes)(principal.CostosToolStripMenuItem)
+        costos.TextBox5.Text = ""
+        Assert.Equal("", Apretar(costos.cmdIntegrar, DialogResult.Cancel))
+        Assert.Equal("Ingrese una fecha para el asiento", costos.WinPopup1.WinPopupMensaje)
+        costos.Close()
     End Sub
 
 End Class

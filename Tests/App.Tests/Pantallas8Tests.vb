@@ -130,6 +130,30 @@ Public Class Pantallas8Tests
     End Sub
 
     <Fact>
+    Public Sub ControlDeLiquidacionNoIntegradaDejaFueraLosCierresIntegradosPorUnaSolaColumna()
+        Menu()
+        ' En junio: 9831 integrado por la liquidación (CODCIERRESUELDOLIQ) y 9832 sin asiento.
+        Fila("TIPOMOVIMIENTOSUELDO", "CODTIPOMOV,NUMTIPOMOV,DESTIPOMOV,SUMARESTA,CODEMPRESA", 9831, "S98", "Sueldo 98", 1, 1)
+        For Each cierre As Integer In {9831, 9832}
+            Fila("PROCESOCIERRE", "CODCIERRE,CODTIPOMOV,SUMARESTA,IMPORTEMOV,CODSUCURSAL,CODEMPRESA,TIPOCIERRE,FECHADESDE,FECHAHASTA", _
+                 cierre, 9831, 1, 1000, 9801, 1, 3, New Date(2038, 6, 1), New Date(2038, 6, 30))
+        Next
+        Fila("MOVIASIENTOMOVI", "CODCIERRESUELDOLIQ,CODASIENTO", 9831, 9831)
+        Dim pantalla As New ControlLiquidacion
+        pantalla.Show()
+        pantalla.TextBox3.Text = "T98" : pantalla.TextBox4.Text = "T98"
+        pantalla.Fecha1.Text = "01/06/2038" : pantalla.Fecha2.Text = "30/06/2038"
+        pantalla.FlatComboBox1.SelectedIndex = 2
+        pantalla.cmdMostrar.PerformClick()
+
+        Dim visor As VerInformes = Application.OpenForms.OfType(Of VerInformes).Last
+        Dim detalle As DataTable = visor.MyCrystalReportViewer1.Controls.OfType(Of TabControl).Single.TabPages("Detalle").Controls.OfType(Of DataGridView).Single.DataSource
+        visor.Close()
+        pantalla.Close()
+        Assert.Equal({"9832"}, detalle.Rows.Cast(Of DataRow).Select(Function(r) CStr(r("Numero1"))).ToArray)
+    End Sub
+
+    <Fact>
     Public Sub ComprasLocalesEImportadasMuestranSoloLasSuyasEnSuInforme()
         Dim principal As MDIIntegracion = Menu()
         ' En mayo: 9821 local y 9822 importada.

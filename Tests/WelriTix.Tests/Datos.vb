@@ -129,7 +129,7 @@ End Module
 
 ''' <summary>
 ''' Antes de las pruebas de cada clase borra lo que dejó una corrida anterior: las propuestas y asientos
-''' de 2026 de la empresa 1 (las otras pruebas usan otros años u otra empresa) y los de la sucursal central
+''' de 2025 y 2026 de la empresa 1 (las otras pruebas usan otros años u otra empresa) y los de la sucursal central
 ''' 001 (1), cuyo traspaso toma todas las de la sucursal; los libros, con su IVA, y documentos con claves 4100 a 5149;
 ''' y las cajas, bancos, tipos, productos, empleados y la configuración de sueldos que las pruebas cargan
 ''' con el número de su sucursal.
@@ -137,7 +137,7 @@ End Module
 Public Class Limpieza
 
     Sub New()
-        Dim propuestas As String = "MOVIASIENTO WHERE CODEMPRESA = 1 AND (CODSUCURSAL = 1 OR FECHAASIENTO BETWEEN '01/01/2026' AND '31/12/2026')"
+        Dim propuestas As String = "MOVIASIENTO WHERE CODEMPRESA = 1 AND (CODSUCURSAL = 1 OR FECHAASIENTO BETWEEN '01/01/2025' AND '31/12/2026')"
         Dim sql As String = "DELETE FROM DETASIENTO WHERE CODASIENTO IN (SELECT CODASIENTOCONTA FROM " & propuestas & ")" & _
             " DELETE FROM ASIENTOS WHERE CODASIENTO IN (SELECT CODASIENTOCONTA FROM " & propuestas & ")" & _
             " DELETE FROM MOVIASIENTODET WHERE CODASIENTO IN (SELECT CODASIENTO FROM " & propuestas & ")" & _

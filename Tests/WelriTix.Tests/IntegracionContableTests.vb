@@ -171,6 +171,19 @@ Public Class IntegracionContableTests
         Assert.Equal("1401 1500 0|1402 0 1500", PropuestaDe("CODORDENPRODUCCION", 5061))
         Assert.Equal("1402 0 1000|1404 1000 0", PropuestaDe("CODPRODUCCIONMATADERO", 5062))
         Assert.Equal("1401 0 700|1402 700 0", PropuestaDe("CODTRANSFERENCIA", 5063))
+        ' Mensuales: marzo de 2025 y marzo de 2026 dan una propuesta cada uno.
+        For Each orden As Object() In New Object()() {New Object() {5064, "06/03/2025", 10}, New Object() {5065, "06/03/2026", 20}}
+            Ejecutar("INSERT INTO ORDENPRODUCCION(CODORDENPRODUCCION, CODEMPRESA, CODSUCURSAL, NUMEROOP, FECHAOP, CODMONEDA, COTIZACION1, COTIZACION2) VALUES(@0, 1, 506, CONVERT(VARCHAR, @0), @1, 1, 1, 1) " & _
+                "INSERT INTO ORDENPRODUCCIONMATERIAPRIMA(CODORDENPRODUCCION, CODPRODUCTO, CODPRODUCTOMATERIAPRIMA, CANTIDAD, COSTO) VALUES(@0, 400, 401, @2, 150) " & _
+                "INSERT INTO TRANFERENCIA(CODTRANSFERENCIA, CODEMPRESA, CODSUCURSAL, SUCURSALDESTINO, CODCOMPROBANTE, NUMTRANSFERENCIA, FECHATRANSFERENCIA, CODMONEDA, COTIZACION1, COTIZACION2, CODUSUARIO) " & _
+                "VALUES(@0, 1, 506, 506, 400, CONVERT(VARCHAR, @0), @1, 1, 1, 1, 1) " & _
+                "INSERT INTO TRANSFERENCIASDETALLE(CODTRANSFERENCIA, CODPRODUCTO, CANTIDADTRANFERENCIA, COSTOPROMEDIO) VALUES(@0, 401, @2, 70)", orden)
+        Next
+        Dim meses As String = "AND {0} >= CAST('01/03/2025' AS DATETIME) AND {0} <= CAST('31/03/2026' AS DATETIME) AND {1}.CODSUCURSAL = 506 "
+        Assert.Equal(generados, integracion.OrdenProduccionBalanceados(1, 1, 28, 0, 1, 506, 0, String.Format(meses, "OP.FECHAOP", "OP"), 3))
+        Assert.Equal(generados, integracion.Transferencias(1, 1, 16, 0, 1, 506, 0, String.Format(meses, "TR.FECHATRANSFERENCIA", "TR"), 3))
+        Assert.Equal("1401 1500 0|1402 0 1500", PropuestaDe("CODORDENPRODUCCION", 5064))
+        Assert.Equal("1401 0 700|1402 700 0", PropuestaDe("CODTRANSFERENCIA", 5064))
     End Sub
 
     <Fact>

@@ -539,8 +539,8 @@ Partial Public Class IntegracionContable
             MsgBox(ex.ToString)
             Try
                 myTrans.Rollback("IntegracionOrdenProd.")
-            Catch ex3 As SqlException
-                If myTrans.Connection IsNot Nothing Then
+            Catch ex3 As Exception
+                If myTrans IsNot Nothing AndAlso myTrans.Connection IsNot Nothing Then
                     Return "Ha ocurrido un error al iniciar la integración. Verifique los parametros!"
                 End If
             Finally

@@ -400,7 +400,7 @@ Partial Public Class IntegracionContable
                 & " AND ISNULL((SELECT (M.CODORDENPRODUCCION) FROM MOVIASIENTOMOVI M WHERE M.CODORDENPRODUCCION = (OP.CODORDENPRODUCCION)),0) = 0 " _
                 & " AND (SELECT COUNT(MP.CODPRODUCTO) FROM ORDENPRODUCCIONMATERIAPRIMA MP INNER JOIN PRODUCTOS PP ON MP.CODPRODUCTOMATERIAPRIMA = PP.CODPRODUCTO " _
                 & " WHERE PP.CUENTAMERCADERIA IS NULL AND MP.CODORDENPRODUCCION = OP.CODORDENPRODUCCION) = 0 " _
-                & " GROUP BY MONTH(OP.FECHAOP), OP.CODSUCURSAL " _
+                & " GROUP BY YEAR(OP.FECHAOP), MONTH(OP.FECHAOP), OP.CODSUCURSAL " _
                 & " ORDER BY ORDENFECHA, NUMSUCURSALOP " _
                 & " SET @CODASIENTO = (SELECT ISNULL(MAX(CODASIENTO),0) + 1 FROM MOVIASIENTO) " _
                 & " SET @NUMMOVIMIENTO = (SELECT ISNULL(MAX(NUMMOVIMIENTO),0) + 1 FROM MOVIASIENTO) " _
@@ -557,7 +557,7 @@ Partial Public Class IntegracionContable
                 dr.Read()
                 cantidad = CLng(dr("CONTADOR"))
             Catch ex As Exception
-                MsgBox(ex.ToString)
+                Throw
             Finally
                 dr.Close()
             End Try
@@ -576,8 +576,8 @@ Partial Public Class IntegracionContable
             MsgBox(ex.ToString)
             Try
                 myTrans.Rollback("IntegracionOrdenProd.")
-            Catch ex1 As SqlException
-                If myTrans.Connection IsNot Nothing Then
+            Catch ex1 As Exception
+                If myTrans IsNot Nothing AndAlso myTrans.Connection IsNot Nothing Then
                     Return "Ha ocurrido un error al iniciar la integración. Verifique los parametros!"
                 End If
             Finally

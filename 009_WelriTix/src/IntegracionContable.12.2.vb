@@ -124,8 +124,8 @@ Partial Public Class IntegracionContable
                 MsgBox(ex.ToString)
                 Try
                     myTrans.Rollback("TraspasoContabilidad")
-                Catch sqlExc As SqlException
-                    If myTrans.Connection IsNot Nothing Then
+                Catch sqlExc As Exception
+                    If myTrans IsNot Nothing AndAlso myTrans.Connection IsNot Nothing Then
                         Return "Los asientos no fueron generados"
                     End If
                 Finally
@@ -196,8 +196,8 @@ Partial Public Class IntegracionContable
             MsgBox(ex.ToString)
             Try
                 myTrans.Rollback("EliminarPropuestaAsiento")
-            Catch sqlExc As SqlException
-                If myTrans.Connection IsNot Nothing Then
+            Catch sqlExc As Exception
+                If myTrans IsNot Nothing AndAlso myTrans.Connection IsNot Nothing Then
                     Return "Registros no fueron eliminados!"
                 End If
             Finally

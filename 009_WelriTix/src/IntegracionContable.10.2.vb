@@ -131,9 +131,9 @@ Partial Public Class IntegracionContable
             MsgBox(ex.ToString)
             Try
                 myTrans.Rollback("IntegracionContableCreditos")
-            Catch excep As SqlException
+            Catch excep As Exception
                 'compruebo la propiedad Connection, no debe ser null
-                If myTrans.Connection IsNot Nothing Then
+                If myTrans IsNot Nothing AndAlso myTrans.Connection IsNot Nothing Then
                     'muestro el mensaje de error
                     MsgBox(excep.ToString)
                     Return "Ha ocurrido un error al iniciar la integración. Verifique los parametros!"
@@ -192,7 +192,7 @@ Partial Public Class IntegracionContable
                 If fecha_asiento = "" Then
                     sql += "'" & dr("FECHACREDITO") & "', " & cotizacion1 & ", " & cotizacion2 & ") " & vbCrLf
                 Else
-                    sql += "'" & fecha_asiento & "', " & cotizacion1 & ", " & cotizacion2 & ") " & vbCrLf
+                    sql += "'" & fecha_asiento.Replace("'", "''") & "', " & cotizacion1 & ", " & cotizacion2 & ") " & vbCrLf
                 End If
 
 
@@ -288,9 +288,9 @@ Partial Public Class IntegracionContable
                 MsgBox(ex.ToString)
                 Try
                     myTrans.Rollback("IntegracionCreditosUnAsiento")
-                Catch excep As SqlException
+                Catch excep As Exception
                     'compruebo la propiedad Connection, no debe ser null
-                    If myTrans.Connection IsNot Nothing Then
+                    If myTrans IsNot Nothing AndAlso myTrans.Connection IsNot Nothing Then
                         'muestro el mensaje de error
                         MsgBox(excep.ToString)
                         Return "Ha ocurrido un error al iniciar la integración. Verifique los parametros!"

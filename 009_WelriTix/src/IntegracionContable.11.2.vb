@@ -150,6 +150,7 @@ Partial Public Class IntegracionContable
             da = New SqlDataAdapter(sql, cnn)
             da.Fill(dt)
         Catch ex As Exception
+            MsgBox(ex.ToString)
 
         Finally
             ser.Cerrar(cnn)
@@ -176,6 +177,7 @@ Partial Public Class IntegracionContable
             dt.Rows.Clear()
             da.Fill(dt)
         Catch ex As Exception
+            MsgBox(ex.ToString)
 
         Finally
             ser.Cerrar(cnn)
@@ -224,6 +226,7 @@ Partial Public Class IntegracionContable
             da = New SqlDataAdapter(sql, cnn)
             da.Fill(dt)
         Catch ex As Exception
+            MsgBox(ex.ToString)
 
         Finally
             ser.Cerrar(cnn)
@@ -246,6 +249,7 @@ Partial Public Class IntegracionContable
             da = New SqlDataAdapter(sql, cnn)
             da.Fill(dt)
         Catch ex As Exception
+            MsgBox(ex.ToString)
 
         Finally
             ser.Cerrar(cnn)
@@ -318,6 +322,7 @@ Partial Public Class IntegracionContable
             dt.Rows.Clear()
             da.Fill(dt)
         Catch ex As Exception
+            MsgBox(ex.ToString)
 
         Finally
             ser.Cerrar(cnn)
@@ -347,6 +352,7 @@ Partial Public Class IntegracionContable
             dt.Rows.Clear()
             da.Fill(dt)
         Catch ex As Exception
+            MsgBox(ex.ToString)
 
         Finally
             ser.Cerrar(cnn)

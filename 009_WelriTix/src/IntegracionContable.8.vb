@@ -193,6 +193,7 @@ Partial Public Class IntegracionContable
                 End While
             Catch ex As Exception
                 MsgBox(ex.ToString)
+                Return "Ha ocurrido un error al iniciar la integración. Verifique los parametros!"
             Finally
                 dr1.Close()
             End Try
@@ -232,8 +233,8 @@ Partial Public Class IntegracionContable
             MsgBox(ex.ToString)
             Try
                 myTrans.Rollback("IntegracionContableCreditos")
-            Catch e As SqlClient.SqlException
-                If Not myTrans.Connection Is Nothing Then
+            Catch e As Exception
+                If myTrans IsNot Nothing AndAlso Not myTrans.Connection Is Nothing Then
                     MsgBox(e.ToString)
                     Return "Ha ocurrido un error al iniciar la integración. Verifique los parametros!"
                 End If
@@ -448,6 +449,7 @@ Partial Public Class IntegracionContable
                     End While
                 Catch ex As Exception
                     MsgBox(ex.ToString)
+                    Return "Ha ocurrido un error al iniciar la integración. Verifique los parametros!"
                 Finally
                     dr1.Close()
                 End Try
@@ -470,6 +472,7 @@ Partial Public Class IntegracionContable
             End If
 
             Try
+                ser.Cerrar(cnn)
                 ser = New ABD
                 cnn = New SqlConnection
                 cnn = ser.Abrir
@@ -485,8 +488,8 @@ Partial Public Class IntegracionContable
                 MsgBox(ex.ToString)
                 Try
                     myTrans.Rollback("IntegracionCreditosUnAsiento")
-                Catch e As SqlClient.SqlException
-                    If Not myTrans.Connection Is Nothing Then
+                Catch e As Exception
+                    If myTrans IsNot Nothing AndAlso Not myTrans.Connection Is Nothing Then
                         MsgBox(e.ToString)
                         Return "Ha ocurrido un error al iniciar la integración. Verifique los parametros!"
                     End If

@@ -50,6 +50,7 @@ Partial Public Class IntegracionContable
             da = New SqlDataAdapter(sql, cnn)
             da.Fill(dt)
         Catch ex As Exception
+            MsgBox(ex.ToString)
 
         Finally
             ser.Cerrar(cnn)
@@ -89,6 +90,7 @@ Partial Public Class IntegracionContable
             dt.Rows.Clear()
             da.Fill(dt)
         Catch ex As Exception
+            MsgBox(ex.ToString)
 
         Finally
             ser.Cerrar(cnn)
@@ -116,6 +118,7 @@ Partial Public Class IntegracionContable
             dt.Rows.Clear()
             da.Fill(dt)
         Catch ex As Exception
+            MsgBox(ex.ToString)
 
         Finally
             ser.Cerrar(cnn)
@@ -142,6 +145,7 @@ Partial Public Class IntegracionContable
             dt.Rows.Clear()
             da.Fill(dt)
         Catch ex As Exception
+            MsgBox(ex.ToString)
 
         Finally
             ser.Cerrar(cnn)
@@ -167,6 +171,7 @@ Partial Public Class IntegracionContable
             da = New SqlDataAdapter(sql, cnn)
             da.Fill(dt)
         Catch ex As Exception
+            MsgBox(ex.ToString)
 
         Finally
             ser.Cerrar(cnn)
@@ -191,6 +196,7 @@ Partial Public Class IntegracionContable
             da = New SqlDataAdapter(sql, cnn)
             da.Fill(dt)
         Catch ex As Exception
+            MsgBox(ex.ToString)
 
         Finally
             ser.Cerrar(cnn)
@@ -217,6 +223,7 @@ Partial Public Class IntegracionContable
             dt.Rows.Clear()
             da.Fill(dt)
         Catch ex As Exception
+            MsgBox(ex.ToString)
 
         Finally
             ser.Cerrar(cnn)
@@ -243,6 +250,7 @@ Partial Public Class IntegracionContable
             dt.Rows.Clear()
             da.Fill(dt)
         Catch ex As Exception
+            MsgBox(ex.ToString)
 
         Finally
             ser.Cerrar(cnn)
@@ -265,6 +273,7 @@ Partial Public Class IntegracionContable
             da = New SqlDataAdapter(sql, cnn)
             da.Fill(dt)
         Catch ex As Exception
+            MsgBox(ex.ToString)
 
         Finally
             ser.Cerrar(cnn)
@@ -287,6 +296,7 @@ Partial Public Class IntegracionContable
             da = New SqlDataAdapter(sql, cnn)
             da.Fill(dt)
         Catch ex As Exception
+            MsgBox(ex.ToString)
 
         Finally
             ser.Cerrar(cnn)
@@ -333,6 +343,7 @@ Partial Public Class IntegracionContable
             da = New SqlDataAdapter(sql, cnn)
             da.Fill(dt)
         Catch ex As Exception
+            MsgBox(ex.ToString)
 
         Finally
             ser.Cerrar(cnn)
@@ -359,6 +370,7 @@ Partial Public Class IntegracionContable
             dt.Rows.Clear()
             da.Fill(dt)
         Catch ex As Exception
+            MsgBox(ex.ToString)
 
         Finally
             ser.Cerrar(cnn)
@@ -385,6 +397,7 @@ Partial Public Class IntegracionContable
             dt.Rows.Clear()
             da.Fill(dt)
         Catch ex As Exception
+            MsgBox(ex.ToString)
 
         Finally
             ser.Cerrar(cnn)
@@ -463,7 +476,7 @@ Partial Public Class IntegracionContable
         cnn = New SqlConnection
         cnn = ser.Abrir
         sql = ""
-        sql = "SELECT MAX(CONVERT(VARCHAR(10), P.FECHAPP, 103)) AS FECHAPP " & vbNewLine _
+        sql = "SELECT CONVERT(VARCHAR(10), MAX(P.FECHAPP), 103) AS FECHAPP " & vbNewLine _
             & "FROM PRODUCTOS P " & vbNewLine _
             & "WHERE P.CODEMPRESA = " & codEmpresa & "" _
             & ""
@@ -472,10 +485,11 @@ Partial Public Class IntegracionContable
             cmd.CommandText = sql
             dr1 = cmd.ExecuteReader
             While dr1.Read
-                fecha = dr1("FECHAPP")
+                If Not IsDBNull(dr1("FECHAPP")) Then fecha = dr1("FECHAPP")
                 Exit While
             End While
         Catch ex As Exception
+            MsgBox(ex.ToString)
 
         Finally
             ser.Cerrar(cnn)

@@ -42,7 +42,7 @@ Partial Public Class IntegracionContable
             condiciones & _
             "  GROUP BY P.CODPAGANZAS " & _
             " UNION ALL " & _
-            " SELECT P.CODPAGANZAS AS CODPAGANZAS, SUM(P.IMPORTE * P.COTIZACION1) AS IMPORTEDEBE, " & _
+            " SELECT P.CODPAGANZAS AS CODPAGANZAS, MAX(P.IMPORTE * P.COTIZACION1) AS IMPORTEDEBE, " & _
             " MAX(PR.CODPLANCUENTA) AS CUENTADEBE, " & _
             " MAX(P.NUMCOMPROBANTE) AS NUMCOMPROBANTE, MAX(P.FECHAPAGO) AS FECHAPAGO, MAX(P.CODSUCURSAL) AS CODSUCURSAL " & _
             " FROM PAGANZAS P, PROVEEDOR PR, TIPOPAGO TP, SUCURSAL SU, CHEQUEEMITIDO CH, DEBITOS D " & _
@@ -354,6 +354,7 @@ Partial Public Class IntegracionContable
                 hayNotas = dr1.HasRows
                 If sino = False And hayHaber = False Then : hayNotas = False : End If
             Catch ex As Exception
+                Throw
             Finally
                 dr1.Close()
             End Try

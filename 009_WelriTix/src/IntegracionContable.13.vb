@@ -189,7 +189,6 @@ Partial Public Class IntegracionContable
                             "WHERE VE.CODVENTA = VED.CODVENTA " & _
                             "AND VED.CODPRODUCTO = PR.CODPRODUCTO " & _
                             "AND PR.CUENTAVENTA = MAX(P.CUENTAVENTA) " & _
-                            "AND PR.CODPRODUCTO = MAX(P.CODPRODUCTO) " & _
                             "AND VE.CODVENTA = MAX(V.CODVENTA) " & _
                             "AND VED.IVA = 0 ), 0) AS IMPORTEEXENTA, " & _
                             "ISNULL((SELECT SUM(((VED.PRECIOVENTABRUTO * VED.CANTIDADVENTA)-(VED.PRECIOVENTABRUTO * VED.CANTIDADVENTA * VED.[DESC] / 100))  / I.COHEFICIENTE) " & _
@@ -197,7 +196,6 @@ Partial Public Class IntegracionContable
                             "WHERE VE.CODVENTA = VED.CODVENTA " & _
                             "AND VED.CODPRODUCTO = PR.CODPRODUCTO " & _
                             "AND PR.CUENTAVENTA = MAX(P.CUENTAVENTA) " & _
-                            "AND PR.CODPRODUCTO = MAX(P.CODPRODUCTO) " & _
                             "AND PR.CODIVA = I.CODIVA " & _
                             "AND VE.CODVENTA = MAX(V.CODVENTA) " & _
                             "AND VED.IVA <> 0 ), 0) AS IMPORTEGRAVADA " & _
@@ -275,6 +273,7 @@ Partial Public Class IntegracionContable
                     VentasPrecioBruto = "Ha ocurrido un error al iniciar la integración. Verifique los parametros!"
                     Exit Function
                 End If
+            Catch ex2 As Exception
             Finally
             End Try
             VentasPrecioBruto = "Ha ocurrido un error al iniciar la integración. Verifique los parametros!"

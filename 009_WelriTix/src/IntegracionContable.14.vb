@@ -361,6 +361,7 @@ Partial Public Class IntegracionContable
                 If Not myTrans.Connection Is Nothing Then
                     Return "Ha ocurrido un error al iniciar la integración. Verifique los parametros!"
                 End If
+            Catch ex3 As Exception
             Finally
 
             End Try

@@ -343,6 +343,7 @@ Partial Public Class IntegracionContable
                     MsgBox(ex2.ToString)
                     Return "Ha ocurrido un error al iniciar la integración. Verifique los parametros!"
                 End If
+            Catch ex3 As Exception
             Finally
 
             End Try

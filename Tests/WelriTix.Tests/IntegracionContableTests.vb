@@ -84,6 +84,31 @@ Public Class IntegracionContableTests
     End Sub
 
     <Fact>
+    Public Sub ComprasPrecioBrutoCuadraCadaCompraConSuProveedor()
+        Maestros(524)
+        ' Una compra por 99.000 con IVA a dos cuentas de mercadería y con su centro de costo; al día siguiente otra en una moneda de dos decimales, con centavos y sin centro.
+        Ejecutar("IF NOT EXISTS (SELECT * FROM MONEDA WHERE CODMONEDA = 4630) INSERT INTO MONEDA(CODMONEDA, CODEMPRESA, NUMMONEDA, DESMONEDA, DECIMALES) VALUES(4630, 1, '4630', 'DOLAR', 2) " & _
+            "INSERT INTO COMPRAS(CODCOMPRA, CODEMPRESA, CODSUCURSAL, CODPROVEEDOR, CODCOMPROBANTE, NUMCOMPRA, FECHACOMPRA, MODALIDADPAGO, CODMONEDA, COTIZACION1, COTIZACION2, CODCENTRO) " & _
+            "VALUES(4640, 1, 524, 400, 400, '4640', '23/04/2026', 1, 1, 1, 1, 777) " & _
+            "INSERT INTO COMPRASDETALLE(CODCOMPRA, CODPRODUCTO, CANTIDADCOMPRA, COSTOBRUTO, IVA) VALUES(4640, 400, 1, 55000, 10) " & _
+            "INSERT INTO COMPRASDETALLE(CODCOMPRA, CODPRODUCTO, CANTIDADCOMPRA, COSTOBRUTO, IVA) VALUES(4640, 401, 1, 44000, 10) " & _
+            "INSERT INTO COMPRAS(CODCOMPRA, CODEMPRESA, CODSUCURSAL, CODPROVEEDOR, CODCOMPROBANTE, NUMCOMPRA, FECHACOMPRA, MODALIDADPAGO, CODMONEDA, COTIZACION1, COTIZACION2) " & _
+            "VALUES(4641, 1, 524, 400, 400, '4641', '24/04/2026', 1, 4630, 7000, 1) " & _
+            "INSERT INTO COMPRASDETALLE(CODCOMPRA, CODPRODUCTO, CANTIDADCOMPRA, COSTOBRUTO, IVA) VALUES(4641, 400, 1, 55.55, 10)")
+        integracion.sucursal = "BETWEEN '524' AND '524'"
+        integracion.condiciones = "AND C.FECHACOMPRA >= CAST('23/04/2026' AS DATETIME) AND C.FECHACOMPRA <= CAST('24/04/2026' AS DATETIME) "
+        integracion.cenCosto = 524
+        integracion.porcentajeIva = "10"
+        integracion.coheficienteIva = "1,1"
+        Assert.Equal("El proceso de integración ha culminado satisfactoriamente!", integracion.ComprasPrecioBruto(1, 1, 2))
+        ' Cada cuenta sin IVA al debe, el proveedor por el total al haber; el IVA de toda la compra.
+        Assert.Equal("4640 777 1401 50000 0|4640 777 1402 40000 0|4640 777 2101 99000 1|4641 524 1401 50.5 0|4641 524 2101 55.55 1", Texto("SELECT C.CODCOMPRA, C.CODCENTRO, " & _
+            "D.CODPLANCUENTA, D.IMPORTENETOGRAVADO, D.TIPOMOVIMIENTO FROM CONCOMPRAS C INNER JOIN CONCOMPRASDETALLE D ON C.CODCONCOMPRA = D.CODCONCOMPRA WHERE C.CODCOMPRA IN (4640, 4641) ORDER BY C.CODCOMPRA, D.CONLINEA"))
+        Assert.Equal("4640 9000|4641 5.05", Texto("SELECT C.CODCOMPRA, SUM(M.IMPUESTO) FROM CONCOMPRAS C INNER JOIN MAGICIVA M ON C.CODCONCOMPRA = M.CODCONCOMPRA " & _
+            "WHERE C.CODCOMPRA IN (4640, 4641) GROUP BY C.CODCOMPRA ORDER BY C.CODCOMPRA"))
+    End Sub
+
+    <Fact>
     Public Sub CobrosAClientesProponenLaCajaAlDebeYElClienteAlHaber()
         Maestros(502)
         Ejecutar("INSERT INTO CAJA(NUMCAJA, CODSUCURSAL, CODPLANCUENTA) VALUES('502', 502, 1107) " & _
@@ -149,6 +174,23 @@ Public Class IntegracionContableTests
     End Sub
 
     <Fact>
+    Public Sub PagosConDosChequesCuadraElProveedorConLosCheques()
+        Maestros(522)
+        Ejecutar("INSERT INTO TIPOPAGO(CODTIPOPAGO, CODEMPRESA, NUMTIPOPAGO, DESTIPOPAGO, CODPLANCUENTA) VALUES(522, 1, 'CHE', 'CHEQUE', 1106) " & _
+            "INSERT INTO TIPODEBITO(CODTIPODEBITO, CODEMPRESA, CODPLANCUENTA, DESTIPODEBITO) VALUES(522, 1, 1116, 'CHEQUE') " & _
+            "INSERT INTO PAGANZAS(CODPAGANZAS, CODEMPRESA, CODSUCURSAL, CODPROVEEDOR, CODCOMPROBANTE, NUMCOMPROBANTE, CODTIPOPAGO, FECHAPAGO, CODMONEDA, IMPORTE, COTIZACION1) " & _
+            "VALUES(4620, 1, 522, 400, 400, '4620', 522, '20/04/2026', 1, 100000, 1)")
+        ' Un pago de 100.000 con dos cheques, de 60.000 y 40.000: el proveedor va al debe una sola vez.
+        For Each cheque As Object() In New Object()() {New Object() {4620, 60000}, New Object() {4621, 40000}}
+            Ejecutar("INSERT INTO CHEQUEEMITIDO(CODPAGANZAS, CODBANCO, NUMEROCHEQUE, IMPORTE, CODTIPOPAGO) VALUES(4620, 522, CONVERT(VARCHAR, @0), @1, 522) " & _
+                "INSERT INTO DEBITOS(CODDEBITO, CODEMPRESA, CODBANCO, CODTIPODEBITO, NUMBOLETA, IMPORTE) VALUES(@0, 1, 522, 522, CONVERT(VARCHAR, @0), @1)", cheque(0), cheque(1))
+        Next
+        integracion.condiciones = Dia("P.FECHAPAGO", "20/04/2026")
+        Assert.Equal("El proceso de integración ha culminado satisfactoriamente!", integracion.Pagos(1, 1, 1, #4/20/2026#, True))
+        Assert.Equal("1116 0 100000|2101 100000 0", PropuestaDe("CODPAGANZAS", 4620))
+    End Sub
+
+    <Fact>
     Public Sub AjustesOrdenesMataderoYTransferenciasProponenSusAsientos()
         Maestros(506)
         Ejecutar("INSERT INTO AJUSTE(CODAJUSTE, CODEMPRESA, CODSUCURSAL, CODCOMPROBANTE, NUMAJUSTE, FECHAAJUSTE, CODMONEDA, COTIZACION1, COTIZACION2, TIPOAJUSTE, ESTADO) " & _
@@ -209,6 +251,25 @@ Public Class IntegracionContableTests
         Assert.Equal(" Registros eliminados correctamente", integracion.EliminarIntegracionVentasClientes(1, Dia("VE.FECHAVENTA", "08/04/2026")))
         Assert.Equal(" Registros eliminados correctamente", integracion.EliminarIntegracionVentasStock(1, Dia("VE.FECHAVENTA", "08/04/2026")))
         Assert.Equal("0 0", Texto("SELECT COUNT(*), (SELECT COUNT(*) FROM MAGICIVA WHERE CODCONVENTAS IN (" & libro & ")) FROM CONVENTAS WHERE CODVENTA IN (5080, 5081)"))
+    End Sub
+
+    <Fact>
+    Public Sub VentasPrecioBrutoLlevaACadaCuentaDeVentaTodosSusProductos()
+        Maestros(523)
+        ' Una venta de dos productos de la cuenta 4301, por 55.000 y 33.000 con IVA; otra en una moneda de dos decimales, con centavos.
+        Ejecutar("INSERT INTO PRODUCTOS(CODPRODUCTO, CODEMPRESA, DESPRODUCTO, CODIVA, CUENTAVENTA) VALUES(523, 1, 'OTRO PRODUCTO', 410, 4301)")
+        Venta(4630, 523, "21/04/2026", 1, 1, 1, 1, 55000)
+        Ejecutar("INSERT INTO VENTASDETALLE(CODVENTA, CODPRODUCTO, CANTIDADVENTA, PRECIOVENTABRUTO, IVA, [DESC]) VALUES(4630, 523, 1, 33000, 10, 0)")
+        Ejecutar("IF NOT EXISTS (SELECT * FROM MONEDA WHERE CODMONEDA = 4630) INSERT INTO MONEDA(CODMONEDA, CODEMPRESA, NUMMONEDA, DESMONEDA, DECIMALES) VALUES(4630, 1, '4630', 'DOLAR', 2)")
+        Venta(4631, 523, "21/04/2026", 4630, 7000, 1, 1, 55.55)
+        integracion.sucursal = "BETWEEN '523' AND '523'"
+        integracion.condiciones = Dia("V.FECHAVENTA", "21/04/2026")
+        integracion.porcentajeIva = "10"
+        integracion.coheficienteIva = "1,1"
+        Assert.Equal("El proceso de integración ha culminado satisfactoriamente!", integracion.VentasPrecioBruto(1, 1, 2))
+        ' La venta sin IVA al haber, el cliente por el total al debe.
+        Assert.Equal("4630 4301 80000 1|4630 1301 88000 0|4631 4301 50.5 1|4631 1301 55.55 0", Texto("SELECT C.CODVENTA, D.CODPLANCUENTA, D.IMPORTENETOGRAVADO, " & _
+            "D.TIPOMOVIMIENTO FROM CONVENTAS C INNER JOIN CONVENTASDETALLE D ON C.CODCONVENTAS = D.CODCONVENTAS WHERE C.CODVENTA IN (4630, 4631) ORDER BY C.CODVENTA, D.CONLINEA"))
     End Sub
 
     <Fact>

@@ -120,7 +120,7 @@ Partial Public Class IntegracionContable
              " GROUP BY P.CODPAGANZAS, P.TIPPAGO " & vbNewLine &
              " UNION ALL " & vbNewLine &
              " /*Forma de Pago = CHE y NO fue debitado -MODIFICADO 16/04/2014 ZENMENO- los no debitados cuya paganza no tenga algun otro cheque SI debitado para el mismo recibo */ " & vbNewLine &
-             " SELECT P.CODPAGANZAS AS CODPAGANZAS, SUM(P.IMPORTE * P.COTIZACION1) AS IMPORTE, " & vbNewLine &
+             " SELECT P.CODPAGANZAS AS CODPAGANZAS, MAX(P.IMPORTE * P.COTIZACION1) AS IMPORTE, " & vbNewLine &
              " case (p.tippago) when '1' then MAX(PR.CODPLANCUENTA)  " & vbNewLine &
              " when '0' then MAX(PR.CODPLANCTAanticipo)  end  AS CUENTADEBE, " & vbNewLine &
              " MAX(P.NUMCOMPROBANTE) AS NUMCOMPROBANTE, MAX(P.FECHAPAGO) AS FECHAPAGO, MAX(P.CODSUCURSAL) AS CODSUCURSAL, " & vbNewLine &

@@ -287,8 +287,11 @@ Partial Public Class IntegracionContable
             flag = dr1.HasRows
         Catch ex As Exception
             MsgBox(ex.ToString)
+            ser.Cerrar(cnn)
+            ser.Cerrar(cnn1)
+            Return "Registros no fueron eliminados!"
         Finally
-            dr1.Close()
+            If dr1 IsNot Nothing Then dr1.Close()
         End Try
 
         If flag = False Then
@@ -315,7 +318,10 @@ Partial Public Class IntegracionContable
             da = New SqlClient.SqlDataAdapter(cmd)
             da.Fill(dt)
         Catch ex As Exception
-
+            MsgBox(ex.ToString)
+            ser.Cerrar(cnn)
+            ser.Cerrar(cnn1)
+            Return "Registros no fueron eliminados!"
         Finally
 
         End Try
@@ -398,8 +404,11 @@ Partial Public Class IntegracionContable
             flag = dr1.HasRows
         Catch ex As Exception
             MsgBox(ex.ToString)
+            ser.Cerrar(cnn)
+            ser.Cerrar(cnn1)
+            Return "Registros no fueron eliminados!"
         Finally
-            dr1.Close()
+            If dr1 IsNot Nothing Then dr1.Close()
         End Try
 
         If flag = False Then
@@ -426,7 +435,10 @@ Partial Public Class IntegracionContable
             da = New SqlClient.SqlDataAdapter(cmd)
             da.Fill(dt)
         Catch ex As Exception
-
+            MsgBox(ex.ToString)
+            ser.Cerrar(cnn)
+            ser.Cerrar(cnn1)
+            Return "Registros no fueron eliminados!"
         Finally
 
         End Try

@@ -68,7 +68,7 @@ Partial Public Class IntegracionContable
             ser.Cerrar(cnn1)
             Return "Registros no fueron eliminados!"
         Finally
-            dr1.Close()
+            If dr1 IsNot Nothing Then dr1.Close()
 
         End Try
 
@@ -204,8 +204,11 @@ Partial Public Class IntegracionContable
 
         Catch ex As Exception
             MsgBox(ex.ToString)
+            ser.Cerrar(cnn2)
+            ser.Cerrar(cnn1)
+            Return "Registros no fueron eliminados!"
         Finally
-            dr1.Close()
+            If dr1 IsNot Nothing Then dr1.Close()
 
         End Try
 

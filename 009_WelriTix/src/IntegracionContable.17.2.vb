@@ -330,7 +330,7 @@ Partial Public Class IntegracionContable
             ser.Cerrar(cnn1)
             Return "Registros no fueron eliminados!"
         Finally
-            dr1.Close()
+            If dr1 IsNot Nothing Then dr1.Close()
         End Try
 
         If blnExisten = False Then
@@ -462,8 +462,11 @@ Partial Public Class IntegracionContable
             blnExisten = dr1.HasRows
         Catch ex As Exception
             MsgBox(ex.ToString)
+            ser.Cerrar(cnn)
+            ser.Cerrar(cnn1)
+            Return "Registros no fueron eliminados!"
         Finally
-            dr1.Close()
+            If dr1 IsNot Nothing Then dr1.Close()
         End Try
 
         If blnExisten = False Then
@@ -494,7 +497,10 @@ Partial Public Class IntegracionContable
             da.Fill(dtAsientos)
 
         Catch ex As Exception
-
+            MsgBox(ex.ToString)
+            ser.Cerrar(cnn)
+            ser.Cerrar(cnn1)
+            Return "Registros no fueron eliminados!"
         Finally
 
         End Try

@@ -59,8 +59,12 @@ Partial Public Class IntegracionContable
             existe = dr1.HasRows
         Catch ex As Exception
             MsgBox(ex.ToString)
+            ser.Cerrar(cnn)
+            ser.Cerrar(cnn1)
+            retorno = ("Registros no fueron eliminados!")
+            Return retorno
         Finally
-            dr1.Close()
+            If dr1 IsNot Nothing Then dr1.Close()
         End Try
         If existe = False Then
             ser.Cerrar(cnn)
@@ -189,8 +193,12 @@ Partial Public Class IntegracionContable
             Loop
         Catch ex As Exception
             MsgBox(ex.ToString)
+            ser.Cerrar(cnn2)
+            ser.Cerrar(cnn1)
+            retorno = ("Registros no fueron eliminados!")
+            Return retorno
         Finally
-            dr1.Close()
+            If dr1 IsNot Nothing Then dr1.Close()
         End Try
         sql = sql & " UPDATE MOVIASIENTO SET CODASIENTOCONTA = NULL " _
                       & " WHERE CODASIENTO IN " _

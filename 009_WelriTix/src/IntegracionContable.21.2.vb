@@ -56,7 +56,7 @@ Partial Public Class IntegracionContable
             ser.Cerrar(cnn1)
             Return "Registros no fueron eliminados!"
         Finally
-            dr1.Close()
+            If dr1 IsNot Nothing Then dr1.Close()
         End Try
         '=========================================================================
         If afectados Then
@@ -82,6 +82,10 @@ Partial Public Class IntegracionContable
                 da = New SqlDataAdapter(cmd)
                 da.Fill(dt)
             Catch ex As Exception
+                MsgBox(ex.ToString)
+                ser.Cerrar(cnn)
+                ser.Cerrar(cnn1)
+                Return "Registros no fueron eliminados!"
             Finally
 
             End Try

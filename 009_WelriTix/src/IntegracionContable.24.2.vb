@@ -46,6 +46,10 @@ Partial Public Class IntegracionContable
             End While
         Catch ex As Exception
             MsgBox(ex.ToString)
+            'cerrar conexiones
+            ser.Cerrar(cnn2)
+            ser.Cerrar(cnn1)
+            Return "Registros no fueron eliminados!"
         Finally
             If dr1 IsNot Nothing Then
                 dr1.Close()

@@ -462,7 +462,7 @@ Partial Public Class ProcesoIntegracionContable
         " SET @RETEN =  (SELECT LTRIM(RTRIM(MAX(R.NUMRETEN))) FROM PAGORETENCION R " & vbCrLf & _
         " INNER JOIN PAGORETENFACTURA FR ON FR.CODRETEN = R.CODRETEN " & vbCrLf & _
         " WHERE FR.CODCOMPRA = @CODCOMPRA) " & vbCrLf & _
-        " SET @CHENRO = (SELECT LTRIM(LTRIM(MAX(D.NUMBOLETA))) FROM COMPRASCHEQUESEMITIDOS CCH " & " INNER JOIN DEBITOS D ON D.CODDEBITO = CCH.CODDEBITO  " & " WHERE CCH.CODCOMPRA = @CODCOMPRA) " & vbCrLf & _
+        " SET @CHENRO = (SELECT LTRIM(RTRIM(MAX(D.NUMBOLETA))) FROM COMPRASCHEQUESEMITIDOS CCH " & " INNER JOIN DEBITOS D ON D.CODDEBITO = CCH.CODDEBITO  " & " WHERE CCH.CODCOMPRA = @CODCOMPRA) " & vbCrLf & _
         " IF @TIPOPAGO = 'RET' " & vbCrLf & _
         " BEGIN " & vbCrLf & _
         " SET @COMENTARIO = 'Ret.Nº:' + @RETEN + ' ' + @COMENTARIOH  " & vbCrLf & _
@@ -554,7 +554,7 @@ Partial Public Class ProcesoIntegracionContable
                 dr.Read()
                 cont = dr("CONTADOR")
             Catch ex As Exception
-
+                Throw
             Finally
                 dr.Close()
             End Try
@@ -577,8 +577,8 @@ Partial Public Class ProcesoIntegracionContable
             MsgBox(ex.ToString)
             Try
                 myTrans.Rollback("IntegracionContableCompras")
-            Catch ex2 As SqlException
-                If myTrans.Connection IsNot Nothing Then
+            Catch ex2 As Exception
+                If myTrans IsNot Nothing AndAlso myTrans.Connection IsNot Nothing Then
                     Return "Ha ocurrido un error al iniciar la integración. Verifique los parametros!"
                 End If
             Finally

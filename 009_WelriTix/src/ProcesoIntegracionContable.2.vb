@@ -405,7 +405,7 @@ Partial Public Class ProcesoIntegracionContable
               " SET @RETEN =  (SELECT LTRIM(RTRIM(MAX(R.NUMRETEN))) FROM PAGORETENCION R " & vbCrLf & _
               " INNER JOIN PAGORETENFACTURA FR ON FR.CODRETEN = R.CODRETEN " & vbCrLf & _
               " WHERE FR.CODCOMPRA = @CODCOMPRA) " & vbCrLf & _
-              " SET @CHENRO = (SELECT LTRIM(LTRIM(MAX(D.NUMBOLETA))) FROM COMPRASCHEQUESEMITIDOS CCH " & _
+              " SET @CHENRO = (SELECT LTRIM(RTRIM(MAX(D.NUMBOLETA))) FROM COMPRASCHEQUESEMITIDOS CCH " & _
               " INNER JOIN DEBITOS D ON D.CODDEBITO = CCH.CODDEBITO  " & _
               " WHERE CCH.CODCOMPRA = @CODCOMPRA) " & vbCrLf & _
               " IF @TIPOPAGO = 'RET' " & vbCrLf & _

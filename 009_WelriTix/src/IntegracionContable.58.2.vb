@@ -408,7 +408,7 @@ Public Function ComprasStock(ByVal codEmpresa As Long, ByVal codUsuario As Long,
         sql = sql & " SET @RETEN =  (SELECT LTRIM(RTRIM(MAX(R.NUMRETEN))) FROM PAGORETENCION R " & vbCrLf
         sql = sql & " INNER JOIN PAGORETENFACTURA FR ON FR.CODRETEN = R.CODRETEN " & vbCrLf
         sql = sql & " WHERE FR.CODCOMPRA = @CODCOMPRA) " & vbCrLf
-        sql = sql & " SET @CHENRO = (SELECT LTRIM(LTRIM(MAX(D.NUMBOLETA))) FROM COMPRASCHEQUESEMITIDOS CCH "
+        sql = sql & " SET @CHENRO = (SELECT LTRIM(RTRIM(MAX(D.NUMBOLETA))) FROM COMPRASCHEQUESEMITIDOS CCH "
         sql = sql & " INNER JOIN DEBITOS D ON D.CODDEBITO = CCH.CODDEBITO  "
         sql = sql & " WHERE CCH.CODCOMPRA = @CODCOMPRA) " & vbCrLf
         sql = sql & " IF @TIPOPAGO = 'RET' " & vbCrLf

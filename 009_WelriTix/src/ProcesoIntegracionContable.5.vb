@@ -250,6 +250,7 @@ Partial Public Class ProcesoIntegracionContable
                 dr.Read()
                 Contador = dr.Item("CONTADOR")
             Catch ex As Exception
+                Throw
             Finally
                 dr.Close()
             End Try

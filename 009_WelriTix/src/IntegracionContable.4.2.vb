@@ -86,6 +86,7 @@ Partial Public Class IntegracionContable
                     cuentaIva = dr1.Item("CUENTAIVA")
                 End While
             Catch ex As Exception
+                Throw
             Finally
                 dr1.Close()
             End Try
@@ -166,13 +167,14 @@ Partial Public Class IntegracionContable
                       "VALUES(" & dr1.Item("CODIVA") & ", " & iva & ", " & codConVentas & ", " & "" & impuesto & ") " & vbCrLf
                         End While
                     Catch ex As Exception
+                        Throw
                     Finally
                         dr1.Close()
                     End Try
                 End If
                 Dim cantCampos As Integer = 0
                 cantCampos = cantCampos + 1
-                sql = sql & " if exists (select * from dbo.sysobjects where id = object_id(N'[dbo].[CONCOMPRASDETALLE]') and OBJECTPROPERTY(id, N'IsUserTable') = 1) " & _
+                sql = sql & " if exists (select * from dbo.sysobjects where id = object_id(N'[dbo].[CONVENTASDETALLE]') and OBJECTPROPERTY(id, N'IsUserTable') = 1) " & _
                  " " & _
                  "INSERT INTO CONVENTASDETALLE " & _
                  " " & _
@@ -181,7 +183,7 @@ Partial Public Class IntegracionContable
                   "VALUES ( " & codConVentas & ", " & cantCampos & ", " & dr.Item("CUENTADEBE") & "," & importeExenta & " , " & importeGravada & " , 0 , '" & comentarioD & "' )" & vbCrLf
                 If dr.Item("IMPORTEEXENTA") <> 0 Then
                     cantCampos = cantCampos + 1
-                    sql = sql & " if exists (select * from dbo.sysobjects where id = object_id(N'[dbo].[CONCOMPRASDETALLE]') and OBJECTPROPERTY(id, N'IsUserTable') = 1) " & _
+                    sql = sql & " if exists (select * from dbo.sysobjects where id = object_id(N'[dbo].[CONVENTASDETALLE]') and OBJECTPROPERTY(id, N'IsUserTable') = 1) " & _
   " " & _
   "INSERT INTO CONVENTASDETALLE " & _
   " " & _
@@ -191,7 +193,7 @@ Partial Public Class IntegracionContable
                 End If
                 If dr.Item("IMPORTEGRAVADA") <> 0 Then
                     cantCampos = cantCampos + 1
-                    sql = sql & " if exists (select * from dbo.sysobjects where id = object_id(N'[dbo].[CONCOMPRASDETALLE]') and OBJECTPROPERTY(id, N'IsUserTable') = 1) " & _
+                    sql = sql & " if exists (select * from dbo.sysobjects where id = object_id(N'[dbo].[CONVENTASDETALLE]') and OBJECTPROPERTY(id, N'IsUserTable') = 1) " & _
   " " & _
   "INSERT INTO CONVENTASDETALLE " & _
   " " & _
@@ -202,7 +204,7 @@ Partial Public Class IntegracionContable
                 If dr.Item("MAGICIVA") = 0 And dr.Item("IMPORTEGRAVADA") <> 0 Then
                     comentarioH = ""
                     cantCampos = cantCampos + 1
-                    sql = sql & " if exists (select * from dbo.sysobjects where id = object_id(N'[dbo].[CONCOMPRASDETALLE]') and OBJECTPROPERTY(id, N'IsUserTable') = 1) " & _
+                    sql = sql & " if exists (select * from dbo.sysobjects where id = object_id(N'[dbo].[CONVENTASDETALLE]') and OBJECTPROPERTY(id, N'IsUserTable') = 1) " & _
                       " " & _
                       "INSERT INTO CONVENTASDETALLE " & _
                       " " & _
@@ -221,6 +223,7 @@ Partial Public Class IntegracionContable
             Return "Ha ocurrido un error al iniciar la integración. Verifique los parametros!"
         Finally
             ser.Cerrar(cnn)
+            ser.Cerrar(cnn1)
         End Try
 
         Try
@@ -237,8 +240,8 @@ Partial Public Class IntegracionContable
             MsgBox(ex.ToString)
             Try
                 myTrans.Rollback("IntegracionContableClientes")
-            Catch ex1 As SqlException
-                If (Not (myTrans.Connection) Is Nothing) Then
+            Catch ex1 As Exception
+                If Not myTrans Is Nothing AndAlso Not myTrans.Connection Is Nothing Then
                     Return "Ha ocurrido un error al iniciar la integración. Verifique los parametros!"
                 End If
             Finally

@@ -284,10 +284,10 @@ Partial Public Class IntegracionContable
                 sql = " DECLARE @RV integer EXEC @RV = [DBO].[PA_PROCESAR_REGISTROS]  @FechaDesde,  @FechaHasta,  @SucursalDesde ,  @SucursalHasta ,  " & codEmpresa & ",  " & codUsuario & ",  " & candecimalesimporte & " ,  @NumTipoCliente,  " & CodCentroCosto & ", ''  select @RV as mensaje  "
 
             End If
-            cmd.Parameters.AddWithValue("@FechaDesde", FechaDesde)
-            cmd.Parameters.AddWithValue("@FechaHasta", FechaHasta)
-            cmd.Parameters.AddWithValue("@SucursalDesde", SucursalDesde)
-            cmd.Parameters.AddWithValue("@SucursalHasta", SucursalHasta)
+            cmd.Parameters.AddWithValue("@FechaDesde", If(FechaDesde = "NULL", CObj(DBNull.Value), CObj(FechaDesde)))
+            cmd.Parameters.AddWithValue("@FechaHasta", If(FechaHasta = "NULL", CObj(DBNull.Value), CObj(FechaHasta)))
+            cmd.Parameters.AddWithValue("@SucursalDesde", If(SucursalDesde = "NULL", CObj(DBNull.Value), CObj(SucursalDesde)))
+            cmd.Parameters.AddWithValue("@SucursalHasta", If(SucursalHasta = "NULL", CObj(DBNull.Value), CObj(SucursalHasta)))
             cmd.Parameters.AddWithValue("@NumTipoCliente", If(numTipoCliente, ""))
 
             cmd.CommandText = sql

@@ -273,6 +273,35 @@ Public Class IntegracionContableTests
     End Sub
 
     <Fact>
+    Public Sub VentasStockLlevaAlHaberLasVentasExentasDeCadaCuentaDeVenta()
+        Maestros(540)
+        ' Dos productos exentos con distinta cuenta de venta (4301, 4303) y la misma de crédito privado (4308).
+        Ejecutar("INSERT INTO PRODUCTOS(CODPRODUCTO, CODEMPRESA, DESPRODUCTO, CODIVA, CUENTAVENTA, CUENTAVENTAPUBLICO, CUENTAVENTACREDITOPRIVADO, CUENTAVENTACONTADOPUBLICO, " & _
+            "CUENTAVENTACREDITOPUBLICO) SELECT 540 + N, 1, 'EXENTO', 400, 4301 + 2 * N, 4302, 4308, 4302, 4302 FROM (SELECT 0 AS N UNION SELECT 1) P")
+        ' Una venta contado a precio exento (tipo 2) y una a crédito a precio normal (tipo 1), cada una de los dos productos.
+        For venta As Integer = 0 To 1
+            Ejecutar("INSERT INTO VENTAS(CODVENTA, CODEMPRESA, CODSUCURSAL, CODCLIENTE, CODCOMPROBANTE, NUMVENTA, FECHAVENTA, CODMONEDA, COTIZACION1, COTIZACION2, MODALIDADPAGO, ESTADO, " & _
+                "TIPOVENTA, TIPOPRECIO, CODUSUARIO) VALUES(@0, 1, 540, 400, 400, CONVERT(VARCHAR, @0), '20/04/2026', 1, 1, 1, @1, 0, 1, 2 - @1, 1) " & _
+                "INSERT INTO VENTASDETALLE(CODVENTA, CODPRODUCTO, CANTIDADVENTA, PRECIOVENTABRUTO, IVA, [DESC]) VALUES(@0, 540, 1, 30000, 0, 0) " & _
+                "INSERT INTO VENTASDETALLE(CODVENTA, CODPRODUCTO, CANTIDADVENTA, PRECIOVENTABRUTO, IVA, [DESC]) VALUES(@0, 541, 1, 20000, 0, 0)", 4540 + venta, venta)
+        Next
+        Assert.Equal("Se han Integrado 2 Comprobantes...", integracion.VentasStock(1, 1, 0, 0, Dia("V.FECHAVENTA", "20/04/2026") & " AND S.NUMSUCURSAL = '540' "))
+        ' Todo lo vendido al haber (exentas de contado 4306, crédito privado 4308); al debe a rendir (1110) o el cliente (1301).
+        Assert.Equal("4540 1110 50000 0|4540 4306 50000 1|4541 1301 50000 0|4541 4308 50000 1", Texto("SELECT C.CODVENTA, D.CODPLANCUENTA, SUM(D.IMPORTEEXENTO), " & _
+            "D.TIPOMOVIMIENTO FROM CONVENTAS C INNER JOIN CONVENTASDETALLE D ON C.CODCONVENTAS = D.CODCONVENTAS WHERE C.CODVENTA IN (4540, 4541) " & _
+            "GROUP BY C.CODVENTA, D.CODPLANCUENTA, D.TIPOMOVIMIENTO ORDER BY C.CODVENTA, D.CODPLANCUENTA"))
+    End Sub
+
+    <Fact>
+    Public Sub VentasPorProcedimientoConUnSoloLimiteDeSucursal()
+        Maestros(542)
+        Venta(4542, 542, "24/04/2026", 1, 1, 1, 1, 55000)
+        ' Sin sucursal desde: toma las sucursales hasta la 542.
+        integracion.VentasStockFormaPagoTorvelix(1, 1, 0, 0, "24/04/2026", "24/04/2026", "", "542", "")
+        Assert.Equal("1", Texto("SELECT COUNT(*) FROM CONVENTAS WHERE CODVENTA = 4542"))
+    End Sub
+
+    <Fact>
     Public Sub CostosDeVentasUneCadaVentaALaPropuestaDeSuMes()
         Maestros(513)
         ' Marzo, abril y mayo: una, dos y tres unidades a costo 600.

@@ -405,7 +405,7 @@ Partial Public Class IntegracionContable
                     'Insertar Movi Asiento cabecera
                     sql = sql & _
                           "INSERT INTO MOVIASIENTO(CODASIENTO, CODSUCURSAL, CODSISTEMAS, CODMODULO, CODUSUARIO, CODEMPRESA, CODCENTRO, NUMMOVIMIENTO, FECGRA, CODMONEDA, FECHAASIENTO, COTIZACION1, COTIZACION2) " & _
-                          "VALUES(" & codasiento & ", " & sucursal & ", " & codSist & ", " & 1 & ", " & codUsuario & ", " & codEmpresa & ", " & cenCosto & ", '" & codmovimiento & "', GETDATE(), " & codMonedaPrincipal & ", '" & fecha_asiento & "', " & cotizacion1 & ", " & cotizacion2 & ") " & vbCrLf
+                          "VALUES(" & codasiento & ", " & sucursalMandante & ", " & codSist & ", " & 1 & ", " & codUsuario & ", " & codEmpresa & ", " & cenCosto & ", '" & codmovimiento & "', GETDATE(), " & codMonedaPrincipal & ", '" & fecha_asiento & "', " & cotizacion1 & ", " & cotizacion2 & ") " & vbCrLf
                     coddetasiento = CInt(1)
                     codmovimiento = codmovimiento + 1
                 Else
@@ -749,6 +749,8 @@ Partial Public Class IntegracionContable
                             fecha2 = dr("FECHACOBRO")
                             codasiento = codasiento + 1
                             coddetasiento = detalleSucursal(codasiento) + 1
+                        Else
+                            coddetasiento = coddetasiento + 1
                         End If
                     End If
                     sql = sql & _
@@ -769,6 +771,8 @@ Partial Public Class IntegracionContable
                             sucursalMandante2 = dr("CODSUCURSAL")
                             codasiento = codasiento + 1
                             coddetasiento = detalleSucursal(codasiento) + 1
+                        Else
+                            coddetasiento = coddetasiento + 1
                         End If
                     End If
 
@@ -893,6 +897,7 @@ Partial Public Class IntegracionContable
         End Try
 
         Try
+            myTrans = Nothing
             ser = New BD.ABD
             cnn = New SqlConnection
             cnn = ser.Abrir
@@ -905,7 +910,7 @@ Partial Public Class IntegracionContable
         Catch ex As Exception
             MsgBox(ex.ToString)
             Try
-                myTrans.Rollback("IntegracionContableCobranzas")
+                If myTrans IsNot Nothing AndAlso myTrans.Connection IsNot Nothing Then myTrans.Rollback("IntegracionContableCobranzas")
             Catch ex1 As SqlException
                 If myTrans.Connection IsNot Nothing Then
                     MsgBox(ex1.ToString)

@@ -264,7 +264,7 @@ Partial Public Class IntegracionContable
                     sql = sql & "INSERT INTO MOVIASIENTO(CODASIENTO, CODSUCURSAL, CODSISTEMAS, CODMODULO, " & vbCrLf & _
                            "CODUSUARIO, CODEMPRESA, CODCENTRO, NUMMOVIMIENTO, FECGRA, CODMONEDA, FECHAASIENTO, " & vbCrLf & _
                            "COTIZACION1, COTIZACION2) " & vbCrLf & _
-                           "VALUES(" & codAsiento & ", " & sucursal & ", " & codSistema & ", 1, " & vbCrLf & _
+                           "VALUES(" & codAsiento & ", " & sucursal_aux & ", " & codSistema & ", 1, " & vbCrLf & _
                            "" & codUsuario & ", " & codEmpresa & ", " & cenCosto & ", '" & num_mov & "', GETDATE(), " & vbCrLf & _
                            "" & codMonedaPrincipal & ", '" & fecha_asiento & "', " & cotizacion1 & ", " & cotizacion2 & ") " & vbCrLf
                     codMovimiento = 1

@@ -269,7 +269,7 @@ Partial Public Class IntegracionContable
                             "(CODASIENTO, CODSUCURSAL, CODSISTEMAS, CODMODULO, CODUSUARIO," & _
                             " CODEMPRESA, CODCENTRO, NUMMOVIMIENTO, FECGRA, CODMONEDA," & _
                             " FECHAASIENTO, COTIZACION1, COTIZACION2)" & _
-                            " VALUES(" & codAsiento & ", " & sucursal & ", " & sistema & ", 1, " & _
+                            " VALUES(" & codAsiento & ", " & k & ", " & sistema & ", 1, " & _
                             "" & codUsuario & ", " & codEmpresa & ", " & cenCosto & ", '" & num_movimiento & "', GETDATE(), " & _
                             "" & codMonedaPrincipal & ", '" & fecha_asiento & "', " & _
                             "" & cotizacion1 & ", " & cotizacion2 & ") " & _
@@ -503,6 +503,8 @@ Partial Public Class IntegracionContable
                             z = dr.Item("FECHACOBRO")
                             codAsiento = codAsiento + 1
                             numMov = codMov(codAsiento) + 1
+                        Else
+                            numMov = numMov + 1
                         End If
                     End If
                     If dr.Item("IMPORTEREALHABER") > dr.Item("IMPORTERECIBO") Then
@@ -539,6 +541,8 @@ Partial Public Class IntegracionContable
                             codSucursalHaber = dr.Item("CODSUCURSAL")
                             codAsiento = codAsiento + 1
                             numMov = codMov(codAsiento) + 1
+                        Else
+                            numMov = numMov + 1
                         End If
                     End If
                     If dr.Item("IMPORTEHABER") > dr.Item("IMPORTERECIBO") Then

@@ -438,6 +438,7 @@ Partial Public Class IntegracionContable
                " FROM DEVOLUCION DE, DEVOLUCIONDETALLE DDE, PRODUCTOS PP,  TIPOCOMPROBANTE TT, SUCURSAL SS, CLIENTES CLL " & vbNewLine & _
                " WHERE DE.CODDEVOLUCION = DDE.CODDEVOLUCION " & vbNewLine & _
                " AND DE.FECHADEVOLUCION = D.FECHADEVOLUCION " & vbNewLine & _
+               " AND TT.CODPLANCUENTA = T.CODPLANCUENTA " & vbNewLine & _
                " AND DDE.CODPRODUCTO = PP.CODPRODUCTO " & vbNewLine & _
                " AND DE.CODCOMPROBANTE = TT.CODCOMPROBANTE " & vbNewLine & _
                " AND DE.CODCLIENTE = CLL.CODCLIENTE " & vbNewLine & _
@@ -455,6 +456,7 @@ Partial Public Class IntegracionContable
                " FROM DEVOLUCION DE, DEVOLUCIONDETALLE DDE, IVA I, PRODUCTOS PP,  TIPOCOMPROBANTE TT, SUCURSAL SS, CLIENTES CLL " & vbNewLine & _
                " WHERE DE.CODDEVOLUCION = DDE.CODDEVOLUCION " & vbNewLine & _
                " AND DE.FECHADEVOLUCION = D.FECHADEVOLUCION " & vbNewLine & _
+               " AND TT.CODPLANCUENTA = T.CODPLANCUENTA " & vbNewLine & _
                " AND DDE.CODPRODUCTO = PP.CODPRODUCTO " & vbNewLine & _
                " AND DE.CODCOMPROBANTE = TT.CODCOMPROBANTE " & vbNewLine & _
                " AND DE.CODCLIENTE = CLL.CODCLIENTE " & vbNewLine & _
@@ -542,6 +544,7 @@ Partial Public Class IntegracionContable
                " FROM DEVOLUCION DE, DEVOLUCIONDETALLE DDE, PRODUCTOS PP, CLIENTES CLL, TIPOCOMPROBANTE TT, SUCURSAL SS " & vbNewLine & _
                " WHERE DE.CODDEVOLUCION = DDE.CODDEVOLUCION " & vbNewLine & _
                " AND DE.FECHADEVOLUCION = D.FECHADEVOLUCION " & vbNewLine & _
+               " AND CLL.CODPLANCUENTA = CL.CODPLANCUENTA " & vbNewLine & _
                " AND DDE.CODPRODUCTO = PP.CODPRODUCTO " & vbNewLine & _
                " AND DE.CODCLIENTE = CLL.CODCLIENTE " & vbNewLine & _
                " AND DE.CODSUCURSAL = SS.CODSUCURSAL " & vbNewLine & _
@@ -558,6 +561,7 @@ Partial Public Class IntegracionContable
                " FROM DEVOLUCION DE, DEVOLUCIONDETALLE DDE, IVA I, PRODUCTOS PP, CLIENTES CLL, TIPOCOMPROBANTE TT, SUCURSAL SS " & vbNewLine & _
                " WHERE DE.CODDEVOLUCION = DDE.CODDEVOLUCION " & vbNewLine & _
                " AND DE.FECHADEVOLUCION = D.FECHADEVOLUCION " & vbNewLine & _
+               " AND CLL.CODPLANCUENTA = CL.CODPLANCUENTA " & vbNewLine & _
                " AND DDE.CODPRODUCTO = PP.CODPRODUCTO " & vbNewLine & _
                " AND DE.CODCLIENTE = CLL.CODCLIENTE " & vbNewLine & _
                " AND DE.CODSUCURSAL = SS.CODSUCURSAL " & vbNewLine & _
@@ -614,6 +618,7 @@ Partial Public Class IntegracionContable
                " WHERE CODDETASIENTO = @ULTDEBE AND CODASIENTO = @CODASIENTO " & vbNewLine & _
                " END " & vbNewLine & _
                " DECLARE @MOVI TABLE(CODDEVOLUCION NUMERIC(18), CODASIENTO NUMERIC(18)) " & vbNewLine & _
+               " DELETE FROM @MOVI " & vbNewLine & _
                " /* TABLA PARA MOVIASIENTOMOVI*/ " & vbNewLine & _
                " INSERT INTO @MOVI " & vbNewLine & _
                " SELECT D.CODDEVOLUCION, @CODASIENTO " & vbNewLine & _

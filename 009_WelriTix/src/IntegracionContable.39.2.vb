@@ -516,6 +516,7 @@ Namespace WelriTix
                     & " FROM DEVOLUCION DE, DEVOLUCIONDETALLE DDE, PRODUCTOS PP, CLIENTES CLL, TIPOCOMPROBANTE TT, SUCURSAL SS " & vbCrLf _
                     & " WHERE DE.CODDEVOLUCION = DDE.CODDEVOLUCION " & vbCrLf _
                     & " AND DE.FECHADEVOLUCION = D.FECHADEVOLUCION " & vbCrLf _
+                    & " AND CLL.CODPLANCUENTA = CL.CODPLANCUENTA " & vbCrLf _
                     & " AND DDE.CODPRODUCTO = PP.CODPRODUCTO " & vbCrLf _
                     & " AND DE.CODCLIENTE = CLL.CODCLIENTE " & vbCrLf _
                     & " AND DE.CODSUCURSAL = SS.CODSUCURSAL " & vbCrLf _
@@ -532,6 +533,7 @@ Namespace WelriTix
                     & " FROM DEVOLUCION DE, DEVOLUCIONDETALLE DDE, IVA I, PRODUCTOS PP, CLIENTES CLL, TIPOCOMPROBANTE TT, SUCURSAL SS " & vbCrLf _
                     & " WHERE DE.CODDEVOLUCION = DDE.CODDEVOLUCION " & vbCrLf _
                     & " AND DE.FECHADEVOLUCION = D.FECHADEVOLUCION " & vbCrLf _
+                    & " AND CLL.CODPLANCUENTA = CL.CODPLANCUENTA " & vbCrLf _
                     & " AND DDE.CODPRODUCTO = PP.CODPRODUCTO " & vbCrLf _
                     & " AND DE.CODCLIENTE = CLL.CODCLIENTE " & vbCrLf _
                     & " AND DE.CODSUCURSAL = SS.CODSUCURSAL " & vbCrLf _
@@ -641,6 +643,7 @@ Namespace WelriTix
                     & " WHERE CODDETASIENTO = @ULTDEBE AND CODASIENTO = @CODASIENTO " & vbCrLf _
                     & " END " & vbCrLf _
                     & " DECLARE @MOVI TABLE(CODDEVOLUCION NUMERIC(18), CODASIENTO NUMERIC(18)) " & vbCrLf _
+                    & " DELETE FROM @MOVI " & vbCrLf _
                     & " /* TABLA PARA MOVIASIENTOMOVI*/ " & vbCrLf _
                     & " INSERT INTO @MOVI " & vbCrLf _
                     & " SELECT D.CODDEVOLUCION, @CODASIENTO " & vbCrLf _

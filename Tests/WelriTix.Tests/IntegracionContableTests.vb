@@ -123,6 +123,31 @@ Public Class IntegracionContableTests
     End Sub
 
     <Fact>
+    Public Sub CobranzasPorSucursalVanAlAsientoDeSuSucursalConUnaLineaPorCuenta()
+        OtraCuenta()
+        Maestros(562)
+        Maestros(563)
+        ' Por sucursal: en la 562 un recibo en efectivo del cliente 400 y uno en cheque del cliente 561; en la 563 otro del cliente 400.
+        For Each corrida As Object() In New Object()() {New Object() {5021, "27/04/2026"}, New Object() {5024, "28/04/2026"}}
+            For Each c As Object() In New Object()() {New Object() {0, 562, 400, 400, 30000}, New Object() {1, 562, 561, 401, 10000}, New Object() {2, 563, 400, 400, 40000}}
+                Ejecutar("INSERT INTO COBRANZAS(CODCOBRANZA, CODEMPRESA, CODSUCURSAL, CODCLIENTE, CODCOMPROBANTE, NUMCOMPROBANTE, CODFORCOBRO, FECHACOBRO, CODMONEDA, IMPORTECOBRO, " & _
+                    "COTIZACION1, IMPORTERECIBO, COTIZACION1MR, TIPCOBRO) VALUES(@0, 1, @1, @2, 400, CONVERT(VARCHAR, @0), @3, @4, 1, @5, 1, @5, 1, 1)", corrida(0) + c(0), c(1), c(2), c(3), corrida(1), c(4))
+            Next
+        Next
+        integracion.sucursal = "562"
+        integracion.condiciones = Dia("CO.FECHACOBRO", "27/04/2026") & "AND SU.NUMSUCURSAL BETWEEN '562' AND '563' "
+        Assert.Equal("El proceso de integración ha culminado satisfactoriamente!", integracion.CobranzasCliente(1, 1, 1, #4/28/2026#, False))
+        integracion.condiciones = Dia("CO.FECHACOBRO", "28/04/2026") & "AND SU.NUMSUCURSAL BETWEEN '562' AND '563' "
+        Assert.Equal("El proceso de integración ha culminado satisfactoriamente!", integracion.CobranzasClienteUlt(1, 1, 1, #4/28/2026#, False))
+        ' Las formas de cobro al debe y una línea por cuenta de cliente al haber, en el asiento de la sucursal de cada cobro.
+        For Each primero As Long In New Long() {5021, 5024}
+            Assert.Equal("562 1105 30000 0|562 1106 10000 0|562 1301 0 30000|562 1302 0 10000|563 1105 40000 0|563 1301 0 40000", Texto("SELECT S.NUMSUCURSAL, D.CODPLANCUENTA, " & _
+                "D.IMPORTEDEBE, D.IMPORTEHABER FROM MOVIASIENTODET D INNER JOIN MOVIASIENTO M ON D.CODASIENTO = M.CODASIENTO INNER JOIN SUCURSAL S ON M.CODSUCURSAL = S.CODSUCURSAL " & _
+                "WHERE M.CODASIENTO IN (SELECT CODASIENTO FROM MOVIASIENTOMOVI WHERE CODCOBRANZA BETWEEN @0 AND @0 + 2) ORDER BY S.NUMSUCURSAL, D.CODPLANCUENTA", primero))
+        Next
+    End Sub
+
+    <Fact>
     Public Sub DepositosYChequesProponenLosMovimientosDelBanco()
         Maestros(503)
         Ejecutar("INSERT INTO BANCO(CODBANCO, NUMBANCO, DESBANCO) VALUES(503, '503', 'BANCO') INSERT INTO CAJA(NUMCAJA, CODSUCURSAL, CODPLANCUENTA) VALUES('503', 503, 1107) " & _
@@ -162,6 +187,36 @@ Public Class IntegracionContableTests
         Assert.Equal("1301 0 55000|1401 600 0|2411 5000 0|4306 50000 0|5301 0 600", PropuestaDe("CODDEVOLUCION", 5040))
         Assert.Equal("1104 55000 0|1401 0 50000|1411 0 5000", PropuestaDe("CODDEVOLUCIONCOMPRA", 5041))
         Assert.Equal(" Registros eliminados correctamente", TraspasarYRevertir("504", Function() integracion.EliminarAsientosDevoluciones(1, 1, "", Dia("D.FECHADEVOLUCION", "04/04/2026"))))
+    End Sub
+
+    ''' <summary>El cliente 561 (cuenta 1302) y la nota de crédito 561 (cuenta 1105), para días con dos cuentas.</summary>
+    Private Sub OtraCuenta()
+        Maestros(561)
+        Ejecutar("IF NOT EXISTS (SELECT * FROM CLIENTES WHERE CODCLIENTE = 561) INSERT INTO CLIENTES(CODCLIENTE, CODEMPRESA, NUMCLIENTE, APELLIDO, NOMBRE, CODPLANCUENTA, CODTIPOCLIENTE) " & _
+            "VALUES(561, 1, '561', 'CLIENTE', 'DOS', 1302, 400) IF NOT EXISTS (SELECT * FROM TIPOCOMPROBANTE WHERE CODCOMPROBANTE = 561) " & _
+            "INSERT INTO TIPOCOMPROBANTE(CODCOMPROBANTE, CODEMPRESA, NUMCOMPROBANTE, DESCOMPROBANTE, CODPLANCUENTA, NUMTIPOCOMPRO, NCREDITO) VALUES(561, 1, 'NC', 'NOTA DE CREDITO', 1105, 'NC', 1)")
+    End Sub
+
+    <Fact>
+    Public Sub DevolucionesPorDiaAsientanCadaCuentaYUnenCadaDevolucionUnaVez()
+        OtraCuenta()
+        ' Por día, como la pantalla (Diario) y DevolucionesVentas: el primer día dos devoluciones de clientes, comprobantes y cuentas distintas; el segundo, una.
+        For Each corrida As Object() In New Object()() {New Object() {5042, "27/04/2026", "28/04/2026"}, New Object() {5045, "29/04/2026", "30/04/2026"}}
+            For Each d As Object() In New Object()() {New Object() {0, 400, corrida(1), 55000, 600}, New Object() {1, 561, corrida(1), 22000, 300}, New Object() {2, 400, corrida(2), 11000, 100}}
+                Ejecutar("INSERT INTO DEVOLUCION(CODDEVOLUCION, CODEMPRESA, CODSUCURSAL, CODCLIENTE, CODCOMPROBANTE, NUMDEVOLUCION, FECHADEVOLUCION, CODMONEDA, COTIZACION1, COTIZACION2, ESTADO) " & _
+                    "VALUES(@0, 1, 561, @1, @1, CONVERT(VARCHAR, @0), @2, 1, 1, 1, 0) INSERT INTO DEVOLUCIONDETALLE(CODDEVOLUCION, CODPRODUCTO, CANTIDADDEVUELTA, PRECIOBRUTO, IVA, [DESC], COSTOPROMEDIO) " & _
+                    "VALUES(@0, 400, 1, @3, 10, 0, @4)", corrida(0) + d(0), d(1), d(2), d(3), d(4))
+            Next
+        Next
+        Dim dias As String = "AND D.FECHADEVOLUCION >= CAST('@1' AS DATETIME) AND D.FECHADEVOLUCION <= CAST('@2' AS DATETIME) "
+        Assert.Equal("Registros Generados...", integracion.DevolucionesDeVentas(1, 1, 14, 0, 1, 561, 0, dias.Replace("@1", "27/04/2026").Replace("@2", "28/04/2026"), "", "", 2))
+        integracion.condiciones = dias.Replace("@1", "29/04/2026").Replace("@2", "30/04/2026")
+        Assert.Equal("Registros Generados...", integracion.DevolucionesVentas(1, 1, 0, 1, #4/30/2026#))
+        ' Cada comprobante y cada cliente con lo suyo; el IVA de notas de crédito o del IVA 10 %; el costo vuelve a mercaderías.
+        Assert.Equal("1104 50000 0|1105 20000 0|1301 0 55000|1302 0 22000|1401 900 0|2411 7000 0|5301 0 900", PropuestaDe("CODDEVOLUCION", 5042))
+        Assert.Equal("1104 50000 0|1105 20000 0|1301 0 55000|1302 0 22000|1401 900 0|1410 7000 0|5301 0 900", PropuestaDe("CODDEVOLUCION", 5045))
+        ' Cada devolución unida una vez a su asiento de venta y una a su asiento de costo.
+        Assert.Equal("2 2 2 2 2 2", Texto("SELECT COUNT(*) FROM MOVIASIENTOMOVI WHERE CODDEVOLUCION BETWEEN 5042 AND 5047 GROUP BY CODDEVOLUCION ORDER BY CODDEVOLUCION").Replace("|", " "))
     End Sub
 
     <Fact>

@@ -411,7 +411,7 @@ Partial Public Class IntegracionContable
                   " DECLARE @FECHA DATETIME, @ORDENFECHA DATETIME " & vbCrLf & _
                   " DECLARE @CODDETASIENTO NUMERIC(18) " & vbCrLf & _
                   " DECLARE @COMENTARIOD VARCHAR(80) " & vbCrLf & _
-                  " DECLARE @MES INT, @ULTIMODIA INT, @DESSUCURSALPERTENECE VARCHAR(80), @SUCURSALPERTENECE NUMERIC(9) " & vbCrLf & _
+                  " DECLARE @MES INT, @ANO INT, @ULTIMODIA INT, @DESSUCURSALPERTENECE VARCHAR(80), @SUCURSALPERTENECE NUMERIC(9) " & vbCrLf & _
                   " DECLARE @SUMADEBE AS NUMERIC(18,5), @SUMAHABER AS NUMERIC(18,5), @DIFERENCIA AS NUMERIC(18,5) " & vbCrLf & _
                   " DECLARE @ULTIMALINEADEBE INT, @ULTIMALINEAHABER INT " & vbCrLf & _
                   " SET @CONTADOR = 0 " & vbCrLf & _
@@ -443,7 +443,7 @@ Partial Public Class IntegracionContable
                   " AND ISNULL((SELECT (M.CODAJUSTE) FROM MOVIASIENTOMOVI M WHERE M.CODAJUSTE = (AJ.CODAJUSTE)),0) = 0 " & vbCrLf & _
                   " AND (SELECT COUNT(D.CODPRODUCTO) FROM AJUSTEDETALLE D INNER JOIN PRODUCTOS PP ON D.CODPRODUCTO = PP.CODPRODUCTO " & vbCrLf & _
                   " WHERE PP.CUENTAMERCADERIA IS NULL AND D.CODAJUSTE = AJ.CODAJUSTE) = 0 " & vbCrLf & _
-                  " GROUP BY MONTH(AJ.FECHAAJUSTE), S.CODSUCURSALPERTENECE, TC.CODPLANCUENTA " & vbCrLf & _
+                  " GROUP BY YEAR(AJ.FECHAAJUSTE), MONTH(AJ.FECHAAJUSTE), S.CODSUCURSALPERTENECE, TC.CODPLANCUENTA " & vbCrLf & _
                   " UNION ALL " & vbCrLf & _
                   " SELECT 2 AS COLUMNA, MAX(AJ.CODAJUSTE) AS CODAJUSTE, " & vbCrLf & _
                   " RTRIM(MAX(AJ.NUMAJUSTE)) AS NUMAJUSTE, CAST(MAX(AJ.FECHAAJUSTE) AS DATETIME) AS FECHAAJUSTE, " & vbCrLf & _
@@ -464,7 +464,7 @@ Partial Public Class IntegracionContable
                   " AND ISNULL((SELECT (M.CODAJUSTE) FROM MOVIASIENTOMOVI M WHERE M.CODAJUSTE = (AJ.CODAJUSTE)),0) = 0 " & vbCrLf & _
                   " AND (SELECT COUNT(D.CODPRODUCTO) FROM AJUSTEDETALLE D INNER JOIN PRODUCTOS PP ON D.CODPRODUCTO = PP.CODPRODUCTO " & vbCrLf & _
                   " WHERE PP.CUENTAMERCADERIA IS NULL AND D.CODAJUSTE = AJ.CODAJUSTE) = 0 " & vbCrLf & _
-                  " GROUP BY MONTH(AJ.FECHAAJUSTE), S.CODSUCURSALPERTENECE, P.CUENTAMERCADERIA " & vbCrLf & _
+                  " GROUP BY YEAR(AJ.FECHAAJUSTE), MONTH(AJ.FECHAAJUSTE), S.CODSUCURSALPERTENECE, P.CUENTAMERCADERIA " & vbCrLf & _
                   " ORDER BY ORDENFECHA, DESSUCURSALPERTENECE, COLUMNA, CODPLANCUENTA " & vbCrLf & _
                   " SET @CODASIENTO = (SELECT ISNULL(MAX(CODASIENTO),0) FROM MOVIASIENTO) " & vbCrLf & _
                   " SET @NUMMOVIMIENTO = (SELECT ISNULL(MAX(NUMMOVIMIENTO),0) FROM MOVIASIENTO) " & vbCrLf & _
@@ -478,10 +478,11 @@ Partial Public Class IntegracionContable
                   " SET @SUMAHABER = 0 " & vbCrLf & _
                   " SET @DIFERENCIA = 0 " & vbCrLf & _
                   " SET @MES = MONTH(@FECHAAJUSTE) " & vbCrLf & _
+                  " SET @ANO = YEAR(@FECHAAJUSTE) " & vbCrLf & _
                   " SET @SUCURSALPERTENECE = @CODSUCURSALAJUSTE " & vbCrLf & _
                   " WHILE @@FETCH_STATUS = 0 " & vbCrLf & _
                   " BEGIN " & vbCrLf & _
-                  " IF @MES <> MONTH(@FECHAAJUSTE) OR @SUCURSALPERTENECE <> @CODSUCURSALAJUSTE " & vbCrLf & _
+                  " IF @MES <> MONTH(@FECHAAJUSTE) OR @ANO <> YEAR(@FECHAAJUSTE) OR @SUCURSALPERTENECE <> @CODSUCURSALAJUSTE " & vbCrLf & _
                   " BEGIN " & vbCrLf & _
                   " SET @PRIMERO = 0 " & vbCrLf & _
                   " IF @SUMADEBE > @SUMAHABER " & vbCrLf & _
@@ -522,7 +523,7 @@ Partial Public Class IntegracionContable
                   " WHERE AJ.CODEMPRESA =  @CODEMPRESA " & vbCrLf & _
                   " AND P.CUENTAMERCADERIA IS NOT NULL " & vbCrLf & _
                   " AND TC.CODPLANCUENTA IS NOT NULL " & vbCrLf & _
-                  " AND MONTH(AJ.FECHAAJUSTE) = MONTH(@FECHAAJUSTE) " & vbCrLf & _
+                  " AND MONTH(AJ.FECHAAJUSTE) = MONTH(@FECHAAJUSTE) AND YEAR(AJ.FECHAAJUSTE) = YEAR(@FECHAAJUSTE) " & vbCrLf & _
                   " AND S.CODSUCURSALPERTENECE = @CODSUCURSALAJUSTE " & vbCrLf & _
                   " " & condicionesAjustes & " " & vbCrLf & _
                   " AND (SELECT COUNT(CODAJUSTE) FROM MOVIASIENTOMOVI WHERE CODAJUSTE = AJ.CODAJUSTE) = 0 " & vbCrLf & _
@@ -540,6 +541,7 @@ Partial Public Class IntegracionContable
                   " CLOSE CURSORMOVIASIENTOMOVI " & vbCrLf & _
                   " DEALLOCATE CURSORMOVIASIENTOMOVI " & vbCrLf & _
                   " SET @MES = MONTH(@FECHAAJUSTE) " & vbCrLf & _
+                  " SET @ANO = YEAR(@FECHAAJUSTE) " & vbCrLf & _
                   " SET @SUCURSALPERTENECE = @CODSUCURSALAJUSTE " & vbCrLf & _
                   " END " & vbCrLf & _
                   " IF @COLUMNA = 1 " & vbCrLf & _
@@ -578,7 +580,7 @@ Partial Public Class IntegracionContable
                   " AND P.CUENTAMERCADERIA IS NOT NULL " & vbCrLf & _
                   " AND TC.CODPLANCUENTA IS NOT NULL " & vbCrLf & _
                   " AND AJ.TIPOAJUSTE = 0 " & vbCrLf & _
-                  " AND MONTH(AJ.FECHAAJUSTE) = @MES " & vbCrLf & _
+                  " AND MONTH(AJ.FECHAAJUSTE) = @MES AND YEAR(AJ.FECHAAJUSTE) = @ANO " & vbCrLf & _
                   " AND S.CODSUCURSALPERTENECE = @SUCURSALPERTENECE " & vbCrLf & _
                   " " & condicionesAjustes & " " & vbCrLf & _
                   " AND (SELECT COUNT(CODAJUSTE) FROM MOVIASIENTOMOVI WHERE CODAJUSTE = AJ.CODAJUSTE) = 0 " & vbCrLf & _

@@ -130,7 +130,7 @@ End Module
 ''' <summary>
 ''' Antes de las pruebas de cada clase borra lo que dejó una corrida anterior: las propuestas y asientos
 ''' de 2025 y 2026 de la empresa 1 (las otras pruebas usan otros años u otra empresa) y los de la sucursal central
-''' 001 (1), cuyo traspaso toma todas las de la sucursal; los libros, con su IVA, y documentos con claves 4100 a 5149;
+''' 001 (1), cuyo traspaso toma todas las de la sucursal; los libros, con su IVA, y documentos con claves 4100 a 5149 (los ajustes también 6000 a 6199);
 ''' y las cajas, bancos, tipos, productos, empleados y la configuración de sueldos que las pruebas cargan
 ''' con el número de su sucursal.
 ''' </summary>
@@ -166,6 +166,7 @@ Public Class Limpieza
             "CODPAGANZAS PAGANZAS CHEQUEEMITIDO", "CODRETEN PAGORETENCION", "CODCIERRE PROCESOCIERRE", "CODPRODUCCIONSUB PRODUCCIONMATADEROSUB PRODUCCIONMATADEROSUBINGRESO", _
             "CODPRODUCCION PRODUCCIONHUEVO PRODUCCIONHUEVOINGRESO PRODUCCIONHUEVOSALIDA PRODUCCIONMATADERO PRODUCCIONMATADEROINGRESO", _
             "CODTRANSFERENCIA TRANFERENCIA TRANSFERENCIASDETALLE PRODUCCIONPOLLODETALLE", "CODPROVEEDOR PROVEEDOR"})
+        borrar("6000 AND 6199", {"CODAJUSTE AJUSTE AJUSTEDETALLE"})
         ' Los maestros comunes 400 y 401 de Maestros quedan.
         borrar("402 AND 699", {"CODBANCO BANCO CUENTABANCARIA", "CODTIPOCREDITO TIPOCREDITO", "CODTIPODEBITO TIPODEBITO", "CODTIPOPAGO TIPOPAGO", "CODFAMILIA FAMILIA", "CODPRODUCTO PRODUCTOS", _
             "CODTIPOEGRESO TIPOEGRESO", "CODDEPARTAMENTO DEPARTAMENTOEMPRESA", "CODEMPLEADO EMPLEADO", "CODTIPOMOV TIPOMOVIMIENTOSUELDO"})

@@ -274,13 +274,17 @@ Public Class IntegracionContableTests
                 "INSERT INTO ORDENPRODUCCIONMATERIAPRIMA(CODORDENPRODUCCION, CODPRODUCTO, CODPRODUCTOMATERIAPRIMA, CANTIDAD, COSTO) VALUES(@0, 400, 401, @2, 150) " & _
                 "INSERT INTO TRANFERENCIA(CODTRANSFERENCIA, CODEMPRESA, CODSUCURSAL, SUCURSALDESTINO, CODCOMPROBANTE, NUMTRANSFERENCIA, FECHATRANSFERENCIA, CODMONEDA, COTIZACION1, COTIZACION2, CODUSUARIO) " & _
                 "VALUES(@0, 1, 506, 506, 400, CONVERT(VARCHAR, @0), @1, 1, 1, 1, 1) " & _
-                "INSERT INTO TRANSFERENCIASDETALLE(CODTRANSFERENCIA, CODPRODUCTO, CANTIDADTRANFERENCIA, COSTOPROMEDIO) VALUES(@0, 401, @2, 70)", orden)
+                "INSERT INTO TRANSFERENCIASDETALLE(CODTRANSFERENCIA, CODPRODUCTO, CANTIDADTRANFERENCIA, COSTOPROMEDIO) VALUES(@0, 401, @2, 70) " & _
+                "INSERT INTO PRODUCCIONMATADERO(CODPRODUCCION, CODEMPRESA, CODSUCURSAL, NUMPRODUCCION, FECHAPRODUCCION, CODMONEDA, COTIZACION1, COTIZACION2) VALUES(@0, 1, 506, CONVERT(VARCHAR, @0), @1, 1, 1, 1) " & _
+                "INSERT INTO PRODUCCIONMATADEROINGRESO(CODPRODUCCION, CODPRODUCTO, CANTIDAD, PESO, COSTO) VALUES(@0, 401, @2, 20, 100)", orden)
         Next
         Dim meses As String = "AND {0} >= CAST('01/03/2025' AS DATETIME) AND {0} <= CAST('31/03/2026' AS DATETIME) AND {1}.CODSUCURSAL = 506 "
         Assert.Equal(generados, integracion.OrdenProduccionBalanceados(1, 1, 28, 0, 1, 506, 0, String.Format(meses, "OP.FECHAOP", "OP"), 3))
         Assert.Equal(generados, integracion.Transferencias(1, 1, 16, 0, 1, 506, 0, String.Format(meses, "TR.FECHATRANSFERENCIA", "TR"), 3))
+        Assert.Equal(generados, integracion.ProduccionMatadero(1, 1, 27, 0, 1, 506, 0, String.Format(meses, "M.FECHAPRODUCCION", "M"), 3))
         Assert.Equal("1401 1500 0|1402 0 1500", PropuestaDe("CODORDENPRODUCCION", 5064))
         Assert.Equal("1401 0 700|1402 700 0", PropuestaDe("CODTRANSFERENCIA", 5064))
+        Assert.Equal("1402 0 1000|1404 1000 0", PropuestaDe("CODPRODUCCIONMATADERO", 5064))
     End Sub
 
     <Fact>
@@ -410,6 +414,15 @@ Public Class IntegracionContableTests
             Assert.Equal("1401 0 1200|1402 0 300|5601 1500 0", PropuestaDe("CODAJUSTE", codigo + 1))
             Ejecutar("UPDATE PRODUCTOS SET CUENTAMERCADERIA = NULL WHERE CODPRODUCTO = 515")
         Next
+        ' Mensual: marzo de 2025 y marzo de 2026 dan una propuesta cada uno.
+        For Each ajuste As Object() In New Object()() {New Object() {6000, "06/03/2025", 1}, New Object() {6001, "06/03/2026", 2}}
+            Ejecutar("INSERT INTO AJUSTE(CODAJUSTE, CODEMPRESA, CODSUCURSAL, CODCOMPROBANTE, NUMAJUSTE, FECHAAJUSTE, CODMONEDA, COTIZACION1, COTIZACION2, TIPOAJUSTE) " & _
+                "VALUES(@0, 1, 515, 402, @0, @1, 1, 1, 1, 0) INSERT INTO AJUSTEDETALLE(CODAJUSTE, CODPRODUCTO, CANTIDADAJUSTE, COSTOPROMEDIO) VALUES(@0, 400, @2, 600)", ajuste)
+        Next
+        Assert.Equal("Registros Generados...", integracion.Ajustes(1, 1, 17, 0, 1, 515, 0, "AND AJ.FECHAAJUSTE >= CAST('01/03/2025' AS DATETIME) " & _
+            "AND AJ.FECHAAJUSTE <= CAST('31/03/2026' AS DATETIME) AND AJ.CODSUCURSAL = 515 ", 3))
+        Assert.Equal("1401 0 600|5601 600 0", PropuestaDe("CODAJUSTE", 6000))
+        Assert.Equal("1401 0 1200|5601 1200 0", PropuestaDe("CODAJUSTE", 6001))
     End Sub
 
     <Fact>

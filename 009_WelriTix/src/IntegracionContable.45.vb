@@ -42,7 +42,7 @@ Partial Public Class IntegracionContable
             " SELECT 1 AS COLUMNA, MAX(V.CODVENTA) AS CODVENTA, " & vbCrLf & _
             " RTRIM(MAX(V.NUMVENTA)) AS NUMVENTA, CAST(MAX(V.FECHAVENTA) AS DATETIME) AS FECHAVENTA, " & vbCrLf & _
             " MAX(V.CODMONEDA) AS CODMONEDA, SUM(VD.CANTIDADVENTA * VD.COSTOPROMEDIO * V.COTIZACION1) AS IMPORTE, " & vbCrLf & _
-            " P.CUENTACOSTO AS CODPLANCUENTA, MONTH(MAX(V.FECHAVENTA)) AS MES, " & vbCrLf & _
+            " P.CUENTACOSTO AS CODPLANCUENTA, YEAR(MAX(V.FECHAVENTA)) * 100 + MONTH(MAX(V.FECHAVENTA)) AS MES, " & vbCrLf & _
             " (SELECT CASE WHEN SU.CODSUCURSALPERTENECE IS NULL THEN SU.CODSUCURSAL " & vbCrLf & _
             " ELSE SU.CODSUCURSALPERTENECE END FROM SUCURSAL SU  WHERE  SU.CODSUCURSAL = V.CODSUCURSAL) AS CODSUCURSAL, " & vbCrLf & _
             " (SELECT CASE WHEN SU.CODSUCURSALPERTENECE IS NULL THEN RTRIM(SU.NUMSUCURSAL) +  ' ' + RTRIM(SU.DESSUCURSAL) " & vbCrLf & _
@@ -62,12 +62,12 @@ Partial Public Class IntegracionContable
             " AND V.ESTADO = 0  AND P.CONTROLASTOCK = 1 AND VD.COSTOPROMEDIO > 0 " & vbCrLf & _
             " AND ISNULL((SELECT (M.CODVENTA) FROM MOVIASIENTOMOVI M WHERE M.CODVENTA = V.CODVENTA),0) = 0 " & vbCrLf & _
             " AND (SELECT COUNT(VDD.CODPRODUCTO) FROM VENTASDETALLE VDD WHERE VDD.COSTOPROMEDIO = 0 AND VDD.CODVENTA = V.CODVENTA) = 0  " & _
-            " GROUP BY MONTH(V.FECHAVENTA), V.CODSUCURSAL, P.CUENTACOSTO " & vbCrLf & _
+            " GROUP BY YEAR(V.FECHAVENTA), MONTH(V.FECHAVENTA), V.CODSUCURSAL, P.CUENTACOSTO " & vbCrLf & _
             " UNION ALL " & vbCrLf & _
             " SELECT 2 AS COLUMNA, MAX(V.CODVENTA) AS CODVENTA, " & vbCrLf & _
             " RTRIM(MAX(V.NUMVENTA)) AS NUMVENTA, CAST(MAX(V.FECHAVENTA) AS DATETIME) AS FECHAVENTA, " & vbCrLf & _
             " MAX(V.CODMONEDA) AS CODMONEDA, SUM(VD.CANTIDADVENTA * VD.COSTOPROMEDIO * V.COTIZACION1) AS IMPORTE, " & vbCrLf & _
-            " P.CUENTAMERCADERIA AS CODPLANCUENTA, MONTH(MAX(V.FECHAVENTA)) AS MES, " & vbCrLf & _
+            " P.CUENTAMERCADERIA AS CODPLANCUENTA, YEAR(MAX(V.FECHAVENTA)) * 100 + MONTH(MAX(V.FECHAVENTA)) AS MES, " & vbCrLf & _
             " (SELECT CASE WHEN SU.CODSUCURSALPERTENECE IS NULL THEN SU.CODSUCURSAL " & vbCrLf & _
             " ELSE SU.CODSUCURSALPERTENECE END FROM SUCURSAL SU  WHERE  SU.CODSUCURSAL = V.CODSUCURSAL) AS CODSUCURSAL, " & vbCrLf & _
             " (SELECT CASE WHEN SU.CODSUCURSALPERTENECE IS NULL THEN RTRIM(SU.NUMSUCURSAL) +  ' ' + RTRIM(SU.DESSUCURSAL) " & vbCrLf & _
@@ -87,7 +87,7 @@ Partial Public Class IntegracionContable
             " AND V.ESTADO = 0  AND P.CONTROLASTOCK = 1 AND VD.COSTOPROMEDIO > 0 " & vbCrLf & _
             " AND ISNULL((SELECT (M.CODVENTA) FROM MOVIASIENTOMOVI M WHERE M.CODVENTA = V.CODVENTA),0) = 0 " & vbCrLf & _
             " AND (SELECT COUNT(VDD.CODPRODUCTO) FROM VENTASDETALLE VDD WHERE VDD.COSTOPROMEDIO = 0 AND VDD.CODVENTA = V.CODVENTA) = 0  " & _
-            " GROUP BY MONTH(V.FECHAVENTA), V.CODSUCURSAL, P.CUENTAMERCADERIA " & vbCrLf & _
+            " GROUP BY YEAR(V.FECHAVENTA), MONTH(V.FECHAVENTA), V.CODSUCURSAL, P.CUENTAMERCADERIA " & vbCrLf & _
             " ORDER BY MES, SUCURSAL, COLUMNA, CODPLANCUENTA " & vbCrLf & _
             " SET @CODASIENTO = (SELECT ISNULL(MAX(CODASIENTO),0) FROM MOVIASIENTO) " & vbCrLf & _
             " SET @NUMMOVIMIENTO = (SELECT ISNULL(MAX(NUMMOVIMIENTO),0) FROM MOVIASIENTO) " & vbCrLf & _
@@ -99,11 +99,11 @@ Partial Public Class IntegracionContable
             " SET @SUMADEBE = 0 " & vbCrLf & _
             " SET @SUMAHABER = 0 " & vbCrLf & _
             " SET @DIFERENCIA = 0 " & vbCrLf & _
-            " SET @MES = MONTH(@FECHAVENTA) " & vbCrLf & _
+            " SET @MES = MONTH(@FECHAVENTA) SET @FECHA = @FECHAVENTA " & vbCrLf & _
             " SET @SUC = @CODSUCURSAL " & vbCrLf & _
             " WHILE @@FETCH_STATUS = 0 " & vbCrLf & _
             " BEGIN " & vbCrLf & _
-            " IF @MES <> MONTH(@FECHAVENTA) OR @CODSUCURSAL <> @SUC " & vbCrLf & _
+            " IF @MES <> MONTH(@FECHAVENTA) OR YEAR(@FECHA) <> YEAR(@FECHAVENTA) OR @CODSUCURSAL <> @SUC " & vbCrLf & _
             " BEGIN " & vbCrLf & _
             " SET @PRIMERO = 0 " & vbCrLf & _
             " IF @SUMADEBE > @SUMAHABER " & vbCrLf & _
@@ -145,7 +145,7 @@ Partial Public Class IntegracionContable
             " " & condicionesCostos & " " & vbCrLf & _
             " AND P.CUENTAMERCADERIA IS NOT NULL " & vbCrLf & _
             " AND P.CUENTACOSTO IS NOT NULL " & vbCrLf & _
-            " AND MONTH(V.FECHAVENTA) = @MES  " & vbCrLf & _
+            " AND MONTH(V.FECHAVENTA) = @MES AND YEAR(V.FECHAVENTA) = YEAR(@FECHA) " & vbCrLf & _
             " AND (SELECT CASE WHEN SU.CODSUCURSALPERTENECE IS NULL THEN SU.CODSUCURSAL  " & vbCrLf & _
             " ELSE SU.CODSUCURSALPERTENECE END FROM SUCURSAL SU  WHERE  SU.CODSUCURSAL = V.CODSUCURSAL) = @CODSUCURSAL " & vbCrLf & _
             " AND V.ESTADO = 0 " & vbCrLf & _
@@ -161,7 +161,7 @@ Partial Public Class IntegracionContable
             " END " & vbCrLf & _
             " CLOSE CURSORMOVIASIENTOMOVI " & vbCrLf & _
             " DEALLOCATE CURSORMOVIASIENTOMOVI " & vbCrLf & _
-            " SET @MES = MONTH(@FECHAVENTA) " & vbCrLf & _
+            " SET @MES = MONTH(@FECHAVENTA) SET @FECHA = @FECHAVENTA " & vbCrLf & _
             " SET @SUC = @CODSUCURSAL " & vbCrLf & _
             " END " & vbCrLf & _
             " IF @COLUMNA = 1  AND ROUND(@IMPORTE,0) > 0 " & vbCrLf & _
@@ -214,7 +214,7 @@ Partial Public Class IntegracionContable
             " " & condicionesCostos & " " & vbCrLf & _
             " AND P.CUENTAMERCADERIA IS NOT NULL " & vbCrLf & _
             " AND P.CUENTACOSTO IS NOT NULL " & vbCrLf & _
-            " AND MONTH(V.FECHAVENTA) = @MES " & vbCrLf & _
+            " AND MONTH(V.FECHAVENTA) = @MES AND YEAR(V.FECHAVENTA) = YEAR(@FECHA) " & vbCrLf & _
             " AND (SELECT CASE WHEN SU.CODSUCURSALPERTENECE IS NULL THEN SU.CODSUCURSAL  " & vbCrLf & _
             " ELSE SU.CODSUCURSALPERTENECE END FROM SUCURSAL SU  WHERE  SU.CODSUCURSAL = V.CODSUCURSAL) = @CODSUCURSAL " & vbCrLf & _
             " AND V.ESTADO = 0 " & vbCrLf & _

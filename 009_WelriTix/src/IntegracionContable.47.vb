@@ -68,7 +68,7 @@ Partial Public Class IntegracionContable
                 " AND D.CUENTAANTICIPOSUELDO IS NOT NULL " & vbCrLf & _
                 " AND D.CUENTASUELDOAPAGAR IS NOT NULL " & vbCrLf & _
                 " AND (SELECT COUNT(MA.CODLIQUIDACIONANT) FROM MOVIASIENTOMOVI MA WHERE MA.CODLIQUIDACIONANT = L.CODLIQUIDACION AND MA.CODEMPLEADOANT = L.CODEMPLEADO) = 0 " & vbCrLf & _
-                " GROUP BY MONTH(FECHAHASTA) " & vbCrLf & _
+                " GROUP BY YEAR(FECHAHASTA), MONTH(FECHAHASTA) " & vbCrLf & _
                 " ORDER BY FECHAHASTA " & vbCrLf & _
                 " SET @CODASIENTO = (SELECT ISNULL(MAX(CODASIENTO),0) + 1 FROM MOVIASIENTO) " & vbCrLf & _
                 " SET @NUMMOVIMIENTO = (SELECT ISNULL(MAX(NUMMOVIMIENTO),0) + 1 FROM MOVIASIENTO) " & vbCrLf & _
@@ -95,7 +95,7 @@ Partial Public Class IntegracionContable
                 " FROM LIQUIDACIONBANCO L " & vbCrLf & _
                 " INNER JOIN EMPLEADO E ON L.CODEMPLEADO = E.CODEMPLEADO " & vbCrLf & _
                 " INNER JOIN DEPARTAMENTOEMPRESA D ON E.CODDEPARTAMENTO = D.CODDEPARTAMENTO " & vbCrLf & _
-                " WHERE MONTH(L.FECHAHASTA) =  @MES " & vbCrLf & _
+                " WHERE MONTH(L.FECHAHASTA) =  @MES AND YEAR(L.FECHAHASTA) = YEAR(@FECHAHASTA) " & vbCrLf & _
                 " AND L.TIPO = 2 " & vbCrLf & _
                 " " & condicionesAcreditacion & " " & vbCrLf & _
                 " AND D.CUENTAANTICIPOSUELDO IS NOT NULL " & vbCrLf & _
@@ -109,7 +109,7 @@ Partial Public Class IntegracionContable
                 " FROM LIQUIDACIONBANCO L " & vbCrLf & _
                 " INNER JOIN EMPLEADO E ON L.CODEMPLEADO = E.CODEMPLEADO " & vbCrLf & _
                 " INNER JOIN DEPARTAMENTOEMPRESA D ON E.CODDEPARTAMENTO = D.CODDEPARTAMENTO " & vbCrLf & _
-                " WHERE MONTH(L.FECHAHASTA) =  @MES " & vbCrLf & _
+                " WHERE MONTH(L.FECHAHASTA) =  @MES AND YEAR(L.FECHAHASTA) = YEAR(@FECHAHASTA) " & vbCrLf & _
                 " AND L.TIPO = 2 " & vbCrLf & _
                 " " & condicionesAcreditacion & " " & vbCrLf & _
                 " AND D.CUENTAANTICIPOSUELDO IS NOT NULL " & vbCrLf & _
@@ -144,7 +144,7 @@ Partial Public Class IntegracionContable
                 " FROM LIQUIDACIONBANCO L " & vbCrLf & _
                 " INNER JOIN EMPLEADO E ON L.CODEMPLEADO = E.CODEMPLEADO " & vbCrLf & _
                 " INNER JOIN DEPARTAMENTOEMPRESA D ON E.CODDEPARTAMENTO = D.CODDEPARTAMENTO " & vbCrLf & _
-                " WHERE MONTH(L.FECHAHASTA) = @MES " & vbCrLf & _
+                " WHERE MONTH(L.FECHAHASTA) = @MES AND YEAR(L.FECHAHASTA) = YEAR(@FECHAHASTA) " & vbCrLf & _
                 " AND L.TIPO = 2 " & vbCrLf & _
                 " " & condicionesAcreditacion & " " & vbCrLf & _
                 " AND D.CUENTAANTICIPOSUELDO IS NOT NULL " & vbCrLf & _

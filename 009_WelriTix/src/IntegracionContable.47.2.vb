@@ -57,7 +57,7 @@ Partial Public Class IntegracionContable
               "FROM MOVIASIENTOMOVI MA " & _
               "WHERE MA.CODCIERRE = PC.CODCIERRE AND MA.CODTIPOMOV  = PC.CODTIPOMOV " & _
               "AND MA.CODEMPLEADO = PC.CODEMPLEADO) = 0 " & _
-              " GROUP BY MONTH(FECHAHASTA) " & _
+              " GROUP BY YEAR(FECHAHASTA), MONTH(FECHAHASTA) " & _
               " ORDER BY FECHAHASTA " & _
               " SET @CODASIENTO = (SELECT ISNULL(MAX(CODASIENTO),0) + 1 FROM MOVIASIENTO) " & _
               " SET @NUMMOVIMIENTO = (SELECT ISNULL(MAX(NUMMOVIMIENTO),0) + 1 FROM MOVIASIENTO) " & _
@@ -88,7 +88,7 @@ Partial Public Class IntegracionContable
               "  INNER JOIN DEPARTAMENTOEMPRESA DR ON ER.CODDEPARTAMENTO = DR.CODDEPARTAMENTO" & _
               "  INNER JOIN TIPOMOVIMIENTOSUELDO MSR ON PCR.CODTIPOMOV = MSR.CODTIPOMOV" & _
               "  WHERE " & _
-              " MSR.SUMARESTA = 0 AND MONTH(PCR.FECHAHASTA) = @MES" & _
+              " MSR.SUMARESTA = 0 AND MONTH(PCR.FECHAHASTA) = @MES AND YEAR(PCR.FECHAHASTA) = YEAR(@FECHAHASTA)" & _
               "  AND (PCR.CODTIPOMOV = (SELECT MOVI1 FROM SUELDOCONFIG WHERE CODEMPRESA = @EMPRESA) /*AUSENCIAS*/" & _
               "  OR PCR.CODTIPOMOV = (SELECT MOVI18 FROM SUELDOCONFIG WHERE CODEMPRESA = @EMPRESA)) /*REPOSO*/" & _
               "  " & condicionesProvisionSueldo & _
@@ -108,7 +108,7 @@ Partial Public Class IntegracionContable
               "  INNER JOIN EMPLEADO ER ON PCR.CODEMPLEADO = ER.CODEMPLEADO" & _
               "  INNER JOIN DEPARTAMENTOEMPRESA DR ON ER.CODDEPARTAMENTO = DR.CODDEPARTAMENTO" & _
               "  WHERE PCR.CODTIPOMOV = (SELECT MOVI8 FROM SUELDOCONFIG WHERE CODEMPRESA = @EMPRESA)" & _
-              "  AND  MONTH(PCR.FECHAHASTA) =  @MES" & _
+              "  AND  MONTH(PCR.FECHAHASTA) =  @MES AND YEAR(PCR.FECHAHASTA) = YEAR(@FECHAHASTA)" & _
               "  " & condicionesProvisionSueldo & _
               "  AND DR.CUENTASUELDO IS NOT NULL" & _
               "  AND DR.CUENTABONIFICACION IS NOT NULL" & _
@@ -127,7 +127,7 @@ Partial Public Class IntegracionContable
               "  INNER JOIN DEPARTAMENTOEMPRESA DR ON ER.CODDEPARTAMENTO = DR.CODDEPARTAMENTO" & _
               "  WHERE (PCR.CODTIPOMOV = (SELECT MOVI5 FROM SUELDOCONFIG WHERE CODEMPRESA = @EMPRESA) " & _
               " OR PCR.CODTIPOMOV IN(25,39))" & _
-              "  AND  MONTH(PCR.FECHAHASTA) =  @MES" & _
+              "  AND  MONTH(PCR.FECHAHASTA) =  @MES AND YEAR(PCR.FECHAHASTA) = YEAR(@FECHAHASTA)" & _
               "  " & condicionesProvisionSueldo & _
               "  AND DR.CUENTASUELDO IS NOT NULL" & _
               "  AND DR.CUENTABONIFICACION IS NOT NULL" & _
@@ -151,7 +151,7 @@ Partial Public Class IntegracionContable
               "  AND PC.CODTIPOMOV <> (SELECT MOVI17 FROM SUELDOCONFIG WHERE CODEMPRESA = @EMPRESA)/*Pre-Aviso*/" & _
               "  AND PC.CODTIPOMOV <> (SELECT MOVI16 FROM SUELDOCONFIG WHERE CODEMPRESA = @EMPRESA)/*Indemnizacion*/" & _
               "  AND MS.NUMTIPOMOV NOT IN('24','25', '39') /*Aguin. Proporcional, Vacaciones Proporcionales, Causadas*/" & _
-              "  AND MS.SUMARESTA = 1 AND MONTH(PC.FECHAHASTA) =  @MES" & _
+              "  AND MS.SUMARESTA = 1 AND MONTH(PC.FECHAHASTA) =  @MES AND YEAR(PC.FECHAHASTA) = YEAR(@FECHAHASTA)" & _
               "  " & condicionesProvision & _
               "  AND D.CUENTASUELDO IS NOT NULL" & _
               "  AND D.CUENTABONIFICACION IS NOT NULL" & _
@@ -171,7 +171,7 @@ Partial Public Class IntegracionContable
               "  INNER JOIN EMPLEADO E ON PC.CODEMPLEADO = E.CODEMPLEADO" & _
               "  INNER JOIN DEPARTAMENTOEMPRESA D ON E.CODDEPARTAMENTO = D.CODDEPARTAMENTO" & _
               "  WHERE PC.CODTIPOMOV = (SELECT MOVI4 FROM SUELDOCONFIG WHERE CODEMPRESA = @EMPRESA)" & _
-              "  AND  MONTH(PC.FECHAHASTA) =  @MES" & _
+              "  AND  MONTH(PC.FECHAHASTA) =  @MES AND YEAR(PC.FECHAHASTA) = YEAR(@FECHAHASTA)" & _
               "  " & condicionesProvision & _
               "  AND D.CUENTASUELDO IS NOT NULL" & _
               "  AND D.CUENTABONIFICACION IS NOT NULL" & _
@@ -185,7 +185,7 @@ Partial Public Class IntegracionContable
               "  INNER JOIN DEPARTAMENTOEMPRESA D ON E.CODDEPARTAMENTO = D.CODDEPARTAMENTO" & _
               "  WHERE (PC.CODTIPOMOV = (SELECT MOVI6 FROM SUELDOCONFIG WHERE CODEMPRESA = @EMPRESA) " & _
               " OR PC.CODTIPOMOV = 24) " & _
-              " AND  MONTH(PC.FECHAHASTA) =  @MES" & _
+              " AND  MONTH(PC.FECHAHASTA) =  @MES AND YEAR(PC.FECHAHASTA) = YEAR(@FECHAHASTA)" & _
               "  " & condicionesProvision & _
               "  AND D.CUENTASUELDO IS NOT NULL" & _
               "  AND D.CUENTABONIFICACION IS NOT NULL" & _
@@ -207,7 +207,7 @@ Partial Public Class IntegracionContable
               "  INNER JOIN DEPARTAMENTOEMPRESA DR ON ER.CODDEPARTAMENTO = DR.CODDEPARTAMENTO" & _
               "  WHERE (PCR.CODTIPOMOV = (SELECT MOVI5 FROM SUELDOCONFIG WHERE CODEMPRESA = @EMPRESA) " & _
               " OR PCR.CODTIPOMOV IN(25,39))" & _
-              "  AND  MONTH(PCR.FECHAHASTA) =  @MES" & _
+              "  AND  MONTH(PCR.FECHAHASTA) =  @MES AND YEAR(PCR.FECHAHASTA) = YEAR(@FECHAHASTA)" & _
               "  " & condicionesProvisionSueldo & _
               "  AND DR.CUENTASUELDO IS NOT NULL" & _
               "  AND DR.CUENTABONIFICACION IS NOT NULL" & _
@@ -224,7 +224,7 @@ Partial Public Class IntegracionContable
               " INNER JOIN EMPLEADO E ON PC.CODEMPLEADO = E.CODEMPLEADO" & _
               "  INNER JOIN DEPARTAMENTOEMPRESA D ON E.CODDEPARTAMENTO = D.CODDEPARTAMENTO" & _
               "  WHERE (PC.CODTIPOMOV = (SELECT MOVI5 FROM SUELDOCONFIG WHERE CODEMPRESA = @EMPRESA)  OR PC.CODTIPOMOV IN (25, 39))" & _
-              "  AND  MONTH(PC.FECHAHASTA) =  @MES" & _
+              "  AND  MONTH(PC.FECHAHASTA) =  @MES AND YEAR(PC.FECHAHASTA) = YEAR(@FECHAHASTA)" & _
               "  " & condicionesProvision & _
               "  AND D.CUENTASUELDO IS NOT NULL" & _
               "  AND D.CUENTABONIFICACION IS NOT NULL" & _
@@ -245,7 +245,7 @@ Partial Public Class IntegracionContable
               "  INNER JOIN EMPLEADO ER ON PCR.CODEMPLEADO = ER.CODEMPLEADO" & _
               "  INNER JOIN DEPARTAMENTOEMPRESA DR ON ER.CODDEPARTAMENTO = DR.CODDEPARTAMENTO" & _
               "  WHERE PCR.CODTIPOMOV = (SELECT MOVI17 FROM SUELDOCONFIG WHERE CODEMPRESA = @EMPRESA)" & _
-              "  AND  MONTH(PCR.FECHAHASTA) =  @MES" & _
+              "  AND  MONTH(PCR.FECHAHASTA) =  @MES AND YEAR(PCR.FECHAHASTA) = YEAR(@FECHAHASTA)" & _
               "  " & condicionesProvisionSueldo & _
               "  AND DR.CUENTASUELDO IS NOT NULL" & _
               "  AND DR.CUENTABONIFICACION IS NOT NULL" & _
@@ -263,7 +263,7 @@ Partial Public Class IntegracionContable
               "  INNER JOIN EMPLEADO E ON PC.CODEMPLEADO = E.CODEMPLEADO" & _
               "  INNER JOIN DEPARTAMENTOEMPRESA D ON E.CODDEPARTAMENTO = D.CODDEPARTAMENTO" & _
               "  WHERE PC.CODTIPOMOV = (SELECT MOVI17 FROM SUELDOCONFIG WHERE CODEMPRESA = @EMPRESA)" & _
-              "  AND  MONTH(PC.FECHAHASTA) =  @MES" & _
+              "  AND  MONTH(PC.FECHAHASTA) =  @MES AND YEAR(PC.FECHAHASTA) = YEAR(@FECHAHASTA)" & _
               "  " & condicionesProvision & _
               "  AND D.CUENTASUELDO IS NOT NULL" & _
               "  AND D.CUENTABONIFICACION IS NOT NULL" & _
@@ -284,7 +284,7 @@ Partial Public Class IntegracionContable
               "  INNER JOIN EMPLEADO ER ON PCR.CODEMPLEADO = ER.CODEMPLEADO" & _
               "  INNER JOIN DEPARTAMENTOEMPRESA DR ON ER.CODDEPARTAMENTO = DR.CODDEPARTAMENTO" & _
               "  WHERE PCR.CODTIPOMOV = (SELECT MOVI16 FROM SUELDOCONFIG WHERE CODEMPRESA = @EMPRESA)" & _
-              "  AND  MONTH(PCR.FECHAHASTA) =  @MES" & _
+              "  AND  MONTH(PCR.FECHAHASTA) =  @MES AND YEAR(PCR.FECHAHASTA) = YEAR(@FECHAHASTA)" & _
               "  " & condicionesProvisionSueldo & _
               "  AND DR.CUENTASUELDO IS NOT NULL" & _
               "  AND DR.CUENTABONIFICACION IS NOT NULL" & _
@@ -302,7 +302,7 @@ Partial Public Class IntegracionContable
               "  INNER JOIN EMPLEADO E ON PC.CODEMPLEADO = E.CODEMPLEADO" & _
               "  INNER JOIN DEPARTAMENTOEMPRESA D ON E.CODDEPARTAMENTO = D.CODDEPARTAMENTO" & _
               "  WHERE PC.CODTIPOMOV = (SELECT MOVI16 FROM SUELDOCONFIG WHERE CODEMPRESA = @EMPRESA)" & _
-              "  AND  MONTH(PC.FECHAHASTA) =  @MES" & _
+              "  AND  MONTH(PC.FECHAHASTA) =  @MES AND YEAR(PC.FECHAHASTA) = YEAR(@FECHAHASTA)" & _
               "  " & condicionesProvision & _
               "  AND D.CUENTASUELDO IS NOT NULL" & _
               "  AND D.CUENTABONIFICACION IS NOT NULL" & _
@@ -322,7 +322,7 @@ Partial Public Class IntegracionContable
               "  INNER JOIN EMPLEADO E ON PC.CODEMPLEADO = E.CODEMPLEADO" & _
               "  INNER JOIN DEPARTAMENTOEMPRESA D ON E.CODDEPARTAMENTO = D.CODDEPARTAMENTO" & _
               "  WHERE PC.CODTIPOMOV = (SELECT MOVI8 FROM SUELDOCONFIG WHERE CODEMPRESA = @EMPRESA)" & _
-              "  AND  MONTH(PC.FECHAHASTA) =  @MES" & _
+              "  AND  MONTH(PC.FECHAHASTA) =  @MES AND YEAR(PC.FECHAHASTA) = YEAR(@FECHAHASTA)" & _
               "  " & condicionesProvision & _
               "  AND D.CUENTASUELDO IS NOT NULL" & _
               "  AND D.CUENTABONIFICACION IS NOT NULL" & _
@@ -342,7 +342,7 @@ Partial Public Class IntegracionContable
               "  INNER JOIN EMPLEADO E ON PC.CODEMPLEADO = E.CODEMPLEADO" & _
               "  INNER JOIN DEPARTAMENTOEMPRESA D ON E.CODDEPARTAMENTO = D.CODDEPARTAMENTO" & _
               "  WHERE PC.CODTIPOMOV = (SELECT MOVI8 FROM SUELDOCONFIG WHERE CODEMPRESA = @EMPRESA)" & _
-              "  AND  MONTH(PC.FECHAHASTA) =  @MES" & _
+              "  AND  MONTH(PC.FECHAHASTA) =  @MES AND YEAR(PC.FECHAHASTA) = YEAR(@FECHAHASTA)" & _
               "  " & condicionesProvision & _
               "  AND D.CUENTASUELDO IS NOT NULL" & _
               "  AND D.CUENTABONIFICACION IS NOT NULL" & _
@@ -364,7 +364,7 @@ Partial Public Class IntegracionContable
               "  INNER JOIN DEPARTAMENTOEMPRESA D ON E.CODDEPARTAMENTO = D.CODDEPARTAMENTO" & _
               "  INNER JOIN TIPOMOVIMIENTOSUELDO MS ON PC.CODTIPOMOV = MS.CODTIPOMOV" & _
               "  WHERE PC.CODTIPOMOV = (SELECT MOVI7 FROM SUELDOCONFIG WHERE CODEMPRESA = @EMPRESA)" & _
-              "  AND  MONTH(PC.FECHAHASTA) =  @MES" & _
+              "  AND  MONTH(PC.FECHAHASTA) =  @MES AND YEAR(PC.FECHAHASTA) = YEAR(@FECHAHASTA)" & _
               "  " & condicionesProvision & _
               "  AND D.CUENTASUELDO IS NOT NULL" & _
               "  AND D.CUENTABONIFICACION IS NOT NULL" & _
@@ -385,7 +385,7 @@ Partial Public Class IntegracionContable
               "  INNER JOIN EMPLEADO E ON PC.CODEMPLEADO = E.CODEMPLEADO" & _
               "  INNER JOIN DEPARTAMENTOEMPRESA D ON E.CODDEPARTAMENTO = D.CODDEPARTAMENTO" & _
               "  WHERE PC.CODTIPOMOV = (SELECT MOVI8 FROM SUELDOCONFIG WHERE CODEMPRESA = @EMPRESA)" & _
-              "  AND  MONTH(PC.FECHAHASTA) =  @MES" & _
+              "  AND  MONTH(PC.FECHAHASTA) =  @MES AND YEAR(PC.FECHAHASTA) = YEAR(@FECHAHASTA)" & _
               "  " & condicionesProvision & _
               "  AND D.CUENTASUELDO IS NOT NULL" & _
               "  AND D.CUENTABONIFICACION IS NOT NULL" & _
@@ -428,7 +428,7 @@ Partial Public Class IntegracionContable
               "  FROM PROCESOCIERRE PC" & _
               "  INNER JOIN EMPLEADO E ON PC.CODEMPLEADO = E.CODEMPLEADO" & _
               "  INNER JOIN DEPARTAMENTOEMPRESA D ON E.CODDEPARTAMENTO = D.CODDEPARTAMENTO" & _
-              "  WHERE MONTH(PC.FECHAHASTA) = @MES" & _
+              "  WHERE MONTH(PC.FECHAHASTA) = @MES AND YEAR(PC.FECHAHASTA) = YEAR(@FECHAHASTA)" & _
               "  " & condicionesProvision & _
               "  AND D.CUENTASUELDO IS NOT NULL" & _
               "  AND D.CUENTABONIFICACION IS NOT NULL" & _

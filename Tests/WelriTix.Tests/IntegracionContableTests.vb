@@ -374,6 +374,14 @@ Public Class IntegracionContableTests
         Assert.Equal("1401 0 1200|5301 1200 0", PropuestaDe("CODVENTA", 5131))
         Assert.Equal("1401 0 1800|5301 1800 0", PropuestaDe("CODVENTA", 5132))
         Assert.Equal(#4/30/2026#, Valor("SELECT M.FECHAASIENTO FROM MOVIASIENTO M INNER JOIN MOVIASIENTOMOVI MM ON M.CODASIENTO = MM.CODASIENTO WHERE MM.CODVENTA = 5131"))
+        ' Marzo de 2025 y marzo de 2026 dan una propuesta cada uno.
+        Maestros(620)
+        Ejecutar("DELETE FROM VENTASDETALLE WHERE CODVENTA BETWEEN 6200 AND 6201 DELETE FROM VENTAS WHERE CODVENTA BETWEEN 6200 AND 6201")
+        Venta(6200, 620, "15/03/2025", 1, 1, 1, 1, 55000)
+        Venta(6201, 620, "15/03/2026", 1, 1, 1, 3, 55000)
+        Assert.Equal("Registros Generados...", integracion.CostosDeVentas(1, 1, 22, 0, 1, 620, 0, "AND V.FECHAVENTA >= CAST('01/03/2025' AS DATETIME) " & _
+            "AND V.FECHAVENTA <= CAST('31/03/2026' AS DATETIME) AND S.NUMSUCURSAL BETWEEN '620' AND '620' ", 1))
+        Assert.Equal("1401 0 600|5301 600 0", PropuestaDe("CODVENTA", 6200))
     End Sub
 
     <Fact>
@@ -445,6 +453,16 @@ Public Class IntegracionContableTests
         Assert.Equal("1119 0 1000000|1501 1000000 0", PropuestaDe("CODLIQUIDACION", 5090))
         Assert.Equal("1501 0 1000000|2501 1000000 0", PropuestaDe("CODLIQUIDACIONANT", 5090))
         Assert.Equal("1119 0 2000000|2501 2000000 0", PropuestaDe("CODLIQUIDACION", 5091))
+        ' Mensuales: el anticipo de marzo de 2025 y el de marzo de 2026 dan una propuesta cada uno.
+        For Each anticipo As Object() In New Object()() {New Object() {6200, "01/03/2025", "15/03/2025", 100000}, New Object() {6201, "01/03/2026", "15/03/2026", 300000}}
+            Ejecutar("DELETE FROM LIQUIDACIONBANCO WHERE CODLIQUIDACION = @0 INSERT INTO LIQUIDACIONBANCO(CODLIQUIDACION, CODEMPRESA, CODEMPLEADO, CODBANCO, NUMCUENTA, TIPO, " & _
+                "FECHADESDE, FECHAHASTA, IMPORTE, CODMONEDA, COTIZACION1, COTIZACION2) VALUES(@0, 1, 509, 509, '509-1', 2, @1, @2, @3, 1, 1, 1)", anticipo)
+        Next
+        Dim marzos As String = "AND L.FECHADESDE >= CAST('01/03/2025' AS DATETIME) AND L.FECHAHASTA <= CAST('31/03/2026' AS DATETIME) AND L.CODEMPLEADO = 509 "
+        Assert.Equal(generados, integracion.LiquidacionAnticipo(1, 1, 25, 0, 1, 509, 0, marzos, 1))
+        Assert.Equal(generados, integracion.AcreditacionAnticipo(1, 1, 26, 0, 1, 509, 0, marzos, 1))
+        Assert.Equal("1119 0 100000|1501 100000 0", PropuestaDe("CODLIQUIDACION", 6200))
+        Assert.Equal("1501 0 100000|2501 100000 0", PropuestaDe("CODLIQUIDACIONANT", 6200))
         ' Provisión del cierre de mayo: sueldo menos descuentos y aporte patronal al debe, neto e IPS a pagar al haber.
         Ejecutar("INSERT INTO SUELDOCONFIG(CODEMPRESA, MOVI4, MOVI5, MOVI6, MOVI7, MOVI8, MOVI16, MOVI17) VALUES(1, 604, 605, 606, 607, 608, 616, 617) " & _
             "INSERT INTO TIPOMOVIMIENTOSUELDO(CODTIPOMOV, CODEMPRESA, NUMTIPOMOV, DESTIPOMOV, SUMARESTA) VALUES(601, 1, '1', 'SUELDO', 1) " & _

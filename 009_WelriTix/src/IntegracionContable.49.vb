@@ -59,7 +59,7 @@ Partial Public Class IntegracionContable
         " AND D.CUENTASUELDOAPAGAR IS NOT NULL " & vbCrLf & _
         " AND CB.CODPLANCUENTA IS NOT NULL " & vbCrLf & _
         " AND (SELECT COUNT(MA.CODLIQUIDACION) FROM MOVIASIENTOMOVI MA WHERE MA.CODLIQUIDACION = L.CODLIQUIDACION AND MA.CODEMPLEADOLIQ = L.CODEMPLEADO) = 0 " & vbCrLf & _
-        " GROUP BY MONTH(FECHAHASTA) " & vbCrLf & _
+        " GROUP BY YEAR(FECHAHASTA), MONTH(FECHAHASTA) " & vbCrLf & _
         " ORDER BY FECHAHASTA " & vbCrLf & _
         " SET @CODASIENTO = (SELECT ISNULL(MAX(CODASIENTO),0) + 1 FROM MOVIASIENTO) " & vbCrLf & _
         " SET @NUMMOVIMIENTO = (SELECT ISNULL(MAX(NUMMOVIMIENTO),0) + 1 FROM MOVIASIENTO) " & vbCrLf & _
@@ -87,7 +87,7 @@ Partial Public Class IntegracionContable
         " INNER JOIN EMPLEADO E ON L.CODEMPLEADO = E.CODEMPLEADO " & vbCrLf & _
         " INNER JOIN DEPARTAMENTOEMPRESA D ON E.CODDEPARTAMENTO = D.CODDEPARTAMENTO " & vbCrLf & _
         " INNER JOIN CUENTABANCARIA CB ON L.CODBANCO = CB.CODBANCO AND L.NUMCUENTA = CB.NUMCUENTA " & vbCrLf & _
-        " WHERE MONTH(L.FECHAHASTA) =  @MES " & vbCrLf & _
+        " WHERE MONTH(L.FECHAHASTA) =  @MES AND YEAR(L.FECHAHASTA) = YEAR(@FECHAHASTA) " & vbCrLf & _
         " AND L.TIPO = 1 " & vbCrLf & _
         " " & condicionesLiquidacion & " " & vbCrLf & _
         " AND D.CUENTASUELDOAPAGAR IS NOT NULL " & vbCrLf & _
@@ -102,7 +102,7 @@ Partial Public Class IntegracionContable
         " INNER JOIN EMPLEADO E ON L.CODEMPLEADO = E.CODEMPLEADO " & vbCrLf & _
         " INNER JOIN DEPARTAMENTOEMPRESA D ON E.CODDEPARTAMENTO = D.CODDEPARTAMENTO " & vbCrLf & _
         " INNER JOIN CUENTABANCARIA CB ON L.CODBANCO = CB.CODBANCO AND L.NUMCUENTA = CB.NUMCUENTA " & vbCrLf & _
-        " WHERE MONTH(L.FECHAHASTA) =  @MES " & vbCrLf & _
+        " WHERE MONTH(L.FECHAHASTA) =  @MES AND YEAR(L.FECHAHASTA) = YEAR(@FECHAHASTA) " & vbCrLf & _
         " AND L.TIPO = 1 " & vbCrLf & _
         " " & condicionesLiquidacion & " " & vbCrLf & _
         " AND D.CUENTASUELDOAPAGAR IS NOT NULL " & vbCrLf & _
@@ -138,7 +138,7 @@ Partial Public Class IntegracionContable
         " INNER JOIN EMPLEADO E ON L.CODEMPLEADO = E.CODEMPLEADO " & vbCrLf & _
         " INNER JOIN DEPARTAMENTOEMPRESA D ON E.CODDEPARTAMENTO = D.CODDEPARTAMENTO " & vbCrLf & _
         " INNER JOIN CUENTABANCARIA CB ON L.CODBANCO = CB.CODBANCO AND L.NUMCUENTA = CB.NUMCUENTA " & vbCrLf & _
-        " WHERE MONTH(L.FECHAHASTA) = @MES " & vbCrLf & _
+        " WHERE MONTH(L.FECHAHASTA) = @MES AND YEAR(L.FECHAHASTA) = YEAR(@FECHAHASTA) " & vbCrLf & _
         " AND L.TIPO = 1 " & vbCrLf & _
         " " & condicionesLiquidacion & " " & vbCrLf & _
         " AND D.CUENTASUELDOAPAGAR IS NOT NULL " & vbCrLf & _

@@ -73,7 +73,7 @@ Partial Public Class IntegracionContable
         sql = sql & " AND D.CUENTAIPSAPAGAR IS NOT NULL " & vbCrLf
         sql = sql & " AND (SELECT COUNT(MA.CODCIERRE) FROM MOVIASIENTOMOVI MA WHERE MA.CODCIERRE = PC.CODCIERRE AND MA.CODTIPOMOV  = PC.CODTIPOMOV AND MA.CODEMPLEADO = PC.CODEMPLEADO) = 0 " & vbCrLf
 
-        sql = sql & " GROUP BY MONTH(FECHAHASTA) " & vbCrLf
+        sql = sql & " GROUP BY YEAR(FECHAHASTA), MONTH(FECHAHASTA) " & vbCrLf
         sql = sql & " ORDER BY FECHAHASTA " & vbCrLf
 
         sql = sql & " SET @CODASIENTO = (SELECT ISNULL(MAX(CODASIENTO),0) + 1 FROM MOVIASIENTO) " & vbCrLf
@@ -107,7 +107,7 @@ Partial Public Class IntegracionContable
         sql = sql & " INNER JOIN EMPLEADO ER ON PCR.CODEMPLEADO = ER.CODEMPLEADO " & vbCrLf
         sql = sql & " INNER JOIN DEPARTAMENTOEMPRESA DR ON ER.CODDEPARTAMENTO = DR.CODDEPARTAMENTO " & vbCrLf
         sql = sql & " INNER JOIN TIPOMOVIMIENTOSUELDO MSR ON PCR.CODTIPOMOV = MSR.CODTIPOMOV " & vbCrLf
-        sql = sql & " WHERE  MSR.SUMARESTA = 0 AND MONTH(PCR.FECHAHASTA) = @MES " & vbCrLf
+        sql = sql & " WHERE  MSR.SUMARESTA = 0 AND MONTH(PCR.FECHAHASTA) = @MES AND YEAR(PCR.FECHAHASTA) = YEAR(@FECHAHASTA) " & vbCrLf
         sql = sql & " " & condicionesProvisionSueldo & " " & vbCrLf
         sql = sql & " AND DR.CUENTASUELDO IS NOT NULL " & vbCrLf
         sql = sql & " AND DR.CUENTABONIFICACION IS NOT NULL " & vbCrLf
@@ -131,7 +131,7 @@ Partial Public Class IntegracionContable
         sql = sql & " AND PC.CODTIPOMOV <> (SELECT MOVI17 FROM SUELDOCONFIG WHERE CODEMPRESA = @EMPRESA)/*Pre-Aviso*/ " & vbCrLf
         sql = sql & " AND PC.CODTIPOMOV <> (SELECT MOVI16 FROM SUELDOCONFIG WHERE CODEMPRESA = @EMPRESA)/*Indemnizacion*/ " & vbCrLf
         sql = sql & " AND MS.NUMTIPOMOV NOT IN('24','25') /*Aguin. Proporcional, Vacaciones Proporcionales*/ " & vbCrLf
-        sql = sql & " AND MS.SUMARESTA = 1 AND MONTH(PC.FECHAHASTA) =  @MES " & vbCrLf
+        sql = sql & " AND MS.SUMARESTA = 1 AND MONTH(PC.FECHAHASTA) =  @MES AND YEAR(PC.FECHAHASTA) = YEAR(@FECHAHASTA) " & vbCrLf
         sql = sql & " " & condicionesProvision & " " & vbCrLf
         sql = sql & " AND D.CUENTASUELDO IS NOT NULL " & vbCrLf
         sql = sql & " AND D.CUENTABONIFICACION IS NOT NULL " & vbCrLf
@@ -152,7 +152,7 @@ Partial Public Class IntegracionContable
         sql = sql & " INNER JOIN EMPLEADO E ON PC.CODEMPLEADO = E.CODEMPLEADO " & vbCrLf
         sql = sql & " INNER JOIN DEPARTAMENTOEMPRESA D ON E.CODDEPARTAMENTO = D.CODDEPARTAMENTO " & vbCrLf
         sql = sql & " WHERE PC.CODTIPOMOV = (SELECT MOVI4 FROM SUELDOCONFIG WHERE CODEMPRESA = @EMPRESA) " & vbCrLf
-        sql = sql & " AND  MONTH(PC.FECHAHASTA) =  @MES " & vbCrLf
+        sql = sql & " AND  MONTH(PC.FECHAHASTA) =  @MES AND YEAR(PC.FECHAHASTA) = YEAR(@FECHAHASTA) " & vbCrLf
         sql = sql & " " & condicionesProvision & " " & vbCrLf
         sql = sql & " AND D.CUENTASUELDO IS NOT NULL " & vbCrLf
         sql = sql & " AND D.CUENTABONIFICACION IS NOT NULL " & vbCrLf
@@ -167,7 +167,7 @@ Partial Public Class IntegracionContable
         sql = sql & " INNER JOIN DEPARTAMENTOEMPRESA D ON E.CODDEPARTAMENTO = D.CODDEPARTAMENTO " & vbCrLf
         sql = sql & " WHERE (PC.CODTIPOMOV = (SELECT MOVI6 FROM SUELDOCONFIG WHERE CODEMPRESA = @EMPRESA) " & vbCrLf
         sql = sql & " OR PC.CODTIPOMOV = 24) " & vbCrLf
-        sql = sql & " AND  MONTH(PC.FECHAHASTA) =  @MES " & vbCrLf
+        sql = sql & " AND  MONTH(PC.FECHAHASTA) =  @MES AND YEAR(PC.FECHAHASTA) = YEAR(@FECHAHASTA) " & vbCrLf
         sql = sql & " " & condicionesProvision & " " & vbCrLf
         sql = sql & " AND D.CUENTASUELDO IS NOT NULL " & vbCrLf
         sql = sql & " AND D.CUENTABONIFICACION IS NOT NULL " & vbCrLf
@@ -189,7 +189,7 @@ Partial Public Class IntegracionContable
         sql = sql & " INNER JOIN DEPARTAMENTOEMPRESA D ON E.CODDEPARTAMENTO = D.CODDEPARTAMENTO " & vbCrLf
         sql = sql & " WHERE (PC.CODTIPOMOV = (SELECT MOVI5 FROM SUELDOCONFIG WHERE CODEMPRESA = @EMPRESA) " & vbCrLf
         sql = sql & " OR PC.CODTIPOMOV = 25) " & vbCrLf
-        sql = sql & " AND  MONTH(PC.FECHAHASTA) =  @MES " & vbCrLf
+        sql = sql & " AND  MONTH(PC.FECHAHASTA) =  @MES AND YEAR(PC.FECHAHASTA) = YEAR(@FECHAHASTA) " & vbCrLf
         sql = sql & " " & condicionesProvision & " " & vbCrLf
         sql = sql & " AND D.CUENTASUELDO IS NOT NULL " & vbCrLf
         sql = sql & " AND D.CUENTABONIFICACION IS NOT NULL " & vbCrLf
@@ -210,7 +210,7 @@ Partial Public Class IntegracionContable
         sql = sql & " INNER JOIN EMPLEADO E ON PC.CODEMPLEADO = E.CODEMPLEADO " & vbCrLf
         sql = sql & " INNER JOIN DEPARTAMENTOEMPRESA D ON E.CODDEPARTAMENTO = D.CODDEPARTAMENTO " & vbCrLf
         sql = sql & " WHERE PC.CODTIPOMOV = (SELECT MOVI17 FROM SUELDOCONFIG WHERE CODEMPRESA = @EMPRESA) " & vbCrLf
-        sql = sql & " AND  MONTH(PC.FECHAHASTA) =  @MES " & vbCrLf
+        sql = sql & " AND  MONTH(PC.FECHAHASTA) =  @MES AND YEAR(PC.FECHAHASTA) = YEAR(@FECHAHASTA) " & vbCrLf
         sql = sql & " " & condicionesProvision & " " & vbCrLf
         sql = sql & " AND D.CUENTASUELDO IS NOT NULL " & vbCrLf
         sql = sql & " AND D.CUENTABONIFICACION IS NOT NULL " & vbCrLf
@@ -230,7 +230,7 @@ Partial Public Class IntegracionContable
         sql = sql & " INNER JOIN EMPLEADO E ON PC.CODEMPLEADO = E.CODEMPLEADO " & vbCrLf
         sql = sql & " INNER JOIN DEPARTAMENTOEMPRESA D ON E.CODDEPARTAMENTO = D.CODDEPARTAMENTO " & vbCrLf
         sql = sql & " WHERE PC.CODTIPOMOV = (SELECT MOVI16 FROM SUELDOCONFIG WHERE CODEMPRESA = @EMPRESA) " & vbCrLf
-        sql = sql & " AND  MONTH(PC.FECHAHASTA) =  @MES " & vbCrLf
+        sql = sql & " AND  MONTH(PC.FECHAHASTA) =  @MES AND YEAR(PC.FECHAHASTA) = YEAR(@FECHAHASTA) " & vbCrLf
         sql = sql & " " & condicionesProvision & " " & vbCrLf
         sql = sql & " AND D.CUENTASUELDO IS NOT NULL " & vbCrLf
         sql = sql & " AND D.CUENTABONIFICACION IS NOT NULL " & vbCrLf
@@ -251,7 +251,7 @@ Partial Public Class IntegracionContable
         sql = sql & " INNER JOIN EMPLEADO E ON PC.CODEMPLEADO = E.CODEMPLEADO " & vbCrLf
         sql = sql & " INNER JOIN DEPARTAMENTOEMPRESA D ON E.CODDEPARTAMENTO = D.CODDEPARTAMENTO " & vbCrLf
         sql = sql & " WHERE PC.CODTIPOMOV = (SELECT MOVI8 FROM SUELDOCONFIG WHERE CODEMPRESA = @EMPRESA) " & vbCrLf
-        sql = sql & " AND  MONTH(PC.FECHAHASTA) =  @MES " & vbCrLf
+        sql = sql & " AND  MONTH(PC.FECHAHASTA) =  @MES AND YEAR(PC.FECHAHASTA) = YEAR(@FECHAHASTA) " & vbCrLf
         sql = sql & " " & condicionesProvision & " " & vbCrLf
         sql = sql & " AND D.CUENTASUELDO IS NOT NULL " & vbCrLf
         sql = sql & " AND D.CUENTABONIFICACION IS NOT NULL " & vbCrLf
@@ -274,7 +274,7 @@ Partial Public Class IntegracionContable
         sql = sql & " INNER JOIN DEPARTAMENTOEMPRESA D ON E.CODDEPARTAMENTO = D.CODDEPARTAMENTO " & vbCrLf
         sql = sql & " INNER JOIN TIPOMOVIMIENTOSUELDO MS ON PC.CODTIPOMOV = MS.CODTIPOMOV " & vbCrLf
         sql = sql & " WHERE PC.CODTIPOMOV = (SELECT MOVI7 FROM SUELDOCONFIG WHERE CODEMPRESA = @EMPRESA) " & vbCrLf
-        sql = sql & " AND  MONTH(PC.FECHAHASTA) =  @MES " & vbCrLf
+        sql = sql & " AND  MONTH(PC.FECHAHASTA) =  @MES AND YEAR(PC.FECHAHASTA) = YEAR(@FECHAHASTA) " & vbCrLf
         sql = sql & " " & condicionesProvision & " " & vbCrLf
         sql = sql & " AND D.CUENTASUELDO IS NOT NULL " & vbCrLf
         sql = sql & " AND D.CUENTABONIFICACION IS NOT NULL " & vbCrLf
@@ -295,7 +295,7 @@ Partial Public Class IntegracionContable
         sql = sql & " INNER JOIN EMPLEADO E ON PC.CODEMPLEADO = E.CODEMPLEADO " & vbCrLf
         sql = sql & " INNER JOIN DEPARTAMENTOEMPRESA D ON E.CODDEPARTAMENTO = D.CODDEPARTAMENTO " & vbCrLf
         sql = sql & " WHERE PC.CODTIPOMOV = (SELECT MOVI8 FROM SUELDOCONFIG WHERE CODEMPRESA = @EMPRESA) " & vbCrLf
-        sql = sql & " AND  MONTH(PC.FECHAHASTA) =  @MES " & vbCrLf
+        sql = sql & " AND  MONTH(PC.FECHAHASTA) =  @MES AND YEAR(PC.FECHAHASTA) = YEAR(@FECHAHASTA) " & vbCrLf
         sql = sql & " " & condicionesProvision & " " & vbCrLf
         sql = sql & " AND D.CUENTASUELDO IS NOT NULL " & vbCrLf
         sql = sql & " AND D.CUENTABONIFICACION IS NOT NULL " & vbCrLf
@@ -342,7 +342,7 @@ Partial Public Class IntegracionContable
         sql = sql & " FROM PROCESOCIERRE PC " & vbCrLf
         sql = sql & " INNER JOIN EMPLEADO E ON PC.CODEMPLEADO = E.CODEMPLEADO " & vbCrLf
         sql = sql & " INNER JOIN DEPARTAMENTOEMPRESA D ON E.CODDEPARTAMENTO = D.CODDEPARTAMENTO " & vbCrLf
-        sql = sql & " WHERE MONTH(PC.FECHAHASTA) = @MES " & vbCrLf
+        sql = sql & " WHERE MONTH(PC.FECHAHASTA) = @MES AND YEAR(PC.FECHAHASTA) = YEAR(@FECHAHASTA) " & vbCrLf
         sql = sql & " " & condicionesProvision & " " & vbCrLf
         sql = sql & " AND D.CUENTASUELDO IS NOT NULL " & vbCrLf
         sql = sql & " AND D.CUENTABONIFICACION IS NOT NULL " & vbCrLf

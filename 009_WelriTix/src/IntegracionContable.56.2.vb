@@ -388,7 +388,7 @@ Partial Public Class IntegracionContable
                 " AND ISNULL((SELECT (M.CODORDENPRODCOCINADO) FROM MOVIASIENTOMOVI M WHERE M.CODORDENPRODCOCINADO = (OP.CODORDENPROD)),0) = 0 " & vbCrLf & _
                 " AND (SELECT COUNT(MP.CODPRODUCTO) FROM ORDENPRODCOCINADOMP MP INNER JOIN PRODUCTOS PP ON MP.CODPRODUCTOMP = PP.CODPRODUCTO " & vbCrLf & _
                 " WHERE PP.CUENTAMERCADERIA IS NULL AND MP.CODORDENPROD = OP.CODORDENPROD) = 0 " & vbCrLf & _
-                " GROUP BY MONTH(OP.FECHAOP), OP.CODSUCURSAL " & vbCrLf & _
+                " GROUP BY YEAR(OP.FECHAOP), MONTH(OP.FECHAOP), OP.CODSUCURSAL " & vbCrLf & _
                 " ORDER BY ORDENFECHA, NUMSUCURSALOP " & vbCrLf & _
                 " SET @CODASIENTO = (SELECT ISNULL(MAX(CODASIENTO),0) + 1 FROM MOVIASIENTO) " & vbCrLf & _
                 " SET @NUMMOVIMIENTO = (SELECT ISNULL(MAX(NUMMOVIMIENTO),0) + 1 FROM MOVIASIENTO) " & vbCrLf & _
@@ -421,7 +421,7 @@ Partial Public Class IntegracionContable
                 " INNER JOIN SUCURSAL S ON  OP.CODSUCURSAL = S.CODSUCURSAL " & vbCrLf & _
                 " WHERE OP.CODEMPRESA = @CODEMPRESA " & vbCrLf & _
                 " AND MONTH(OP.FECHAOP) = MONTH(@FECHAOP) " & vbCrLf & _
-                " AND YEAR(OP.FECHAOP) = @ANO " & vbCrLf & _
+                " AND YEAR(OP.FECHAOP) = YEAR(@FECHAOP) " & vbCrLf & _
                 " AND OP.CODSUCURSAL = @CODSUCURSALOP " & vbCrLf & _
                 " " & condicionesProduccion & " " & vbCrLf & _
                 " AND P.CUENTAMERCADERIA IS NOT NULL " & vbCrLf & _
@@ -438,7 +438,7 @@ Partial Public Class IntegracionContable
                 " INNER JOIN SUCURSAL S ON  OP.CODSUCURSAL = S.CODSUCURSAL " & vbCrLf & _
                 " WHERE OP.CODEMPRESA = @CODEMPRESA " & vbCrLf & _
                 " AND MONTH(OP.FECHAOP) = MONTH(@FECHAOP) " & vbCrLf & _
-                " AND YEAR(OP.FECHAOP) = @ANO " & vbCrLf & _
+                " AND YEAR(OP.FECHAOP) = YEAR(@FECHAOP) " & vbCrLf & _
                 " AND OP.CODSUCURSAL = @CODSUCURSALOP " & vbCrLf & _
                 " " & condicionesProduccion & " " & vbCrLf & _
                 " AND P.CUENTAMERCADERIA IS NOT NULL " & vbCrLf & _
@@ -499,7 +499,7 @@ Partial Public Class IntegracionContable
                 " AND P.CUENTAMERCADERIA IS NOT NULL " & vbCrLf & _
                 " AND PP.CUENTAMERCADERIA IS NOT NULL " & vbCrLf & _
                 " AND MONTH(OP.FECHAOP) = MONTH(@FECHAOP) " & vbCrLf & _
-                " AND YEAR(OP.FECHAOP) = @ANO " & vbCrLf & _
+                " AND YEAR(OP.FECHAOP) = YEAR(@FECHAOP) " & vbCrLf & _
                 " AND OP.CODSUCURSAL = @CODSUCURSALOP " & vbCrLf & _
                 " " & condicionesProduccion & " " & vbCrLf & _
                 " AND (SELECT COUNT(M.CODORDENPRODCOCINADO) FROM MOVIASIENTOMOVI M WHERE M.CODORDENPRODCOCINADO = OP.CODORDENPROD) = 0 " & vbCrLf & _

@@ -427,7 +427,7 @@ Partial Public Class IntegracionContable
                            " FROM MOVIASIENTOMOVI MO WHERE MO.CODPRODUCCIONHUEVO = M.CODPRODUCCION) = 0 " & _
                            " AND (SELECT COUNT(MI.CODPRODUCTO) FROM PRODUCCIONHUEVOINGRESO MI INNER JOIN PRODUCTOS P " & _
                            " ON MI.CODPRODUCTO = P.CODPRODUCTO WHERE (P.CUENTAMERCADERIA IS NULL OR P.CUENTAEXTRA IS NULL)) = 0 " & _
-                           " GROUP BY MONTH(M.FECHAPRODFIN), M.CODSUCURSAL " & _
+                           " GROUP BY YEAR(M.FECHAPRODFIN), MONTH(M.FECHAPRODFIN), M.CODSUCURSAL " & _
                            " ORDER BY FECHAPRODUCCION, NUMSUCURSAL " & _
                            " SET @CODASIENTO = (SELECT ISNULL(MAX(CODASIENTO),0) + 1 FROM MOVIASIENTO) " & _
                            " SET @NUMMOVIMIENTO = (SELECT ISNULL(MAX(NUMMOVIMIENTO),0) + 1 FROM MOVIASIENTO) " & _
@@ -459,7 +459,7 @@ Partial Public Class IntegracionContable
                            " ISNULL((SELECT SUM(MII.CANTIDAD * MII.COSTO * MM.COTIZACION1)  " & _
                            " FROM PRODUCCIONHUEVOSALIDA MII " & _
                            " INNER JOIN PRODUCCIONHUEVO MM ON MII.CODPRODUCCION = MM.CODPRODUCCION    " & _
-                           " WHERE(Month(MM.FECHAPRODFIN) = @MES And Year(MM.FECHAPRODFIN) = @ANO) " & _
+                           " WHERE(Month(MM.FECHAPRODFIN) = @MES And Year(MM.FECHAPRODFIN) = YEAR(@FECHAPRODUCCION)) " & _
                            " AND MM.CODSUCURSAL = M.CODSUCURSAL    " & _
                            " AND (SELECT COUNT(MO.CODPRODUCCIONHUEVO)" & _
                            " FROM MOVIASIENTOMOVI MO WHERE MO.CODPRODUCCIONHUEVO = MM.CODPRODUCCION) = 0  " & _
@@ -472,7 +472,7 @@ Partial Public Class IntegracionContable
                            " FROM PRODUCCIONHUEVOSALIDA MI    " & _
                            " INNER JOIN PRODUCCIONHUEVO M ON MI.CODPRODUCCION = M.CODPRODUCCION " & _
                            " INNER JOIN PRODUCTOS PR ON MI.CODPRODUCTO = PR.CODPRODUCTO  " & _
-                           "  WHERE(Month(M.FECHAPRODFIN) = @MES And Year(M.FECHAPRODFIN) = @ANO) " & _
+                           "  WHERE(Month(M.FECHAPRODFIN) = @MES And Year(M.FECHAPRODFIN) = YEAR(@FECHAPRODUCCION)) " & _
                            " AND M.CODSUCURSAL = @CODSUCURSAL " & _
                            "  /*AND MI.CODPRODUCTO = (SELECT ISNULL(CODSUBPRODUCTO,0) FROM PRODUCCIONCONFIG) */  GROUP BY MONTH(M.FECHAPRODFIN), M.CODSUCURSAL, PR.CUENTAMERCADERIA " & _
                            " UNION ALL " & _
@@ -482,7 +482,7 @@ Partial Public Class IntegracionContable
                            " FROM PRODUCCIONHUEVOINGRESO MII " & _
                            " INNER JOIN PRODUCCIONHUEVO MM ON MII.CODPRODUCCION = MM.CODPRODUCCION " & _
                            " INNER JOIN PRODUCTOS PP ON MII.CODPRODUCTO = PP.CODPRODUCTO " & _
-                           " WHERE MONTH(MM.FECHAPRODFIN) = @MES AND YEAR(MM.FECHAPRODFIN) = @ANO " & _
+                           " WHERE MONTH(MM.FECHAPRODFIN) = @MES AND YEAR(MM.FECHAPRODFIN) = YEAR(@FECHAPRODUCCION) " & _
                            " AND MM.CODSUCURSAL = M.CODSUCURSAL AND MII.CODCOMPRA IS NULL " & _
                            " AND PP.CUENTAEXTRA = P.CUENTAEXTRA " & _
                            " AND (SELECT COUNT(MO.CODPRODUCCIONHUEVO) FROM MOVIASIENTOMOVI MO " & _
@@ -495,7 +495,7 @@ Partial Public Class IntegracionContable
                            " FROM PRODUCCIONHUEVOINGRESO MII " & _
                            " INNER JOIN PRODUCCIONHUEVO MM ON MII.CODPRODUCCION = MM.CODPRODUCCION " & _
                            " INNER JOIN PRODUCTOS PP ON MII.CODPRODUCTO = PP.CODPRODUCTO " & _
-                           " WHERE MONTH(MM.FECHAPRODFIN) = @MES AND YEAR(MM.FECHAPRODFIN) = @ANO " & _
+                           " WHERE MONTH(MM.FECHAPRODFIN) = @MES AND YEAR(MM.FECHAPRODFIN) = YEAR(@FECHAPRODUCCION) " & _
                            " AND MM.CODSUCURSAL = M.CODSUCURSAL " & _
                            " AND MII.CODCOMPRA IS NOT NULL " & _
                            " AND PP.CUENTAEXTRA = P.CUENTAEXTRA " & _
@@ -507,7 +507,7 @@ Partial Public Class IntegracionContable
                            " FROM PRODUCCIONHUEVOINGRESO MI " & _
                            " INNER JOIN PRODUCCIONHUEVO M ON MI.CODPRODUCCION = M.CODPRODUCCION " & _
                            " INNER JOIN PRODUCTOS P ON MI.CODPRODUCTO = P.CODPRODUCTO " & _
-                           " WHERE MONTH(M.FECHAPRODFIN) = @MES AND YEAR(M.FECHAPRODFIN) = @ANO  " & _
+                           " WHERE MONTH(M.FECHAPRODFIN) = @MES AND YEAR(M.FECHAPRODFIN) = YEAR(@FECHAPRODUCCION)  " & _
                            " AND M.CODSUCURSAL = @CODSUCURSAL " & _
                            " AND (SELECT COUNT(MO.CODPRODUCCIONHUEVO) FROM MOVIASIENTOMOVI MO " & _
                            " WHERE MO.CODPRODUCCIONHUEVO = M.CODPRODUCCION) = 0 " & _
@@ -563,7 +563,7 @@ Partial Public Class IntegracionContable
                            " FROM PRODUCCIONHUEVO M " & _
                            " INNER JOIN SUCURSAL S ON M.CODSUCURSAL = S.CODSUCURSAL " & _
                            " WHERE M.CODEMPRESA = @EMPRESA " & _
-                           " AND MONTH(M.FECHAPRODFIN) = @MES AND YEAR(M.FECHAPRODFIN) = @ANO " & _
+                           " AND MONTH(M.FECHAPRODFIN) = @MES AND YEAR(M.FECHAPRODFIN) = YEAR(@FECHAPRODUCCION) " & _
                            " AND M.CODSUCURSAL = @CODSUCURSAL " & _
                            " " & condicionesProduccion & " " & _
                            " AND (SELECT COUNT(MO.CODPRODUCCIONHUEVO) " & _

@@ -476,6 +476,19 @@ Public Class IntegracionContableTests
         Assert.Equal(generados, integracion.ProvisionSueldo(1, 1, 23, 0, 1, 509, 0, "AND PC.FECHADESDE >= CAST('01/05/2026' AS DATETIME) AND PC.FECHAHASTA <= CAST('31/05/2026' AS DATETIME) ", _
             "AND PCR.FECHADESDE >= CAST('01/05/2026' AS DATETIME) AND PCR.FECHAHASTA <= CAST('31/05/2026' AS DATETIME) ", 1))
         Assert.Equal("2501 0 2730000|2502 0 765000|5701 2730000 0|5707 765000 0", PropuestaDe("CODCIERRE", 5092))
+        ' Marzo de 2025 y marzo de 2026 dan una liquidación y una provisión cada uno.
+        Ejecutar("DELETE FROM LIQUIDACIONBANCO WHERE CODLIQUIDACION BETWEEN 6400 AND 6599 DELETE FROM PROCESOCIERRE WHERE CODCIERRE BETWEEN 6400 AND 6599")
+        For Each mes As Object() In New Object()() {New Object() {6400, "01/03/2025", "31/03/2025", 1}, New Object() {6401, "01/03/2026", "31/03/2026", 2}}
+            Ejecutar("INSERT INTO LIQUIDACIONBANCO(CODLIQUIDACION, CODEMPRESA, CODEMPLEADO, CODBANCO, NUMCUENTA, TIPO, FECHADESDE, FECHAHASTA, IMPORTE, CODMONEDA, COTIZACION1, COTIZACION2) " & _
+                "VALUES(@0, 1, 509, 509, '509-1', 1, @1, @2, 1000 * @3, 1, 1, 1) " & _
+                "INSERT INTO PROCESOCIERRE(CODCIERRE, CODEMPRESA, CODEMPLEADO, CODTIPOMOV, FECHADESDE, FECHAHASTA, IMPORTEMOV, NETO, CODMONEDA, COTIZACION1, COTIZACION2) SELECT @0, 1, 509, T, @1, @2, I * @3, N * @3, 1, 1, 1 " & _
+                "FROM (SELECT 601 AS T, 1000 AS I, 0 AS N UNION SELECT 609, 100, 0 UNION SELECT 607, 0, 900) M", mes)
+        Next
+        Dim meses As String = "AND {0}.FECHADESDE >= CAST('01/03/2025' AS DATETIME) AND {0}.FECHAHASTA <= CAST('31/03/2026' AS DATETIME) AND {0}.{1} BETWEEN 6400 AND 6599 "
+        Assert.Equal(generados, integracion.LiquidacionMensual(1, 1, 24, 0, 1, 509, 0, String.Format(meses, "L", "CODLIQUIDACION"), 1))
+        Assert.Equal(generados, integracion.ProvisionSueldo(1, 1, 23, 0, 1, 509, 0, String.Format(meses, "PC", "CODCIERRE"), String.Format(meses, "PCR", "CODCIERRE"), 1))
+        Assert.Equal("1119 0 1000|2501 1000 0", PropuestaDe("CODLIQUIDACION", 6400))
+        Assert.Equal("2501 0 900|5701 900 0", PropuestaDe("CODCIERRE", 6400))
     End Sub
 
     <Fact>
@@ -490,6 +503,16 @@ Public Class IntegracionContableTests
         ' Pérdida por diferencia de cambio contra el proveedor.
         Assert.Equal("2101 0 3000|5401 3000 0", PropuestaDe("CODCOMPRA", 5100))
         Assert.Equal("2101 0 2000|5401 2000 0", PropuestaDe("CODCOMPRA", 5101))
+        ' Mensual: marzo de 2025 y marzo de 2026 dan una propuesta cada uno.
+        Ejecutar("DELETE FROM COMPRAS WHERE CODCOMPRA BETWEEN 6400 AND 6599")
+        For Each compra As Object() In New Object()() {New Object() {6400, "10/03/2025", 300}, New Object() {6401, "06/03/2026", 600}}
+            Ejecutar("INSERT INTO COMPRAS(CODCOMPRA, CODEMPRESA, CODSUCURSAL, CODPROVEEDOR, CODCOMPROBANTE, CODTIPOGASTODET, NUMCOMPRA, FECHACOMPRA, ESTADO, CODMONEDA, COTIZACION1, " & _
+                "TOTALEXENTA, CODCOMPRADIF, CODPAGODIF) VALUES(@0, 1, 510, 400, 401, 401, CONVERT(VARCHAR, @0), @1, 5, 1, 1, @2, 5010, 5050)", compra)
+        Next
+        Assert.Equal("Registros Generados...", integracion.DiferenciaCambioMES(1, 1, 0, 0, 1, 510, _
+            "AND C.FECHACOMPRA >= CAST('01/03/2025' AS DATETIME) AND C.FECHACOMPRA <= CAST('31/03/2026' AS DATETIME) AND C.CODCOMPRA BETWEEN 6400 AND 6599 "))
+        Assert.Equal("2101 0 300|5401 300 0", PropuestaDe("CODCOMPRA", 6400))
+        Assert.Equal("2101 0 600|5401 600 0", PropuestaDe("CODCOMPRA", 6401))
     End Sub
 
     <Fact>

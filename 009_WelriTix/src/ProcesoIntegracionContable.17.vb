@@ -58,7 +58,7 @@ Partial Public Class ProcesoIntegracionContable
               " /* CUANDO ES DCP(+) - DEBE: CTA DIF CAMBIO PERDIDA HABER: CTA PROVEEDOR  */ " & vbCrLf & _
               " /* CUANDO ES DCN(-) - DEBE: CTA PROVEEDOR HABER: CTA DIF CAMBIO HABER  */ " & vbCrLf & _
               " SELECT 1 AS COLUMNA, MAX(C.CODCOMPRA) AS CODCOMPRA, " & vbCrLf & _
-              " MAX(RTRIM(C.NUMCOMPRA)) AS NUMCOMPROBANTE, MONTH(C.FECHACOMPRA) AS MES, " & vbCrLf & _
+              " MAX(RTRIM(C.NUMCOMPRA)) AS NUMCOMPROBANTE, YEAR(C.FECHACOMPRA) * 100 + MONTH(C.FECHACOMPRA) AS MES, " & vbCrLf & _
               " MAX(CONVERT( VARCHAR(10),C.FECHACOMPRA,103)) AS FECHACOMPRA,   " & vbCrLf & _
               " MAX(C.CODMONEDA) AS CODMONEDA, SUM(C.TOTALEXENTA) AS IMPORTE, " & vbCrLf & _
               "  TG.CODPLANCUENTA AS CODPLANCUENTA, MAX(RTRIM(PR.APELLIDO)+ ' ' + RTRIM(PR.NOMBRE)) AS PROVEEDOR   " & vbCrLf & _
@@ -71,11 +71,11 @@ Partial Public Class ProcesoIntegracionContable
               "  AND (SELECT COUNT(M.CODCOMPRA) FROM MOVIASIENTOMOVI M WHERE M.CODCOMPRA = C.CODCOMPRA) = 0 " & vbCrLf & _
               "  AND T.NUMTIPOCOMPRO = 'DC'        AND C.CODCOMPRADIF IS NOT NULL AND C.CODPAGODIF IS NOT NULL     " & vbCrLf & _
               "  AND TG.NUMTIPOGASTODET = 'DCP'   " & condicionesCompra.Replace("FECHA", "C.FECHACOMPRA") & vbCrLf & _
-              "  GROUP BY MONTH(C.FECHACOMPRA), TG.CODPLANCUENTA   " & vbCrLf & _
+              "  GROUP BY YEAR(C.FECHACOMPRA), MONTH(C.FECHACOMPRA), TG.CODPLANCUENTA   " & vbCrLf & _
               " UNION ALL " & vbCrLf & _
               " SELECT 2 AS COLUMNA,    " & vbCrLf & _
               "  MAX(C.CODCOMPRA) AS CODCOMPRA, MAX(RTRIM(C.NUMCOMPRA)) AS NUMCOMPROBANTE,   " & vbCrLf & _
-              "  MONTH(C.FECHACOMPRA) AS MES,   " & vbCrLf & _
+              "  YEAR(C.FECHACOMPRA) * 100 + MONTH(C.FECHACOMPRA) AS MES,   " & vbCrLf & _
               "  MAX(CONVERT( VARCHAR(10),C.FECHACOMPRA,103)) AS FECHACOMPRA,   " & vbCrLf & _
               "  MAX(C.CODMONEDA) AS CODMONEDA,  SUM(C.TOTALEXENTA) AS IMPORTE,    " & vbCrLf & _
               "  (PR.CODPLANCUENTA) AS CODPLANCUENTA, MAX(RTRIM(PR.APELLIDO)+ ' ' + RTRIM(PR.NOMBRE)) AS PROVEEDOR " & vbCrLf & _
@@ -91,11 +91,11 @@ Partial Public Class ProcesoIntegracionContable
               "  AND T.NUMTIPOCOMPRO = 'DC'      " & vbCrLf & _
               "  AND C.CODCOMPRADIF IS NOT NULL AND C.CODPAGODIF IS NOT NULL     " & vbCrLf & _
               "  AND TG.NUMTIPOGASTODET = 'DCP'  " & condicionesCompra.Replace("FECHA", "C.FECHACOMPRA") & vbCrLf & _
-              "  GROUP BY MONTH(C.FECHACOMPRA), PR.CODPLANCUENTA" & vbCrLf & _
+              "  GROUP BY YEAR(C.FECHACOMPRA), MONTH(C.FECHACOMPRA), PR.CODPLANCUENTA" & vbCrLf & _
               "UNION ALL   " & vbCrLf & _
               " SELECT 1 AS COLUMNA,    " & vbCrLf & _
               " MAX(C.CODCOMPRA) AS CODCOMPRA,  " & vbCrLf & _
-              " MAX(RTRIM(C.NUMCOMPRA)) AS NUMCOMPROBANTE, MONTH(C.FECHACOMPRA) AS MES,  " & vbCrLf & _
+              " MAX(RTRIM(C.NUMCOMPRA)) AS NUMCOMPROBANTE, YEAR(C.FECHACOMPRA) * 100 + MONTH(C.FECHACOMPRA) AS MES,  " & vbCrLf & _
               " MAX(CONVERT( VARCHAR(10),C.FECHACOMPRA,103)) AS FECHACOMPRA,  " & vbCrLf & _
               " MAX(C.CODMONEDA) AS CODMONEDA, SUM(C.TOTALEXENTA) AS IMPORTE,     " & vbCrLf & _
               " PR.CODPLANCUENTA AS CODPLANCUENTA, MAX( RTRIM(PR.APELLIDO)+ ' ' + RTRIM(PR.NOMBRE)) AS PROVEEDOR   " & vbCrLf & _
@@ -109,10 +109,10 @@ Partial Public Class ProcesoIntegracionContable
               "  AND T.NUMTIPOCOMPRO = 'DC'     " & vbCrLf & _
               "  AND C.CODCOMPRADIF IS NOT NULL AND C.CODPAGODIF IS NOT NULL     " & vbCrLf & _
               "  AND TG.NUMTIPOGASTODET = 'DCN'   " & condicionesCompra.Replace("FECHA", "C.FECHACOMPRA") & vbCrLf & _
-              "  GROUP BY MONTH(C.FECHACOMPRA), PR.CODPLANCUENTA " & vbCrLf & _
+              "  GROUP BY YEAR(C.FECHACOMPRA), MONTH(C.FECHACOMPRA), PR.CODPLANCUENTA " & vbCrLf & _
               " UNION ALL   " & vbCrLf & _
               " SELECT 2 AS COLUMNA, MAX(C.CODCOMPRA) AS CODCOMPRA,  " & vbCrLf & _
-              " MAX(RTRIM(C.NUMCOMPRA)) AS NUMCOMPROBANTE,  MONTH(C.FECHACOMPRA) AS MES,  " & vbCrLf & _
+              " MAX(RTRIM(C.NUMCOMPRA)) AS NUMCOMPROBANTE,  YEAR(C.FECHACOMPRA) * 100 + MONTH(C.FECHACOMPRA) AS MES,  " & vbCrLf & _
               " MAX(CONVERT( VARCHAR(10),C.FECHACOMPRA,103)) AS FECHACOMPRA,   " & vbCrLf & _
               " MAX(C.CODMONEDA) AS CODMONEDA, SUM(C.TOTALEXENTA) AS IMPORTE,     " & vbCrLf & _
               " (TG.CODPLANCUENTA) AS CODPLANCUENTA, MAX( RTRIM(PR.APELLIDO)+ ' ' + RTRIM(PR.NOMBRE)) AS PROVEEDOR    " & vbCrLf & _
@@ -127,7 +127,7 @@ Partial Public Class ProcesoIntegracionContable
               "  AND T.NUMTIPOCOMPRO = 'DC' " & vbCrLf & _
               "  AND C.CODCOMPRADIF IS NOT NULL AND C.CODPAGODIF IS NOT NULL  " & vbCrLf & _
               "  AND TG.NUMTIPOGASTODET = 'DCN'    " & condicionesCompra.Replace("FECHA", "C.FECHACOMPRA") & vbCrLf & _
-              "  GROUP BY MONTH(C.FECHACOMPRA), TG.CODPLANCUENTA " & vbCrLf & _
+              "  GROUP BY YEAR(C.FECHACOMPRA), MONTH(C.FECHACOMPRA), TG.CODPLANCUENTA " & vbCrLf & _
               "  ORDER BY MES , COLUMNA , CODPLANCUENTA   " & vbCrLf & _
               " SET @CODASIENTO = (SELECT ISNULL(MAX(CODASIENTO),0) FROM MOVIASIENTO)" & vbCrLf & _
               " SET @NUMMOVIMIENTO = (SELECT ISNULL(MAX(NUMMOVIMIENTO),0) FROM MOVIASIENTO)" & vbCrLf & _
@@ -140,10 +140,10 @@ Partial Public Class ProcesoIntegracionContable
               " SET @SUMADEBE = 0" & vbCrLf & _
               " SET @SUMAHABER = 0" & vbCrLf & _
               " SET @DIFERENCIA = 0" & vbCrLf & _
-              " SET @MES = MONTH(@FECHACOMPRA)" & vbCrLf & _
+              " SET @MES = @ORDENMES" & vbCrLf & _
               " WHILE @@FETCH_STATUS = 0" & vbCrLf & _
               " BEGIN" & vbCrLf & _
-              " IF @MES <> MONTH(@FECHACOMPRA) " & vbCrLf & _
+              " IF @MES <> @ORDENMES " & vbCrLf & _
               " BEGIN" & vbCrLf & _
               " SET @PRIMERO = 0" & vbCrLf & _
               " IF @SUMADEBE > @SUMAHABER" & vbCrLf & _
@@ -186,7 +186,7 @@ Partial Public Class ProcesoIntegracionContable
               " " & condicionesCompra.Replace("FECHA", "C.FECHACOMPRA") & " " & vbCrLf & _
               " AND C.ESTADO = 5 AND PR.CODPLANCUENTA IS NOT NULL  AND TG.CODPLANCUENTA IS NOT NULL " & vbCrLf & _
               " AND T.NUMTIPOCOMPRO = 'DC' AND C.CODCOMPRADIF IS NOT NULL AND C.CODPAGODIF IS NOT NULL" & vbCrLf & _
-              " AND MONTH( C.FECHACOMPRA) = @MES " & vbCrLf & _
+              " AND YEAR(C.FECHACOMPRA) * 100 + MONTH(C.FECHACOMPRA) = @MES " & vbCrLf & _
               " AND (SELECT COUNT(M.CODCOMPRA) FROM MOVIASIENTOMOVI M WHERE M.CODCOMPRA = C.CODCOMPRA) = 0" & vbCrLf & _
               " OPEN CURSORMOVIASIENTOMOVI" & vbCrLf & _
               " FETCH NEXT FROM CURSORMOVIASIENTOMOVI INTO @CODCOM" & vbCrLf & _
@@ -198,7 +198,7 @@ Partial Public Class ProcesoIntegracionContable
               " END" & vbCrLf & _
               " CLOSE CURSORMOVIASIENTOMOVI" & vbCrLf & _
               " DEALLOCATE CURSORMOVIASIENTOMOVI" & vbCrLf & _
-              "  SET @MES = MONTH(@FECHACOMPRA)" & vbCrLf & _
+              "  SET @MES = @ORDENMES" & vbCrLf & _
               " END" & vbCrLf & _
               " IF @COLUMNA = 1  AND ROUND(@IMPORTE,0) > 0" & vbCrLf & _
               " BEGIN" & vbCrLf & _
@@ -251,7 +251,7 @@ Partial Public Class ProcesoIntegracionContable
               " " & condicionesCompra.Replace("FECHA", "C.FECHACOMPRA") & vbCrLf & _
               " AND C.ESTADO = 5 AND PR.CODPLANCUENTA IS NOT NULL  AND TG.CODPLANCUENTA IS NOT NULL " & vbCrLf & _
               " AND T.NUMTIPOCOMPRO = 'DC' AND C.CODCOMPRADIF IS NOT NULL AND C.CODPAGODIF IS NOT NULL" & vbCrLf & _
-              " AND MONTH(C.FECHACOMPRA) = @MES " & vbCrLf & _
+              " AND YEAR(C.FECHACOMPRA) * 100 + MONTH(C.FECHACOMPRA) = @MES " & vbCrLf & _
               " AND (SELECT COUNT(M.CODCOMPRA) FROM MOVIASIENTOMOVI M WHERE M.CODCOMPRA = C.CODCOMPRA) = 0" & vbCrLf & _
               " OPEN CURSORMOVIASIENTOMOVI" & vbCrLf & _
               " FETCH NEXT FROM CURSORMOVIASIENTOMOVI INTO @CODCOM" & vbCrLf & _

@@ -424,7 +424,7 @@ Partial Public Class ProcesoIntegracionContable
                   " WHERE  PR.CODEMPRESA = @EMPRESA " & _
                   " " & condicionesRetencion.Replace("FECHA", "PR.FECHA") & " " & _
                   " AND ISNULL((SELECT (M.CODRETENCION) FROM MOVIASIENTOMOVI M WHERE M.CODRETENCION = (PR.CODRETEN)),0) = 0 " & _
-                  " GROUP BY MONTH(PR.FECHAEMISION), S.CODSUCURSAL " & _
+                  " GROUP BY YEAR(PR.FECHAEMISION), MONTH(PR.FECHAEMISION), S.CODSUCURSAL " & _
                   " ORDER BY FECHARETEN, NUMSUCURSAL   " & _
                   " SET @CODASIENTO = (SELECT ISNULL(MAX(CODASIENTO),0) + 1 FROM MOVIASIENTO) " & _
                   " SET @NUMMOVIMIENTO = (SELECT ISNULL(MAX(NUMMOVIMIENTO),0) + 1 FROM MOVIASIENTO) " & _
@@ -460,7 +460,7 @@ Partial Public Class ProcesoIntegracionContable
                   " " & condicionesRetencion.Replace("FECHA", "PR.FECHA") & " " & _
                   " AND ISNULL((SELECT (M.CODRETENCION) FROM MOVIASIENTOMOVI M WHERE M.CODRETENCION = (PR.CODRETEN)),0) = 0 " & _
                   " AND MONTH(PR.FECHAEMISION) = @MES " & _
-                  " AND YEAR(PR.FECHAEMISION) = @ANO AND S.CODSUCURSAL = @CODSUCURSAL   " & _
+                  " AND YEAR(PR.FECHAEMISION) = YEAR(@FECHARETEN) AND S.CODSUCURSAL = @CODSUCURSAL   " & _
                   " OPEN CURSORMOVIASIENTOMOVI " & _
                   " FETCH NEXT FROM CURSORMOVIASIENTOMOVI INTO @CODRETENCION " & _
                   " WHILE @@FETCH_STATUS = 0 " & _

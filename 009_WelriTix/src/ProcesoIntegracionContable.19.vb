@@ -1086,7 +1086,7 @@ Partial Public Class ProcesoIntegracionContable
                     " AND ISNULL((SELECT (M.CODAJUSTE) FROM MOVIASIENTOMOVI M WHERE M.CODAJUSTE = (AJ.CODAJUSTE)),0) = 0 " & vbNewLine & _
                     " AND (SELECT COUNT(D.CODPRODUCTO) FROM AJUSTEDETALLE D INNER JOIN PRODUCTOS PP ON D.CODPRODUCTO = PP.CODPRODUCTO " & vbNewLine & _
                     " WHERE (PP.CUENTAMERCADERIA IS NULL OR PP.CUENTACOSTO IS NULL) AND D.CODAJUSTE = AJ.CODAJUSTE) = 0 " & vbNewLine & _
-                    " GROUP BY MONTH(AJ.FECHAAJUSTE), AJ.CODSUCURSAL " & vbNewLine & _
+                    " GROUP BY YEAR(AJ.FECHAAJUSTE), MONTH(AJ.FECHAAJUSTE), AJ.CODSUCURSAL " & vbNewLine & _
                     " ORDER BY FECHAAJUSTE, NUMSUCURSAL " & vbNewLine & _
                     "  " & vbNewLine & _
                     " SET @CODASIENTO = (SELECT ISNULL(MAX(CODASIENTO),0) + 1 FROM MOVIASIENTO) " & vbNewLine & _
@@ -1156,7 +1156,7 @@ Partial Public Class ProcesoIntegracionContable
                     " AND ISNULL((SELECT (M.CODAJUSTE) FROM MOVIASIENTOMOVI M WHERE M.CODAJUSTE = (AJ.CODAJUSTE)),0) = 0 " & vbNewLine & _
                     " AND (SELECT COUNT(D.CODPRODUCTO) FROM AJUSTEDETALLE D INNER JOIN PRODUCTOS PP ON D.CODPRODUCTO = PP.CODPRODUCTO " & vbNewLine & _
                     " WHERE (PP.CUENTAMERCADERIA IS NULL OR PP.CUENTACOSTO IS NULL) AND D.CODAJUSTE = AJ.CODAJUSTE) = 0 " & vbNewLine & _
-                    " AND MONTH(AJ.FECHAAJUSTE) = @MES  AND YEAR(AJ.FECHAAJUSTE) = @ANO AND AJ.CODSUCURSAL = @CODSUCURSAL " & vbNewLine & _
+                    " AND MONTH(AJ.FECHAAJUSTE) = @MES  AND YEAR(AJ.FECHAAJUSTE) = YEAR(@FECHAAJUSTE) AND AJ.CODSUCURSAL = @CODSUCURSAL " & vbNewLine & _
                     "  " & vbNewLine & _
                     " OPEN CURSORMOVIASIENTOMOVI " & vbNewLine & _
                     " FETCH NEXT FROM CURSORMOVIASIENTOMOVI INTO @CODAJUSTE " & vbNewLine & _

@@ -56,6 +56,13 @@ Public Class ProcesoIntegracionTests
         Assert.Equal("Se han Integrado 2 Comprobantes...", proceso.CostosDeVentas(1, 1, 22, 0, 1, 412, 0, Fecha("04/02/2026")))
         ' Un asiento por mes: cantidad x costo promedio x cotización de cada venta.
         Assert.Equal("1401 0 4201200|5301 4201200 0", PropuestaDe("CODVENTA", 4121))
+        ' Mensual: septiembre de 2025 y septiembre de 2026 dan un asiento cada uno.
+        Maestros(660)
+        Ejecutar("DELETE FROM VENTASDETALLE WHERE CODVENTA IN (6600, 6601) DELETE FROM VENTAS WHERE CODVENTA IN (6600, 6601)")
+        Venta(6600, 660, "10/09/2025", 1, 1, 1, 2, 55000)
+        Venta(6601, 660, "10/09/2026", 1, 1, 1, 3, 55000)
+        Assert.Equal("Se han Integrado 4 Comprobantes...", proceso.CostosDeVentas(1, 1, 22, 0, 1, 660, 0, Septiembres(660)))
+        Assert.Equal("1401 0 1200|5301 1200 0", PropuestaDe("CODVENTA", 6600))
     End Sub
 
     <Fact>
@@ -149,6 +156,15 @@ Public Class ProcesoIntegracionTests
         Ejecutar("UPDATE COMPRAS SET FECHACOMPRA = '13/02/2026', CODCOMPRA = CODCOMPRA + 2 WHERE CODCOMPRA IN (4200, 4201)")
         Assert.Equal("Se han Integrado 4 Comprobantes...", proceso.DiferenciaCambioMES(1, 1, 0, 0, 1, Fecha("13/02/2026"), 420))
         Assert.Equal("2101 1000 3000|4401 0 1000|5401 3000 0", PropuestaDe("CODCOMPRA", 4202))
+        ' Mensual: septiembre de 2025 y septiembre de 2026 dan un asiento cada uno.
+        Maestros(661)
+        Ejecutar("DELETE FROM COMPRAS WHERE CODCOMPRA IN (6610, 6611) " & _
+            "INSERT INTO COMPRAS(CODCOMPRA, CODEMPRESA, CODSUCURSAL, CODPROVEEDOR, CODCOMPROBANTE, CODTIPOGASTODET, NUMCOMPRA, FECHACOMPRA, ESTADO, CODMONEDA, COTIZACION1, " & _
+            "TOTALEXENTA, CODCOMPRADIF, CODPAGODIF) VALUES(6610, 1, 661, 400, 401, 401, '6610', '12/09/2025', 5, 1, 1, 3000, 4100, 4180) " & _
+            "INSERT INTO COMPRAS(CODCOMPRA, CODEMPRESA, CODSUCURSAL, CODPROVEEDOR, CODCOMPROBANTE, CODTIPOGASTODET, NUMCOMPRA, FECHACOMPRA, ESTADO, CODMONEDA, COTIZACION1, " & _
+            "TOTALEXENTA, CODCOMPRADIF, CODPAGODIF) VALUES(6611, 1, 661, 400, 401, 401, '6611', '12/09/2026', 5, 1, 1, 1000, 4100, 4180)")
+        Assert.Equal("Se han Integrado 4 Comprobantes...", proceso.DiferenciaCambioMES(1, 1, 0, 0, 1, Septiembres(661), 661))
+        Assert.Equal("2101 0 3000|5401 3000 0", PropuestaDe("CODCOMPRA", 6610))
     End Sub
 
     <Fact>
@@ -158,6 +174,15 @@ Public Class ProcesoIntegracionTests
             "VALUES(4210, 1, 421, 400, 400, '4210', '14/02/2026', '14/02/2026', 1, 1, 1, 3000, 0)")
         Assert.Equal("Se han Integrado 2 Comprobantes...", proceso.Retenciones(1, 1, 0, 0, 1, 421, Fecha("14/02/2026"), 1, "14/02/2026"))
         Assert.Equal("1104 3000 0|2201 0 3000", PropuestaDe("CODRETENCION", 4210))
+        ' Mensual: septiembre de 2025 y septiembre de 2026 dan un asiento cada uno.
+        Maestros(662)
+        Ejecutar("DELETE FROM PAGORETENCION WHERE CODRETEN IN (6620, 6621) " & _
+            "INSERT INTO PAGORETENCION(CODRETEN, CODEMPRESA, CODSUCURSAL, CODPROVEEDOR, CODCOMPROBANTE, NUMRETEN, FECHA, FECHAEMISION, CODMONEDA, COTIZACION1, COTIZACION2, IMPORTE, ESTADO) " & _
+            "VALUES(6620, 1, 662, 400, 400, '6620', '14/09/2025', '14/09/2025', 1, 1, 1, 3000, 0) " & _
+            "INSERT INTO PAGORETENCION(CODRETEN, CODEMPRESA, CODSUCURSAL, CODPROVEEDOR, CODCOMPROBANTE, NUMRETEN, FECHA, FECHAEMISION, CODMONEDA, COTIZACION1, COTIZACION2, IMPORTE, ESTADO) " & _
+            "VALUES(6621, 1, 662, 400, 400, '6621', '14/09/2026', '14/09/2026', 1, 1, 1, 1000, 0)")
+        Assert.Equal("Se han Integrado 2 Comprobantes...", proceso.Retenciones(1, 1, 0, 0, 1, 662, Septiembres(662), 3, "30/09/2026"))
+        Assert.Equal("1104 3000 0|2201 0 3000", PropuestaDe("CODRETENCION", 6620))
     End Sub
 
     <Fact>
@@ -168,6 +193,16 @@ Public Class ProcesoIntegracionTests
             "INSERT INTO AJUSTEDETALLE(CODAJUSTE, CODPRODUCTO, CANTIDADAJUSTE, COSTOPROMEDIO) VALUES(4220, 400, 2, 600)")
         Assert.Equal("Se han Integrado 2 Comprobantes...", proceso.Ajustes(1, 1, 17, 0, 1, 422, 0, Fecha("15/02/2026"), 1, "15/02/2026"))
         Assert.Equal("1401 0 1200|5601 1200 0", PropuestaDe("CODAJUSTE", 4220))
+        ' Mensual: septiembre de 2025 y septiembre de 2026 dan un asiento cada uno.
+        Maestros(663)
+        Ejecutar("IF NOT EXISTS (SELECT * FROM CONCEPTO WHERE CODCONCEPTO = 663) INSERT INTO CONCEPTO(CODCONCEPTO, DESCONCEPTO) VALUES(663, 'AJUSTE') " & _
+            "DELETE FROM AJUSTEDETALLE WHERE CODAJUSTE IN (6630, 6631) DELETE FROM AJUSTE WHERE CODAJUSTE IN (6630, 6631)")
+        For Each ajuste As Object() In New Object()() {New Object() {6630, "15/09/2025", 2}, New Object() {6631, "15/09/2026", 3}}
+            Ejecutar("INSERT INTO AJUSTE(CODAJUSTE, CODEMPRESA, CODSUCURSAL, CODCOMPROBANTE, CODCONCEPTO, NUMAJUSTE, FECHAAJUSTE, CODMONEDA, COTIZACION1, COTIZACION2, TIPOAJUSTE, ESTADO) " & _
+                "VALUES(@0, 1, 663, 402, 663, @0, @1, 1, 1, 1, 0, NULL) INSERT INTO AJUSTEDETALLE(CODAJUSTE, CODPRODUCTO, CANTIDADAJUSTE, COSTOPROMEDIO) VALUES(@0, 400, @2, 600)", ajuste)
+        Next
+        Assert.Equal("Se han Integrado 2 Comprobantes...", proceso.Ajustes(1, 1, 17, 0, 1, 663, 0, Septiembres(663), 3, "30/09/2026"))
+        Assert.Equal("1401 0 1200|5601 1200 0", PropuestaDe("CODAJUSTE", 6630))
     End Sub
 
     <Fact>
@@ -192,6 +227,20 @@ Public Class ProcesoIntegracionTests
         Assert.Equal("1401 1600 0|1402 0 1600", PropuestaDe("CODORDENPRODUCCIONDERIVADO", 4231))
         Assert.Equal("1401 1700 0|1402 0 1700", PropuestaDe("CODORDENPRODUCCIONFABRICA", 4232))
         Assert.Equal("1401 1800 0|1402 0 1800", PropuestaDe("CODORDENPRODCOCINADO", 4233))
+        ' Mensuales: septiembre de 2025 y septiembre de 2026 dan un asiento cada uno.
+        Maestros(664)
+        Ejecutar("DELETE FROM ORDENPRODUCCIONMATERIAPRIMA WHERE CODORDENPRODUCCION IN (6640, 6641) DELETE FROM ORDENPRODUCCION WHERE CODORDENPRODUCCION IN (6640, 6641) " & _
+            "DELETE FROM ORDENPRODUCCIONDERIVADOMATERIAPRIMA WHERE CODORDENPRODUCCION IN (6640, 6641) DELETE FROM ORDENPRODUCCIONDERIVADO WHERE CODORDENPRODUCCION IN (6640, 6641)")
+        For Each orden As Object() In New Object()() {New Object() {6640, "16/09/2025", 10}, New Object() {6641, "16/09/2026", 20}}
+            Ejecutar("INSERT INTO ORDENPRODUCCION(CODORDENPRODUCCION, CODEMPRESA, CODSUCURSAL, NUMEROOP, FECHAOP, CODMONEDA, COTIZACION1, COTIZACION2) VALUES(@0, 1, 664, CONVERT(VARCHAR, @0), @1, 1, 1, 1) " & _
+                "INSERT INTO ORDENPRODUCCIONMATERIAPRIMA(CODORDENPRODUCCION, CODPRODUCTO, CODPRODUCTOMATERIAPRIMA, CANTIDAD, COSTO) VALUES(@0, 400, 401, @2, 150) " & _
+                "INSERT INTO ORDENPRODUCCIONDERIVADO(CODORDENPRODUCCION, CODEMPRESA, CODSUCURSAL, NUMEROOP, FECHAOP, CODMONEDA, COTIZACION1, COTIZACION2) VALUES(@0, 1, 664, CONVERT(VARCHAR, @0), @1, 1, 1, 1) " & _
+                "INSERT INTO ORDENPRODUCCIONDERIVADOMATERIAPRIMA(CODORDENPRODUCCION, CODPRODUCTO, CODPRODUCTOMATERIAPRIMA, CANTIDAD, COSTO) VALUES(@0, 400, 401, @2, 160)", orden)
+        Next
+        Assert.Equal("Se han Integrado 2 Comprobantes...", proceso.OrdenProduccionBalanceados(1, 1, 28, 0, 1, 664, 0, Septiembres(664), 3, "30/09/2026"))
+        Assert.Equal("Se han Integrado 2 Comprobantes...", proceso.OrdenProduccionDerivados(1, 1, 28, 0, 1, 664, 0, Septiembres(664), 3, "30/09/2026"))
+        Assert.Equal("1401 1500 0|1402 0 1500", PropuestaDe("CODORDENPRODUCCION", 6640))
+        Assert.Equal("1401 1600 0|1402 0 1600", PropuestaDe("CODORDENPRODUCCIONDERIVADO", 6640))
     End Sub
 
     <Fact>
@@ -271,5 +320,10 @@ Public Class ProcesoIntegracionTests
         Assert.Equal("5501 50000 0|2101 55000 1", Texto("SELECT D.CODPLANCUENTA, D.IMPORTENETOGRAVADO, D.TIPOMOVIMIENTO FROM CONCOMPRAS C " & _
             "INNER JOIN CONCOMPRASDETALLE D ON C.CODCONCOMPRA = D.CODCONCOMPRA WHERE C.CODCOMPRA = 4271 ORDER BY D.CONLINEA"))
     End Sub
+
+    ''' <summary>El filtro de la pantalla de septiembre de 2025 a septiembre de 2026, con la sucursal de la prueba.</summary>
+    Private Function Septiembres(ByVal codSucursal As Long) As String
+        Return "AND FECHA >= CAST('01/09/2025' AS DATETIME) AND FECHA <= CAST('30/09/2026' AS DATETIME) AND S.CODSUCURSAL = " & codSucursal & " "
+    End Function
 
 End Class

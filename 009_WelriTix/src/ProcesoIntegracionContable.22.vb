@@ -379,7 +379,7 @@ Partial Public Class ProcesoIntegracionContable
                   " AND ISNULL((SELECT (M.CODORDENPRODUCCIONFABRICA) FROM MOVIASIENTOMOVI M WHERE M.CODORDENPRODUCCIONFABRICA = (OP.CODORDENPRODUCCION)),0) = 0 " & _
                   " AND (SELECT COUNT(MP.CODPRODUCTOMATERIAPRIMA) FROM ORDENPRODUCCIONMATERIAPRIMAFABRICA MP INNER JOIN PRODUCTOS PP ON MP.CODPRODUCTOMATERIAPRIMA = PP.CODPRODUCTO " & _
                   " WHERE PP.CUENTAMERCADERIA IS NULL AND MP.CODORDENPRODUCCION = OP.CODORDENPRODUCCION) = 0 " & _
-                  " GROUP BY MONTH(OP.FECHAOP), OP.CODSUCURSAL " & _
+                  " GROUP BY YEAR(OP.FECHAOP), MONTH(OP.FECHAOP), OP.CODSUCURSAL " & _
                   " ORDER BY ORDENFECHA, NUMSUCURSALOP " & _
                   " SET @CODASIENTO = (SELECT ISNULL(MAX(CODASIENTO),0) + 1 FROM MOVIASIENTO) " & _
                   " SET @NUMMOVIMIENTO = (SELECT ISNULL(MAX(NUMMOVIMIENTO),0) + 1 FROM MOVIASIENTO) " & _
@@ -412,7 +412,7 @@ Partial Public Class ProcesoIntegracionContable
                   " INNER JOIN SUCURSAL S ON  OP.CODSUCURSAL = S.CODSUCURSAL " & _
                   " WHERE OP.CODEMPRESA = @CODEMPRESA " & _
                   " AND MONTH(OP.FECHAOP) = MONTH(@FECHAOP) " & _
-                  " AND YEAR(OP.FECHAOP) = @ANO " & _
+                  " AND YEAR(OP.FECHAOP) = YEAR(@FECHAOP) " & _
                   " AND OP.CODSUCURSAL = @CODSUCURSALOP " & _
                   " " & condicionesProduccion.Replace("FECHA", "OP.FECHAOP") & " " & _
                   " AND P.CUENTAMERCADERIA IS NOT NULL " & _
@@ -429,7 +429,7 @@ Partial Public Class ProcesoIntegracionContable
                   " INNER JOIN SUCURSAL S ON  OP.CODSUCURSAL = S.CODSUCURSAL " & _
                   " WHERE OP.CODEMPRESA = @CODEMPRESA " & _
                   " AND MONTH(OP.FECHAOP) = MONTH(@FECHAOP) " & _
-                  " AND YEAR(OP.FECHAOP) = @ANO " & _
+                  " AND YEAR(OP.FECHAOP) = YEAR(@FECHAOP) " & _
                   " AND OP.CODSUCURSAL = @CODSUCURSALOP " & _
                   " " & condicionesProduccion.Replace("FECHA", "OP.FECHAOP") & " " & _
                   " AND P.CUENTAMERCADERIA IS NOT NULL " & _
@@ -492,7 +492,7 @@ Partial Public Class ProcesoIntegracionContable
                   " AND P.CUENTAMERCADERIA IS NOT NULL " & _
                   " AND PP.CUENTAMERCADERIA IS NOT NULL " & _
                   " AND MONTH(OP.FECHAOP) = MONTH(@FECHAOP) " & _
-                  " AND YEAR(OP.FECHAOP) = @ANO " & _
+                  " AND YEAR(OP.FECHAOP) = YEAR(@FECHAOP) " & _
                   " AND OP.CODSUCURSAL = @CODSUCURSALOP " & _
                   " " & condicionesProduccion.Replace("FECHA", "OP.FECHAOP") & " " & _
                   " AND (SELECT COUNT(CODORDENPRODUCCIONFABRICA) FROM MOVIASIENTOMOVI M WHERE M.CODORDENPRODUCCIONFABRICA = OP.CODORDENPRODUCCION) = 0 " & _

@@ -392,7 +392,7 @@ Partial Public Class ProcesoIntegracionContable
             sql = sql & " AND ISNULL((SELECT (M.CODORDENPRODCOCINADO) FROM MOVIASIENTOMOVI M WHERE M.CODORDENPRODCOCINADO = (OP.CODORDENPROD)),0) = 0 " & vbNewLine
             sql = sql & " AND (SELECT COUNT(MP.CODPRODUCTO) FROM ORDENPRODCOCINADOMP MP INNER JOIN PRODUCTOS PP ON MP.CODPRODUCTOMP = PP.CODPRODUCTO " & vbNewLine
             sql = sql & " WHERE PP.CUENTAMERCADERIA IS NULL AND MP.CODORDENPROD = OP.CODORDENPROD) = 0 " & vbNewLine
-            sql = sql & " GROUP BY MONTH(OP.FECHAOP), OP.CODSUCURSAL " & vbNewLine
+            sql = sql & " GROUP BY YEAR(OP.FECHAOP), MONTH(OP.FECHAOP), OP.CODSUCURSAL " & vbNewLine
             sql = sql & " ORDER BY ORDENFECHA, NUMSUCURSALOP " & vbNewLine
             sql = sql & " SET @CODASIENTO = (SELECT ISNULL(MAX(CODASIENTO),0) + 1 FROM MOVIASIENTO) " & vbNewLine
             sql = sql & " SET @NUMMOVIMIENTO = (SELECT ISNULL(MAX(NUMMOVIMIENTO),0) + 1 FROM MOVIASIENTO) " & vbNewLine
@@ -426,7 +426,7 @@ Partial Public Class ProcesoIntegracionContable
             sql = sql & " INNER JOIN SUCURSAL S ON  OP.CODSUCURSAL = S.CODSUCURSAL " & vbNewLine
             sql = sql & " WHERE OP.CODEMPRESA = @CODEMPRESA " & vbNewLine
             sql = sql & " AND MONTH(OP.FECHAOP) = MONTH(@FECHAOP) " & vbNewLine
-            sql = sql & " AND YEAR(OP.FECHAOP) = @ANO " & vbNewLine
+            sql = sql & " AND YEAR(OP.FECHAOP) = YEAR(@FECHAOP) " & vbNewLine
             sql = sql & " AND OP.CODSUCURSAL = @CODSUCURSALOP " & vbNewLine
             sql = sql & " " & condicionesProduccion.Replace("FECHA", "OP.FECHAOP") & " " & vbNewLine
             sql = sql & " AND P.CUENTAMERCADERIA IS NOT NULL " & vbNewLine
@@ -444,7 +444,7 @@ Partial Public Class ProcesoIntegracionContable
             sql = sql & " INNER JOIN SUCURSAL S ON  OP.CODSUCURSAL = S.CODSUCURSAL " & vbNewLine
             sql = sql & " WHERE OP.CODEMPRESA = @CODEMPRESA " & vbNewLine
             sql = sql & " AND MONTH(OP.FECHAOP) = MONTH(@FECHAOP) " & vbNewLine
-            sql = sql & " AND YEAR(OP.FECHAOP) = @ANO " & vbNewLine
+            sql = sql & " AND YEAR(OP.FECHAOP) = YEAR(@FECHAOP) " & vbNewLine
             sql = sql & " AND OP.CODSUCURSAL = @CODSUCURSALOP " & vbNewLine
             sql = sql & " " & condicionesProduccion.Replace("FECHA", "OP.FECHAOP") & " " & vbNewLine
             sql = sql & " AND P.CUENTAMERCADERIA IS NOT NULL " & vbNewLine
@@ -507,7 +507,7 @@ Partial Public Class ProcesoIntegracionContable
             sql = sql & " AND P.CUENTAMERCADERIA IS NOT NULL " & vbNewLine
             sql = sql & " AND PP.CUENTAMERCADERIA IS NOT NULL " & vbNewLine
             sql = sql & " AND MONTH(OP.FECHAOP) = MONTH(@FECHAOP) " & vbNewLine
-            sql = sql & " AND YEAR(OP.FECHAOP) = @ANO " & vbNewLine
+            sql = sql & " AND YEAR(OP.FECHAOP) = YEAR(@FECHAOP) " & vbNewLine
             sql = sql & " AND OP.CODSUCURSAL = @CODSUCURSALOP " & vbNewLine
             sql = sql & " " & condicionesProduccion.Replace("FECHA", "OP.FECHAOP") & " " & vbNewLine
             sql = sql & " AND (SELECT COUNT(M.CODORDENPRODCOCINADO) FROM MOVIASIENTOMOVI M WHERE M.CODORDENPRODCOCINADO = OP.CODORDENPROD) = 0 " & vbNewLine

@@ -856,7 +856,7 @@ Partial Public Class ProcesoIntegracionContable
                   " WHERE TRD.CODTRANSFERENCIA = TR.CODTRANSFERENCIA  AND  P.CUENTAMERCADERIA = PP.CUENTAMERCADERIA ) = 0 " & vbCrLf & _
                   " OR ( (SELECT COUNT(TRD.CODPRODUCTO) FROM TRANSFERENCIASDETALLE TRD INNER JOIN PRODUCTOS P ON TRD.CODPRODUCTO = P.CODPRODUCTO " & vbCrLf & _
                   " WHERE TRD.CODTRANSFERENCIA = TR.CODTRANSFERENCIA  AND  P.CUENTAMERCADERIA = PP.CUENTAMERCADERIA ) > 0 )) " & vbCrLf & _
-                  " GROUP BY MONTH(TR.FECHATRANSFERENCIA), TR.SUCURSALDESTINO " & vbCrLf & _
+                  " GROUP BY YEAR(TR.FECHATRANSFERENCIA), MONTH(TR.FECHATRANSFERENCIA), TR.SUCURSALDESTINO " & vbCrLf & _
                   "" & vbCrLf & _
                   " UNION ALL " & vbCrLf & _
                   " SELECT TR.SUCURSALDESTINO AS CODSUCURSALDESTINO, " & vbCrLf & _
@@ -880,7 +880,7 @@ Partial Public Class ProcesoIntegracionContable
                   " FROM MOVIASIENTOMOVI M WHERE M.CODTRANSFERENCIA = TR.CODTRANSFERENCIA) = 0 " & vbCrLf & _
                   " AND S.NUMSUCURSAL NOT LIKE '06%' " & vbCrLf & _
                   " " & condicionesTransferenciasProduccion & " " & vbCrLf & _
-                  " GROUP BY MONTH(TR.FECHATRANSFERENCIA), TR.SUCURSALDESTINO " & vbCrLf & _
+                  " GROUP BY YEAR(TR.FECHATRANSFERENCIA), MONTH(TR.FECHATRANSFERENCIA), TR.SUCURSALDESTINO " & vbCrLf & _
                   "" & vbCrLf & _
                   " ORDER BY FECHATRANSFERENCIA, NUMSUCURSALDESTINO " & vbCrLf & _
                   " SET @CODASIENTO = (SELECT ISNULL(MAX(CODASIENTO),0) + 1 FROM MOVIASIENTO) " & vbCrLf & _
@@ -927,7 +927,7 @@ Partial Public Class ProcesoIntegracionContable
                   " AND P.CUENTAMERCADERIA IS NULL) = 0 " & vbCrLf & _
                   " AND (SELECT COUNT(M.CODTRANSFERENCIA) " & vbCrLf & _
                   " FROM MOVIASIENTOMOVI M WHERE M.CODTRANSFERENCIA = TR.CODTRANSFERENCIA) = 0 " & vbCrLf & _
-                  " AND MONTH(TR.FECHATRANSFERENCIA) = @MES AND YEAR(TR.FECHATRANSFERENCIA) = @ANO AND TR.SUCURSALDESTINO = @CODSUCURSALDESTINO " & vbCrLf & _
+                  " AND MONTH(TR.FECHATRANSFERENCIA) = @MES AND YEAR(TR.FECHATRANSFERENCIA) = YEAR(@FECHATRANSFERENCIA) AND TR.SUCURSALDESTINO = @CODSUCURSALDESTINO " & vbCrLf & _
                   " " & condicionesTransferencias.Replace("FECHA", "TR.FECHATRANSFERENCIA") & " " & vbCrLf & _
                   " AND S.NUMSUCURSAL NOT LIKE '06%' " & vbCrLf & _
                   " AND ((SELECT COUNT(TRD.CODPRODUCTO) FROM TRANSFERENCIASDETALLE TRD INNER JOIN PRODUCTOS P ON TRD.CODPRODUCTO = P.CODPRODUCTO " & vbCrLf & _
@@ -950,7 +950,7 @@ Partial Public Class ProcesoIntegracionContable
                   " AND P.CUENTAMERCADERIA IS NULL) = 0 " & vbCrLf & _
                   " AND (SELECT COUNT(M.CODTRANSFERENCIA) " & vbCrLf & _
                   " FROM MOVIASIENTOMOVI M WHERE M.CODTRANSFERENCIA = TR.CODTRANSFERENCIA) = 0 " & vbCrLf & _
-                  " AND MONTH(TR.FECHATRANSFERENCIA) = @MES AND YEAR(TR.FECHATRANSFERENCIA) = @ANO AND TR.SUCURSALDESTINO = @CODSUCURSALDESTINO " & vbCrLf & _
+                  " AND MONTH(TR.FECHATRANSFERENCIA) = @MES AND YEAR(TR.FECHATRANSFERENCIA) = YEAR(@FECHATRANSFERENCIA) AND TR.SUCURSALDESTINO = @CODSUCURSALDESTINO " & vbCrLf & _
                   " " & condicionesTransferenciasProduccion & " " & vbCrLf & _
                   " AND S.NUMSUCURSAL NOT LIKE '06%' " & vbCrLf & _
                   "" & vbCrLf & _
@@ -1681,7 +1681,7 @@ Partial Public Class ProcesoIntegracionContable
                   " WHERE TRD.CODTRANSFERENCIA = TR.CODTRANSFERENCIA  AND  P.CUENTAMERCADERIA = PP.CUENTAMERCADERIA ) = 0 " & vbCrLf & _
                   " OR ( (SELECT COUNT(TRD.CODPRODUCTO) FROM TRANSFERENCIASDETALLE TRD INNER JOIN PRODUCTOS P ON TRD.CODPRODUCTO = P.CODPRODUCTO " & vbCrLf & _
                   " WHERE TRD.CODTRANSFERENCIA = TR.CODTRANSFERENCIA  AND  P.CUENTAMERCADERIA = PP.CUENTAMERCADERIA ) > 0 )) " & vbCrLf & _
-                  " GROUP BY MONTH(TR.FECHATRANSFERENCIA), SD.CODSUCURSALPERTENECE" & vbCrLf & _
+                  " GROUP BY YEAR(TR.FECHATRANSFERENCIA), MONTH(TR.FECHATRANSFERENCIA), SD.CODSUCURSALPERTENECE" & vbCrLf & _
                   "" & vbCrLf & _
                   " UNION ALL " & vbCrLf & _
                   " SELECT SD.CODSUCURSALPERTENECE AS CODSUCURSALDESTINO, " & vbCrLf & _
@@ -1706,7 +1706,7 @@ Partial Public Class ProcesoIntegracionContable
                   " FROM MOVIASIENTOMOVI M WHERE M.CODTRANSFERENCIA = TR.CODTRANSFERENCIA) = 0 " & vbCrLf & _
                   "  " & condicionesTransferenciasProduccion & " " & vbCrLf & _
                   " AND S.NUMSUCURSAL NOT LIKE '06%' " & vbCrLf & _
-                  " GROUP BY MONTH(TR.FECHATRANSFERENCIA), SD.CODSUCURSALPERTENECE" & vbCrLf & _
+                  " GROUP BY YEAR(TR.FECHATRANSFERENCIA), MONTH(TR.FECHATRANSFERENCIA), SD.CODSUCURSALPERTENECE" & vbCrLf & _
                   "" & vbCrLf & _
                   " ORDER BY FECHATRANSFERENCIA, NUMSUCURSALDESTINO " & vbCrLf & _
                   " SET @CODASIENTO = (SELECT ISNULL(MAX(CODASIENTO),0) + 1 FROM MOVIASIENTO) " & vbCrLf & _
@@ -1753,7 +1753,7 @@ Partial Public Class ProcesoIntegracionContable
                   " AND P.CUENTAMERCADERIA IS NULL) = 0 " & vbCrLf & _
                   " AND (SELECT COUNT(M.CODTRANSFERENCIA) " & vbCrLf & _
                   " FROM MOVIASIENTOMOVI M WHERE M.CODTRANSFERENCIA = TR.CODTRANSFERENCIA) = 0 " & vbCrLf & _
-                  " AND MONTH(TR.FECHATRANSFERENCIA) = @MES  AND YEAR(TR.FECHATRANSFERENCIA) = @ANO AND SD.CODSUCURSALPERTENECE = @CODSUCURSALDESTINO " & vbCrLf & _
+                  " AND MONTH(TR.FECHATRANSFERENCIA) = @MES  AND YEAR(TR.FECHATRANSFERENCIA) = YEAR(@FECHATRANSFERENCIA) AND SD.CODSUCURSALPERTENECE = @CODSUCURSALDESTINO " & vbCrLf & _
                   " " & condicionesTransferencias.Replace("FECHA", "TR.FECHATRANSFERENCIA") & " " & vbCrLf & _
                   " AND S.NUMSUCURSAL NOT LIKE '06%' " & vbCrLf & _
                   " AND ((SELECT COUNT(TRD.CODPRODUCTO) FROM TRANSFERENCIASDETALLE TRD INNER JOIN PRODUCTOS P ON TRD.CODPRODUCTO = P.CODPRODUCTO " & vbCrLf & _
@@ -1775,7 +1775,7 @@ Partial Public Class ProcesoIntegracionContable
                   " AND P.CUENTAMERCADERIA IS NULL) = 0 " & vbCrLf & _
                   " AND (SELECT COUNT(M.CODTRANSFERENCIA) " & vbCrLf & _
                   " FROM MOVIASIENTOMOVI M WHERE M.CODTRANSFERENCIA = TR.CODTRANSFERENCIA) = 0 " & vbCrLf & _
-                  " AND MONTH(TR.FECHATRANSFERENCIA) = @MES  AND YEAR(TR.FECHATRANSFERENCIA) = @ANO AND SD.CODSUCURSALPERTENECE = @CODSUCURSALDESTINO " & vbCrLf & _
+                  " AND MONTH(TR.FECHATRANSFERENCIA) = @MES  AND YEAR(TR.FECHATRANSFERENCIA) = YEAR(@FECHATRANSFERENCIA) AND SD.CODSUCURSALPERTENECE = @CODSUCURSALDESTINO " & vbCrLf & _
                   " " & condicionesTransferenciasProduccion & " " & vbCrLf & _
                   " AND S.NUMSUCURSAL NOT LIKE '06%' " & vbCrLf & _
                   "" & vbCrLf & _

@@ -64,6 +64,7 @@ Partial Public Class IntegracionContable
             sql = ""
 
             cuentaIva = CargarParametrosContables(codEmpresa, "CUENTAIVADEBE")
+            Dim cenCostoDefecto As Long = cenCosto
 
             While dr.Read()
 
@@ -104,6 +105,8 @@ Partial Public Class IntegracionContable
                 End If
                 If Not dr("CODCENTRO") = 0 Then
                     cenCosto = dr("CODCENTRO")
+                Else
+                    cenCosto = cenCostoDefecto
                 End If
                 comentarioD = "Compra s/ Doc.Nº: " + AllTrim(dr("NUMCOMPROBANTE")) + " del " & dr("FECCOMPROBANTE") & " " & dr("PROVEEDOR")
                 comentarioH = "Compra s/ Doc.Nº: " + AllTrim(dr("NUMCOMPROBANTE")) + " del " & dr("FECCOMPROBANTE") & " " & dr("PROVEEDOR")
@@ -180,6 +183,7 @@ Partial Public Class IntegracionContable
                         End While
 
                     Catch ex As Exception
+                        Throw
                     Finally
                         dr1.Close()
 
@@ -236,8 +240,8 @@ Partial Public Class IntegracionContable
             MsgBox(ex.ToString)
             Try
                 myTrans.Rollback("IntegracionContableProveedores")
-            Catch ex1 As SqlException
-                If myTrans.Connection IsNot Nothing Then
+            Catch ex1 As Exception
+                If myTrans IsNot Nothing AndAlso myTrans.Connection IsNot Nothing Then
                     Proveedores = "Ha ocurrido un error al iniciar la integración. Verifique los parametros!"
                     Exit Function
                 End If

@@ -103,6 +103,8 @@ Partial Public Class IntegracionContable
             Dim buscaCodVenta As Long = 0
             Dim buscaNumComprobante As String = ""
             Dim cantComprobantes As Integer
+            Dim cenCostoDefecto As Long = cenCosto
+            Dim codTipoGastoDetDefecto As Long = codTipoGastoDet
             While dr.Read
                 importeExenta = dr.Item("IMPORTEEXENTA")
                 importeExenta = importeExenta.Replace(".", "")
@@ -127,9 +129,13 @@ Partial Public Class IntegracionContable
                 cuentaD = dr.Item("CUENTADEBE")
                 If Not dr.Item("CODTIPOGASTODET") = 0 Then
                     codTipoGastoDet = dr.Item("CODTIPOGASTODET")
+                Else
+                    codTipoGastoDet = codTipoGastoDetDefecto
                 End If
                 If Not dr.Item("CODCENTRO") = 0 Then
                     cenCosto = dr.Item("CODCENTRO")
+                Else
+                    cenCosto = cenCostoDefecto
                 End If
                 If buscaCodVenta = dr.Item("CODCOMPRA") Then
                     If cantComprobantes = 2 Then
@@ -192,6 +198,7 @@ Partial Public Class IntegracionContable
                     End While
                 Catch ex As Exception
                     MsgBox(ex.ToString)
+                    Return ("Ha ocurrido un error al iniciar la integración. Verifique los parametros!")
                 Finally
                     dr1.Close()
                 End Try
@@ -212,6 +219,7 @@ Partial Public Class IntegracionContable
         End Try
 
         Try
+            myTrans = Nothing
             ser = New ABD
             cnn = New SqlConnection
             cnn = ser.Abrir()
@@ -223,7 +231,9 @@ Partial Public Class IntegracionContable
             myTrans.Commit()
         Catch ex As Exception
             Try
-                myTrans.Rollback("IntegracionContableCompras")
+                If myTrans IsNot Nothing Then
+                    myTrans.Rollback("IntegracionContableCompras")
+                End If
             Catch ex2 As SqlException
                 If myTrans.Connection IsNot Nothing Then
                     Return ("Ha ocurrido un error al iniciar la integración. Verifique los parametros!")

@@ -571,6 +571,7 @@ Partial Public Class IntegracionContable
                 dr.Read()
                 _Cantidad = dr.Item("CONTADOR")
             Catch ex As Exception
+                Throw
 
             Finally
                 dr.Close()

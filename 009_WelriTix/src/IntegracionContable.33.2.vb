@@ -600,7 +600,7 @@ Partial Public Class IntegracionContable
                 dr.Read()
                 nroComprobante = dr.Item("CONTADOR")
             Catch ef As Exception
-                MsgBox(ef.ToString)
+                Throw
             Finally
                 dr.Close()
             End Try
@@ -619,8 +619,8 @@ Partial Public Class IntegracionContable
             MsgBox(ex.ToString)
             Try
                 myTrans.Rollback("IntegracionCobros")
-            Catch ex2 As SqlException
-                If Not myTrans.Connection Is Nothing Then
+            Catch ex2 As Exception
+                If Not myTrans Is Nothing AndAlso Not myTrans.Connection Is Nothing Then
                     Return "Ha ocurrido un error al iniciar la integración. Verifique los parametros!"
                 End If
             End Try

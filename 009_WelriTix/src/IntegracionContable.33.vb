@@ -220,6 +220,7 @@ Partial Public Class IntegracionContable
         sql = sql & "           SET @IMPORTEGRAVADADETALLE =  ROUND(@IMPORTEGRAVADADETALLE, @CANDECIMALES) - @IMPORTEEXENTADETALLE " & vbCrLf
         sql = sql & "           INSERT INTO CONCOMPRASDETALLE(CODCONCOMPRA, CONLINEA, CODPLANCUENTA,IMPORTEEXENTO, IMPORTENETOGRAVADO, TIPOMOVIMIENTO, COMENTARIO) " & vbCrLf
         sql = sql & "           VALUES (@CODCONCOMPRA, @CONLINEA, @CUENTACOMPRADETALLE, @IMPORTEEXENTADETALLE, @IMPORTEGRAVADADETALLE, 1 ,@COMENTARIOD) " & vbCrLf
+        sql = sql & "           SET @IMPORTEEXENTADETALLE = 0 " & vbCrLf
         sql = sql & "       END " & vbCrLf
         sql = sql & "       END " & vbCrLf
         sql = sql & "       FETCH NEXT FROM CURSORDETALLECONTADO INTO @CUENTACOMPRADETALLE, @IMPORTEGRAVADADETALLE " & vbCrLf
@@ -294,7 +295,7 @@ Partial Public Class IntegracionContable
                 dr.Read()
                 Registros = dr.Item("CONTADOR")
             Catch ex As Exception
-
+                Throw
             Finally
                 dr.Close()
             End Try

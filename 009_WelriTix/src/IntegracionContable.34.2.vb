@@ -369,7 +369,7 @@ DECLARE @TABLA TABLE(ORDEN INT, CODPAGANZA NUMERIC(18), IMPORTE NUMERIC(18,5), C
  AND (SELECT COUNT(TD.CODTIPODEBITO) FROM PAGANZAS PA 
  INNER JOIN CHEQUEEMITIDO CH ON CH.CODPAGANZAS = PA.CODPAGANZAS 
  INNER JOIN DEBITOS D ON CH.NUMEROCHEQUE = D.NUMBOLETA AND CH.CODBANCO = D.CODBANCO 
- INNER JOIN TIPODEBITO TD ON D.CODTIPODEBITO = D.CODTIPODEBITO 
+ INNER JOIN TIPODEBITO TD ON D.CODTIPODEBITO = TD.CODTIPODEBITO 
  WHERE PA.CODPAGANZAS = P.CODPAGANZAS AND TD.CODPLANCUENTA IS NULL) 
  = 0 
  " & condicionesPagos & " 
@@ -432,7 +432,7 @@ DECLARE @TABLA TABLE(ORDEN INT, CODPAGANZA NUMERIC(18), IMPORTE NUMERIC(18,5), C
  FETCH NEXT FROM CURSORMOVIASIENTO INTO @ORDEN, @COLUMNA, @IMPORTE, @CUENTACONTABLE, @CODPAGANZA, 
                         @NUMCOMPROBANTE, @FECHA, @CODSUCURSAL, @PROV, @COMENTAINFORME, @RETNRO 
 
- IF  @CODANTERIOR <> @CODPAGANZA 
+ IF  @CODANTERIOR <> @CODPAGANZA OR @@FETCH_STATUS <> 0 
    BEGIN 
      SET @DIFERENCIA = ABS(@SUMADEBE - @SUMAHABER)
      IF @SUMADEBE > @SUMAHABER 
@@ -452,6 +452,7 @@ DECLARE @TABLA TABLE(ORDEN INT, CODPAGANZA NUMERIC(18), IMPORTE NUMERIC(18,5), C
  SELECT @CONTADOR AS CONTADOR 
  "
         Try
+            myTrans = Nothing
             ser = New BD.ABD
             cnn = New SqlClient.SqlConnection
             cnn = ser.Abrir
@@ -466,7 +467,7 @@ DECLARE @TABLA TABLE(ORDEN INT, CODPAGANZA NUMERIC(18), IMPORTE NUMERIC(18,5), C
                 dr.Read()
                 contadorcomp = dr("CONTADOR")
             Catch ex As Exception
-                MsgBox(ex.ToString)
+                Throw
             Finally
                 dr.Close()
             End Try
@@ -489,7 +490,9 @@ DECLARE @TABLA TABLE(ORDEN INT, CODPAGANZA NUMERIC(18), IMPORTE NUMERIC(18,5), C
         Catch ex As Exception
             MsgBox(ex.ToString)
             Try
-                myTrans.Rollback("IntegracionPagos")
+                If myTrans IsNot Nothing Then
+                    myTrans.Rollback("IntegracionPagos")
+                End If
             Catch exp As SqlException
                 If myTrans.Connection IsNot Nothing Then
                     Return "Ha ocurrido un error al iniciar la integración. Verifique los parametros!"

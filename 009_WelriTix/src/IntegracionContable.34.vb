@@ -373,6 +373,7 @@ Partial Public Class IntegracionContable
                 If myTrans.Connection IsNot Nothing Then
                     Return "Ha ocurrido un error al iniciar la integración. Verifique los parametros!"
                 End If
+            Catch exRb As Exception
             Finally
             End Try
             Return "Ha ocurrido un error al iniciar la integración. Verifique los parametros!"

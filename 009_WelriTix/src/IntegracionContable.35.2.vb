@@ -135,7 +135,7 @@ Partial Public Class IntegracionContable
              " INNER JOIN PROVEEDOR PR ON P.CODPROVEEDOR = PR.CODPROVEEDOR " & vbNewLine &
              " INNER JOIN TIPOPAGO TP ON P.CODTIPOPAGO = TP.CODTIPOPAGO " & vbNewLine &
              " INNER JOIN SUCURSAL SU ON  P.CODSUCURSAL = SU.CODSUCURSAL " & vbNewLine &
-             " INNER JOIN CHEQUEEMITIDO CH ON CH.CODPAGANZAS = P.CODPAGANZAS " & vbNewLine &
+             " INNER JOIN CHEQUEEMITIDO CH ON CH.CODPAGANZAS = P.CODPAGANZAS AND P.CODTIPOPAGO = CH.CODTIPOPAGO " & vbNewLine &
              " INNER JOIN TIPOCOMPROBANTE TC ON P.CODCOMPROBANTE = TC.CODCOMPROBANTE " & vbNewLine &
              " WHERE PR.CODPLANCUENTA IS NOT NULL " & vbNewLine &
              " AND PR.CODPLANCTAanticipo IS NOT NULL " & vbNewLine &
@@ -413,7 +413,7 @@ Partial Public Class IntegracionContable
              " END " & vbNewLine &
              " FETCH NEXT FROM CURSORMOVIASIENTO INTO @ORDEN, @COLUMNA, @IMPORTE, @CUENTACONTABLE, @CODPAGANZA, " & vbNewLine &
              " @NUMCOMPROBANTE, @FECHA, @CODSUCURSAL, @PROV, @COMENTAINFORME, @RETNRO " & vbNewLine &
-             "    IF  @CODANTERIOR <> @CODPAGANZA " & vbNewLine &
+             "    IF  @@FETCH_STATUS <> 0 OR @CODANTERIOR <> @CODPAGANZA " & vbNewLine &
              " BEGIN " & vbNewLine &
              " SET @DIFERENCIA = ABS(@SUMADEBE - @SUMAHABER) " & vbNewLine &
              " SET @CUEDIFCAMNEGATIVA = ISNULL((SELECT CODPLANCUENTA FROM TIPOGASTODET WHERE NUMTIPOGASTODET = 'DCN' AND CODEMPRESA = @CODEMPRESA),0) " & vbNewLine &
@@ -475,7 +475,7 @@ Partial Public Class IntegracionContable
                 dr.Read()
                 contadorAsientosGenerados = dr.Item("CONTADOR")
             Catch ex As Exception
-                MsgBox(ex.ToString())
+                Throw
             Finally
                 dr.Close()
             End Try

@@ -197,9 +197,9 @@ Partial Public Class IntegracionContable
         sql += " SELECT CASE WHEN /*SE AGG POR EL TEMA DE LOS RECIBOS A CUENTA 01/09/2022 - JD & MK*/" & vbNewLine & _
     " (ISNULL((SELECT MAX(C1.TIPCOBRO) FROM COBRANZAS C1 WHERE C1.CODCOBRANZA = TF.CODCOBRANZA ),0))=0 " & vbNewLine & _
     " THEN MAX(TF.IMPORTERECIBO) ELSE " & vbNewLine & _
-    " isnull(SUM(FA.IMPORTE*cotiza),iif(SUM(TF.IMPORTECOBRO) >= MAX(TF.IMPORTERECIBO), MAX(IMPORTERECIBO*cotiza), SUM(TF.IMPORTECOBRO*cotiza))) END AS IMPORTECOBRO, " & vbNewLine & _
-    " MAX(TF.IMPORTERECIBO*cotiza), MAX(TF.COBROMENOSRECIBO*cotiza), " & vbNewLine & _
-    " MAX(TF.RECIBOMENOSCOBRO*cotiza), MAX(TF.SUMATODO*cotiza), MAX(TF.SUMATODOSINCHEQUE*cotiza), MAX(TF.SUMACHEQUE*cotiza), MAX(TF.CUENTAFORMA), " & vbNewLine & _
+    " isnull(SUM(FA.IMPORTE*cotiza),iif(SUM(TF.IMPORTECOBRO) >= MAX(TF.IMPORTERECIBO), MAX(TF.IMPORTERECIBO), SUM(TF.IMPORTECOBRO))) END AS IMPORTECOBRO, " & vbNewLine & _
+    " MAX(TF.IMPORTERECIBO), MAX(TF.COBROMENOSRECIBO), " & vbNewLine & _
+    " MAX(TF.RECIBOMENOSCOBRO), MAX(TF.SUMATODO), MAX(TF.SUMATODOSINCHEQUE), MAX(TF.SUMACHEQUE), MAX(TF.CUENTAFORMA), " & vbNewLine & _
     " MAX(TF.CODCOBRANZA), MAX(TF.NUMCOMPROBANTE), MAX(TF.FECHACOBRO), MAX(TF.CODSUCURSAL), MAX(TF.NUMSUCURSAL),  /*MAX(TF.CUENTACONTABLE),*/ " & _
     " /* desde 01/01/2019 por tipotransaccion */ " & _
     " CASE WHEN isnull(MAX(V.TIPOTRANSACCION),'') = 'BANK1' and MAX(V.FECHAVENTA) >= '01/01/2019'  " & _
@@ -312,6 +312,7 @@ Partial Public Class IntegracionContable
 
         Try
             Dim cont As Long
+            myTrans = Nothing
             ser = New BD.ABD
             cnn = New SqlClient.SqlConnection
             cnn = ser.Abrir
@@ -347,7 +348,7 @@ Partial Public Class IntegracionContable
         Catch ex As Exception
             MsgBox(ex.ToString)
             Try
-                myTrans.Rollback("IntegracionCobros")
+                If Not myTrans Is Nothing Then myTrans.Rollback("IntegracionCobros")
             Catch ex2 As SqlClient.SqlException
                 If Not myTrans.Connection Is Nothing Then
                     Return "Ha ocurrido un error al iniciar la integración. Verifique los parametros!"

@@ -269,7 +269,7 @@ Partial Public Class IntegracionContable
                 dr.Read()
                 CantRegistros = dr("CONTADOR")
             Catch ex As Exception
-                MsgBox(ex.ToString)
+                Throw
             Finally
                 dr.Close()
             End Try
@@ -286,8 +286,8 @@ Partial Public Class IntegracionContable
             MsgBox(ex.ToString)
             Try
                 myTrans.Rollback("Depositos")
-            Catch exr As SqlException
-                If Not (myTrans.Connection Is Nothing) Then
+            Catch exr As Exception
+                If Not (myTrans Is Nothing OrElse myTrans.Connection Is Nothing) Then
                     Return "Ha ocurrido un error al iniciar la integración. Verifique los parametros!"
                 End If
             Finally

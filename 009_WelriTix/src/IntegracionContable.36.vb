@@ -243,16 +243,16 @@ Partial Public Class IntegracionContable
         " WHERE PA.CODPAGANZAS = P.CODPAGANZAS AND I.CUENTAHABER IS NULL) = 0 " & vbCrLf & _
         " AND (SELECT COUNT(TD.CODTIPODEBITO) FROM PAGANZAS PA " & vbCrLf & _
         " INNER JOIN CHEQUEEMITIDO CH ON CH.CODPAGANZAS = PA.CODPAGANZAS " & vbCrLf & _
-        " INNER JOIN DEBITOS D ON CH.NUMEROCHEQUE = D.NUMBOLETA AND CH.CODBANCO = D.CODBANCO " & vbCrLf & _
+        " INNER JOIN DEBITOS D ON CH.NUMEROCHEQUE = D.NUMBOLETA AND CH.CODBANCO = D.CODBANCO  AND CH.NUMCUENTA=D.NUMCUENTA " & vbCrLf & _
         " INNER JOIN TIPODEBITO TD ON D.CODTIPODEBITO = TD.CODTIPODEBITO " & vbCrLf & _
         " WHERE PA.CODPAGANZAS = P.CODPAGANZAS AND TD.CODPLANCUENTA IS NULL)  = 0 " & vbCrLf & _
-        " AND (SELECT COUNT(CODDEBITO) FROM DEBITOS D WHERE  CH.CODBANCO = D.CODBANCO AND CH.NUMEROCHEQUE = D.NUMBOLETA) = 0 " & vbCrLf & _
+        " AND (SELECT COUNT(CODDEBITO) FROM DEBITOS D WHERE  CH.CODBANCO = D.CODBANCO AND CH.NUMEROCHEQUE = D.NUMBOLETA  AND CH.NUMCUENTA=D.NUMCUENTA) = 0 " & vbCrLf & _
         " " & condicionesPagos & " " & vbCrLf & _
         " GROUP BY P.CODPAGANZAS, TP.CODPLANCUENTA " & vbCrLf & _
         "  " & vbCrLf & _
         "  " & vbCrLf & _
         "  " & vbCrLf & _
-        " /* UNION ALL " & vbCrLf & _
+        " UNION ALL " & vbCrLf & _
         " /*Forma de Pago = CHE y no esta relacionado con chequeemitido porque corresponde a cheque anterior */ " & vbCrLf & _
         " SELECT 2 AS ORDEN, 1 AS COLUMNA, /*SUM(CH.IMPORTE * P.COTIZACION1) AS IMPORTEHABER, */" & vbCrLf & _
         " CASE WHEN (SELECT MAX(PP.IMPORTERECIBO * PP.COTIZACION1MR) FROM PAGANZAS PP WHERE PP.CODPAGANZAS = P.CODPAGANZAS) < MAX(P.IMPORTE * P.COTIZACION1)  " & vbCrLf & _
@@ -270,6 +270,7 @@ Partial Public Class IntegracionContable
         " WHERE P.CODEMPRESA =   @CODEMPRESA " & vbCrLf & _
         " AND PR.CODPLANCUENTA IS NOT NULL " & vbCrLf & _
         " AND TP.CODPLANCUENTA IS NOT NULL " & vbCrLf & _
+        " AND TP.NUMTIPOPAGO = 'CHE' " & vbCrLf & _
         " AND TC.NCREDITO = 0 " & vbCrLf & _
         " AND (SELECT COUNT(M.CODPAGANZAS) FROM MOVIASIENTOMOVI M WHERE M.CODPAGANZAS = P.CODPAGANZAS ) = 0 " & vbCrLf & _
         "  AND (SELECT COUNT(CHE.NUMEROCHEQUE) FROM CHEQUEEMITIDO CHE WHERE CHE.CODPAGANZAS = P.CODPAGANZAS) =  0 " & vbCrLf & _
@@ -279,7 +280,7 @@ Partial Public Class IntegracionContable
         " INNER JOIN IVA I ON  MI.CODIVA = I.CODIVA " & vbCrLf & _
         " WHERE PA.CODPAGANZAS = P.CODPAGANZAS AND I.CUENTAHABER IS NULL) = 0 " & vbCrLf & _
         " " & condicionesPagos & " " & vbCrLf & _
-        " GROUP BY P.CODPAGANZAS, TP.CODPLANCUENTA  */ " & vbCrLf & _
+        " GROUP BY P.CODPAGANZAS, TP.CODPLANCUENTA " & vbCrLf & _
         "  " & vbCrLf & _
         "  " & vbCrLf & _
         "  " & vbCrLf & _
@@ -456,7 +457,7 @@ Partial Public Class IntegracionContable
         " END " & vbCrLf & _
         " FETCH NEXT FROM CURSORMOVIASIENTO INTO @ORDEN, @COLUMNA, @IMPORTE, @CUENTACONTABLE, @CODPAGANZA, " & vbCrLf & _
         " @NUMCOMPROBANTE, @FECHA, @CODSUCURSAL, @PROV, @TIPOASIENTO " & vbCrLf & _
-        " IF  @CODANTERIOR <> @CODPAGANZA " & vbCrLf & _
+        " IF  @CODANTERIOR <> @CODPAGANZA OR @@FETCH_STATUS <> 0 " & vbCrLf & _
         " BEGIN " & vbCrLf & _
         " SET @DIFERENCIA = ABS(@SUMADEBE - @SUMAHABER) " & vbCrLf & _
         " IF @SUMADEBE > @SUMAHABER " & vbCrLf & _
@@ -510,8 +511,8 @@ Partial Public Class IntegracionContable
             MsgBox(ex.ToString)
             Try
                 myTrans.Rollback("IntegracionPagos")
-            Catch ex2 As SqlException
-                If myTrans.Connection IsNot Nothing Then
+            Catch ex2 As Exception
+                If myTrans IsNot Nothing AndAlso myTrans.Connection IsNot Nothing Then
                     Return "Ha ocurrido un error al iniciar la integración. Verifique los parametros!"
                 End If
             Finally

@@ -307,7 +307,7 @@ Namespace WelriTix
                     dr.Read()
                     cantVuelos = CLng(dr.Item("CONTADOR"))
                 Catch ex As Exception
-                    MsgBox(ex.ToString)
+                    Throw
                 Finally
                     dr.Close()
                 End Try
@@ -324,8 +324,8 @@ Namespace WelriTix
                 MsgBox(ex.ToString)
                 Try
                     myTrans.Rollback("Depositos")
-                Catch ex2 As SqlException
-                    If Not myTrans.Connection Is Nothing Then
+                Catch ex2 As Exception
+                    If Not myTrans Is Nothing AndAlso Not myTrans.Connection Is Nothing Then
                         Return "Ha ocurrido un error al iniciar la integración. Verifique los parametros!"
                     End If
                 Finally

@@ -93,9 +93,9 @@ Partial Public Class IntegracionContable
         strSQL.AppendLine("    PR.CODRETEN,")
         strSQL.AppendLine("    RTRIM(PR.NUMRETEN) AS NUMRETEN,")
         strSQL.AppendLine("    PR.FECHA,")
-        ' A NULL amount or rate gives 0 here. The default rate of 1 below applies only to the
-        ' stored rates, not to this amount. For example, 1000 at rate 7.5 gives 7500.
-        strSQL.AppendLine("    ISNULL(PR.IMPORTE * PR.COTIZACION1,0)AS IMPORTE,")
+        ' A NULL amount gives 0 here. A NULL or zero rate is taken as 1, the same default as the
+        ' stored rates below. For example, 1000 at rate 7.5 gives 7500.
+        strSQL.AppendLine("    ISNULL(PR.IMPORTE,0) * CASE WHEN ISNULL(PR.COTIZACION1,0) = 0 THEN 1 ELSE PR.COTIZACION1 END AS IMPORTE,")
         strSQL.AppendLine("    PR.CODPROVEEDOR,")
         strSQL.AppendLine("    PROV.CODPLANCUENTA AS CUENTAPROVEEDOR,")
         strSQL.AppendLine("    TP.CODPLANCUENTA AS CUENTARETENCION,")
@@ -103,7 +103,7 @@ Partial Public Class IntegracionContable
         strSQL.AppendLine("    PR.CODSUCURSAL,")
         strSQL.AppendLine("    RTRIM(ISNULL(PROV.APELLIDO,'')) + ' ' +")
         strSQL.AppendLine("    RTRIM(ISNULL(PROV.NOMBRE,'')) AS PROVEEDOR,")
-        strSQL.AppendLine("    (1) AS CODMONEDA,")
+        strSQL.AppendLine("    (@CODMONEDAP) AS CODMONEDA,")
         strSQL.AppendLine("    CASE")
         strSQL.AppendLine("        WHEN ISNULL(PR.COTIZACION1,0) = 0 THEN 1")
         strSQL.AppendLine("        ELSE PR.COTIZACION1")

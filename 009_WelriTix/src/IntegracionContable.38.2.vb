@@ -288,7 +288,7 @@ Namespace WelriTix
                     columns = dr.Item("CONTADOR")
 
                 Catch ex As Exception
-                    MsgBox(ex.ToString)
+                    Throw
                 Finally
                     dr.Close()
                 End Try

@@ -253,10 +253,10 @@ Partial Public Class IntegracionContable
             " WHERE PA.CODPAGANZAS = P.CODPAGANZAS AND I.CUENTAHABER IS NULL) = 0 " & vbCrLf & _
             " AND (SELECT COUNT(TD.CODTIPODEBITO) FROM PAGANZAS PA " & vbCrLf & _
             " INNER JOIN CHEQUEEMITIDO CH ON CH.CODPAGANZAS = PA.CODPAGANZAS " & vbCrLf & _
-            " INNER JOIN DEBITOS D ON CH.NUMEROCHEQUE = D.NUMBOLETA AND CH.CODBANCO = D.CODBANCO " & vbCrLf & _
+            " INNER JOIN DEBITOS D ON CH.NUMEROCHEQUE = D.NUMBOLETA AND CH.CODBANCO = D.CODBANCO  AND CH.NUMCUENTA=D.NUMCUENTA " & vbCrLf & _
             " INNER JOIN TIPODEBITO TD ON D.CODTIPODEBITO = TD.CODTIPODEBITO " & vbCrLf & _
             " WHERE PA.CODPAGANZAS = P.CODPAGANZAS AND TD.CODPLANCUENTA IS NULL)  = 0 " & vbCrLf & _
-            " AND (SELECT COUNT(CODDEBITO) FROM DEBITOS D WHERE  CH.CODBANCO = D.CODBANCO AND CH.NUMEROCHEQUE = D.NUMBOLETA) = 0 " & vbCrLf & _
+            " AND (SELECT COUNT(CODDEBITO) FROM DEBITOS D WHERE  CH.CODBANCO = D.CODBANCO AND CH.NUMEROCHEQUE = D.NUMBOLETA  AND CH.NUMCUENTA=D.NUMCUENTA ) = 0 " & vbCrLf & _
             " " & condicionesPagos & " " & vbCrLf & _
             " GROUP BY P.CODPAGANZAS, TP.CODPLANCUENTA " & vbCrLf & _
             "  " & vbCrLf & _
@@ -462,7 +462,7 @@ Partial Public Class IntegracionContable
             " END " & vbCrLf & _
             " FETCH NEXT FROM CURSORMOVIASIENTO INTO @ORDEN, @COLUMNA, @IMPORTE, @CUENTACONTABLE, @CODPAGANZA, " & vbCrLf & _
             " @NUMCOMPROBANTE, @FECHA, @CODSUCURSAL, @PROV, @TIPOASIENTO " & vbCrLf & _
-            " IF  @CODANTERIOR <> @CODPAGANZA " & vbCrLf & _
+            " IF  @CODANTERIOR <> @CODPAGANZA OR @@FETCH_STATUS <> 0 " & vbCrLf & _
             " BEGIN " & vbCrLf & _
             " SET @DIFERENCIA = ABS(@SUMADEBE - @SUMAHABER) " & vbCrLf & _
             " IF @SUMADEBE > @SUMAHABER " & vbCrLf & _
@@ -521,7 +521,7 @@ Partial Public Class IntegracionContable
         Catch ex As Exception
             MsgBox(ex.ToString)
             Try
-                myTrans.Rollback("IntegracionPagos")
+                If Not myTrans Is Nothing AndAlso Not myTrans.Connection Is Nothing Then myTrans.Rollback("IntegracionPagos")
             Catch ex2 As SqlException
                 If Not myTrans.Connection Is Nothing Then
                     Return ("Ha ocurrido un error al iniciar la integración. Verifique los parametros!")

@@ -91,7 +91,7 @@ Partial Public Class IntegracionContable
               " DECLARE CURSORMOVIASIENTO CURSOR STATIC FOR " & vbCrLf & _
               " SELECT MAX(ORDEN) AS ORDEN, 1 AS COLUMNA,  SUM(IMPORTE) AS IMPORTE, " & vbCrLf & _
               " MAX(CUENTADEBE) AS CUENTADEBE, MAX(CODPAGANZA) AS CODPAGANZA, " & vbCrLf & _
-              " MAX(NUMCOMPROBANTE) COLLATE Modern_Spanish_CI_AS AS NUMCOMPROBANTE,  MAX(FECHA) AS FECHAPAGO, " & vbCrLf & _
+              " MAX(NUMCOMPROBANTE) COLLATE Modern_Spanish_CI_AS AS NUMCOMPROBANTE, MAX(NUMRETENCION) COLLATE Modern_Spanish_CI_AS AS NUMRETENCION,  MAX(FECHA) AS FECHAPAGO, " & vbCrLf & _
               " MAX(CODSUCURSAL) AS CODSUCURSAL, MAX(PROV) COLLATE Modern_Spanish_CI_AS AS PROVEEDOR, MAX(TIPOASIENTO) " & vbCrLf & _
               " FROM @TABLA WHERE ORDEN = 1 GROUP BY CODPAGANZA " & vbCrLf & _
               " UNION ALL " & vbCrLf & _
@@ -99,7 +99,7 @@ Partial Public Class IntegracionContable
               " /*TIPO PAGO <> 'CHE' <> Nota de Credito <> EFECTIVO*/ " & vbCrLf & _
               " SELECT 2 AS ORDEN, 3 AS COLUMNA, SUM(P.IMPORTE * P.COTIZACION1) AS IMPORTEHABER, " & vbCrLf & _
               " MAX(TP.CODPLANCUENTA) AS CUENTAHABER, MAX(P.CODPAGANZAS) AS CODPAGANZAS, " & vbCrLf & _
-              " MAX(P.NUMCOMPROBANTE) AS NUMCOMPROBANTE, MAX(P.FECHAPAGO) AS FECHAPAGO, " & vbCrLf & _
+              " MAX(P.NUMCOMPROBANTE) AS NUMCOMPROBANTE, MAX(ISNULL(P.NUMERORETENCION,'')) AS NUMRETENCION, MAX(P.FECHAPAGO) AS FECHAPAGO, " & vbCrLf & _
               " MAX(P.CODSUCURSAL) AS CODSUCURSAL,  RTRIM(MAX(PR.APELLIDO)) + ' - ' + RTRIM(MAX(PR.NOMBRE)) AS PROVEEDOR,  " & vbCrLf & _
               " 0 AS TIPOASIENTO " & vbCrLf & _
               " FROM PAGANZAS P " & vbCrLf & _
@@ -126,9 +126,10 @@ Partial Public Class IntegracionContable
               " INNER JOIN IVA I ON  MI.CODIVA = I.CODIVA " & vbCrLf & _
               " WHERE PA.CODPAGANZAS = P.CODPAGANZAS AND I.CUENTAHABER IS NULL) = 0 " & vbCrLf & _
               " GROUP BY P.CODPAGANZAS, TP.CODPLANCUENTA " & vbCrLf & _
+              " ORDER BY CODPAGANZA, ORDEN " & vbCrLf & _
               " OPEN CURSORMOVIASIENTO " & vbCrLf & _
               " FETCH NEXT FROM CURSORMOVIASIENTO INTO @ORDEN, @COLUMNA, @IMPORTE, @CUENTACONTABLE, @CODPAGANZA, " & vbCrLf & _
-              " @NUMCOMPROBANTE, @FECHA, @CODSUCURSAL, @PROV, @TIPOASIENTO " & vbCrLf & _
+              " @NUMCOMPROBANTE, @NUMRETENCION, @FECHA, @CODSUCURSAL, @PROV, @TIPOASIENTO " & vbCrLf & _
               " WHILE @@FETCH_STATUS = 0 " & vbCrLf & _
               " BEGIN " & vbCrLf & _
               " IF  @CODANTERIOR <> @CODPAGANZA " & vbCrLf & _
@@ -169,8 +170,8 @@ Partial Public Class IntegracionContable
               " SET @SUMAHABER = @SUMAHABER + ROUND(@IMPORTE,0) " & vbCrLf & _
               " END " & vbCrLf & _
               " FETCH NEXT FROM CURSORMOVIASIENTO INTO @ORDEN, @COLUMNA, @IMPORTE, @CUENTACONTABLE, @CODPAGANZA, " & vbCrLf & _
-              " @NUMCOMPROBANTE, @FECHA, @CODSUCURSAL, @PROV, @TIPOASIENTO " & vbCrLf & _
-              " IF  @CODANTERIOR <> @CODPAGANZA " & vbCrLf & _
+              " @NUMCOMPROBANTE, @NUMRETENCION, @FECHA, @CODSUCURSAL, @PROV, @TIPOASIENTO " & vbCrLf & _
+              " IF  @@FETCH_STATUS <> 0 OR @CODANTERIOR <> @CODPAGANZA " & vbCrLf & _
               " BEGIN " & vbCrLf & _
               " SET @DIFERENCIA = ABS(@SUMADEBE - @SUMAHABER) " & vbCrLf & _
               " IF @SUMADEBE > @SUMAHABER " & vbCrLf & _

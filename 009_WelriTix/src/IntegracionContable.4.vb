@@ -61,7 +61,7 @@ Partial Public Class IntegracionContable
               "AND V.ESTADO = 0 " & vbCrLf & _
               "AND (SELECT COUNT(CV.CODVENTA) FROM CONVENTAS CV WHERE CV.CODVENTA = V.CODVENTA) = 0 " & condiciones & _
               "GROUP BY V.CODVENTA, P.CUENTAVENTA " & vbCrLf & _
-              "ORDER BY FECCOMPROBANTE, CODCOMPROBANTE "
+              "ORDER BY FECCOMPROBANTE, CODCOMPROBANTE, V.CODVENTA "
 
         Dim codConventa As Long
         Dim codMercaderia As Long
@@ -189,7 +189,7 @@ Partial Public Class IntegracionContable
                                "" & impuesto & ") " & vbCrLf
                     Loop
                 Catch ex As Exception
-
+                    Throw
                 Finally
                     dr1.Close()
                 End Try
@@ -210,6 +210,7 @@ Partial Public Class IntegracionContable
             Exit Function
         Finally
             ser.Cerrar(cnn)
+            ser.Cerrar(cnn1)
         End Try
 
         Try
@@ -230,8 +231,8 @@ Partial Public Class IntegracionContable
         Catch ex As Exception
             Try
                 myTrans.Rollback("IntegracionContableVentas")
-            Catch e As SqlException
-                If Not myTrans.Connection Is Nothing Then
+            Catch e As Exception
+                If Not myTrans Is Nothing AndAlso Not myTrans.Connection Is Nothing Then
                     Ventas = "Ha ocurrido un error al iniciar la integración. Verifique los parametros!"
                     Exit Function
                 End If

@@ -57,6 +57,7 @@ Partial Public Class IntegracionContable
 
             sql = ""
             cuentaIva = CargarParametrosContables(codEmpresa, "CUENTAIVADEBE")
+            Dim cenCostoSinCentro As Long = cenCosto
             While dr.Read
 
 
@@ -104,6 +105,8 @@ Partial Public Class IntegracionContable
 
                 If Not dr("CODCENTRO") = 0 Then
                     cenCosto = dr("CODCENTRO")
+                Else
+                    cenCosto = cenCostoSinCentro
                 End If
 
 
@@ -198,6 +201,7 @@ Partial Public Class IntegracionContable
                                      codConCompra & ", " & "" & impuesto & ") " & vbNewLine
                         End While
                     Catch ex As Exception
+                        Throw
                     Finally
                         dr1.Close()
                     End Try
@@ -262,6 +266,7 @@ Partial Public Class IntegracionContable
                     ComprasProveedores = "Ha ocurrido un error al iniciar la integración. Verifique los parametros!"
                     Exit Function
                 End If
+            Catch ex3 As Exception
             Finally
             End Try
             ComprasProveedores = "Ha ocurrido un error al iniciar la integración. Verifique los parametros!"

@@ -313,6 +313,7 @@ Partial Public Class IntegracionContable
                 Else
                     Return ("Ha ocurrido un error al iniciar la integración. Verifique los parametros!")
                 End If
+            Catch Ex3 As Exception
             Finally
             End Try
             Return ("Ha ocurrido un error al iniciar la integración. Verifique los parametros!")

@@ -115,6 +115,7 @@ Partial Public Class IntegracionContable
               " @CODCENTROCOSTO, @NUMMOVIMIENTO, GETDATE(), @CODMONEDAPRINCIPAL, CAST(@FECHAASIENTO AS DATETIME), @COTIZACION1P, @COTIZACION2P, NULL) " & _
               " SET @CODDETASIENTO = 1 " & _
               " SET @COMENTARIOD = 'Costos de Ventas de '  + DATENAME(MONTH, @FECHAVENTA) " & _
+              " SET @MES = MONTH(@FECHAVENTA) " & _
               " DECLARE CURSORMOVIASIENTOMOVI CURSOR " & _
               " FOR " & _
               " SELECT  DISTINCT V.CODVENTA AS CODVENTA " & _
@@ -212,6 +213,7 @@ Partial Public Class IntegracionContable
               " END " & _
               " SELECT @CONTADOR AS CONTADOR "
 
+        myTrans = Nothing
         Try
             ser = New BD.ABD
             cnn = New SqlConnection
@@ -249,8 +251,8 @@ Partial Public Class IntegracionContable
         Catch ex As Exception
             MsgBox(ex.ToString)
             Try
-                myTrans.Rollback("IntegracionCostoVenta")
-            Catch ex1 As SqlException
+                If myTrans IsNot Nothing Then myTrans.Rollback("IntegracionCostoVenta")
+            Catch ex1 As Exception
                 If myTrans.Connection IsNot Nothing Then
                     Return "Ha ocurrido un error al iniciar la integración. Verifique los parametros!"
                 End If

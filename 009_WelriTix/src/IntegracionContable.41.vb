@@ -299,6 +299,7 @@ Partial Public Class IntegracionContable
                 CantidadComprobantesIntegrados = dr("CONTADOR")
             Catch ex As Exception
                 MsgBox(ex.ToString)
+                Throw
             Finally
                 dr.Close()
             End Try
@@ -322,8 +323,8 @@ Partial Public Class IntegracionContable
             MsgBox(ex.ToString)
             Try
                 myTrans.Rollback("Cheques")
-            Catch ex1 As SqlException
-                If Not myTrans.Connection Is Nothing Then
+            Catch ex1 As Exception
+                If myTrans IsNot Nothing AndAlso Not myTrans.Connection Is Nothing Then
                     Return "Ha ocurrido un error al iniciar la integración. Verifique los parametros!"
                 End If
             Finally

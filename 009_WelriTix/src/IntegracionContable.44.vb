@@ -277,8 +277,8 @@ Partial Public Class IntegracionContable
 
             Try
                 myTrans.Rollback("IntegracionCostoVenta")
-            Catch ex2 As SqlException
-                If Not myTrans.Connection Is Nothing Then
+            Catch ex2 As Exception
+                If Not myTrans Is Nothing AndAlso Not myTrans.Connection Is Nothing Then
                     CostosDeVentas = "Ha ocurrido un error al iniciar la integración. Verifique los parametros!"
                 End If
             Finally

@@ -54,7 +54,7 @@ Partial Public Class IntegracionContable
                      "FROM CONVENTAS CV" & _
                      " WHERE CV.CODVENTA = V.CODVENTA) = 0 " & _
                " " & condicionesVentas & " " & _
-              " ORDER BY FECCOMPROBANTE "
+              " ORDER BY V.FECHAVENTA "
 
         Try
 
@@ -100,7 +100,7 @@ Partial Public Class IntegracionContable
                     cuentaIva = dr1("CUENTAIVA")
                 End While
             Catch ex As Exception
-
+                Throw
             Finally
                 dr1.Close()
             End Try
@@ -351,7 +351,7 @@ Partial Public Class IntegracionContable
                                     End While
 
                             Catch ex As Exception
-
+                                Throw
                             Finally
                                 dr1.Close()
                     End Try
@@ -363,14 +363,14 @@ Partial Public Class IntegracionContable
                 '--------------------------------------------------------
                 ' INSERTAMOS DETALLE PARA EL SUB DIARIO CONTABLE (VENTA)
                 '--------------------------------------------------------
-                sql = sql & " if exists (select * from dbo.sysobjects where id = object_id(N'[dbo].[CONCOMPRASDETALLE]') and OBJECTPROPERTY(id, N'IsUserTable') = 1) " & _
+                sql = sql & " if exists (select * from dbo.sysobjects where id = object_id(N'[dbo].[CONVENTASDETALLE]') and OBJECTPROPERTY(id, N'IsUserTable') = 1) " & _
                             " INSERT INTO CONVENTASDETALLE " & _
                             " ( codconventas, conlinea, codplancuenta,importeexento,importenetogravado, tipomovimiento, comentario) " & _
                             " VALUES ( " & CStr(codConVenta) & ", " & CStr(numDetalle) & ", " & dr("CUENTADEBE") & "," & importeExenta & " , " & importeGravada & " , 0 , '" & comentarioD & "' )" & vbNewLine
 
                 If dr("IMPORTEEXENTA") <> 0 Then
                     numDetalle = numDetalle + 1
-                    sql = sql & " if exists (select * from dbo.sysobjects where id = object_id(N'[dbo].[CONCOMPRASDETALLE]') and OBJECTPROPERTY(id, N'IsUserTable') = 1) " & _
+                    sql = sql & " if exists (select * from dbo.sysobjects where id = object_id(N'[dbo].[CONVENTASDETALLE]') and OBJECTPROPERTY(id, N'IsUserTable') = 1) " & _
                                 " INSERT INTO CONVENTASDETALLE " & _
                                 " ( codConventas, conlinea, codplancuenta,importeexento,importenetogravado, tipomovimiento, comentario) " & _
                                 " VALUES ( " & CStr(codConVenta) & ", " & CStr(numDetalle) & ", " & cuentaExenta & ", " & importeExenta & " , 0, 1 , '" & comentarioH & "' )" & vbNewLine
@@ -378,7 +378,7 @@ Partial Public Class IntegracionContable
 
                 If dr("IMPORTEGRAVADA") <> 0 Then
                     numDetalle = numDetalle + 1
-                    sql = sql & " if exists (select * from dbo.sysobjects where id = object_id(N'[dbo].[CONCOMPRASDETALLE]') and OBJECTPROPERTY(id, N'IsUserTable') = 1) " & _
+                    sql = sql & " if exists (select * from dbo.sysobjects where id = object_id(N'[dbo].[CONVENTASDETALLE]') and OBJECTPROPERTY(id, N'IsUserTable') = 1) " & _
                                 " INSERT INTO CONVENTASDETALLE " & _
                                 " ( codConventas, conlinea, codplancuenta,importeexento,importenetogravado, tipomovimiento, comentario) " & _
                                 " VALUES ( " & CStr(codConVenta) & ", " & CStr(numDetalle) & ", " & cuentaGravada & ", 0 , " & importeBaseImponible & " , 1 , '" & comentarioH & "' )" & vbNewLine
@@ -387,7 +387,7 @@ Partial Public Class IntegracionContable
                 If dr("MAGICIVA") = 0 And dr("IMPORTEGRAVADA") <> 0 Then
                     comentarioH = ""
                     numDetalle = numDetalle + 1
-                    sql = sql & " if exists (select * from dbo.sysobjects where id = object_id(N'[dbo].[CONCOMPRASDETALLE]') and OBJECTPROPERTY(id, N'IsUserTable') = 1) " & _
+                    sql = sql & " if exists (select * from dbo.sysobjects where id = object_id(N'[dbo].[CONVENTASDETALLE]') and OBJECTPROPERTY(id, N'IsUserTable') = 1) " & _
                                 " INSERT INTO CONVENTASDETALLE " & _
                                 " ( codConventas, conlinea, codplancuenta,importeexento,importenetogravado, tipomovimiento, comentario) " & _
                                 " VALUES ( " & CStr(codConVenta) & ", " & CStr(numDetalle) & ", " & cuentaIva & ", 0 , " & exenta & " , 1 , '" & comentarioH & "' )" & vbNewLine
@@ -409,6 +409,7 @@ Partial Public Class IntegracionContable
 
         Finally
             ser.Cerrar(cnn)
+            ser.Cerrar(cnn1)
         End Try
 
         Try
@@ -427,8 +428,8 @@ Partial Public Class IntegracionContable
             MsgBox(ex.ToString)
             Try
                 myTrans.Rollback("IntegracionContableClientes")
-            Catch exRoll As SqlException
-                If Not myTrans.Connection Is Nothing Then
+            Catch exRoll As Exception
+                If Not myTrans Is Nothing AndAlso Not myTrans.Connection Is Nothing Then
 
                     Return "Ha ocurrido un error al iniciar la integración. Verifique los parametros!"
 

@@ -439,7 +439,7 @@ Partial Public Class IntegracionContable
               "  AND D.CUENTAAPORTEPATRONAL IS NOT NULL" & _
               "  AND D.CUENTASUELDOAPAGAR IS NOT NULL" & _
               "  AND D.CUENTAIPSAPAGAR IS NOT NULL" & _
-              "  AND (SELECT COUNT(MA.CODCIERRE) FROM MOVIASIENTOMOVI MA WHERE MA.CODCIERRE = PC.CODCIERRE AND MA.CODEMPLEADO = PC.CODEMPLEADO) = 0" & _
+              "  AND (SELECT COUNT(MA.CODCIERRE) FROM MOVIASIENTOMOVI MA WHERE MA.CODCIERRE = PC.CODCIERRE AND MA.CODTIPOMOV = PC.CODTIPOMOV AND MA.CODEMPLEADO = PC.CODEMPLEADO) = 0" & _
               "  OPEN CURSORMOVIASIENTOMOVI" & _
               "  FETCH NEXT FROM CURSORMOVIASIENTOMOVI INTO @CODCIERRE, @CODTIPOMOV, @CODEMPLEADO" & _
               "  WHILE @@FETCH_STATUS = 0" & _
@@ -458,9 +458,6 @@ Partial Public Class IntegracionContable
               "  DEALLOCATE CURSORLIQUIDACION" & _
               "  SELECT @CONTADOR AS CONTADOR "
 
-        FileOpen(1, "C:\LOCO.TXT", OpenMode.Output, OpenAccess.Write)
-        WriteLine(1, sql)
-        FileClose(1)
         Try
             ser = New BD.ABD
             cnn = New SqlClient.SqlConnection
@@ -500,8 +497,8 @@ Partial Public Class IntegracionContable
             MsgBox(x.ToString)
             Try
                 myTrans.Rollback("ProvisionDeSueldo")
-            Catch ex As SqlClient.SqlException
-                If Not myTrans.Connection Is Nothing Then
+            Catch ex As Exception
+                If Not myTrans Is Nothing AndAlso Not myTrans.Connection Is Nothing Then
                     Return "Ha ocurrido un error al iniciar la integración. Verifique los parametros!"
                 End If
             Finally

@@ -97,7 +97,7 @@ Partial Public Class IntegracionContable
                   " BEGIN " & _
                   " SET @CONTADOR = @CONTADOR + 1 " & _
                   " SELECT @DECIMALES = DECIMALES FROM MONEDA WHERE  CODMONEDA = @CODMONEDA AND CODEMPRESA = @EMPRESA " & _
-                  " SET @CANDECIMALES = 0 " & _
+                  " SET @CANDECIMALES = CASE WHEN @DECIMALES = 0 THEN 0 ELSE @CANDECIMALESIMPORTE END " & _
                   " SET @CODDETASIENTO = 0 " & _
                   " SET @COMENTARIOD = SUBSTRING('Devolución de Compra Nº: '+ @NUMDEVOLUCION + ' ' + @PROVEEDOR, 1, 80) " & _
                   " SET @COMENTARIOH = SUBSTRING('Devolución de Compra Nº: '+ @NUMDEVOLUCION + ' ' + @PROVEEDOR, 1, 80) " & _
@@ -169,7 +169,7 @@ Partial Public Class IntegracionContable
                   " SELECT 2 AS TIPO, " & _
                   " MAX(I.CUENTAHABER) AS CUENTAMERCADERIA, " & _
                   " 0 AS IMPORTEEXENTA, " & _
-                  " SUM(ROUND((((COD.COSTOBRUTO * COD.CANTIDADDEVUELTA) / I.COHEFICIENTE) * COD.IVA / 100),0)) AS IMPORTEGRAVADA " & _
+                  " SUM(ROUND((((COD.COSTOBRUTO * COD.CANTIDADDEVUELTA) / I.COHEFICIENTE) * COD.IVA / 100),@CANDECIMALES)) AS IMPORTEGRAVADA " & _
                   " FROM DEVOLUCIONCOMPRA C, DEVOLUCIONCOMPRADETALLE COD, PRODUCTOS P, IVA I " & _
                   " WHERE C.CODDEVOLUCION = COD.CODDEVOLUCION " & _
                   " AND COD.CODPRODUCTO = P.CODPRODUCTO " & _
@@ -347,7 +347,7 @@ Partial Public Class IntegracionContable
                 " SELECT 2 AS TIPO, " & _
                 " MAX(I.CUENTAHABER)  AS CUENTAMERCADERIA, " & _
                 " 0 AS IMPORTEEXENTA, " & _
-                " SUM(ROUND((((COD.COSTOBRUTO * COD.CANTIDADDEVUELTA) / I.COHEFICIENTE) * COD.IVA / 100),0)) AS IMPORTEGRAVADA " & _
+                " SUM(ROUND((((COD.COSTOBRUTO * COD.CANTIDADDEVUELTA) / I.COHEFICIENTE) * COD.IVA / 100),@CANDECIMALES)) AS IMPORTEGRAVADA " & _
                 " FROM DEVOLUCIONCOMPRA C, DEVOLUCIONCOMPRADETALLE COD, PRODUCTOS P, IVA I " & _
                 " WHERE C.CODDEVOLUCION = COD.CODDEVOLUCION " & _
                 " AND COD.CODPRODUCTO = P.CODPRODUCTO " & _
@@ -421,6 +421,7 @@ Partial Public Class IntegracionContable
                 " WHERE DD.CODDEVOLUCION = D.CODDEVOLUCION AND PP.CUENTAMERCADERIA IS NULL) = 0 " & _
                 " AND (SELECT COUNT(M.CODDEVOLUCIONCOMPRA) FROM MOVIASIENTOMOVI M WHERE M.CODDEVOLUCIONCOMPRA = D.CODDEVOLUCION) = 0 " & _
                 " AND D.FECHADEVOLUCION = @FECHADEV " & _
+                " " & condicionesDevolucion & " " & _
                 " ORDER BY CODDEVOLUCION " & _
                 " OPEN CURSORMOVIASIENTOMOVI  " & _
                 " FETCH NEXT FROM CURSORMOVIASIENTOMOVI INTO @CODIGO " & _
@@ -458,6 +459,7 @@ Partial Public Class IntegracionContable
                 " WHERE DD.CODDEVOLUCION = D.CODDEVOLUCION AND PP.CUENTAMERCADERIA IS NULL) = 0 " & _
                 " AND (SELECT COUNT(M.CODDEVOLUCIONCOMPRA) FROM MOVIASIENTOMOVI M WHERE M.CODDEVOLUCIONCOMPRA = D.CODDEVOLUCION) = 0 " & _
                 " AND D.FECHADEVOLUCION = @FECHADEV " & _
+                " " & condicionesDevolucion & " " & _
                 " ORDER BY CODDEVOLUCION " & _
                 " OPEN CURSORMOVIASIENTOMOVI  " & _
                 " FETCH NEXT FROM CURSORMOVIASIENTOMOVI INTO @CODIGO " & _

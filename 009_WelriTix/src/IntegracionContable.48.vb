@@ -149,7 +149,7 @@ Partial Public Class IntegracionContable
                     sql = sql & "IMPORTEGRABADA, IMPORTEIVA, COTIZACION1, COTIZACION2, FECGRA, IMPORTEBASEIMPO, " & vbCrLf
                     sql = sql & "CODCENTRO, DESDETICKET, HASTATICKET, CODIVA, PORCENTAJEIVA, " & vbCrLf
                     sql = sql & "COHEFICIENTE, ANULADO, ACCION) " & vbCrLf
-                    sql = sql & "VALUES(" & codConVentas & ", " & dr("CODVENTA") & ", " & codVenta & ", " & codUsuario & " , " & codEmpresa & ", " & vbCrLf & "" & dr("CODCOMPROBANTE") & ", " & dr("CODSUCURSAL") & ",  " & dr("CODMONEDA") & ",  " & vbCrLf & "" & dr("CODCLIENTE") & ", " & cuentaH & ", " & cuentaD & ", " & cuentaIva & ", '" & comentarioD & "', '" & comentarioH & "', " & vbCrLf & "'" & numComprobante & "', '" & dr("FECCOMPROBANTE") & "', " & tipoIva & ", " & vbCrLf & "" & importeExenta & ", " & importeRetencion & ", " & importeGravada & ", " & vbCrLf & "" & ImporteIva & ", " & cotizacion1 & ", " & cotizacion2 & ", GETDATE(), " & vbCrLf & "" & importeBaseImponible & ", " & CodCentroCosto & ", 0, 0, " & codIva & ", " & vbCrLf & "" & porcentajeIva & ", " & coheficienteIva & ", " & dr("ANULADO") & ", 0)" & vbCrLf
+                    sql = sql & "VALUES(" & codConVentas & ", " & dr("CODVENTA") & ", " & codVenta & ", " & codUsuario & " , " & codEmpresa & ", " & vbCrLf & "" & dr("CODCOMPROBANTE") & ", " & dr("CODSUCURSAL") & ",  " & dr("CODMONEDA") & ",  " & vbCrLf & "" & dr("CODCLIENTE") & ", " & cuentaH & ", " & cuentaD & ", " & cuentaIva & ", '" & comentarioD & "', '" & comentarioH & "', " & vbCrLf & "'" & numComprobante & "', '" & dr("FECCOMPROBANTE") & "', " & dr("TIPOIVA") & ", " & vbCrLf & "" & importeExenta & ", " & importeRetencion & ", " & importeGravada & ", " & vbCrLf & "" & ImporteIva & ", " & cotizacion1 & ", " & cotizacion2 & ", GETDATE(), " & vbCrLf & "" & importeBaseImponible & ", " & CodCentroCosto & ", 0, 0, " & codIva & ", " & vbCrLf & "" & porcentajeIva & ", " & coheficienteIva & ", " & dr("ANULADO") & ", 0)" & vbCrLf
                 Else
                     sql = sql & "INSERT INTO CONVENTAS(CODCONVENTAS, CODVENTA, NUMVENTA, CODUSUARIO, CODEMPRESA, " & vbCrLf
                     sql = sql & "CODCOMPROBANTE, CODSUCURSAL, CODMONEDA, CODCLIENTE, CUENTAH, CUENTAD, COMENTARIOD, COMENTARIOH, " & vbCrLf
@@ -157,7 +157,7 @@ Partial Public Class IntegracionContable
                     sql = sql & "IMPORTEGRABADA, IMPORTEIVA, COTIZACION1, COTIZACION2, FECGRA, IMPORTEBASEIMPO, " & vbCrLf
                     sql = sql & "CODCENTRO, DESDETICKET, HASTATICKET, " & vbCrLf
                     sql = sql & "ANULADO, ACCION) " & vbCrLf
-                    sql = sql & "VALUES(" & codConVentas & ", " & dr("CODVENTA") & ", " & codVenta & ", " & codUsuario & " , " & codEmpresa & ", " & vbCrLf & "" & dr("CODCOMPROBANTE") & ", " & dr("CODSUCURSAL") & ",  " & dr("CODMONEDA") & ",  " & vbCrLf & "" & dr("CODCLIENTE") & ", " & cuentaH & ", " & cuentaD & ", '" & comentarioD & "', '" & comentarioH & "', " & vbCrLf & "'" & numComprobante & "', '" & dr("FECCOMPROBANTE") & "', " & tipoIva & ", " & vbCrLf & "" & importeExenta & ", " & importeRetencion & ", " & importeGravada & ", " & vbCrLf & "" & ImporteIva & ", " & cotizacion1 & ", " & cotizacion2 & ", GETDATE(), " & vbCrLf & "" & importeBaseImponible & ", " & CodCentroCosto & ", 0, 0, " & vbCrLf & "" & dr("ANULADO") & ", 0)" & vbCrLf
+                    sql = sql & "VALUES(" & codConVentas & ", " & dr("CODVENTA") & ", " & codVenta & ", " & codUsuario & " , " & codEmpresa & ", " & vbCrLf & "" & dr("CODCOMPROBANTE") & ", " & dr("CODSUCURSAL") & ",  " & dr("CODMONEDA") & ",  " & vbCrLf & "" & dr("CODCLIENTE") & ", " & cuentaH & ", " & cuentaD & ", '" & comentarioD & "', '" & comentarioH & "', " & vbCrLf & "'" & numComprobante & "', '" & dr("FECCOMPROBANTE") & "', " & dr("TIPOIVA") & ", " & vbCrLf & "" & importeExenta & ", " & importeRetencion & ", " & importeGravada & ", " & vbCrLf & "" & ImporteIva & ", " & cotizacion1 & ", " & cotizacion2 & ", GETDATE(), " & vbCrLf & "" & importeBaseImponible & ", " & CodCentroCosto & ", 0, 0, " & vbCrLf & "" & dr("ANULADO") & ", 0)" & vbCrLf
                     sql1 = ""
                     sql1 = "SELECT CODIVA AS CODIVA, IMPORTE AS IMPORTE, IMPUESTO AS IMPUESTO " & vbCrLf
                     sql1 = sql1 & "FROM MAGICIVA WHERE CODVENTA = " & dr("CODVENTA") & ""
@@ -189,7 +189,7 @@ Partial Public Class IntegracionContable
 
                 int = 0
                 int = int + 1
-                sql = sql & " if exists (select * from dbo.sysobjects where id = object_id(N'[dbo].[CONCOMPRASDETALLE]') and OBJECTPROPERTY(id, N'IsUserTable') = 1) " & vbCrLf
+                sql = sql & " if exists (select * from dbo.sysobjects where id = object_id(N'[dbo].[CONVENTASDETALLE]') and OBJECTPROPERTY(id, N'IsUserTable') = 1) " & vbCrLf
                 sql = sql & " INSERT INTO CONVENTASDETALLE  ( codconventas, conlinea, codplancuenta," & _
                        "importeexento,importenetogravado, tipomovimiento, comentario) " & vbCrLf
                 sql = sql & " VALUES ( " & codConVentas & ", " & int & ", " & dr("CUENTADEBE") & "," & _
@@ -198,7 +198,7 @@ Partial Public Class IntegracionContable
 
                 If dr("IMPORTEEXENTA") <> 0 Then
                     int = int + 1
-                    sql = sql & " if exists (select * from dbo.sysobjects where id = object_id(N'[dbo].[CONCOMPRASDETALLE]') and OBJECTPROPERTY(id, N'IsUserTable') = 1) " & vbCrLf
+                    sql = sql & " if exists (select * from dbo.sysobjects where id = object_id(N'[dbo].[CONVENTASDETALLE]') and OBJECTPROPERTY(id, N'IsUserTable') = 1) " & vbCrLf
                     sql = sql & " INSERT INTO CONVENTASDETALLE  ( codConventas, conlinea, codplancuenta," & _
                        "importeexento,importenetogravado, tipomovimiento, comentario) " & vbCrLf
                     sql = sql & " VALUES ( " & codConVentas & ", " & int & ", " & CuentaVentaExenta & ", " & _
@@ -207,7 +207,7 @@ Partial Public Class IntegracionContable
 
                 If dr("IMPORTEGRAVADA") <> 0 Then
                     int = int + 1
-                    sql = sql & " if exists (select * from dbo.sysobjects where id = object_id(N'[dbo].[CONCOMPRASDETALLE]') and OBJECTPROPERTY(id, N'IsUserTable') = 1) " & vbCrLf
+                    sql = sql & " if exists (select * from dbo.sysobjects where id = object_id(N'[dbo].[CONVENTASDETALLE]') and OBJECTPROPERTY(id, N'IsUserTable') = 1) " & vbCrLf
                     sql = sql & " INSERT INTO CONVENTASDETALLE  ( codConventas, conlinea, codplancuenta," & _
                        "importeexento,importenetogravado, tipomovimiento, comentario) " & vbCrLf
                     sql = sql & " VALUES ( " & codConVentas & ", " & int & ", " & CuentaVentaGravada & ", " & _
@@ -217,7 +217,7 @@ Partial Public Class IntegracionContable
                 If dr("MAGICIVA") = 0 And dr("IMPORTEGRAVADA") <> 0 Then
                     comentarioH = ""
                     int = int + 1
-                    sql = sql & " if exists (select * from dbo.sysobjects where id = object_id(N'[dbo].[CONCOMPRASDETALLE]') and OBJECTPROPERTY(id, N'IsUserTable') = 1) " & vbCrLf
+                    sql = sql & " if exists (select * from dbo.sysobjects where id = object_id(N'[dbo].[CONVENTASDETALLE]') and OBJECTPROPERTY(id, N'IsUserTable') = 1) " & vbCrLf
                     sql = sql & " INSERT INTO CONVENTASDETALLE  ( codConventas, conlinea, codplancuenta," & _
                         "importeexento,importenetogravado, tipomovimiento, comentario) " & vbCrLf
                     sql = sql & " VALUES ( " & codConVentas & ", " & int & ", " & cuentaIva & ", 0 , " & ImporteIva & " , " & _
@@ -239,6 +239,7 @@ Partial Public Class IntegracionContable
             Return "Ha ocurrido un error al iniciar la integración. Verifique los parametros!"
         Finally
             ser.Cerrar(cnn)
+            ser.Cerrar(cnn1)
         End Try
 
 
@@ -259,8 +260,8 @@ Partial Public Class IntegracionContable
 
             Try
                 myTrans.Rollback("IntegracionContableClientes")
-            Catch ex1 As SqlException
-                If myTrans.Connection IsNot Nothing Then
+            Catch ex1 As Exception
+                If myTrans IsNot Nothing AndAlso myTrans.Connection IsNot Nothing Then
                     Return "Ha ocurrido un error al iniciar la integración. Verifique los parametros!"
                 End If
             Finally

@@ -62,7 +62,7 @@ Partial Public Class IntegracionContable
                     "WHERE CC.CODCOMPRA = C.CODCOMPRA) = 0 " + _
                     condiciones + _
                     "GROUP BY C.CODCOMPRA, P.CUENTAMERCADERIA " + _
-                    "ORDER BY FECCOMPROBANTE, CODCOMPROBANTE "
+                    "ORDER BY FECCOMPROBANTE, CODCOMPROBANTE, C.CODCOMPRA "
 
         Try
             ser = New BD.ABD()
@@ -86,6 +86,8 @@ Partial Public Class IntegracionContable
             coheficienteIva = coheficienteIva.Replace(",", ".")
             Dim codCompra As Long = 0
             Dim numCompra As String = ""
+            Dim cenCostoDefecto As Long = cenCosto
+            Dim codTipoGastoDetDefecto As Long = codTipoGastoDet
             While dr.Read
                 importeExenta = CStr(dr.Item("IMPORTEEXENTA"))
                 importeExenta = importeExenta.Replace(".", "")
@@ -110,9 +112,13 @@ Partial Public Class IntegracionContable
                 cuentaD = CLng(dr.Item("CUENTADEBE"))
                 If Not dr.Item("CODTIPOGASTODET") = 0 Then
                     codTipoGastoDet = CLng(dr.Item("CODTIPOGASTODET"))
+                Else
+                    codTipoGastoDet = codTipoGastoDetDefecto
                 End If
                 If Not dr.Item("CODCENTRO") = 0 Then
                     cenCosto = CLng(dr.Item("CODCENTRO"))
+                Else
+                    cenCosto = cenCostoDefecto
                 End If
                 If codCompra = dr.Item("CODCOMPRA") Then
                     If numSucesivos = 2 Then
@@ -200,6 +206,7 @@ Partial Public Class IntegracionContable
                     End While
                 Catch ex As Exception
                     MsgBox(ex.ToString())
+                    Return "Ha ocurrido un error al iniciar la integración. Verifique los parametros!"
                 Finally
                     dr1.Close()
                 End Try
@@ -229,8 +236,8 @@ Partial Public Class IntegracionContable
         Catch ex As Exception
             Try
                 myTrans.Rollback("IntegracionContableCompras")
-            Catch ex1 As SqlException
-                If Not myTrans.Connection Is Nothing Then
+            Catch ex1 As Exception
+                If Not myTrans Is Nothing AndAlso Not myTrans.Connection Is Nothing Then
                     Return "Ha ocurrido un error al iniciar la integración. Verifique los parametros!"
                 End If
             Finally

@@ -76,7 +76,7 @@ Partial Public Class IntegracionContable
                        "COTIZACION1, COTIZACION2) " & vbCrLf & _
                        "VALUES(" & codAsientoProxDebe & ", " & codSucursal & ", " & codSistemas & ", 1, " & vbCrLf & _
                        "" & codUsuario & ", " & codEmpresa & ", " & cenCosto & ", " & nummovimientoMaxDebe & ", GETDATE(), " & vbCrLf & _
-                       "" & codMonedaPrincipal & ", '" & Now.ToShortDateString & "', " & cotizacion1 & ", " & cotizacion2 & ") " & vbCrLf
+                       "" & codMonedaPrincipal & ", '" & Replace(Me.fechaasiento, "'", "''") & "', " & cotizacion1 & ", " & cotizacion2 & ") " & vbCrLf
             Else
                 sql = ""
             End If
@@ -142,10 +142,17 @@ Partial Public Class IntegracionContable
 
             sql1 = ""
             sql1 = "SELECT DISTINCT C.CODCOMPRA AS CODCOMPRA " & vbCrLf & _
-                 "FROM COMPRAS C, SUCURSAL S, COMPRASDETALLE CD, PRODUCTOS P " & vbCrLf & _
+                 "FROM COMPRAS C, SUCURSAL S, COMPRASDETALLE CD, PRODUCTOS P, MONEDA M, COTIZACION CM " & vbCrLf & _
                  "WHERE C.CODCOMPRA = CD.CODCOMPRA " & vbCrLf & _
                  "AND C.CODSUCURSAL = S.CODSUCURSAL " & vbCrLf & _
                  "AND CD.CODPRODUCTO = P.CODPRODUCTO " & vbCrLf & _
+                 "AND P.CODMONEDA = M.CODMONEDA " & vbCrLf & _
+                 "AND M.CODMONEDA = CM.CODMONEDA " & vbCrLf & _
+                 "AND CM.FECHAMOVIMIENTO = (SELECT MAX(CO.FECHAMOVIMIENTO) " & vbCrLf & _
+                 "FROM PRODUCTOS PR, MONEDA M, COTIZACION CO " & vbCrLf & _
+                 "WHERE PR.CODPRODUCTO = P.CODPRODUCTO " & vbCrLf & _
+                 "AND PR.CODMONEDA = M.CODMONEDA " & vbCrLf & _
+                 "AND M.CODMONEDA = CO.CODMONEDA AND PR.FECHAPP <= P.FECHAPP) " & vbCrLf & _
                  "AND P.CUENTACOSTO IS NOT NULL " & vbCrLf & _
                  "AND P.CUENTAMERCADERIA IS NOT NULL " & vbCrLf & _
                  "AND S.NUMSUCURSAL " & sucursal & " " & vbCrLf & _
@@ -164,7 +171,7 @@ Partial Public Class IntegracionContable
 
                 End While
             Catch ex As Exception
-
+                Throw
             Finally
                 dr1.Close()
             End Try
@@ -352,7 +359,7 @@ Partial Public Class IntegracionContable
 
                 End While
             Catch ex As Exception
-
+                Throw
             Finally
                 dr1.Close()
             End Try

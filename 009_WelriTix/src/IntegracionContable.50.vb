@@ -102,7 +102,7 @@ Partial Public Class IntegracionContable
         sql = sql & " /*Debe*/ /*Sueldo*/ " & vbCrLf
         sql = sql & " SELECT 1 AS ORDEN, D.CUENTASUELDO AS CUENTA, " & vbCrLf
         sql = sql & " SUM(PC.IMPORTEMOV * PC.COTIZACION1)  - " & vbCrLf
-        sql = sql & " (SELECT SUM(PCR.IMPORTEMOV * PCR.COTIZACION1) " & vbCrLf
+        sql = sql & " ISNULL((SELECT SUM(PCR.IMPORTEMOV * PCR.COTIZACION1) " & vbCrLf
         sql = sql & " FROM PROCESOCIERRE PCR " & vbCrLf
         sql = sql & " INNER JOIN EMPLEADO ER ON PCR.CODEMPLEADO = ER.CODEMPLEADO " & vbCrLf
         sql = sql & " INNER JOIN DEPARTAMENTOEMPRESA DR ON ER.CODDEPARTAMENTO = DR.CODDEPARTAMENTO " & vbCrLf
@@ -119,7 +119,7 @@ Partial Public Class IntegracionContable
         sql = sql & " AND DR.CUENTASUELDOAPAGAR IS NOT NULL " & vbCrLf
         sql = sql & " AND DR.CUENTAIPSAPAGAR IS NOT NULL " & vbCrLf
         sql = sql & " AND (SELECT COUNT(MA.CODCIERRE) FROM MOVIASIENTOMOVI MA WHERE MA.CODCIERRE = PCR.CODCIERRE AND MA.CODTIPOMOV = PCR.CODTIPOMOV AND MA.CODEMPLEADO = PCR.CODEMPLEADO) = 0 " & vbCrLf
-        sql = sql & " AND DR.CUENTASUELDO = D.CUENTASUELDO) " & vbCrLf
+        sql = sql & " AND DR.CUENTASUELDO = D.CUENTASUELDO),0) " & vbCrLf
         sql = sql & " AS IMPORTE " & vbCrLf
         sql = sql & " FROM PROCESOCIERRE PC " & vbCrLf
         sql = sql & " INNER JOIN EMPLEADO E ON PC.CODEMPLEADO = E.CODEMPLEADO " & vbCrLf
@@ -353,7 +353,7 @@ Partial Public Class IntegracionContable
         sql = sql & " AND D.CUENTAAPORTEPATRONAL IS NOT NULL " & vbCrLf
         sql = sql & " AND D.CUENTASUELDOAPAGAR IS NOT NULL " & vbCrLf
         sql = sql & " AND D.CUENTAIPSAPAGAR IS NOT NULL " & vbCrLf
-        sql = sql & " AND (SELECT COUNT(MA.CODCIERRE) FROM MOVIASIENTOMOVI MA WHERE MA.CODCIERRE = PC.CODCIERRE AND MA.CODEMPLEADO = PC.CODEMPLEADO) = 0 " & vbCrLf
+        sql = sql & " AND (SELECT COUNT(MA.CODCIERRE) FROM MOVIASIENTOMOVI MA WHERE MA.CODCIERRE = PC.CODCIERRE AND MA.CODTIPOMOV = PC.CODTIPOMOV AND MA.CODEMPLEADO = PC.CODEMPLEADO) = 0 " & vbCrLf
 
         sql = sql & " OPEN CURSORMOVIASIENTOMOVI " & vbCrLf
         sql = sql & " FETCH NEXT FROM CURSORMOVIASIENTOMOVI INTO @CODCIERRE, @CODTIPOMOV, @CODEMPLEADO " & vbCrLf
@@ -375,6 +375,7 @@ Partial Public Class IntegracionContable
 
         sql = sql & " SELECT @CONTADOR AS CONTADOR "
         Try
+            myTrans = Nothing
             ser = New BD.ABD
             cnn = New SqlClient.SqlConnection
             cnn = ser.Abrir
@@ -390,7 +391,7 @@ Partial Public Class IntegracionContable
                 dr.Read()
                 mContador = dr.Item("CONTADOR")
             Catch ex As Exception
-                MsgBox(ex.ToString)
+                Throw
             Finally
                 dr.Close()
             End Try
@@ -409,7 +410,9 @@ Partial Public Class IntegracionContable
         Catch ex As Exception
             MsgBox(ex.ToString)
             Try
-                myTrans.Rollback("ProvisionDeSueldo")
+                If Not myTrans Is Nothing Then
+                    myTrans.Rollback("ProvisionDeSueldo")
+                End If
             Catch ex2 As SqlException
                 If Not myTrans.Connection Is Nothing Then
                     Return "Ha ocurrido un error al iniciar la integración. Verifique los parametros!"

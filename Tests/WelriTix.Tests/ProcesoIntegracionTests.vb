@@ -277,7 +277,12 @@ Public Class ProcesoIntegracionTests
             "VALUES(4243, 1, 424, 424, 400, '4243', '17/02/2026', 1, 1, 1, 1) " & _
             "INSERT INTO PRODUCCIONPOLLODETALLE(CODTRANSFERENCIA) VALUES(4243) " & _
             "INSERT INTO TRANSFERENCIASDETALLE(CODTRANSFERENCIA, CODPRODUCTO, CANTIDADTRANFERENCIA, COSTOPROMEDIO) VALUES(4243, 401, 10, 70)")
+        ' Otra producción de matadero con un producto sin cuenta de mercadería queda afuera ella sola.
+        Ejecutar("INSERT INTO PRODUCTOS(CODPRODUCTO, CODEMPRESA, DESPRODUCTO) VALUES(681, 1, 'SIN CUENTA') " & _
+            "INSERT INTO PRODUCCIONMATADERO(CODPRODUCCION, CODEMPRESA, CODSUCURSAL, NUMPRODUCCION, FECHAPRODUCCION, CODMONEDA, COTIZACION1, COTIZACION2) VALUES(4244, 1, 424, '4244', '16/02/2026', 1, 1, 1) " & _
+            "INSERT INTO PRODUCCIONMATADEROINGRESO(CODPRODUCCION, CODPRODUCTO, CANTIDAD, PESO, COSTO) VALUES(4244, 681, 10, 20, 100)")
         Assert.Equal("Registros Generados 1 ...", proceso.ProduccionMatadero(1, 1, 27, 0, 1, 424, 0, Fecha("17/02/2026"), 1, "17/02/2026"))
+        Ejecutar("DELETE FROM PRODUCCIONMATADEROINGRESO WHERE CODPRODUCCION = 4244 DELETE FROM PRODUCCIONMATADERO WHERE CODPRODUCCION = 4244")
         Assert.Equal("Registros Generados 1 ...", proceso.ProduccionGraseria(1, 1, 27, 0, 1, 424, 0, Fecha("17/02/2026"), 1, "17/02/2026"))
         Assert.Equal("Registros Generados...", proceso.ProduccionPollitos(1, 1, 27, 0, 1, 424, 0, Fecha("17/02/2026"), 1, "17/02/2026"))
         Assert.Equal("Se han Integrado 1 Comprobantes...", proceso.TrProduccionPollito(1, 1, 16, 0, 1, 424, 0, Fecha("17/02/2026"), 1, "17/02/2026", _

@@ -81,7 +81,7 @@ Partial Public Class IntegracionContable
                 "AND (SELECT COUNT(CC.CODCOMPRA) FROM CONCOMPRAS CC WHERE CC.CODCOMPRA = C.CODCOMPRA) = 0 " & _
                 condiciones & _
                 "GROUP BY C.CODCOMPRA, P.CUENTAMERCADERIA " & vbCrLf & _
-                "ORDER BY FECCOMPROBANTE, CODCOMPROBANTE "
+                "ORDER BY FECCOMPROBANTE, CODCOMPROBANTE, C.CODCOMPRA "
 
         Try
             ser = New ABD

@@ -60,6 +60,7 @@ Partial Public Class IntegracionContable
             dr = cmd.ExecuteReader
             sql = ""
             cuentaIva = CargarParametrosContables(codEmpresa, "CUENTAIVADEBE")
+            Dim cenCostoDefecto As Long = cenCosto
             Do While dr.Read
                 importeExenta = dr("IMPORTEEXENTA") : importeExenta = importeExenta.Replace(".", "") : importeExenta = importeExenta.Replace(",", ".")
                 importeGravada = dr("IMPORTEGRAVADA") : importeGravada = importeGravada.Replace(".", "") : importeGravada = importeGravada.Replace(",", ".")
@@ -76,6 +77,8 @@ Partial Public Class IntegracionContable
                 End If
                 If Not dr("CODCENTRO") = 0 Then
                     cenCosto = dr("CODCENTRO")
+                Else
+                    cenCosto = cenCostoDefecto
                 End If
                 comentarioD = "Compra s/ Doc.Nº: " & Funcion.Cadenas.AllTrim(dr("NUMCOMPROBANTE")) & " del " & dr("FECCOMPROBANTE") & " " & dr("PROVEEDOR")
                 comentarioH = "Compra s/ Doc.Nº: " & Funcion.Cadenas.AllTrim(dr("NUMCOMPROBANTE")) & " del " & dr("FECCOMPROBANTE") & " " & dr("PROVEEDOR")
@@ -140,6 +143,7 @@ Partial Public Class IntegracionContable
                                    "" & impuesto & ") " & vbCrLf
                         Loop
                     Catch ex As Exception
+                        Throw
                     Finally
                         dr1.Close()
                     End Try
@@ -188,8 +192,8 @@ Partial Public Class IntegracionContable
             MsgBox(ex.ToString)
             Try
                 myTrans.Rollback("IntegracionContableProveedores")
-            Catch ex1 As SqlException
-                If Not myTrans.Connection Is Nothing Then
+            Catch ex1 As Exception
+                If Not myTrans Is Nothing AndAlso Not myTrans.Connection Is Nothing Then
                     Return "Ha ocurrido un error al iniciar la integración. Verifique los parametros!"
                 End If
             Finally

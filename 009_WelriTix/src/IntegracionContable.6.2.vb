@@ -63,7 +63,7 @@ Partial Public Class IntegracionContable
               " AND (SELECT COUNT(CV.CODVENTA) FROM CONVENTAS CV WHERE CV.CODVENTA = V.CODVENTA) = 0 " & _
               condiciones & _
               "GROUP BY V.CODVENTA, P.CUENTAVENTA " & _
-              "ORDER BY FECCOMPROBANTE, CODCOMPROBANTE "
+              "ORDER BY FECCOMPROBANTE, CODCOMPROBANTE, V.CODVENTA "
         Try
             ser = New BD.ABD
             cnn = New SqlConnection
@@ -225,6 +225,7 @@ Partial Public Class IntegracionContable
                             vbCrLf
                     Loop
                 Catch ex As Exception
+                    Throw
                 Finally
                     dr1.Close()
                 End Try
@@ -239,6 +240,7 @@ Partial Public Class IntegracionContable
             Return "Ha ocurrido un error al iniciar la integración. Verifique los parametros!"
         Finally
             ser.Cerrar(cnn)
+            ser.Cerrar(cnn1)
         End Try
         Try
             ser = New BD.ABD
@@ -253,8 +255,8 @@ Partial Public Class IntegracionContable
         Catch ex As Exception
             Try
                 myTrans.Rollback("IntegracionContableVentas")
-            Catch ex1 As SqlException
-                If Not myTrans.Connection Is Nothing Then
+            Catch ex1 As Exception
+                If Not myTrans Is Nothing AndAlso Not myTrans.Connection Is Nothing Then
                     Return "Ha ocurrido un error al iniciar la integración. Verifique los parametros!"
                 End If
             Finally

@@ -66,7 +66,7 @@ Partial Public Class IntegracionContable
                     " AND (SELECT COUNT(MO.CODPRODUCCIONMATADERO) " & vbCrLf & _
                     " FROM MOVIASIENTOMOVI MO WHERE MO.CODPRODUCCIONMATADERO = M.CODPRODUCCION) = 0 " & vbCrLf & _
                     " AND (SELECT COUNT(MI.CODPRODUCTO) FROM PRODUCCIONMATADEROINGRESO MI INNER JOIN PRODUCTOS P " & vbCrLf & _
-                    " ON MI.CODPRODUCTO = P.CODPRODUCTO WHERE P.CUENTAMERCADERIA IS NULL) = 0 " & vbCrLf & _
+                    " ON MI.CODPRODUCTO = P.CODPRODUCTO WHERE P.CUENTAMERCADERIA IS NULL AND MI.CODPRODUCCION = M.CODPRODUCCION) = 0 " & vbCrLf & _
                     " ORDER BY FECHAPRODUCCION, NUMPRODUCCION " & vbCrLf & _
                     " SET @CODASIENTO = (SELECT ISNULL(MAX(CODASIENTO),0) + 1 FROM MOVIASIENTO) " & vbCrLf & _
                     " SET @NUMMOVIMIENTO = (SELECT ISNULL(MAX(NUMMOVIMIENTO),0) + 1 FROM MOVIASIENTO) " & vbCrLf & _
@@ -222,7 +222,7 @@ Partial Public Class IntegracionContable
                     " AND (SELECT COUNT(MO.CODPRODUCCIONMATADERO) " & vbCrLf & _
                     " FROM MOVIASIENTOMOVI MO WHERE MO.CODPRODUCCIONMATADERO = M.CODPRODUCCION) = 0 " & vbCrLf & _
                     " AND (SELECT COUNT(MI.CODPRODUCTO) FROM PRODUCCIONMATADEROINGRESO MI INNER JOIN PRODUCTOS P " & vbCrLf & _
-                    " ON MI.CODPRODUCTO = P.CODPRODUCTO WHERE P.CUENTAMERCADERIA IS NULL) = 0 " & vbCrLf & _
+                    " ON MI.CODPRODUCTO = P.CODPRODUCTO WHERE P.CUENTAMERCADERIA IS NULL AND MI.CODPRODUCCION = M.CODPRODUCCION) = 0 " & vbCrLf & _
                     " GROUP BY M.FECHAPRODUCCION, M.CODSUCURSAL " & vbCrLf & _
                     " ORDER BY FECHAPRODUCCION, NUMSUCURSAL " & vbCrLf & _
                     " SET @CODASIENTO = (SELECT ISNULL(MAX(CODASIENTO),0) + 1 FROM MOVIASIENTO) " & vbCrLf & _
@@ -360,7 +360,7 @@ Partial Public Class IntegracionContable
                     " AND (SELECT COUNT(MO.CODPRODUCCIONMATADERO) " & vbCrLf & _
                     " FROM MOVIASIENTOMOVI MO WHERE MO.CODPRODUCCIONMATADERO = M.CODPRODUCCION) = 0 " & vbCrLf & _
                     " AND (SELECT COUNT(MI.CODPRODUCTO) FROM PRODUCCIONMATADEROINGRESO MI INNER JOIN PRODUCTOS P " & vbCrLf & _
-                    " ON MI.CODPRODUCTO = P.CODPRODUCTO WHERE P.CUENTAMERCADERIA IS NULL) = 0 " & vbCrLf & _
+                    " ON MI.CODPRODUCTO = P.CODPRODUCTO WHERE P.CUENTAMERCADERIA IS NULL AND MI.CODPRODUCCION = M.CODPRODUCCION) = 0 " & vbCrLf & _
                     " ORDER BY FECHAPRODUCCION, NUMSUCURSAL " & vbCrLf & _
                     " OPEN CURSORMOVIASIENTOMOVI " & vbCrLf & _
                     " FETCH NEXT FROM CURSORMOVIASIENTOMOVI INTO @CODPRODUCCION " & vbCrLf & _
@@ -422,7 +422,7 @@ Partial Public Class IntegracionContable
                   " AND (SELECT COUNT(MO.CODPRODUCCIONMATADERO) " & vbCrLf & _
                   " FROM MOVIASIENTOMOVI MO WHERE MO.CODPRODUCCIONMATADERO = M.CODPRODUCCION) = 0 " & vbCrLf & _
                   " AND (SELECT COUNT(MI.CODPRODUCTO) FROM PRODUCCIONMATADEROINGRESO MI INNER JOIN PRODUCTOS P " & vbCrLf & _
-                  " ON MI.CODPRODUCTO = P.CODPRODUCTO WHERE P.CUENTAMERCADERIA IS NULL) = 0 " & vbCrLf & _
+                  " ON MI.CODPRODUCTO = P.CODPRODUCTO WHERE P.CUENTAMERCADERIA IS NULL AND MI.CODPRODUCCION = M.CODPRODUCCION) = 0 " & vbCrLf & _
                   " GROUP BY YEAR(M.FECHAPRODUCCION), MONTH(M.FECHAPRODUCCION), M.CODSUCURSAL " & vbCrLf & _
                   " ORDER BY FECHAPRODUCCION, NUMSUCURSAL " & vbCrLf & _
                   " SET @CODASIENTO = (SELECT ISNULL(MAX(CODASIENTO),0) + 1 FROM MOVIASIENTO) " & vbCrLf & _
@@ -560,7 +560,7 @@ Partial Public Class IntegracionContable
                   " AND (SELECT COUNT(MO.CODPRODUCCIONMATADERO) " & vbCrLf & _
                   " FROM MOVIASIENTOMOVI MO WHERE MO.CODPRODUCCIONMATADERO = M.CODPRODUCCION) = 0 " & vbCrLf & _
                   " AND (SELECT COUNT(MI.CODPRODUCTO) FROM PRODUCCIONMATADEROINGRESO MI INNER JOIN PRODUCTOS P " & vbCrLf & _
-                  " ON MI.CODPRODUCTO = P.CODPRODUCTO WHERE P.CUENTAMERCADERIA IS NULL) = 0 " & vbCrLf & _
+                  " ON MI.CODPRODUCTO = P.CODPRODUCTO WHERE P.CUENTAMERCADERIA IS NULL AND MI.CODPRODUCCION = M.CODPRODUCCION) = 0 " & vbCrLf & _
                   " ORDER BY FECHAPRODUCCION, NUMSUCURSAL " & vbCrLf & _
                   " OPEN CURSORMOVIASIENTOMOVI " & vbCrLf & _
                   " FETCH NEXT FROM CURSORMOVIASIENTOMOVI INTO @CODPRODUCCION " & vbCrLf & _
@@ -604,7 +604,7 @@ Partial Public Class IntegracionContable
                 CODIGO = dr("CONTADOR")
 
             Catch ex As Exception
-                MsgBox(ex.ToString)
+                Throw
             Finally
                 dr.Close()
             End Try
@@ -627,9 +627,9 @@ Partial Public Class IntegracionContable
 
                 myTrans.Rollback("IntegracionProduccionMatadero")
 
-            Catch ex2 As SqlException
+            Catch ex2 As Exception
 
-                If Not myTrans.Connection Is Nothing Then
+                If Not myTrans Is Nothing AndAlso Not myTrans.Connection Is Nothing Then
 
                     Return "Ha ocurrido un error al iniciar la integración. Verifique los parametros!"
 

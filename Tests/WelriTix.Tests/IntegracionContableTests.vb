@@ -259,10 +259,16 @@ Public Class IntegracionContableTests
             "VALUES(5063, 1, 506, 506, 400, '5063', '06/04/2026', 1, 1, 1, 1) " & _
             "INSERT INTO TRANSFERENCIASDETALLE(CODTRANSFERENCIA, CODPRODUCTO, CANTIDADTRANFERENCIA, COSTOPROMEDIO) VALUES(5063, 401, 10, 70)")
         Ejecutar("IF NOT EXISTS (SELECT * FROM PRODUCCIONCONFIG) INSERT INTO PRODUCCIONCONFIG(CODEMPRESA, CODSUBPRODUCTO, CODPOLLO, CODPOLLITO) VALUES(1, 0, 401, 400)")
+        ' Otra producción del día con un producto sin cuenta de mercadería queda fuera, y la 5062 se integra igual.
+        Ejecutar("INSERT INTO PRODUCTOS(CODPRODUCTO, CODEMPRESA, DESPRODUCTO) VALUES(506, 1, 'SIN CUENTA') " & _
+            "INSERT INTO PRODUCCIONMATADERO(CODPRODUCCION, CODEMPRESA, CODSUCURSAL, NUMPRODUCCION, FECHAPRODUCCION, CODMONEDA, COTIZACION1, COTIZACION2) VALUES(5066, 1, 506, '5066', '06/04/2026', 1, 1, 1) " & _
+            "INSERT INTO PRODUCCIONMATADEROINGRESO(CODPRODUCCION, CODPRODUCTO, CANTIDAD, PESO, COSTO) VALUES(5066, 506, 10, 20, 100)")
         Dim generados As String = "Registros Generados..."
         Assert.Equal(generados, integracion.Ajustes(1, 1, 17, 0, 1, 506, 0, Dia("AJ.FECHAAJUSTE", "06/04/2026"), 1))
         Assert.Equal(generados, integracion.OrdenProduccionBalanceados(1, 1, 28, 0, 1, 506, 0, Dia("OP.FECHAOP", "06/04/2026"), 1))
         Assert.Equal(generados, integracion.ProduccionMatadero(1, 1, 27, 0, 1, 506, 0, Dia("M.FECHAPRODUCCION", "06/04/2026"), 1))
+        Assert.Equal("", PropuestaDe("CODPRODUCCIONMATADERO", 5066))
+        Ejecutar("DELETE FROM PRODUCCIONMATADEROINGRESO WHERE CODPRODUCCION = 5066")
         Assert.Equal(generados, integracion.Transferencias(1, 1, 16, 0, 1, 506, 0, Dia("TR.FECHATRANSFERENCIA", "06/04/2026"), 1))
         Assert.Equal("1401 0 1200|5601 1200 0", PropuestaDe("CODAJUSTE", 5060))
         Assert.Equal("1401 1500 0|1402 0 1500", PropuestaDe("CODORDENPRODUCCION", 5061))

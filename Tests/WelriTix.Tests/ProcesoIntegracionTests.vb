@@ -283,7 +283,12 @@ Public Class ProcesoIntegracionTests
             "INSERT INTO PRODUCCIONMATADEROINGRESO(CODPRODUCCION, CODPRODUCTO, CANTIDAD, PESO, COSTO) VALUES(4244, 681, 10, 20, 100)")
         Assert.Equal("Registros Generados 1 ...", proceso.ProduccionMatadero(1, 1, 27, 0, 1, 424, 0, Fecha("17/02/2026"), 1, "17/02/2026"))
         Ejecutar("DELETE FROM PRODUCCIONMATADEROINGRESO WHERE CODPRODUCCION = 4244 DELETE FROM PRODUCCIONMATADERO WHERE CODPRODUCCION = 4244")
+        ' Otra grasería del día con un producto sin cuenta de mercadería queda fuera, y la 4241 se integra igual.
+        Ejecutar("INSERT INTO PRODUCCIONMATADEROSUB(CODPRODUCCIONSUB, CODEMPRESA, CODSUCURSAL, NUMPRODUCCIONSUB, FECHAPRODSUB, CODMONEDA, COTIZACION1, COTIZACION2) VALUES(4244, 1, 424, '4244', '17/02/2026', 1, 1, 1) " & _
+            "INSERT INTO PRODUCCIONMATADEROSUBINGRESO(CODPRODUCCIONSUB, CODPRODUCTO, CANTIDAD, COSTO) VALUES(4244, 681, 5, 100)")
         Assert.Equal("Registros Generados 1 ...", proceso.ProduccionGraseria(1, 1, 27, 0, 1, 424, 0, Fecha("17/02/2026"), 1, "17/02/2026"))
+        Assert.Equal("", PropuestaDe("CODPRODUCCIONMATADEROSUB", 4244))
+        Ejecutar("DELETE FROM PRODUCCIONMATADEROSUBINGRESO WHERE CODPRODUCCIONSUB = 4244")
         Assert.Equal("Registros Generados...", proceso.ProduccionPollitos(1, 1, 27, 0, 1, 424, 0, Fecha("17/02/2026"), 1, "17/02/2026"))
         Assert.Equal("Se han Integrado 1 Comprobantes...", proceso.TrProduccionPollito(1, 1, 16, 0, 1, 424, 0, Fecha("17/02/2026"), 1, "17/02/2026", _
             "AND TR.FECHATRANSFERENCIA >= CAST('17/02/2026' AS DATETIME) AND TR.FECHATRANSFERENCIA <= CAST('17/02/2026' AS DATETIME) "))

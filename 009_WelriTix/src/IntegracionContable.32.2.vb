@@ -619,6 +619,8 @@ Partial Public Class IntegracionContable
                    " SET @DIFERENCIA = 0 " & _
                    " SET @CODDETASIENTO = 0 " & _
                    " SET @COMENTARIOD = 'Ajustes del ' + CONVERT(VARCHAR(10),@FECHAAJUSTE,103) + ' - ' + @DESSUCURSALPERTENECE " & _
+                   " SET @ULTIMALINEADEBE = NULL " & _
+                   " SET @ULTIMALINEAHABER = NULL " & _
                    " SET @COMENTARIOH = 'Ajustes del ' + CONVERT(VARCHAR(10),@FECHAAJUSTE,103) + ' - ' + @DESSUCURSALPERTENECE  " & _
                    " DECLARE @TABLA TABLE (CODAJUSTE NUMERIC(18)) " & _
                    " DELETE FROM @TABLA " & _
@@ -1149,6 +1151,8 @@ Partial Public Class IntegracionContable
                   " SET @DIFERENCIA = 0 " & _
                   " SET @CODDETASIENTO = 0 " & _
                   " SET @COMENTARIOD = 'Ajustes de ' + DATENAME(MONTH, @FECHAAJUSTE) + ' - ' + @DESSUCURSALPERTENECE " & _
+                  " SET @ULTIMALINEADEBE = NULL " & _
+                  " SET @ULTIMALINEAHABER = NULL " & _
                   " SET @COMENTARIOH = 'Ajustes de ' + DATENAME(MONTH, @FECHAAJUSTE) + ' - ' + @DESSUCURSALPERTENECE  " & _
                   " DECLARE @TABLA TABLE (CODAJUSTE NUMERIC(18)) " & _
                   " DELETE FROM @TABLA " & _
@@ -1604,8 +1608,8 @@ Partial Public Class IntegracionContable
             MsgBox(ex.ToString)
             Try
                 myTrans.Rollback("IntegracionAjustes")
-            Catch ex1 As SqlException
-                If Not myTrans.Connection Is Nothing Then
+            Catch ex1 As Exception
+                If myTrans IsNot Nothing AndAlso Not myTrans.Connection Is Nothing Then
                     Return "Ha ocurrido un error al iniciar la integración. Verifique los parametros!"
                 End If
             End Try

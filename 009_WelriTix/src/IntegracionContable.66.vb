@@ -526,6 +526,7 @@ Partial Public Class IntegracionContable
         sql = sql & "               IMPORTEEXENTO, IMPORTENETOGRAVADO, TIPOMOVIMIENTO, COMENTARIO) " & vbCrLf
         sql = sql & "               VALUES (@CODCONCOMPRA, @CONLINEA, @CUENTACOMPRADETALLE, " & vbCrLf
         sql = sql & "               @IMPORTEEXENTADETALLE, @IMPORTEGRAVADADETALLE, 1 ,@COMENTARIOD) " & vbCrLf
+        sql = sql & "               SET @IMPORTEEXENTADETALLE = 0 " & vbCrLf
         sql = sql & "           END " & vbCrLf
         sql = sql & "       END " & vbCrLf
         sql = sql & "       FETCH NEXT FROM CURSORDETALLECONTADO INTO @CUENTACOMPRADETALLE, @IMPORTEGRAVADADETALLE " & vbCrLf

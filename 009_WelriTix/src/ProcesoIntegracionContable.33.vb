@@ -366,7 +366,7 @@ Partial Public Class ProcesoIntegracionContable
               " AND (SELECT COUNT(TD.CODTIPODEBITO) FROM PAGANZAS PA " & vbCrLf & _
               " INNER JOIN CHEQUEEMITIDO CH ON CH.CODPAGANZAS = PA.CODPAGANZAS " & vbCrLf & _
               " INNER JOIN DEBITOS D ON CH.NUMEROCHEQUE = D.NUMBOLETA AND CH.CODBANCO = D.CODBANCO  AND CH.FECHAVCTO = D.FECHAVENCIMIENTO AND CH.IMPORTE = D.IMPORTE  AND D.CODTIPODEBITO <> 8 " & vbCrLf & _
-              " INNER JOIN TIPODEBITO TD ON D.CODTIPODEBITO = D.CODTIPODEBITO " & vbCrLf & _
+              " INNER JOIN TIPODEBITO TD ON D.CODTIPODEBITO = TD.CODTIPODEBITO " & vbCrLf & _
               " WHERE PA.CODPAGANZAS = P.CODPAGANZAS AND TD.CODPLANCUENTA IS NULL)  = 0 " & vbCrLf & _
               " " & condicionesPagos.Replace("FECHA", "P.FECHAPAGO") & " " & vbCrLf & _
               " AND SUBSTRING(LTRIM(RTRIM(TP.NUMTIPOPAGO)), 1, 3) <> 'CHE' " & vbCrLf & _
@@ -421,7 +421,7 @@ Partial Public Class ProcesoIntegracionContable
               " END " & vbCrLf & _
               " FETCH NEXT FROM CURSORMOVIASIENTO INTO @ORDEN, @COLUMNA, @IMPORTE, @CUENTACONTABLE, @CODPAGANZA, " & vbCrLf & _
               " @NUMCOMPROBANTE, @FECHA, @CODSUCURSAL, @PROV, @COMENTAINFORME, @RETNRO " & vbCrLf & _
-              "    IF  @CODANTERIOR <> @CODPAGANZA " & vbCrLf & _
+              "    IF  @CODANTERIOR <> @CODPAGANZA OR @@FETCH_STATUS <> 0 " & vbCrLf & _
               " BEGIN " & vbCrLf & _
               " SET @DIFERENCIA = ABS(@SUMADEBE - @SUMAHABER) " & vbCrLf & _
               " SET @CUEDIFCAMNEGATIVA = ISNULL((SELECT CODPLANCUENTA FROM TIPOGASTODET WHERE NUMTIPOGASTODET = 'DCN' AND CODEMPRESA = @CODEMPRESA),0) " & vbCrLf & _

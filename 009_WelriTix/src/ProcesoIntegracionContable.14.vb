@@ -425,7 +425,7 @@ Partial Public Class ProcesoIntegracionContable
          " END " & _
          " FETCH NEXT FROM CURSORMOVIASIENTO INTO @ORDEN, @COLUMNA, @IMPORTE, @CUENTACONTABLE, @CODPAGANZA, " & _
          " @NUMCOMPROBANTE, @FECHA, @CODSUCURSAL, @PROV, @COMENTAINFORME, @RETNRO " & _
-         " IF  @CODANTERIOR <> @CODPAGANZA " & _
+         " IF  @CODANTERIOR <> @CODPAGANZA OR @@FETCH_STATUS <> 0 " & _
          " BEGIN " & _
          " SET @DIFERENCIA = ABS(@SUMADEBE - @SUMAHABER) " & _
          " IF @SUMADEBE > @SUMAHABER " & _
@@ -459,7 +459,7 @@ Partial Public Class ProcesoIntegracionContable
                 dr.Read()
                 contador = dr.Item("CONTADOR")
             Catch ex As Exception
-                MsgBox(ex.ToString)
+                Throw
             Finally
                 dr.Close()
             End Try
@@ -481,8 +481,8 @@ Partial Public Class ProcesoIntegracionContable
             MsgBox(ex.ToString)
             Try
                 myTrans.Rollback("IntegracionPagos")
-            Catch exc As SqlException
-                If myTrans.Connection IsNot Nothing Then
+            Catch exc As Exception
+                If myTrans IsNot Nothing AndAlso myTrans.Connection IsNot Nothing Then
                     Return "Ha ocurrido un error al iniciar la integración. Verifique los parametros!"
                 End If
             Finally

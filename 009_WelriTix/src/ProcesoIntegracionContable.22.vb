@@ -312,6 +312,8 @@ Partial Public Class ProcesoIntegracionContable
                   " AND OP.CODSUCURSAL = @CODSUCURSALOP " & _
                   " " & condicionesProduccion.Replace("FECHA", "OP.FECHAOP") & " " & _
                   " AND (SELECT COUNT(M.CODORDENPRODUCCIONFABRICA) FROM MOVIASIENTOMOVI M WHERE M.CODORDENPRODUCCIONFABRICA = OP.CODORDENPRODUCCION) = 0 " & _
+                  " AND (SELECT COUNT(MPF.CODPRODUCTOMATERIAPRIMA) FROM ORDENPRODUCCIONMATERIAPRIMAFABRICA MPF INNER JOIN PRODUCTOS PPF ON MPF.CODPRODUCTOMATERIAPRIMA = PPF.CODPRODUCTO " & _
+                  " WHERE PPF.CUENTAMERCADERIA IS NULL AND MPF.CODORDENPRODUCCION = OP.CODORDENPRODUCCION) = 0 " & _
                   " OPEN CURSORMOVIASIENTOMOVI " & _
                   " FETCH NEXT FROM CURSORMOVIASIENTOMOVI INTO @CODORDENPRODUCCION " & _
                   " WHILE @@FETCH_STATUS = 0 " & _
@@ -496,6 +498,8 @@ Partial Public Class ProcesoIntegracionContable
                   " AND OP.CODSUCURSAL = @CODSUCURSALOP " & _
                   " " & condicionesProduccion.Replace("FECHA", "OP.FECHAOP") & " " & _
                   " AND (SELECT COUNT(CODORDENPRODUCCIONFABRICA) FROM MOVIASIENTOMOVI M WHERE M.CODORDENPRODUCCIONFABRICA = OP.CODORDENPRODUCCION) = 0 " & _
+                  " AND (SELECT COUNT(MPF.CODPRODUCTOMATERIAPRIMA) FROM ORDENPRODUCCIONMATERIAPRIMAFABRICA MPF INNER JOIN PRODUCTOS PPF ON MPF.CODPRODUCTOMATERIAPRIMA = PPF.CODPRODUCTO " & _
+                  " WHERE PPF.CUENTAMERCADERIA IS NULL AND MPF.CODORDENPRODUCCION = OP.CODORDENPRODUCCION) = 0 " & _
                   " OPEN CURSORMOVIASIENTOMOVI " & _
                   " FETCH NEXT FROM CURSORMOVIASIENTOMOVI INTO @CODORDENPRODUCCION " & _
                   " WHILE @@FETCH_STATUS = 0 " & _
@@ -552,8 +556,8 @@ Partial Public Class ProcesoIntegracionContable
             MsgBox(ex.ToString)
             Try
                 myTrans.Rollback("IntegracionOrdenProd")
-            Catch ex2 As SqlException
-                If Not myTrans.Connection Is Nothing Then
+            Catch ex2 As Exception
+                If myTrans IsNot Nothing AndAlso Not myTrans.Connection Is Nothing Then
                     Return "Ha ocurrido un error al iniciar la integración. Verifique los parametros!"
                 End If
             Finally

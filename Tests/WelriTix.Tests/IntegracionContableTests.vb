@@ -494,6 +494,12 @@ Public Class IntegracionContableTests
         Assert.Equal(generados, integracion.ProvisionSueldo(1, 1, 23, 0, 1, 509, 0, "AND PC.FECHADESDE >= CAST('01/05/2026' AS DATETIME) AND PC.FECHAHASTA <= CAST('31/05/2026' AS DATETIME) ", _
             "AND PCR.FECHADESDE >= CAST('01/05/2026' AS DATETIME) AND PCR.FECHAHASTA <= CAST('31/05/2026' AS DATETIME) ", 1))
         Assert.Equal("2501 0 2730000|2502 0 765000|5701 2730000 0|5707 765000 0", PropuestaDe("CODCIERRE", 5092))
+        ' El cierre de junio no tiene descuentos: el sueldo entero al debe.
+        Ejecutar("INSERT INTO PROCESOCIERRE(CODCIERRE, CODEMPRESA, CODEMPLEADO, CODTIPOMOV, FECHADESDE, FECHAHASTA, IMPORTEMOV, NETO, CODMONEDA, COTIZACION1, COTIZACION2) " & _
+            "SELECT 5093, 1, 509, T, '01/06/2026', '30/06/2026', I, N, 1, 1, 1 FROM (SELECT 601 AS T, 1000000 AS I, 0 AS N UNION SELECT 607, 0, 1000000) M")
+        Assert.Equal(generados, integracion.ProvisionSueldo(1, 1, 23, 0, 1, 509, 0, "AND PC.FECHADESDE >= CAST('01/06/2026' AS DATETIME) AND PC.FECHAHASTA <= CAST('30/06/2026' AS DATETIME) ", _
+            "AND PCR.FECHADESDE >= CAST('01/06/2026' AS DATETIME) AND PCR.FECHAHASTA <= CAST('30/06/2026' AS DATETIME) ", 1))
+        Assert.Equal("2501 0 1000000|5701 1000000 0", PropuestaDe("CODCIERRE", 5093))
         ' Marzo de 2025 y marzo de 2026 dan una liquidación y una provisión cada uno.
         Ejecutar("DELETE FROM LIQUIDACIONBANCO WHERE CODLIQUIDACION BETWEEN 6400 AND 6599 DELETE FROM PROCESOCIERRE WHERE CODCIERRE BETWEEN 6400 AND 6599")
         For Each mes As Object() In New Object()() {New Object() {6400, "01/03/2025", "31/03/2025", 1}, New Object() {6401, "01/03/2026", "31/03/2026", 2}}

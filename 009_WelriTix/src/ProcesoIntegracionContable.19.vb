@@ -578,6 +578,8 @@ Partial Public Class ProcesoIntegracionContable
                     " SET @DIFERENCIA = 0 " & vbNewLine & _
                     " SET @CODDETASIENTO = 0 " & vbNewLine & _
                     " SET @COMENTARIOD = 'Ajustes del ' + CONVERT(VARCHAR(10),@FECHAAJUSTE,103) + ' - ' + @DESSUCURSALPERTENECE " & vbNewLine & _
+                    " SET @ULTIMALINEADEBE = NULL " & vbNewLine & _
+                    " SET @ULTIMALINEAHABER = NULL " & vbNewLine & _
                     " SET @COMENTARIOH = 'Ajustes del ' + CONVERT(VARCHAR(10),@FECHAAJUSTE,103) + ' - ' + @DESSUCURSALPERTENECE  " & vbNewLine & _
                     " DECLARE @TABLA TABLE (CODAJUSTE NUMERIC(18)) " & vbNewLine & _
                     " DELETE FROM @TABLA " & vbNewLine & _
@@ -1112,6 +1114,8 @@ Partial Public Class ProcesoIntegracionContable
                     " SET @DIFERENCIA = 0 " & vbNewLine & _
                     " SET @CODDETASIENTO = 0 " & vbNewLine & _
                     " SET @COMENTARIOD = 'Ajustes de ' + DATENAME(MONTH, @FECHAAJUSTE) + ' - ' + @DESSUCURSALPERTENECE " & vbNewLine & _
+                    " SET @ULTIMALINEADEBE = NULL " & vbNewLine & _
+                    " SET @ULTIMALINEAHABER = NULL " & vbNewLine & _
                     " SET @COMENTARIOH = 'Ajustes de ' + DATENAME(MONTH, @FECHAAJUSTE) + ' - ' + @DESSUCURSALPERTENECE  " & vbNewLine & _
                     " DECLARE @TABLA TABLE (CODAJUSTE NUMERIC(18)) " & vbNewLine & _
                     " DELETE FROM @TABLA " & vbNewLine & _

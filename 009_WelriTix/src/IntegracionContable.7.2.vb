@@ -59,7 +59,7 @@ Partial Public Class IntegracionContable
                 sql = "INSERT INTO MOVIASIENTO(CODASIENTO, CODSUCURSAL, CODSISTEMAS, CODMODULO, CODUSUARIO, CODEMPRESA, " & _
                 "CODCENTRO, NUMMOVIMIENTO, FECGRA, CODMONEDA, FECHAASIENTO, COTIZACION1, COTIZACION2) VALUES(" & codAsiento & ", " & codSucursal & _
                              ", " & codSistema & ", 1, " & codUsuario & ", " & codEmpresa & ", " & cenCosto & ", " & numMovi & _
-                             ", GETDATE(), " & codMonedaPrincipal & ", '" & Now.ToShortDateString & "', " & cotizacion1 & ", " & cotizacion2 & ") " & vbCrLf
+                             ", GETDATE(), " & codMonedaPrincipal & ", '" & fechaasiento.Replace("'", "''") & "', " & cotizacion1 & ", " & cotizacion2 & ") " & vbCrLf
             Else
                 sql = ""
             End If
@@ -116,10 +116,13 @@ Partial Public Class IntegracionContable
 
             sql1 = ""
             sql1 = "SELECT DISTINCT C.CODCOMPRA AS CODCOMPRA " & _
-                    "FROM COMPRAS C, SUCURSAL S, COMPRASDETALLE CD, PRODUCTOS P " & _
+                    "FROM COMPRAS C, SUCURSAL S, COMPRASDETALLE CD, PRODUCTOS P, MONEDA M, COTIZACION CM " & _
                     "WHERE C.CODCOMPRA = CD.CODCOMPRA " & _
                     "AND C.CODSUCURSAL = S.CODSUCURSAL " & _
                     "AND CD.CODPRODUCTO = P.CODPRODUCTO " & _
+                    "AND P.CODMONEDA = M.CODMONEDA " & _
+                    "AND M.CODMONEDA = CM.CODMONEDA " & _
+                    "AND CM.FECHAMOVIMIENTO = (SELECT MAX(CO.FECHAMOVIMIENTO) FROM PRODUCTOS PR, MONEDA M, COTIZACION CO WHERE PR.CODPRODUCTO = P.CODPRODUCTO AND PR.CODMONEDA = M.CODMONEDA AND M.CODMONEDA = CO.CODMONEDA AND PR.FECHAPP <= P.FECHAPP) " & _
                     "AND P.CUENTACOSTO IS NOT NULL " & _
                     "AND P.CUENTAMERCADERIA IS NOT NULL " & _
                     "AND S.NUMSUCURSAL " & sucursal & _
@@ -137,7 +140,7 @@ Partial Public Class IntegracionContable
                 Loop
 
             Catch ex As Exception
-
+                Throw
             Finally
                 dr1.Close()
             End Try
@@ -316,7 +319,7 @@ Partial Public Class IntegracionContable
                 Loop
 
             Catch ex As Exception
-
+                Throw
             Finally
                 dr1.Close()
             End Try

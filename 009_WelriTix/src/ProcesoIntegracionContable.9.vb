@@ -590,7 +590,7 @@ Partial Public Class ProcesoIntegracionContable
                 dr.Read()
                 cont = dr("CONTADOR")
             Catch ex As Exception
-                MsgBox(ex.ToString)
+                Throw
             Finally
                 dr.Close()
             End Try
@@ -606,8 +606,8 @@ Partial Public Class ProcesoIntegracionContable
             MsgBox(ex.ToString)
             Try
                 myTrans.Rollback("IntegracionCobros")
-            Catch ex2 As SqlException
-                If myTrans.Connection IsNot Nothing Then
+            Catch ex2 As Exception
+                If myTrans IsNot Nothing AndAlso myTrans.Connection IsNot Nothing Then
                     CobrosAClientes = "Ha ocurrido un error al iniciar la integración. Verifique los parametros!"
                     Exit Function
                 End If

@@ -262,7 +262,7 @@ Partial Public Class IntegracionContable
             "  " & vbCrLf & _
             "  " & vbCrLf & _
             "  " & vbCrLf & _
-            " /* UNION ALL " & vbCrLf & _
+            " UNION ALL " & vbCrLf & _
             " /*Forma de Pago = CHE y no esta relacionado con chequeemitido porque corresponde a cheque anterior */ " & vbCrLf & _
             " SELECT 2 AS ORDEN, 1 AS COLUMNA, /*SUM(CH.IMPORTE * P.COTIZACION1) AS IMPORTEHABER, */" & vbCrLf & _
             " CASE WHEN (SELECT MAX(PP.IMPORTERECIBO * PP.COTIZACION1MR) FROM PAGANZAS PP WHERE PP.CODPAGANZAS = P.CODPAGANZAS) < MAX(P.IMPORTE * P.COTIZACION1)  " & vbCrLf & _
@@ -280,6 +280,7 @@ Partial Public Class IntegracionContable
             " WHERE P.CODEMPRESA =   @CODEMPRESA " & vbCrLf & _
             " AND PR.CODPLANCUENTA IS NOT NULL " & vbCrLf & _
             " AND TP.CODPLANCUENTA IS NOT NULL " & vbCrLf & _
+            " AND TP.NUMTIPOPAGO = 'CHE' " & vbCrLf & _
             " AND TC.NCREDITO = 0 " & vbCrLf & _
             " AND (SELECT COUNT(M.CODPAGANZAS) FROM MOVIASIENTOMOVI M WHERE M.CODPAGANZAS = P.CODPAGANZAS) = 0 " & vbCrLf & _
             "  AND (SELECT COUNT(CHE.NUMEROCHEQUE) FROM CHEQUEEMITIDO CHE WHERE CHE.CODPAGANZAS = P.CODPAGANZAS) =  0 " & vbCrLf & _
@@ -289,7 +290,7 @@ Partial Public Class IntegracionContable
             " INNER JOIN IVA I ON  MI.CODIVA = I.CODIVA " & vbCrLf & _
             " WHERE PA.CODPAGANZAS = P.CODPAGANZAS AND I.CUENTAHABER IS NULL) = 0 " & vbCrLf & _
             " " & condicionesPagos & " " & vbCrLf & _
-            " GROUP BY P.CODPAGANZAS, TP.CODPLANCUENTA  */ " & vbCrLf & _
+            " GROUP BY P.CODPAGANZAS, TP.CODPLANCUENTA " & vbCrLf & _
             "  " & vbCrLf & _
             "  " & vbCrLf & _
             "  " & vbCrLf & _
@@ -497,7 +498,7 @@ Partial Public Class IntegracionContable
                 dr.Read()
                 contador = dr.Item("CONTADOR")
             Catch ex As Exception
-                MsgBox(ex.ToString)
+                Throw
             Finally
                 dr.Close()
             End Try

@@ -492,7 +492,7 @@ Partial Public Class IntegracionContable
                 dr.Read()
                 concial = dr.Item("CONTADOR")
             Catch ex As Exception
-                MsgBox(ex.ToString)
+                Throw
             Finally
                 dr.Close()
             End Try

@@ -238,6 +238,18 @@ Public Class IntegracionContableTests
         Assert.Equal("Registros Generados...", integracion.PagosAProveedores(1, 1, 19, 0, 1, 505, 0, Dia("P.FECHAPAGO", "05/04/2026"), " WHERE 1 = 1 " & Dia("NC.FECHACOMPROBANTE", "05/04/2026"), 1))
         Assert.Equal("1105 0 70000|2101 70000 0", PropuestaDe("CODPAGANZAS", 5050))
         Assert.Equal(" Registros eliminados correctamente", TraspasarYRevertir("505", Function() integracion.EliminarAsientosPagosProveedores(1, 1, "", Dia("P.FECHAPAGO", "05/04/2026"))))
+        ' Pagos con cheque: el cheque con el número y el banco de un débito de otra cuenta no está debitado,
+        ' y el pago de un cheque anterior, sin cheque emitido, lleva la forma de pago al haber.
+        Ejecutar("INSERT INTO TIPOPAGO(CODTIPOPAGO, CODEMPRESA, NUMTIPOPAGO, DESTIPOPAGO, CODPLANCUENTA) VALUES(505, 1, 'CHE', 'CHEQUE', 1106) " & _
+            "INSERT INTO TIPODEBITO(CODTIPODEBITO, CODEMPRESA, CODPLANCUENTA, DESTIPODEBITO) VALUES(505, 1, 1116, 'CHEQUE') " & _
+            "INSERT INTO CHEQUEEMITIDO(CODPAGANZAS, CODBANCO, NUMEROCHEQUE, NUMCUENTA, IMPORTE, CODTIPOPAGO) VALUES(5051, 505, '5051', '1', 60000, 505) " & _
+            "INSERT INTO DEBITOS(CODDEBITO, CODEMPRESA, CODBANCO, CODTIPODEBITO, NUMBOLETA, NUMCUENTA, IMPORTE) VALUES(5051, 1, 505, 505, '5051', '2', 60000)")
+        Pago(5051, 505, "25/04/2026", 1, 1, 60000, 1)
+        Pago(5052, 505, "25/04/2026", 1, 1, 40000, 1)
+        Ejecutar("UPDATE PAGANZAS SET CODTIPOPAGO = 505 WHERE CODPAGANZAS IN (5051, 5052)")
+        Assert.Equal("Registros Generados...", integracion.PagosAProveedores(1, 1, 19, 0, 1, 505, 0, Dia("P.FECHAPAGO", "25/04/2026"), " WHERE 1 = 1 " & Dia("NC.FECHACOMPROBANTE", "25/04/2026"), 1))
+        Assert.Equal("1106 0 60000|2101 60000 0", PropuestaDe("CODPAGANZAS", 5051))
+        Assert.Equal("1106 0 40000|2101 40000 0", PropuestaDe("CODPAGANZAS", 5052))
     End Sub
 
     <Fact>

@@ -137,7 +137,7 @@ Partial Public Class IntegracionContable
         " INNER JOIN PROVEEDOR PR ON P.CODPROVEEDOR = PR.CODPROVEEDOR " & vbCrLf & _
         " INNER JOIN TIPOPAGO TP ON P.CODTIPOPAGO = TP.CODTIPOPAGO " & vbCrLf & _
         " INNER JOIN SUCURSAL SU ON  P.CODSUCURSAL = SU.CODSUCURSAL " & vbCrLf & _
-        " INNER JOIN CHEQUEEMITIDO CH ON CH.CODPAGANZAS = P.CODPAGANZAS " & vbCrLf & _
+        " INNER JOIN CHEQUEEMITIDO CH ON CH.CODPAGANZAS = P.CODPAGANZAS AND P.CODTIPOPAGO = CH.CODTIPOPAGO " & vbCrLf & _
         " INNER JOIN TIPOCOMPROBANTE TC ON P.CODCOMPROBANTE = TC.CODCOMPROBANTE " & vbCrLf & _
         " WHERE PR.CODPLANCUENTA IS NOT NULL " & vbCrLf & _
         " AND PR.CODPLANCTAanticipo IS NOT NULL " & vbCrLf & _
@@ -415,7 +415,7 @@ Partial Public Class IntegracionContable
         " END " & vbCrLf & _
         " FETCH NEXT FROM CURSORMOVIASIENTO INTO @ORDEN, @COLUMNA, @IMPORTE, @CUENTACONTABLE, @CODPAGANZA, " & vbCrLf & _
         " @NUMCOMPROBANTE, @FECHA, @CODSUCURSAL, @PROV, @COMENTAINFORME, @RETNRO " & vbCrLf & _
-        "    IF  @CODANTERIOR <> @CODPAGANZA " & vbCrLf & _
+        "    IF  @@FETCH_STATUS <> 0 OR @CODANTERIOR <> @CODPAGANZA " & vbCrLf & _
         " BEGIN " & vbCrLf & _
         " SET @DIFERENCIA = ABS(@SUMADEBE - @SUMAHABER) " & vbCrLf & _
         " SET @CUEDIFCAMNEGATIVA = ISNULL((SELECT CODPLANCUENTA FROM TIPOGASTODET WHERE NUMTIPOGASTODET = 'DCN' AND CODEMPRESA = @CODEMPRESA),0) " & vbCrLf & _
@@ -472,7 +472,7 @@ Partial Public Class IntegracionContable
                 dr.Read()
                 contador = dr.Item("CONTADOR")
             Catch ex As Exception
-                MsgBox(ex.ToString)
+                Throw
             Finally
                 dr.Close()
             End Try

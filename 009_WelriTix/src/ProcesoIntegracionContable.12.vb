@@ -288,7 +288,7 @@ Partial Public Class ProcesoIntegracionContable
                 dr.Read()
                 retorno = dr("CONTADOR")
             Catch ex As Exception
-                MsgBox(ex.ToString)
+                Throw
             Finally
                 dr.Close()
             End Try
@@ -311,8 +311,8 @@ Partial Public Class ProcesoIntegracionContable
             MsgBox(ex.ToString)
             Try
                 myTrans.Rollback("Depositos")
-            Catch excom As SqlException
-                If Not myTrans.Connection Is Nothing Then
+            Catch excom As Exception
+                If Not (myTrans Is Nothing OrElse myTrans.Connection Is Nothing) Then
                     Return "Ha ocurrido un error al iniciar la integración. Verifique los parametros!"
                 End If
             Finally

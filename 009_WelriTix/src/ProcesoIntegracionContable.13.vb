@@ -297,7 +297,7 @@ Partial Public Class ProcesoIntegracionContable
                 dr.Read()
                 cont = dr("CONTADOR")
             Catch ex As Exception
-                MsgBox(ex.ToString)
+                Throw
             Finally
                 dr.Close()
             End Try

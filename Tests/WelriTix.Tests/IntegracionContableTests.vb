@@ -247,9 +247,16 @@ Public Class IntegracionContableTests
         Pago(5051, 505, "25/04/2026", 1, 1, 60000, 1)
         Pago(5052, 505, "25/04/2026", 1, 1, 40000, 1)
         Ejecutar("UPDATE PAGANZAS SET CODTIPOPAGO = 505 WHERE CODPAGANZAS IN (5051, 5052)")
+        ' El último pago, de USD 11 con una nota de crédito de 10 más 1 de IVA a 7.350,55, redondea cada línea:
+        ' la diferencia de 1 va a la última línea de su asiento.
+        Pago(5053, 505, "25/04/2026", 2, 7350.55D, 11, 1)
+        Ejecutar("DELETE FROM PAGONOTACREDITO WHERE CODPAGANZAS = 5053 DELETE FROM MAGICIVA WHERE CODNCREDITO = 5053 " & _
+            "INSERT INTO PAGONOTACREDITO(CODNCREDITO, CODPAGANZAS, COTIZACION1, FECHACOMPROBANTE, TOTALDESCUENTO, TOTALEXENTA, TOTALGRAVADA) VALUES(5053, 5053, 7350.55, '25/04/2026', 0, 0, 10) " & _
+            "INSERT INTO MAGICIVA(CODNCREDITO, CODIVA, IMPORTE, IMPUESTO) VALUES(5053, 410, 11, 1)")
         Assert.Equal("Registros Generados...", integracion.PagosAProveedores(1, 1, 19, 0, 1, 505, 0, Dia("P.FECHAPAGO", "25/04/2026"), " WHERE 1 = 1 " & Dia("NC.FECHACOMPROBANTE", "25/04/2026"), 1))
         Assert.Equal("1106 0 60000|2101 60000 0", PropuestaDe("CODPAGANZAS", 5051))
         Assert.Equal("1106 0 40000|2101 40000 0", PropuestaDe("CODPAGANZAS", 5052))
+        Assert.Equal("1105 0 73506|2101 80856 0|2410 1 7351", PropuestaDe("CODPAGANZAS", 5053))
     End Sub
 
     <Fact>

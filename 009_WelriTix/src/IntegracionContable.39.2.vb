@@ -170,7 +170,7 @@ Namespace WelriTix
                 & " SET @CODDETASIENTO = @CODDETASIENTO + 1 " & vbCrLf _
                 & " SET @IMPORTEHABER = @SUMADEBE " & vbCrLf _
                 & " DECLARE @contado INT " & vbCrLf _
-                & " SET @contado = (select isnull(modalidadpago,1) from ventas v inner join devolucion d on d.codventa = v.codventa and d.coddevolucion = @coddevolucion ) " & vbCrLf _
+                & " SET @contado = isnull((select isnull(modalidadpago,1) from ventas v inner join devolucion d on d.codventa = v.codventa and d.coddevolucion = @coddevolucion ), 1) " & vbCrLf _
                 & " if @contado = 1 " & vbCrLf _
                 & " BEGIN " & vbCrLf _
                 & "   /*MOVIASIENTODET*/ " & vbCrLf _
@@ -516,7 +516,7 @@ Namespace WelriTix
                     & " FROM DEVOLUCION DE, DEVOLUCIONDETALLE DDE, PRODUCTOS PP, CLIENTES CLL, TIPOCOMPROBANTE TT, SUCURSAL SS " & vbCrLf _
                     & " WHERE DE.CODDEVOLUCION = DDE.CODDEVOLUCION " & vbCrLf _
                     & " AND DE.FECHADEVOLUCION = D.FECHADEVOLUCION " & vbCrLf _
-                    & " AND CLL.CODPLANCUENTA = CL.CODPLANCUENTA " & vbCrLf _
+                    & " AND CLL.CODPLANCUENTA = CL.CODPLANCUENTA AND DE.CODVENTA IS NULL " & vbCrLf _
                     & " AND DDE.CODPRODUCTO = PP.CODPRODUCTO " & vbCrLf _
                     & " AND DE.CODCLIENTE = CLL.CODCLIENTE " & vbCrLf _
                     & " AND DE.CODSUCURSAL = SS.CODSUCURSAL " & vbCrLf _
@@ -533,7 +533,7 @@ Namespace WelriTix
                     & " FROM DEVOLUCION DE, DEVOLUCIONDETALLE DDE, IVA I, PRODUCTOS PP, CLIENTES CLL, TIPOCOMPROBANTE TT, SUCURSAL SS " & vbCrLf _
                     & " WHERE DE.CODDEVOLUCION = DDE.CODDEVOLUCION " & vbCrLf _
                     & " AND DE.FECHADEVOLUCION = D.FECHADEVOLUCION " & vbCrLf _
-                    & " AND CLL.CODPLANCUENTA = CL.CODPLANCUENTA " & vbCrLf _
+                    & " AND CLL.CODPLANCUENTA = CL.CODPLANCUENTA AND DE.CODVENTA IS NULL " & vbCrLf _
                     & " AND DDE.CODPRODUCTO = PP.CODPRODUCTO " & vbCrLf _
                     & " AND DE.CODCLIENTE = CLL.CODCLIENTE " & vbCrLf _
                     & " AND DE.CODSUCURSAL = SS.CODSUCURSAL " & vbCrLf _
@@ -568,6 +568,7 @@ Namespace WelriTix
                     & " FROM DEVOLUCION DE, DEVOLUCIONDETALLE DDE, PRODUCTOS PP, CLIENTES CLL, TIPOCOMPROBANTE TT, SUCURSAL SS " & vbCrLf _
                     & " WHERE DE.CODDEVOLUCION = DDE.CODDEVOLUCION " & vbCrLf _
                     & " AND DE.FECHADEVOLUCION = D.FECHADEVOLUCION " & vbCrLf _
+                    & " AND DE.CODVENTA IN (SELECT VV.CODVENTA FROM VENTAS VV, TIPOCOMPROBANTE TV WHERE TV.CODCOMPROBANTE = VV.CODCOMPROBANTE AND TV.CODPLANCUENTA = TTT.CODPLANCUENTA) " & vbCrLf _
                     & " AND DDE.CODPRODUCTO = PP.CODPRODUCTO " & vbCrLf _
                     & " AND DE.CODCLIENTE = CLL.CODCLIENTE " & vbCrLf _
                     & " AND DE.CODSUCURSAL = SS.CODSUCURSAL " & vbCrLf _
@@ -584,6 +585,7 @@ Namespace WelriTix
                     & " FROM DEVOLUCION DE, DEVOLUCIONDETALLE DDE, IVA I, PRODUCTOS PP, CLIENTES CLL, TIPOCOMPROBANTE TT, SUCURSAL SS " & vbCrLf _
                     & " WHERE DE.CODDEVOLUCION = DDE.CODDEVOLUCION " & vbCrLf _
                     & " AND DE.FECHADEVOLUCION = D.FECHADEVOLUCION " & vbCrLf _
+                    & " AND DE.CODVENTA IN (SELECT VV.CODVENTA FROM VENTAS VV, TIPOCOMPROBANTE TV WHERE TV.CODCOMPROBANTE = VV.CODCOMPROBANTE AND TV.CODPLANCUENTA = TTT.CODPLANCUENTA) " & vbCrLf _
                     & " AND DDE.CODPRODUCTO = PP.CODPRODUCTO " & vbCrLf _
                     & " AND DE.CODCLIENTE = CLL.CODCLIENTE " & vbCrLf _
                     & " AND DE.CODSUCURSAL = SS.CODSUCURSAL " & vbCrLf _

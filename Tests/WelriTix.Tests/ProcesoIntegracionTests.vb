@@ -100,6 +100,22 @@ Public Class ProcesoIntegracionTests
         Assert.Equal("Se han Integrado 1 Comprobantes...", proceso.DevolucionesDeVentas(1, 1, 14, 0, 1, 415, 0, Fecha("07/02/2026"), 1))
         ' La devolución de una venta a crédito: venta e IVA al debe, el cliente al haber; y el costo vuelve a mercaderías.
         Assert.Equal("1301 0 55000|1401 600 0|1410 5000 0|4301 50000 0|5301 0 600", PropuestaDe("CODDEVOLUCION", 4150))
+        ' Una devolución sin venta unida va, como la de contado, al cliente.
+        Ejecutar("INSERT INTO DEVOLUCION(CODDEVOLUCION, CODEMPRESA, CODSUCURSAL, CODCLIENTE, CODCOMPROBANTE, NUMDEVOLUCION, FECHADEVOLUCION, CODMONEDA, COTIZACION1, COTIZACION2, ESTADO) " & _
+            "VALUES(4151, 1, 415, 400, 400, '4151', '07/02/2026', 1, 1, 1, 0) " & _
+            "INSERT INTO DEVOLUCIONDETALLE(CODDEVOLUCION, CODPRODUCTO, CANTIDADDEVUELTA, PRECIOBRUTO, IVA, [DESC], COSTOPROMEDIO) VALUES(4151, 400, 1, 55000, 10, 0, 600)")
+        Assert.Equal("Se han Integrado 1 Comprobantes...", proceso.DevolucionesDeVentas(1, 1, 14, 0, 1, 415, 0, Fecha("07/02/2026"), 1))
+        Assert.Equal("1301 0 55000|1401 600 0|1410 5000 0|4301 50000 0|5301 0 600", PropuestaDe("CODDEVOLUCION", 4151))
+        ' Por día: la devolución sin venta al cliente y la de una venta a la cuenta del comprobante de la venta, cada una por lo suyo.
+        Venta(4153, 415, "07/01/2026", 1, 1, 1, 1, 11000)
+        For Each d As Object() In New Object()() {New Object() {4152, 55000}, New Object() {4153, 11000}}
+            Ejecutar("INSERT INTO DEVOLUCION(CODDEVOLUCION, CODEMPRESA, CODSUCURSAL, CODCLIENTE, CODCOMPROBANTE, NUMDEVOLUCION, FECHADEVOLUCION, CODMONEDA, COTIZACION1, COTIZACION2, ESTADO) " & _
+                "VALUES(@0, 1, 415, 400, 400, CONVERT(VARCHAR, @0), '24/03/2026', 1, 1, 1, 0) INSERT INTO DEVOLUCIONDETALLE(CODDEVOLUCION, CODPRODUCTO, CANTIDADDEVUELTA, PRECIOBRUTO, IVA, [DESC], COSTOPROMEDIO) " & _
+                "VALUES(@0, 400, 1, @1, 10, 0, 600)", d(0), d(1))
+        Next
+        Ejecutar("UPDATE DEVOLUCION SET CODVENTA = 4153 WHERE CODDEVOLUCION = 4153")
+        Assert.Equal("Se han Integrado 1 Comprobantes...", proceso.DevolucionesDeVentas(1, 1, 14, 0, 1, 415, 0, Fecha("24/03/2026"), 2))
+        Assert.Equal("1104 0 11000|1301 0 55000|1401 1200 0|1410 6000 0|4301 60000 0|5301 0 1200", PropuestaDe("CODDEVOLUCION", 4152))
     End Sub
 
     <Fact>

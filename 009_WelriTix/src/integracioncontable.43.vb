@@ -66,6 +66,7 @@ Partial Public Class IntegracionContable
             sql = ""
 
             cuentaIva = CargarParametrosContables(codEmpresa, "CUENTAIVADEBE")
+            Dim cenCostoSinCentro As Long = cenCosto
 
             While dr.Read
 
@@ -112,6 +113,8 @@ Partial Public Class IntegracionContable
 
                 If Not dr("CODCENTRO") = 0 Then
                     cenCosto = dr("CODCENTRO")
+                Else
+                    cenCosto = cenCostoSinCentro
                 End If
 
                 comentarioD = "Nº: " & AllTrim(dr("NUMCOMPROBANTE")) & " - " & dr("PROVEEDOR")
@@ -193,6 +196,7 @@ Partial Public Class IntegracionContable
                         End While
 
                     Catch ex As Exception
+                        Throw
                     Finally
                         dr1.Close()
                     End Try
@@ -248,6 +252,7 @@ Partial Public Class IntegracionContable
                 If Not myTrans.Connection Is Nothing Then
                     Return "Ha ocurrido un error al iniciar la integración. Verifique los parametros!"
                 End If
+            Catch ex3 As Exception
             Finally
 
             End Try

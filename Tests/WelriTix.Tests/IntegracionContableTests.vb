@@ -47,6 +47,14 @@ Public Class IntegracionContableTests
         Assert.Equal(" Registros eliminados correctamente", integracion.EliminarIntegracionComprasStock(1, fecha))
         Assert.Equal(" Registros eliminados correctamente", integracion.EliminarIntegracionComprasProveedores(1, fecha))
         Assert.Equal("0 0", Texto("SELECT COUNT(*), (SELECT COUNT(*) FROM MAGICIVA WHERE CODCONCOMPRA IN (" & libro & ")) FROM CONCOMPRAS WHERE CODCOMPRA IN (5010, 5011)"))
+        ' Una compra sin centro de costo no toma el centro de la compra anterior.
+        For Each compra As Object() In New Object()() {New Object() {5012, 501}, New Object() {5013, DBNull.Value}}
+            Ejecutar("INSERT INTO COMPRAS(CODCOMPRA, CODEMPRESA, CODSUCURSAL, CODPROVEEDOR, CODCOMPROBANTE, CODTIPOGASTODET, CODCENTRO, NUMCOMPRA, FECHACOMPRA, ESTADO, CODMONEDA, " & _
+                "COTIZACION1, COTIZACION2, TOTALEXENTA, TOTALGRAVADA, TOTALIVA) VALUES(@0, 1, 501, 400, 400, 400, @1, CONVERT(VARCHAR, @0), '09/04/2026', 5, 1, 1, 1, 0, 50000, 5000) " & _
+                "INSERT INTO MAGICIVA(CODCOMPRA, CODIVA, IMPORTE, IMPUESTO) VALUES(@0, 410, 55000, 5000)", compra(0), compra(1))
+        Next
+        Assert.Equal("El proceso de integración ha culminado satisfactoriamente!", integracion.ComprasProveedores(1, 1, 0, Dia("C.FECHACOMPRA", "09/04/2026")))
+        Assert.Equal("5012 501|5013 0", Texto("SELECT CODCOMPRA, CODCENTRO FROM CONCOMPRAS WHERE CODCOMPRA IN (5012, 5013) ORDER BY CODCOMPRA"))
     End Sub
 
     ''' <summary>

@@ -73,6 +73,7 @@ Partial Public Class ProcesoIntegracionContable
             sql = ""
 
             cuentaIva = Me.CargarParametrosContables(codEmpresa, "CUENTAIVADEBE")
+            Dim cenCostoSinCentro As Long = cenCosto
 
             Do While dr.Read()
 
@@ -109,6 +110,7 @@ Partial Public Class ProcesoIntegracionContable
                 cuentaD = dr.Item("CUENTADEBE")
 
                 If Not dr.Item("CODTIPOGASTODET") = 0 Then codTipoGastoDet = dr.Item("CODTIPOGASTODET")
+                cenCosto = cenCostoSinCentro
                 If Not dr.Item("CODCENTRO") = 0 Then cenCosto = dr.Item("CODCENTRO")
 
                 comentarioD = "Nº: " & Funcion.Cadenas.AllTrim(dr.Item("NUMCOMPROBANTE")) & " - " & dr.Item("PROVEEDOR")
@@ -181,6 +183,7 @@ Partial Public Class ProcesoIntegracionContable
                         Loop
 
                     Catch ex As Exception
+                        Throw
 
                     Finally
 
@@ -272,6 +275,7 @@ Partial Public Class ProcesoIntegracionContable
                     ComprasProveedores = "Ha ocurrido un error al iniciar la integración. Verifique los parametros!"
                     Exit Function
                 End If
+            Catch ex2 As Exception
             Finally
 
             End Try

@@ -379,6 +379,7 @@ Partial Public Class IntegracionContable
                " SET @EMPRESA =  " & codEmpresa & " " & vbNewLine & _
                " SET @USUARIO =   " & codUsuario & " " & vbNewLine & _
                " SET @CENTROCOSTO = " & CodCentroCosto & " " & vbNewLine & _
+               " SET @MONEDAPRINCIPAL =  " & codMonedaPrincipal & " " & vbNewLine & _
                " SET @COTIZACION1P =  " & cotizacion1 & " " & vbNewLine & _
                " SET @COTIZACION2P =  " & cotizacion2 & " " & vbNewLine & _
                " /*DEVOLUCIONES*/ " & vbNewLine & _
@@ -493,6 +494,7 @@ Partial Public Class IntegracionContable
                " SET @IMPORTEDEBE = @IMPORTEEXENTA + @IMPORTEGRAVADA " & vbNewLine & _
                " SET @COMENTARIOD = 'Devolucines del ' + CONVERT(VARCHAR(10),@FECHADEVOLUCION,103) " & vbNewLine & _
                " SET @CODDETASIENTO = @CODDETASIENTO + 1 " & vbNewLine & _
+               " SET @ULTDEBE = @CODDETASIENTO " & vbNewLine & _
                " SET @SUMADEBE = @SUMADEBE + @IMPORTEDEBE " & vbNewLine & _
                " /*MOVIASIENTODET*/ " & vbNewLine & _
                " INSERT INTO MOVIASIENTODET(CODDETASIENTO, CODASIENTO, CODPLANCUENTA, COMENTARIO, IMPORTEDEBE, IMPORTEHABER) " & vbNewLine & _
@@ -851,6 +853,7 @@ Partial Public Class IntegracionContable
                 cont = dr("CONTADOR")
             Catch ex As Exception
                 MsgBox(ex.ToString)
+                Throw
             Finally
                 dr.Close()
             End Try
@@ -869,8 +872,8 @@ Partial Public Class IntegracionContable
             MsgBox(ex.ToString)
             Try
                 myTrans.Rollback("IntegracionDevolucion")
-            Catch ex2 As SqlException
-                If myTrans.Connection IsNot Nothing Then
+            Catch ex2 As Exception
+                If myTrans IsNot Nothing AndAlso myTrans.Connection IsNot Nothing Then
                     Return "Ha ocurrido un error al iniciar la integración. Verifique los parametros!"
                 End If
             End Try

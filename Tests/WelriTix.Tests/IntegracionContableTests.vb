@@ -237,6 +237,16 @@ Public Class IntegracionContableTests
         Assert.Equal("1104 50000 0|1105 20000 0|1301 0 55000|1302 0 22000|1401 900 0|1410 7000 0|5301 0 900", PropuestaDe("CODDEVOLUCION", 5045))
         ' Cada devolución unida una vez a su asiento de venta y una a su asiento de costo.
         Assert.Equal("2 2 2 2 2 2", Texto("SELECT COUNT(*) FROM MOVIASIENTOMOVI WHERE CODDEVOLUCION BETWEEN 5042 AND 5047 GROUP BY CODDEVOLUCION ORDER BY CODDEVOLUCION").Replace("|", " "))
+        ' Un día solo exento: dos devoluciones de 100,4 van al debe redondeadas (200) y al haber juntas (201); la última línea del debe
+        ' toma la diferencia. Las propuestas llevan la moneda principal.
+        For Each codigo As Integer In New Integer() {5048, 5049}
+            Ejecutar("INSERT INTO DEVOLUCION(CODDEVOLUCION, CODEMPRESA, CODSUCURSAL, CODCLIENTE, CODCOMPROBANTE, NUMDEVOLUCION, FECHADEVOLUCION, CODMONEDA, COTIZACION1, COTIZACION2, ESTADO) " & _
+                "VALUES(@0, 1, 561, 400, 400, CONVERT(VARCHAR, @0), '26/04/2026', 1, 1, 1, 0) INSERT INTO DEVOLUCIONDETALLE(CODDEVOLUCION, CODPRODUCTO, CANTIDADDEVUELTA, PRECIOBRUTO, IVA, [DESC], COSTOPROMEDIO) " & _
+                "VALUES(@0, 400, 1, 100.4, 0, 0, 100)", codigo)
+        Next
+        Assert.Equal("Registros Generados...", integracion.DevolucionesDeVentas(1, 1, 14, 0, 1, 561, 0, dias.Replace("@1", "26/04/2026").Replace("@2", "26/04/2026"), "", "", 2))
+        Assert.Equal("1104 201 0|1301 0 201|1401 200 0|5301 0 200", PropuestaDe("CODDEVOLUCION", 5048))
+        Assert.Equal("1", Texto("SELECT DISTINCT CODMONEDA FROM MOVIASIENTO WHERE CODASIENTO IN (SELECT CODASIENTO FROM MOVIASIENTOMOVI WHERE CODDEVOLUCION IN (5042, 5048))"))
     End Sub
 
     <Fact>

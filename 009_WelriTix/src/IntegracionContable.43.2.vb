@@ -123,7 +123,7 @@ Partial Public Class IntegracionContable
         & " INNER JOIN EMPLEADO E ON L.CODEMPLEADO = E.CODEMPLEADO " _
         & " INNER JOIN DEPARTAMENTOEMPRESA D ON E.CODDEPARTAMENTO = D.CODDEPARTAMENTO " _
         & " INNER JOIN CUENTABANCARIA CB ON L.CODBANCO = CB.CODBANCO AND L.NUMCUENTA = CB.NUMCUENTA " _
-        & " WHERE MONTH(L.FECHAHASTA) =  @MES AND YEAR(L.FECHAHASTA) = @AÑO " _
+        & " WHERE MONTH(L.FECHAHASTA) =  @MES AND YEAR(L.FECHAHASTA) = @AÑO AND L.CODEMPRESA = @EMPRESA " _
         & " AND L.TIPO = 2 " _
         & " " & condicionesLiquidacion & " " _
         & " AND D.CUENTAANTICIPOSUELDO IS NOT NULL " _
@@ -162,7 +162,7 @@ Partial Public Class IntegracionContable
         & " INNER JOIN EMPLEADO E ON L.CODEMPLEADO = E.CODEMPLEADO " _
         & " INNER JOIN DEPARTAMENTOEMPRESA D ON E.CODDEPARTAMENTO = D.CODDEPARTAMENTO " _
         & " INNER JOIN CUENTABANCARIA CB ON L.CODBANCO = CB.CODBANCO AND L.NUMCUENTA = CB.NUMCUENTA " _
-        & " WHERE MONTH(L.FECHAHASTA) =  @MES AND YEAR(L.FECHAHASTA) = @AÑO " _
+        & " WHERE MONTH(L.FECHAHASTA) =  @MES AND YEAR(L.FECHAHASTA) = @AÑO AND L.CODEMPRESA = @EMPRESA " _
         & " AND L.TIPO = 2 " _
         & " " & condicionesLiquidacion & " " _
         & " AND D.CUENTAANTICIPOSUELDO IS NOT NULL " _
@@ -206,7 +206,7 @@ Partial Public Class IntegracionContable
         & " INNER JOIN EMPLEADO E ON L.CODEMPLEADO = E.CODEMPLEADO " _
         & " INNER JOIN DEPARTAMENTOEMPRESA D ON E.CODDEPARTAMENTO = D.CODDEPARTAMENTO " _
         & " INNER JOIN CUENTABANCARIA CB ON L.CODBANCO = CB.CODBANCO AND L.NUMCUENTA = CB.NUMCUENTA " _
-        & " WHERE MONTH(L.FECHAHASTA) = @MES AND YEAR(L.FECHAHASTA) = @AÑO " _
+        & " WHERE MONTH(L.FECHAHASTA) = @MES AND YEAR(L.FECHAHASTA) = @AÑO AND L.CODEMPRESA = @EMPRESA " _
         & " AND L.TIPO = 2 " _
         & " " & condicionesLiquidacion & " " _
         & " AND D.CUENTAANTICIPOSUELDO IS NOT NULL " _
@@ -248,6 +248,7 @@ Partial Public Class IntegracionContable
                 contador = dr.Item("CONTADOR")
             Catch ex As Exception
                 MsgBox(ex.ToString)
+                Throw
             Finally
                 dr.Close()
             End Try
@@ -268,8 +269,8 @@ Partial Public Class IntegracionContable
             MsgBox(ex.ToString)
             Try
                 myTrans.Rollback("LiquidacionAnticipo")
-            Catch ex2 As SqlException
-                If Not myTrans.Connection Is Nothing Then
+            Catch ex2 As Exception
+                If Not myTrans Is Nothing AndAlso Not myTrans.Connection Is Nothing Then
                     Return "Ha ocurrido un error al iniciar la integración. Verifique los parametros!"
                 End If
             Finally

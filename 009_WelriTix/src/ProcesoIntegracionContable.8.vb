@@ -122,6 +122,7 @@ Partial Public Class ProcesoIntegracionContable
         & " @CODCENTROCOSTO, @NUMMOVIMIENTO, GETDATE(), @CODMONEDAPRINCIPAL, CAST(@FECHAASIENTO AS DATETIME), @COTIZACION1P, @COTIZACION2P, NULL) " _
         & " SET @CODDETASIENTO = 1 " _
         & " SET @COMENTARIOD = 'Costos de Ventas de '  + DATENAME(MONTH, @FECHAVENTA) " _
+        & " SET @MES = @ORDENMES " _
         & " DECLARE CURSORMOVIASIENTOMOVI CURSOR " _
         & " FOR " _
         & " SELECT  DISTINCT V.CODVENTA AS CODVENTA " _
@@ -252,8 +253,8 @@ Partial Public Class ProcesoIntegracionContable
             MsgBox(ex.ToString)
             Try
                 myTrans.Rollback("IntegracionCostoVenta")
-            Catch ex1 As SqlException
-                If myTrans.Connection IsNot Nothing Then
+            Catch ex1 As Exception
+                If myTrans IsNot Nothing AndAlso myTrans.Connection IsNot Nothing Then
                     Return "Ha ocurrido un error al iniciar la integración. Verifique los parametros!"
                 End If
             Finally

@@ -63,6 +63,14 @@ Public Class ProcesoIntegracionTests
         Venta(6601, 660, "10/09/2026", 1, 1, 1, 3, 55000)
         Assert.Equal("Se han Integrado 4 Comprobantes...", proceso.CostosDeVentas(1, 1, 22, 0, 1, 660, 0, Septiembres(660)))
         Assert.Equal("1401 0 1200|5301 1200 0", PropuestaDe("CODVENTA", 6600))
+        ' Tres meses seguidos: la venta del mes del medio va a la propuesta de su mes, no a la del siguiente.
+        Maestros(428)
+        Venta(4280, 428, "10/10/2025", 1, 1, 1, 1, 55000)
+        Venta(4281, 428, "10/11/2025", 1, 1, 1, 2, 55000)
+        Venta(4282, 428, "10/12/2025", 1, 1, 1, 3, 55000)
+        Assert.Equal("Se han Integrado 6 Comprobantes...", proceso.CostosDeVentas(1, 1, 22, 0, 1, 428, 0, _
+            "AND FECHA >= CAST('01/10/2025' AS DATETIME) AND FECHA <= CAST('31/12/2025' AS DATETIME) AND S.CODSUCURSAL = 428 "))
+        Assert.Equal("1401 0 1200|5301 1200 0", PropuestaDe("CODVENTA", 4281))
     End Sub
 
     <Fact>

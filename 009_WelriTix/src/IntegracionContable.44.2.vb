@@ -112,6 +112,7 @@ Partial Public Class IntegracionContable
               " INNER JOIN DEPARTAMENTOEMPRESA D ON E.CODDEPARTAMENTO = D.CODDEPARTAMENTO " & _
               " WHERE MONTH(L.FECHAHASTA) =  @MES " & _
               " AND YEAR(L.FECHAHASTA) = @AÑO " & _
+              " AND L.CODEMPRESA = @EMPRESA " & _
               " AND L.TIPO = 2 " & _
               " " & condicionesAcreditacion & " " & _
               " AND D.CUENTAANTICIPOSUELDO IS NOT NULL " & _
@@ -149,6 +150,7 @@ Partial Public Class IntegracionContable
               " INNER JOIN EMPLEADO E ON L.CODEMPLEADO = E.CODEMPLEADO " & _
               " INNER JOIN DEPARTAMENTOEMPRESA D ON E.CODDEPARTAMENTO = D.CODDEPARTAMENTO " & _
               " WHERE MONTH(L.FECHAHASTA) = @MES AND YEAR(L.FECHAHASTA) = @AÑO " & _
+              " AND L.CODEMPRESA = @EMPRESA " & _
               " AND L.TIPO = 2 " & _
               " " & condicionesAcreditacion & " " & _
               " AND D.CUENTAANTICIPOSUELDO IS NOT NULL " & _
@@ -186,6 +188,7 @@ Partial Public Class IntegracionContable
               " INNER JOIN DEPARTAMENTOEMPRESA D ON E.CODDEPARTAMENTO = D.CODDEPARTAMENTO " & _
               " WHERE MONTH(L.FECHAHASTA) = @MES " & _
               " AND YEAR(L.FECHAHASTA) = @AÑO " & _
+              " AND L.CODEMPRESA = @EMPRESA " & _
               " AND L.TIPO = 2 " & _
               " " & condicionesAcreditacion & " " & _
               " AND D.CUENTAANTICIPOSUELDO IS NOT NULL " & _

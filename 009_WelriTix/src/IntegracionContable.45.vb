@@ -145,7 +145,7 @@ Partial Public Class IntegracionContable
             " " & condicionesCostos & " " & vbCrLf & _
             " AND P.CUENTAMERCADERIA IS NOT NULL " & vbCrLf & _
             " AND P.CUENTACOSTO IS NOT NULL " & vbCrLf & _
-            " AND MONTH(V.FECHAVENTA) = @MES AND YEAR(V.FECHAVENTA) = YEAR(@FECHA) " & vbCrLf & _
+            " AND MONTH(V.FECHAVENTA) = MONTH(@FECHAVENTA) AND YEAR(V.FECHAVENTA) = YEAR(@FECHAVENTA) " & vbCrLf & _
             " AND (SELECT CASE WHEN SU.CODSUCURSALPERTENECE IS NULL THEN SU.CODSUCURSAL  " & vbCrLf & _
             " ELSE SU.CODSUCURSALPERTENECE END FROM SUCURSAL SU  WHERE  SU.CODSUCURSAL = V.CODSUCURSAL) = @CODSUCURSAL " & vbCrLf & _
             " AND V.ESTADO = 0 " & vbCrLf & _
@@ -249,7 +249,7 @@ Partial Public Class IntegracionContable
                 dr.Read()
                 contador = CType(dr.Item("CONTADOR"), Long)
             Catch ex As Exception
-                MsgBox(ex.ToString)
+                Throw
             Finally
                 dr.Close()
             End Try
@@ -269,8 +269,8 @@ Partial Public Class IntegracionContable
             MsgBox(ex.ToString)
             Try
                 myTrans.Rollback("IntegracionCostoVenta")
-            Catch ex2 As SqlException
-                If myTrans.Connection IsNot Nothing Then
+            Catch ex2 As Exception
+                If myTrans IsNot Nothing AndAlso myTrans.Connection IsNot Nothing Then
                     Return "Ha ocurrido un error al iniciar la integración. Verifique los parametros!"
                 End If
             Finally

@@ -90,7 +90,7 @@ Partial Public Class IntegracionContable
               " INNER JOIN EMPLEADO E ON L.CODEMPLEADO = E.CODEMPLEADO " & vbCrLf & _
               " INNER JOIN DEPARTAMENTOEMPRESA D ON E.CODDEPARTAMENTO = D.CODDEPARTAMENTO " & vbCrLf & _
               " INNER JOIN CUENTABANCARIA CB ON L.CODBANCO = CB.CODBANCO AND L.NUMCUENTA = CB.NUMCUENTA " & vbCrLf & _
-              " WHERE MONTH(L.FECHAHASTA) =  @MES AND YEAR(L.FECHAHASTA) = YEAR(@FECHAHASTA) " & vbCrLf & _
+              " WHERE MONTH(L.FECHAHASTA) =  @MES AND YEAR(L.FECHAHASTA) = YEAR(@FECHAHASTA) AND L.CODEMPRESA = @EMPRESA " & vbCrLf & _
               " AND L.TIPO = 2 " & vbCrLf & _
               " " & condicionesLiquidacion & " " & vbCrLf & _
               " AND D.CUENTAANTICIPOSUELDO IS NOT NULL " & vbCrLf & _
@@ -105,7 +105,7 @@ Partial Public Class IntegracionContable
               " INNER JOIN EMPLEADO E ON L.CODEMPLEADO = E.CODEMPLEADO " & vbCrLf & _
               " INNER JOIN DEPARTAMENTOEMPRESA D ON E.CODDEPARTAMENTO = D.CODDEPARTAMENTO " & vbCrLf & _
               " INNER JOIN CUENTABANCARIA CB ON L.CODBANCO = CB.CODBANCO AND L.NUMCUENTA = CB.NUMCUENTA " & vbCrLf & _
-              " WHERE MONTH(L.FECHAHASTA) =  @MES AND YEAR(L.FECHAHASTA) = YEAR(@FECHAHASTA) " & vbCrLf & _
+              " WHERE MONTH(L.FECHAHASTA) =  @MES AND YEAR(L.FECHAHASTA) = YEAR(@FECHAHASTA) AND L.CODEMPRESA = @EMPRESA " & vbCrLf & _
               " AND L.TIPO = 2 " & vbCrLf & _
               " " & condicionesLiquidacion & " " & vbCrLf & _
               " AND D.CUENTAANTICIPOSUELDO IS NOT NULL " & vbCrLf & _
@@ -141,7 +141,7 @@ Partial Public Class IntegracionContable
               " INNER JOIN EMPLEADO E ON L.CODEMPLEADO = E.CODEMPLEADO " & vbCrLf & _
               " INNER JOIN DEPARTAMENTOEMPRESA D ON E.CODDEPARTAMENTO = D.CODDEPARTAMENTO " & vbCrLf & _
               " INNER JOIN CUENTABANCARIA CB ON L.CODBANCO = CB.CODBANCO AND L.NUMCUENTA = CB.NUMCUENTA " & vbCrLf & _
-              " WHERE MONTH(L.FECHAHASTA) = @MES AND YEAR(L.FECHAHASTA) = YEAR(@FECHAHASTA) " & vbCrLf & _
+              " WHERE MONTH(L.FECHAHASTA) = @MES AND YEAR(L.FECHAHASTA) = YEAR(@FECHAHASTA) AND L.CODEMPRESA = @EMPRESA " & vbCrLf & _
               " AND L.TIPO = 2 " & vbCrLf & _
               " " & condicionesLiquidacion & " " & vbCrLf & _
               " AND D.CUENTAANTICIPOSUELDO IS NOT NULL " & vbCrLf & _
@@ -206,8 +206,8 @@ Partial Public Class IntegracionContable
             MsgBox(ex.ToString)
             Try
                 myTrans.Rollback("LiquidacionAnticipo")
-            Catch ex1 As SqlException
-                If myTrans.Connection() IsNot Nothing Then
+            Catch ex1 As Exception
+                If myTrans IsNot Nothing AndAlso myTrans.Connection() IsNot Nothing Then
                     Return "Ha ocurrido un error al iniciar la integración. Verifique los parametros!"
                 End If
             Finally

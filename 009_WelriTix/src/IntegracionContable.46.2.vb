@@ -98,7 +98,7 @@ Partial Public Class IntegracionContable
         & " INNER JOIN DEPARTAMENTOEMPRESA D ON E.CODDEPARTAMENTO = D.CODDEPARTAMENTO " _
         & " INNER JOIN CUENTABANCARIA CB ON L.CODBANCO = CB.CODBANCO AND L.NUMCUENTA = CB.NUMCUENTA " _
         & " WHERE MONTH(L.FECHAHASTA) = " _
-        & " @MES AND YEAR(L.FECHAHASTA) = YEAR(@FECHAHASTA) " _
+        & " @MES AND YEAR(L.FECHAHASTA) = YEAR(@FECHAHASTA) AND L.CODEMPRESA = @EMPRESA " _
         & " AND L.TIPO = 1 " _
         & " " & condicionesLiquidacion & " " _
         & " AND D.CUENTASUELDOAPAGAR IS NOT NULL " _
@@ -114,7 +114,7 @@ Partial Public Class IntegracionContable
         & " INNER JOIN DEPARTAMENTOEMPRESA D ON E.CODDEPARTAMENTO = D.CODDEPARTAMENTO " _
         & " INNER JOIN CUENTABANCARIA CB ON L.CODBANCO = CB.CODBANCO AND L.NUMCUENTA = CB.NUMCUENTA " _
         & " WHERE MONTH(L.FECHAHASTA) = " _
-        & " @MES AND YEAR(L.FECHAHASTA) = YEAR(@FECHAHASTA) " _
+        & " @MES AND YEAR(L.FECHAHASTA) = YEAR(@FECHAHASTA) AND L.CODEMPRESA = @EMPRESA " _
         & " AND L.TIPO = 1 " _
         & " " & condicionesLiquidacion & " " _
         & " AND D.CUENTASUELDOAPAGAR IS NOT NULL " _
@@ -153,7 +153,7 @@ Partial Public Class IntegracionContable
         & " INNER JOIN EMPLEADO E ON L.CODEMPLEADO = E.CODEMPLEADO " _
         & " INNER JOIN DEPARTAMENTOEMPRESA D ON E.CODDEPARTAMENTO = D.CODDEPARTAMENTO " _
         & " INNER JOIN CUENTABANCARIA CB ON L.CODBANCO = CB.CODBANCO AND L.NUMCUENTA = CB.NUMCUENTA " _
-        & " WHERE MONTH(L.FECHAHASTA) = @MES AND YEAR(L.FECHAHASTA) = YEAR(@FECHAHASTA) " _
+        & " WHERE MONTH(L.FECHAHASTA) = @MES AND YEAR(L.FECHAHASTA) = YEAR(@FECHAHASTA) AND L.CODEMPRESA = @EMPRESA " _
         & " AND L.TIPO = 1 " _
         & " " & condicionesLiquidacion & " " _
         & " AND D.CUENTASUELDOAPAGAR IS NOT NULL " _
@@ -219,8 +219,8 @@ Partial Public Class IntegracionContable
             MsgBox(ex.ToString)
             Try
                 myTrans.Rollback("LiquidacionMensual")
-            Catch ex2 As SqlException
-                If Not myTrans.Connection Is Nothing Then
+            Catch ex2 As Exception
+                If Not myTrans Is Nothing AndAlso Not myTrans.Connection Is Nothing Then
                     Return "Ha ocurrido un error al iniciar la integración. Verifique los parametros!"
                 End If
             Finally

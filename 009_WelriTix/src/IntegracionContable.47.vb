@@ -95,7 +95,7 @@ Partial Public Class IntegracionContable
                 " FROM LIQUIDACIONBANCO L " & vbCrLf & _
                 " INNER JOIN EMPLEADO E ON L.CODEMPLEADO = E.CODEMPLEADO " & vbCrLf & _
                 " INNER JOIN DEPARTAMENTOEMPRESA D ON E.CODDEPARTAMENTO = D.CODDEPARTAMENTO " & vbCrLf & _
-                " WHERE MONTH(L.FECHAHASTA) =  @MES AND YEAR(L.FECHAHASTA) = YEAR(@FECHAHASTA) " & vbCrLf & _
+                " WHERE MONTH(L.FECHAHASTA) =  @MES AND YEAR(L.FECHAHASTA) = YEAR(@FECHAHASTA) AND L.CODEMPRESA = @EMPRESA " & vbCrLf & _
                 " AND L.TIPO = 2 " & vbCrLf & _
                 " " & condicionesAcreditacion & " " & vbCrLf & _
                 " AND D.CUENTAANTICIPOSUELDO IS NOT NULL " & vbCrLf & _
@@ -109,7 +109,7 @@ Partial Public Class IntegracionContable
                 " FROM LIQUIDACIONBANCO L " & vbCrLf & _
                 " INNER JOIN EMPLEADO E ON L.CODEMPLEADO = E.CODEMPLEADO " & vbCrLf & _
                 " INNER JOIN DEPARTAMENTOEMPRESA D ON E.CODDEPARTAMENTO = D.CODDEPARTAMENTO " & vbCrLf & _
-                " WHERE MONTH(L.FECHAHASTA) =  @MES AND YEAR(L.FECHAHASTA) = YEAR(@FECHAHASTA) " & vbCrLf & _
+                " WHERE MONTH(L.FECHAHASTA) =  @MES AND YEAR(L.FECHAHASTA) = YEAR(@FECHAHASTA) AND L.CODEMPRESA = @EMPRESA " & vbCrLf & _
                 " AND L.TIPO = 2 " & vbCrLf & _
                 " " & condicionesAcreditacion & " " & vbCrLf & _
                 " AND D.CUENTAANTICIPOSUELDO IS NOT NULL " & vbCrLf & _
@@ -144,7 +144,7 @@ Partial Public Class IntegracionContable
                 " FROM LIQUIDACIONBANCO L " & vbCrLf & _
                 " INNER JOIN EMPLEADO E ON L.CODEMPLEADO = E.CODEMPLEADO " & vbCrLf & _
                 " INNER JOIN DEPARTAMENTOEMPRESA D ON E.CODDEPARTAMENTO = D.CODDEPARTAMENTO " & vbCrLf & _
-                " WHERE MONTH(L.FECHAHASTA) = @MES AND YEAR(L.FECHAHASTA) = YEAR(@FECHAHASTA) " & vbCrLf & _
+                " WHERE MONTH(L.FECHAHASTA) = @MES AND YEAR(L.FECHAHASTA) = YEAR(@FECHAHASTA) AND L.CODEMPRESA = @EMPRESA " & vbCrLf & _
                 " AND L.TIPO = 2 " & vbCrLf & _
                 " " & condicionesAcreditacion & " " & vbCrLf & _
                 " AND D.CUENTAANTICIPOSUELDO IS NOT NULL " & vbCrLf & _
@@ -182,7 +182,7 @@ Partial Public Class IntegracionContable
                 dr.Read()
                 Contador = dr("CONTADOR")
             Catch ex As Exception
-                MsgBox(ex.ToString)
+                Throw
             Finally
                 dr.Close()
             End Try

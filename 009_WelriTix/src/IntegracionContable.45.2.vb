@@ -224,7 +224,7 @@ Partial Public Class IntegracionContable
                                            "'" & _
                                            numComprobante & "', " & _
                                            "'" & dr("FECCOMPROBANTE") & "', " & _
-                                           tipoIva & ", " & _
+                                           dr("TIPOIVA") & ", " & _
                                            "" & _
                                            importeExenta & ", " & _
                                            importeRetencion & ", " & _
@@ -303,7 +303,7 @@ Partial Public Class IntegracionContable
                                          "'" & _
                                          numComprobante & "', " & _
                                          "'" & dr("FECCOMPROBANTE") & "', " & _
-                                         tipoIva & ", " & _
+                                         dr("TIPOIVA") & ", " & _
                                          "" & _
                                          importeExenta & ", " & _
                                          importeRetencion & ", " & _

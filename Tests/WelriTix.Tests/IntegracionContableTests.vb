@@ -499,6 +499,9 @@ Public Class IntegracionContableTests
             "VALUES(5090, 1, 509, 509, '509-1', 2, '01/05/2026', '15/05/2026', 1000000, 1, 1, 1) " & _
             "INSERT INTO LIQUIDACIONBANCO(CODLIQUIDACION, CODEMPRESA, CODEMPLEADO, CODBANCO, NUMCUENTA, TIPO, FECHADESDE, FECHAHASTA, IMPORTE, CODMONEDA, COTIZACION1, COTIZACION2) " & _
             "VALUES(5091, 1, 509, 509, '509-1', 1, '01/05/2026', '31/05/2026', 2000000, 1, 1, 1)")
+        ' El anticipo de otra empresa en la misma quincena no entra en las propuestas de la empresa 1.
+        Ejecutar("INSERT INTO LIQUIDACIONBANCO(CODLIQUIDACION, CODEMPRESA, CODEMPLEADO, CODBANCO, NUMCUENTA, TIPO, FECHADESDE, FECHAHASTA, IMPORTE, CODMONEDA, COTIZACION1, COTIZACION2) " & _
+            "VALUES(5093, 2, 509, 509, '509-1', 2, '01/05/2026', '15/05/2026', 7000, 1, 1, 1)")
         Dim quincena As String = "AND L.FECHADESDE >= CAST('01/05/2026' AS DATETIME) AND L.FECHAHASTA <= CAST('15/05/2026' AS DATETIME) "
         Dim generados As String = "Registros Generados..."
         Assert.Equal(generados, integracion.LiquidacionAnticipo(1, 1, 25, 0, 1, 509, 0, quincena, 1))

@@ -185,7 +185,7 @@ Partial Public Class IntegracionContable
                      " WHERE C.CODEMPRESA = @CODEMPRESA " & vbCrLf & _
                      " " & condicionesCompra & "  AND C.ESTADO = 5 AND PR.CODPLANCUENTA IS NOT NULL  AND TG.CODPLANCUENTA IS NOT NULL  " & vbCrLf & _
                      " AND T.NUMTIPOCOMPRO = 'DC' AND C.CODCOMPRADIF IS NOT NULL AND C.CODPAGODIF IS NOT NULL " & vbCrLf & _
-                     " AND YEAR(C.FECHACOMPRA) * 100 + MONTH(C.FECHACOMPRA) = @MES  " & vbCrLf & _
+                     " AND YEAR(C.FECHACOMPRA) * 100 + MONTH(C.FECHACOMPRA) = @ORDENMES  " & vbCrLf & _
                      " AND (SELECT COUNT(M.CODCOMPRA) FROM MOVIASIENTOMOVI M WHERE M.CODCOMPRA = C.CODCOMPRA) = 0 " & vbCrLf & _
                      " OPEN CURSORMOVIASIENTOMOVI " & vbCrLf & _
                      " FETCH NEXT FROM CURSORMOVIASIENTOMOVI INTO @CODCOM " & vbCrLf & _

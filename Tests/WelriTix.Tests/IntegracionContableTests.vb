@@ -567,9 +567,9 @@ Public Class IntegracionContableTests
         ' Pérdida por diferencia de cambio contra el proveedor.
         Assert.Equal("2101 0 3000|5401 3000 0", PropuestaDe("CODCOMPRA", 5100))
         Assert.Equal("2101 0 2000|5401 2000 0", PropuestaDe("CODCOMPRA", 5101))
-        ' Mensual: marzo de 2025 y marzo de 2026 dan una propuesta cada uno.
+        ' Mensual: marzo de 2025, junio de 2025 y marzo de 2026 dan una propuesta cada uno.
         Ejecutar("DELETE FROM COMPRAS WHERE CODCOMPRA BETWEEN 6400 AND 6599")
-        For Each compra As Object() In New Object()() {New Object() {6400, "10/03/2025", 300}, New Object() {6401, "06/03/2026", 600}}
+        For Each compra As Object() In New Object()() {New Object() {6400, "10/03/2025", 300}, New Object() {6401, "06/03/2026", 600}, New Object() {6402, "10/06/2025", 900}}
             Ejecutar("INSERT INTO COMPRAS(CODCOMPRA, CODEMPRESA, CODSUCURSAL, CODPROVEEDOR, CODCOMPROBANTE, CODTIPOGASTODET, NUMCOMPRA, FECHACOMPRA, ESTADO, CODMONEDA, COTIZACION1, " & _
                 "TOTALEXENTA, CODCOMPRADIF, CODPAGODIF) VALUES(@0, 1, 510, 400, 401, 401, CONVERT(VARCHAR, @0), @1, 5, 1, 1, @2, 5010, 5050)", compra)
         Next
@@ -577,6 +577,7 @@ Public Class IntegracionContableTests
             "AND C.FECHACOMPRA >= CAST('01/03/2025' AS DATETIME) AND C.FECHACOMPRA <= CAST('31/03/2026' AS DATETIME) AND C.CODCOMPRA BETWEEN 6400 AND 6599 "))
         Assert.Equal("2101 0 300|5401 300 0", PropuestaDe("CODCOMPRA", 6400))
         Assert.Equal("2101 0 600|5401 600 0", PropuestaDe("CODCOMPRA", 6401))
+        Assert.Equal("2101 0 900|5401 900 0", PropuestaDe("CODCOMPRA", 6402))
     End Sub
 
     <Fact>

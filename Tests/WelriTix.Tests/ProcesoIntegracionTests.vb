@@ -189,6 +189,13 @@ Public Class ProcesoIntegracionTests
             "TOTALEXENTA, CODCOMPRADIF, CODPAGODIF) VALUES(6611, 1, 661, 400, 401, 401, '6611', '12/09/2026', 5, 1, 1, 1000, 4100, 4180)")
         Assert.Equal("Se han Integrado 4 Comprobantes...", proceso.DiferenciaCambioMES(1, 1, 0, 0, 1, Septiembres(661), 661))
         Assert.Equal("2101 0 3000|5401 3000 0", PropuestaDe("CODCOMPRA", 6610))
+        ' Con tres meses, la compra del mes del medio va al asiento de su mes.
+        For Each compra As Object() In New Object()() {New Object() {4205, "12/01/2026", 100}, New Object() {4206, "12/02/2026", 200}, New Object() {4207, "12/03/2026", 400}}
+            Ejecutar("INSERT INTO COMPRAS(CODCOMPRA, CODEMPRESA, CODSUCURSAL, CODPROVEEDOR, CODCOMPROBANTE, CODTIPOGASTODET, NUMCOMPRA, FECHACOMPRA, ESTADO, CODMONEDA, COTIZACION1, " & _
+                "TOTALEXENTA, CODCOMPRADIF, CODPAGODIF) VALUES(@0, 1, 661, 400, 401, 401, CONVERT(VARCHAR, @0), @1, 5, 1, 1, @2, 4100, 4180)", compra)
+        Next
+        Assert.Equal("Se han Integrado 6 Comprobantes...", proceso.DiferenciaCambioMES(1, 1, 0, 0, 1, Septiembres(661), 661))
+        Assert.Equal("2101 0 200|5401 200 0", PropuestaDe("CODCOMPRA", 4206))
     End Sub
 
     <Fact>

@@ -87,7 +87,7 @@ Partial Public Class IntegracionContable
         " INNER JOIN EMPLEADO E ON L.CODEMPLEADO = E.CODEMPLEADO " & vbCrLf & _
         " INNER JOIN DEPARTAMENTOEMPRESA D ON E.CODDEPARTAMENTO = D.CODDEPARTAMENTO " & vbCrLf & _
         " INNER JOIN CUENTABANCARIA CB ON L.CODBANCO = CB.CODBANCO AND L.NUMCUENTA = CB.NUMCUENTA " & vbCrLf & _
-        " WHERE MONTH(L.FECHAHASTA) =  @MES AND YEAR(L.FECHAHASTA) = YEAR(@FECHAHASTA) " & vbCrLf & _
+        " WHERE MONTH(L.FECHAHASTA) =  @MES AND YEAR(L.FECHAHASTA) = YEAR(@FECHAHASTA) AND L.CODEMPRESA = @EMPRESA " & vbCrLf & _
         " AND L.TIPO = 1 " & vbCrLf & _
         " " & condicionesLiquidacion & " " & vbCrLf & _
         " AND D.CUENTASUELDOAPAGAR IS NOT NULL " & vbCrLf & _
@@ -102,7 +102,7 @@ Partial Public Class IntegracionContable
         " INNER JOIN EMPLEADO E ON L.CODEMPLEADO = E.CODEMPLEADO " & vbCrLf & _
         " INNER JOIN DEPARTAMENTOEMPRESA D ON E.CODDEPARTAMENTO = D.CODDEPARTAMENTO " & vbCrLf & _
         " INNER JOIN CUENTABANCARIA CB ON L.CODBANCO = CB.CODBANCO AND L.NUMCUENTA = CB.NUMCUENTA " & vbCrLf & _
-        " WHERE MONTH(L.FECHAHASTA) =  @MES AND YEAR(L.FECHAHASTA) = YEAR(@FECHAHASTA) " & vbCrLf & _
+        " WHERE MONTH(L.FECHAHASTA) =  @MES AND YEAR(L.FECHAHASTA) = YEAR(@FECHAHASTA) AND L.CODEMPRESA = @EMPRESA " & vbCrLf & _
         " AND L.TIPO = 1 " & vbCrLf & _
         " " & condicionesLiquidacion & " " & vbCrLf & _
         " AND D.CUENTASUELDOAPAGAR IS NOT NULL " & vbCrLf & _
@@ -138,7 +138,7 @@ Partial Public Class IntegracionContable
         " INNER JOIN EMPLEADO E ON L.CODEMPLEADO = E.CODEMPLEADO " & vbCrLf & _
         " INNER JOIN DEPARTAMENTOEMPRESA D ON E.CODDEPARTAMENTO = D.CODDEPARTAMENTO " & vbCrLf & _
         " INNER JOIN CUENTABANCARIA CB ON L.CODBANCO = CB.CODBANCO AND L.NUMCUENTA = CB.NUMCUENTA " & vbCrLf & _
-        " WHERE MONTH(L.FECHAHASTA) = @MES AND YEAR(L.FECHAHASTA) = YEAR(@FECHAHASTA) " & vbCrLf & _
+        " WHERE MONTH(L.FECHAHASTA) = @MES AND YEAR(L.FECHAHASTA) = YEAR(@FECHAHASTA) AND L.CODEMPRESA = @EMPRESA " & vbCrLf & _
         " AND L.TIPO = 1 " & vbCrLf & _
         " " & condicionesLiquidacion & " " & vbCrLf & _
         " AND D.CUENTASUELDOAPAGAR IS NOT NULL " & vbCrLf & _
@@ -198,8 +198,8 @@ Partial Public Class IntegracionContable
             MsgBox(ex.ToString)
             Try
                 myTrans.Rollback("LiquidacionMensual")
-            Catch ex2 As SqlException
-                If Not myTrans.Connection Is Nothing Then
+            Catch ex2 As Exception
+                If myTrans IsNot Nothing AndAlso Not myTrans.Connection Is Nothing Then
                     r = "Ha ocurrido un error al iniciar la integración. Verifique los parametros!"
                     Return r
                 End If

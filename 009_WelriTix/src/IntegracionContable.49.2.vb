@@ -269,7 +269,7 @@ Partial Public Class IntegracionContable
                   & " " & condicionesProduccion & " " _
                   & " AND P.CUENTAMERCADERIA IS NOT NULL " _
                   & " AND ISNULL((SELECT (M.CODORDENPRODUCCIONDERIVADO) FROM MOVIASIENTOMOVI M WHERE M.CODORDENPRODUCCIONDERIVADO = (OP.CODORDENPRODUCCION)),0) = 0 " _
-                  & " AND (SELECT COUNT(MP.CODPRODUCTO) FROM ORDENPRODUCCIONMATERIAPRIMA MP INNER JOIN PRODUCTOS PP ON MP.CODPRODUCTOMATERIAPRIMA = PP.CODPRODUCTO " _
+                  & " AND (SELECT COUNT(MP.CODPRODUCTO) FROM ORDENPRODUCCIONDERIVADOMATERIAPRIMA MP INNER JOIN PRODUCTOS PP ON MP.CODPRODUCTOMATERIAPRIMA = PP.CODPRODUCTO " _
                   & " WHERE PP.CUENTAMERCADERIA IS NULL AND MP.CODORDENPRODUCCION = OP.CODORDENPRODUCCION) = 0 " _
                   & " GROUP BY P.CUENTAMERCADERIA " _
                   & " ORDER BY ORDEN, CODPLANCUENTA " _
@@ -555,6 +555,7 @@ Partial Public Class IntegracionContable
                 cantidadregistros = dr("CONTADOR")
             Catch ex As Exception
                 MsgBox(ex.ToString)
+                Throw
 
             Finally
                 dr.Close()
@@ -576,7 +577,7 @@ Partial Public Class IntegracionContable
         Catch Err As Exception
             MsgBox(Err.ToString)
             Try
-                myTrans.Rollback("IntegracionOrdenProd")
+                myTrans.Rollback("IntegracionOrdenProd.")
             Catch excn As SqlException
                 If Not myTrans.Connection Is Nothing Then
                     Return "Ha ocurrido un error al iniciar la integración. Verifique los parametros!"

@@ -125,7 +125,7 @@ Partial Public Class ProcesoIntegracionContable
                     & "COHEFICIENTE, ANULADO, ACCION, IMPUTAIVA, IMPUTAIRE, IMPUTAIRP_RSP, NOIMPUTA) " _
                     & "VALUES(" & codConventas & ", " & dr("CODVENTA") & ", " & codVentas & ", " & codUsuario & " , " & codEmpresa & ", " & "" & dr("CODCOMPROBANTE") & ", " _
                     & dr("CODSUCURSAL") & ",  " & dr("CODMONEDA") & ",  " & "" & dr("CODCLIENTE") & ", " & cuentaH & ", " & cuentaD & ", " & cuentaIva & ", '" _
-                    & comentarioD & "', '" & comentarioH & "', " & "'" & Convert.ToString(dr("NUMCOMPROBANTE")).Replace("'", "''") & "', '" & dr("FECCOMPROBANTE") & "', " & tipoIva & ", " & "" _
+                    & comentarioD & "', '" & comentarioH & "', " & "'" & Convert.ToString(dr("NUMCOMPROBANTE")).Replace("'", "''") & "', '" & dr("FECCOMPROBANTE") & "', " & dr("TIPOIVA") & ", " & "" _
                     & importeExenta & ", " & importeRetencion & ", " & importeGravada & ", " & "" & importeIva & ", " _
                     & cotizacion1 & ", " & cotizacion2 & ", GETDATE(), " & "" & importeBaseImponible & ", " & CodCentroCosto & ", 0, 0, " & codIva & ", " & "" _
                     & porcentajeIva & ", " & coheficienteIva & ", " & dr("ANULADO") & ", 0," & dr("IMPUTAIVA") & ", " & dr("IMPUTAIRE") & ", " & dr("IMPUTAIRP_RSP") & ", " & dr("NOIMPUTA") & " )"
@@ -138,7 +138,7 @@ Partial Public Class ProcesoIntegracionContable
                     & "IMPUTAIVA, IMPUTAIRE, IMPUTAIRP_RSP, NOIMPUTA) VALUES(" & codConventas & ", " & dr("CODVENTA") & ", " & codVentas & ", " & codUsuario & " , " & codEmpresa & ", " _
                     & "" & dr("CODCOMPROBANTE") & ", " & dr("CODSUCURSAL") & ",  " & dr("CODMONEDA") & ",  " & "" _
                     & dr("CODCLIENTE") & ", " & cuentaH & ", " & cuentaD & ", '" & comentarioD & "', '" & comentarioH & "', " _
-                    & "'" & Convert.ToString(dr("NUMCOMPROBANTE")).Replace("'", "''") & "', '" & dr("FECCOMPROBANTE") & "', " & tipoIva & ", " & "" & importeExenta & ", " _
+                    & "'" & Convert.ToString(dr("NUMCOMPROBANTE")).Replace("'", "''") & "', '" & dr("FECCOMPROBANTE") & "', " & dr("TIPOIVA") & ", " & "" & importeExenta & ", " _
                     & importeRetencion & ", " & importeGravada & ", " & "" & importeIva & ", " & cotizacion1 & ", " _
                     & cotizacion2 & ", GETDATE(), " & "" & importeBaseImponible & ", " & CodCentroCosto _
                     & ", 0, 0, " & "" & dr("ANULADO") & ", 0," & dr("IMPUTAIVA") & ", " & dr("IMPUTAIRE") & ", " & dr("IMPUTAIRP_RSP") & ", " & dr("NOIMPUTA") & " )"
@@ -169,13 +169,13 @@ Partial Public Class ProcesoIntegracionContable
                 cont = 0
 
                 cont = cont + 1
-                sql = sql & " if exists (select * from dbo.sysobjects where id = object_id(N'[dbo].[CONCOMPRASDETALLE]') and OBJECTPROPERTY(id, N'IsUserTable') = 1) " _
+                sql = sql & " if exists (select * from dbo.sysobjects where id = object_id(N'[dbo].[CONVENTASDETALLE]') and OBJECTPROPERTY(id, N'IsUserTable') = 1) " _
                 & " INSERT INTO CONVENTASDETALLE  ( codconventas, conlinea, codplancuenta,importeexento,importenetogravado, tipomovimiento, comentario) " _
                 & " VALUES ( " & codConventas & ", " & cont & ", " & dr("CUENTADEBE") & "," & importeExenta & " , " & importeGravada & " , 0 , '" & comentarioD & "' )" & vbNewLine
 
                 If dr("IMPORTEEXENTA") <> 0 Then
                     cont = cont + 1
-                    sql = sql & " if exists (select * from dbo.sysobjects where id = object_id(N'[dbo].[CONCOMPRASDETALLE]') and OBJECTPROPERTY(id, N'IsUserTable') = 1) " _
+                    sql = sql & " if exists (select * from dbo.sysobjects where id = object_id(N'[dbo].[CONVENTASDETALLE]') and OBJECTPROPERTY(id, N'IsUserTable') = 1) " _
                     & " INSERT INTO CONVENTASDETALLE  ( codConventas, conlinea, codplancuenta,importeexento,importenetogravado, tipomovimiento, comentario) " _
                     & " VALUES ( " & codConventas & ", " & cont & ", " & cuentaVentaExentaPar & ", " _
                     & importeExenta & " , 0, 1 , '" & comentarioH & "' )" & vbNewLine
@@ -184,7 +184,7 @@ Partial Public Class ProcesoIntegracionContable
                 If dr("IMPORTEGRAVADA") <> 0 Then
                     cont = cont + 1
 
-                    sql = sql & " if exists (select * from dbo.sysobjects where id = object_id(N'[dbo].[CONCOMPRASDETALLE]') and OBJECTPROPERTY(id, N'IsUserTable') = 1) " _
+                    sql = sql & " if exists (select * from dbo.sysobjects where id = object_id(N'[dbo].[CONVENTASDETALLE]') and OBJECTPROPERTY(id, N'IsUserTable') = 1) " _
                     & " INSERT INTO CONVENTASDETALLE  ( codConventas, conlinea, codplancuenta,importeexento,importenetogravado, tipomovimiento, comentario) " _
                     & " VALUES ( " & codConventas & ", " & cont & ", " & cuentaVentaGravadaPar & ", 0 , " _
                     & importeBaseImponible & " , 1 , '" & comentarioH & "' )" & vbNewLine
@@ -195,7 +195,7 @@ Partial Public Class ProcesoIntegracionContable
                     comentarioH = ""
                     cont = cont + 1
 
-                    sql = sql & " if exists (select * from dbo.sysobjects where id = object_id(N'[dbo].[CONCOMPRASDETALLE]') and OBJECTPROPERTY(id, N'IsUserTable') = 1) " _
+                    sql = sql & " if exists (select * from dbo.sysobjects where id = object_id(N'[dbo].[CONVENTASDETALLE]') and OBJECTPROPERTY(id, N'IsUserTable') = 1) " _
                     & " INSERT INTO CONVENTASDETALLE  ( codConventas, conlinea, codplancuenta,importeexento,importenetogravado, tipomovimiento, comentario) " _
                     & " VALUES ( " & codConventas & ", " & cont & ", " & cuentaIva & ", 0 , " _
                     & importeIva & " , 1 , '" & comentarioH & "' )" & vbNewLine
@@ -219,6 +219,7 @@ Partial Public Class ProcesoIntegracionContable
             Return "Ha ocurrido un error al iniciar la integración. Verifique los parametros!"
         Finally
             ser.Cerrar(cnn)
+            ser.Cerrar(cnn1)
         End Try
 
         Try
@@ -240,8 +241,8 @@ Partial Public Class ProcesoIntegracionContable
             MsgBox(ex.ToString)
             Try
                 myTrans.Rollback("IntegracionContableClientes")
-            Catch ex1 As SqlException
-                If Not myTrans.Connection Is Nothing Then
+            Catch ex1 As Exception
+                If myTrans IsNot Nothing AndAlso Not myTrans.Connection Is Nothing Then
                     Return "Ha ocurrido un error al iniciar la integración. Verifique los parametros!"
                 End If
             Finally

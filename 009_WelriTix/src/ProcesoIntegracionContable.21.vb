@@ -553,6 +553,7 @@ Partial Public Class ProcesoIntegracionContable
 
                 Catch ex As Exception
                     MsgBox(ex.ToString)
+                    Throw
                 Finally
                     dr.Close()
                 End Try
@@ -570,7 +571,7 @@ Partial Public Class ProcesoIntegracionContable
             Catch ex As Exception
                 MsgBox(ex.ToString)
                 Try
-                    myTrans.Rollback("IntegracionOrdenProd")
+                    myTrans.Rollback("IntegracionOrdenProd.")
                 Catch ex1 As SqlClient.SqlException
                     If Not myTrans.Connection Is Nothing Then
                         Return "Ha ocurrido un error al iniciar la integración. Verifique los parametros!"

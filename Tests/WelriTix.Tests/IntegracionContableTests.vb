@@ -207,6 +207,12 @@ Public Class IntegracionContableTests
         Assert.Equal("1301 0 55000|1401 600 0|2411 5000 0|4306 50000 0|5301 0 600", PropuestaDe("CODDEVOLUCION", 5040))
         Assert.Equal("1104 55000 0|1401 0 50000|1411 0 5000", PropuestaDe("CODDEVOLUCIONCOMPRA", 5041))
         Assert.Equal(" Registros eliminados correctamente", TraspasarYRevertir("504", Function() integracion.EliminarAsientosDevoluciones(1, 1, "", Dia("D.FECHADEVOLUCION", "04/04/2026"))))
+        ' Por día, en dólares con dos decimales: el IVA se redondea como la mercadería y el asiento cuadra.
+        Ejecutar("INSERT INTO DEVOLUCIONCOMPRA(CODDEVOLUCION, CODEMPRESA, CODSUCURSAL, CODPROVEEDOR, CODCOMPROBANTE, NUMDEVOLUCION, FECHADEVOLUCION, CODMONEDA, COTIZACION1, COTIZACION2, " & _
+            "TOTALDEVOLUCION) VALUES(5042, 1, 504, 400, 400, '5042', '05/04/2026', 2, 7000, 1, 100.05) " & _
+            "INSERT INTO DEVOLUCIONCOMPRADETALLE(CODDEVOLUCION, CODPRODUCTO, CANTIDADDEVUELTA, COSTOBRUTO, IVA) VALUES(5042, 400, 1, 100.05, 10)")
+        Assert.Equal("Registros Generados...", integracion.DevolucionesDeCompras(1, 1, 15, 2, 1, 504, 0, Dia("D.FECHADEVOLUCION", "05/04/2026"), "", "", 2))
+        Assert.Equal("1401 0 90.95|1411 0 9.1|2101 100.05 0", PropuestaDe("CODDEVOLUCIONCOMPRA", 5042))
     End Sub
 
     ''' <summary>El cliente 561 (cuenta 1302) y la nota de crédito 561 (cuenta 1105), para días con dos cuentas.</summary>
@@ -347,7 +353,7 @@ Public Class IntegracionContableTests
         Maestros(508)
         Venta(5080, 508, "08/04/2026", 1, 1, 1, 2, 55000)
         Ejecutar("INSERT INTO VENTAS(CODVENTA, CODEMPRESA, CODSUCURSAL, CODCLIENTE, CODCOMPROBANTE, NUMVENTA, FECHAVENTA, CODMONEDA, COTIZACION1, COTIZACION2, MODALIDADPAGO, ESTADO, " & _
-            "TOTALEXENTA, TOTALGRAVADA, TOTALIVA, CODUSUARIO) VALUES(5081, 1, 508, 400, 400, '5081', '08/04/2026', 1, 1, 1, 1, 5, 0, 100000, 10000, 1) " & _
+            "TOTALEXENTA, TOTALGRAVADA, TOTALIVA, CODUSUARIO, TIPOVENTA) VALUES(5081, 1, 508, 400, 400, '5081', '08/04/2026', 1, 1, 1, 1, 5, 0, 100000, 10000, 1, 1) " & _
             "INSERT INTO MAGICIVA(CODVENTA, CODIVA, IMPORTE, IMPUESTO) VALUES(5081, 410, 110000, 10000)")
         ' La condición que arma la pantalla de ventas a clientes y completa IntegracionDatos con la sucursal.
         Dim condicion As String = Dia("V.FECHAVENTA", "08/04/2026") & " AND S.NUMSUCURSAL BETWEEN '508' AND '508' "
@@ -358,6 +364,8 @@ Public Class IntegracionContableTests
         ' Al libro de ventas: venta sin IVA al haber, cliente al debe por el total.
         Assert.Equal("5080 4301 100000 1|5080 1301 110000 0|5081 1301 110000 0|5081 4301 100000 1", Texto("SELECT C.CODVENTA, D.CODPLANCUENTA, D.IMPORTENETOGRAVADO, " & _
             "D.TIPOMOVIMIENTO FROM CONVENTAS C INNER JOIN CONVENTASDETALLE D ON C.CODCONVENTAS = D.CODCONVENTAS WHERE C.CODVENTA IN (5080, 5081) ORDER BY C.CODVENTA, D.CONLINEA"))
+        ' El libro guarda el tipo de IVA de la venta.
+        Assert.Equal("1", Texto("SELECT TIPOIVA FROM CONVENTAS WHERE CODVENTA = 5081"))
         Assert.Equal("1401 0 1200|5301 1200 0", PropuestaDe("CODVENTA", 5080))
         Dim libro As String = Texto("SELECT CODCONVENTAS FROM CONVENTAS WHERE CODVENTA IN (5080, 5081)").Replace("|", ", ")
         Assert.Equal("20000", Texto("SELECT SUM(IMPUESTO) FROM MAGICIVA WHERE CODCONVENTAS IN (" & libro & ")"))
@@ -499,9 +507,11 @@ Public Class IntegracionContableTests
             "VALUES(5090, 1, 509, 509, '509-1', 2, '01/05/2026', '15/05/2026', 1000000, 1, 1, 1) " & _
             "INSERT INTO LIQUIDACIONBANCO(CODLIQUIDACION, CODEMPRESA, CODEMPLEADO, CODBANCO, NUMCUENTA, TIPO, FECHADESDE, FECHAHASTA, IMPORTE, CODMONEDA, COTIZACION1, COTIZACION2) " & _
             "VALUES(5091, 1, 509, 509, '509-1', 1, '01/05/2026', '31/05/2026', 2000000, 1, 1, 1)")
-        ' El anticipo de otra empresa en la misma quincena no entra en las propuestas de la empresa 1.
+        ' El anticipo y la liquidación de otra empresa en el mismo mes no entran en las propuestas de la empresa 1.
         Ejecutar("INSERT INTO LIQUIDACIONBANCO(CODLIQUIDACION, CODEMPRESA, CODEMPLEADO, CODBANCO, NUMCUENTA, TIPO, FECHADESDE, FECHAHASTA, IMPORTE, CODMONEDA, COTIZACION1, COTIZACION2) " & _
-            "VALUES(5093, 2, 509, 509, '509-1', 2, '01/05/2026', '15/05/2026', 7000, 1, 1, 1)")
+            "VALUES(5093, 2, 509, 509, '509-1', 2, '01/05/2026', '15/05/2026', 7000, 1, 1, 1) " & _
+            "INSERT INTO LIQUIDACIONBANCO(CODLIQUIDACION, CODEMPRESA, CODEMPLEADO, CODBANCO, NUMCUENTA, TIPO, FECHADESDE, FECHAHASTA, IMPORTE, CODMONEDA, COTIZACION1, COTIZACION2) " & _
+            "VALUES(5094, 2, 509, 509, '509-1', 1, '01/05/2026', '31/05/2026', 500000, 1, 1, 1)")
         Dim quincena As String = "AND L.FECHADESDE >= CAST('01/05/2026' AS DATETIME) AND L.FECHAHASTA <= CAST('15/05/2026' AS DATETIME) "
         Dim generados As String = "Registros Generados..."
         Assert.Equal(generados, integracion.LiquidacionAnticipo(1, 1, 25, 0, 1, 509, 0, quincena, 1))
@@ -511,6 +521,8 @@ Public Class IntegracionContableTests
         Assert.Equal("1119 0 1000000|1501 1000000 0", PropuestaDe("CODLIQUIDACION", 5090))
         Assert.Equal("1501 0 1000000|2501 1000000 0", PropuestaDe("CODLIQUIDACIONANT", 5090))
         Assert.Equal("1119 0 2000000|2501 2000000 0", PropuestaDe("CODLIQUIDACION", 5091))
+        ' La liquidación de mayo de la empresa 2 no entra en la propuesta de la empresa 1.
+        Assert.Equal("", PropuestaDe("CODLIQUIDACION", 5094))
         ' Mensuales: el anticipo de marzo de 2025 y el de marzo de 2026 dan una propuesta cada uno.
         For Each anticipo As Object() In New Object()() {New Object() {6200, "01/03/2025", "15/03/2025", 100000}, New Object() {6201, "01/03/2026", "15/03/2026", 300000}}
             Ejecutar("DELETE FROM LIQUIDACIONBANCO WHERE CODLIQUIDACION = @0 INSERT INTO LIQUIDACIONBANCO(CODLIQUIDACION, CODEMPRESA, CODEMPLEADO, CODBANCO, NUMCUENTA, TIPO, " & _

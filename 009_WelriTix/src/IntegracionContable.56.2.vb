@@ -569,7 +569,7 @@ Partial Public Class IntegracionContable
         Catch ex As Exception
             MsgBox(ex.ToString)
             Try
-                myTrans.Rollback("IntegracionOrdenProd")
+                myTrans.Rollback("IntegracionOrdenProd.")
             Catch ex2 As System.Data.SqlClient.SqlException
                 If myTrans.Connection IsNot Nothing Then
                     Return "Ha ocurrido un error al iniciar la integración. Verifique los parametros!"

@@ -567,7 +567,7 @@ Partial Public Class ProcesoIntegracionContable
         Catch ex As Exception
             MsgBox(ex.ToString)
             Try
-                myTrans.Rollback("IntegracionOrdenProd")
+                myTrans.Rollback("IntegracionOrdenProd.")
             Catch ex1 As SqlException
                 If Not myTrans.Connection Is Nothing Then
                     Return "Ha ocurrido un error al iniciar la integración. Verifique los parametros!"

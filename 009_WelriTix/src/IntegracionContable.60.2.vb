@@ -192,7 +192,7 @@ Partial Public Class IntegracionContable
 		Catch ex As Exception
 			MsgBox(ex.ToString)
 			Try
-				myTrans.Rollback("IntegracionEgresos")
+				myTrans.Rollback("IntegracionTransfereciasCajas")
 			Catch ex2 As SqlClient.SqlException
 				If Not myTrans.Connection Is Nothing Then
 					Return "Ha ocurrido un error al iniciar la integración. Verifique los parametros!"

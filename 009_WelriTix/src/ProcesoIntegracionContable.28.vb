@@ -189,7 +189,7 @@ Partial Public Class ProcesoIntegracionContable
         Catch ex As Exception
             MsgBox(ex.ToString)
             Try
-                myTrans.Rollback("IntegracionEgresos")
+                myTrans.Rollback("IntegracionTransfereciasCajas")
 
             Catch ex2 As SqlException
                 If Not myTrans.Connection Is Nothing Then

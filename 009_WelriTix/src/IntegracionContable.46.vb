@@ -183,6 +183,7 @@ Partial Public Class IntegracionContable
                 CantidadRegistros = CLng(dr("CONTADOR"))
             Catch ex As Exception
                 MsgBox(ex.ToString)
+                Throw
             Finally
                 dr.Close()
             End Try

@@ -476,7 +476,7 @@ Partial Public Class IntegracionContable
                 dr.Read()
                 Cong = dr("CONTADOR")
             Catch ex As Exception
-                MsgBox(ex.ToString)
+                Throw
             Finally
                 dr.Close()
             End Try

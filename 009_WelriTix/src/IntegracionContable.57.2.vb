@@ -314,6 +314,7 @@ Partial Public Class IntegracionContable
         sql = sql & " inner join empleado e on lq.CODEMPLEADO = e.CODEMPLEADO  " & vbCrLf
         sql = sql & " WHERE LQ.FECHADESDE BETWEEN  @FECHADESDE  " & vbCrLf
         sql = sql & " AND  @FECHAHASTA AND TIPO = 1  " & vbCrLf
+        sql = sql & " AND LQ.CODEMPRESA = @EMPRESA " & vbCrLf
         sql = sql & " and e.NROCUENTA is not null),0)  " & vbCrLf
         sql = sql & " " & vbCrLf
         sql = sql & " " & vbCrLf
@@ -334,6 +335,7 @@ Partial Public Class IntegracionContable
         sql = sql & " inner join empleado e on lq.CODEMPLEADO = e.CODEMPLEADO " & vbCrLf
         sql = sql & " WHERE LQ.FECHADESDE BETWEEN  @FECHADESDE " & vbCrLf
         sql = sql & " AND @FECHAHASTA AND TIPO = 1 " & vbCrLf
+        sql = sql & " AND LQ.CODEMPRESA = @EMPRESA " & vbCrLf
         sql = sql & " and e.NROCUENTA is not null" & vbCrLf
         sql = sql & " GROUP BY cb.CODPLANCUENTA " & vbCrLf
         sql = sql & " ORDER BY ORDEN " & vbCrLf
@@ -419,8 +421,8 @@ Partial Public Class IntegracionContable
             MsgBox(ex.ToString)
             Try
                 myTrans.Rollback(transacSql)
-            Catch ex2 As SqlClient.SqlException
-                If myTrans.Connection IsNot Nothing Then
+            Catch ex2 As Exception
+                If myTrans IsNot Nothing AndAlso myTrans.Connection IsNot Nothing Then
                     Return "Ha ocurrido un error al iniciar la integración. Verifique los parametros!"
                 End If
             Finally

@@ -108,6 +108,7 @@ Partial Public Class IntegracionContable
         sql = sql & " INNER JOIN DEPARTAMENTOEMPRESA DR ON ER.CODDEPARTAMENTO = DR.CODDEPARTAMENTO " & vbCrLf
         sql = sql & " INNER JOIN TIPOMOVIMIENTOSUELDO MSR ON PCR.CODTIPOMOV = MSR.CODTIPOMOV " & vbCrLf
         sql = sql & " WHERE  MSR.SUMARESTA = 0 AND MONTH(PCR.FECHAHASTA) = @MES AND YEAR(PCR.FECHAHASTA) = YEAR(@FECHAHASTA) " & vbCrLf
+        sql = sql & " AND PCR.CODEMPRESA = @EMPRESA " & vbCrLf
         sql = sql & " " & condicionesProvisionSueldo & " " & vbCrLf
         sql = sql & " AND DR.CUENTASUELDO IS NOT NULL " & vbCrLf
         sql = sql & " AND DR.CUENTABONIFICACION IS NOT NULL " & vbCrLf
@@ -132,6 +133,7 @@ Partial Public Class IntegracionContable
         sql = sql & " AND PC.CODTIPOMOV <> (SELECT MOVI16 FROM SUELDOCONFIG WHERE CODEMPRESA = @EMPRESA)/*Indemnizacion*/ " & vbCrLf
         sql = sql & " AND MS.NUMTIPOMOV NOT IN('24','25') /*Aguin. Proporcional, Vacaciones Proporcionales*/ " & vbCrLf
         sql = sql & " AND MS.SUMARESTA = 1 AND MONTH(PC.FECHAHASTA) =  @MES AND YEAR(PC.FECHAHASTA) = YEAR(@FECHAHASTA) " & vbCrLf
+        sql = sql & " AND PC.CODEMPRESA = @EMPRESA " & vbCrLf
         sql = sql & " " & condicionesProvision & " " & vbCrLf
         sql = sql & " AND D.CUENTASUELDO IS NOT NULL " & vbCrLf
         sql = sql & " AND D.CUENTABONIFICACION IS NOT NULL " & vbCrLf
@@ -168,6 +170,7 @@ Partial Public Class IntegracionContable
         sql = sql & " WHERE (PC.CODTIPOMOV = (SELECT MOVI6 FROM SUELDOCONFIG WHERE CODEMPRESA = @EMPRESA) " & vbCrLf
         sql = sql & " OR PC.CODTIPOMOV = 24) " & vbCrLf
         sql = sql & " AND  MONTH(PC.FECHAHASTA) =  @MES AND YEAR(PC.FECHAHASTA) = YEAR(@FECHAHASTA) " & vbCrLf
+        sql = sql & " AND PC.CODEMPRESA = @EMPRESA " & vbCrLf
         sql = sql & " " & condicionesProvision & " " & vbCrLf
         sql = sql & " AND D.CUENTASUELDO IS NOT NULL " & vbCrLf
         sql = sql & " AND D.CUENTABONIFICACION IS NOT NULL " & vbCrLf
@@ -190,6 +193,7 @@ Partial Public Class IntegracionContable
         sql = sql & " WHERE (PC.CODTIPOMOV = (SELECT MOVI5 FROM SUELDOCONFIG WHERE CODEMPRESA = @EMPRESA) " & vbCrLf
         sql = sql & " OR PC.CODTIPOMOV = 25) " & vbCrLf
         sql = sql & " AND  MONTH(PC.FECHAHASTA) =  @MES AND YEAR(PC.FECHAHASTA) = YEAR(@FECHAHASTA) " & vbCrLf
+        sql = sql & " AND PC.CODEMPRESA = @EMPRESA " & vbCrLf
         sql = sql & " " & condicionesProvision & " " & vbCrLf
         sql = sql & " AND D.CUENTASUELDO IS NOT NULL " & vbCrLf
         sql = sql & " AND D.CUENTABONIFICACION IS NOT NULL " & vbCrLf
@@ -343,6 +347,7 @@ Partial Public Class IntegracionContable
         sql = sql & " INNER JOIN EMPLEADO E ON PC.CODEMPLEADO = E.CODEMPLEADO " & vbCrLf
         sql = sql & " INNER JOIN DEPARTAMENTOEMPRESA D ON E.CODDEPARTAMENTO = D.CODDEPARTAMENTO " & vbCrLf
         sql = sql & " WHERE MONTH(PC.FECHAHASTA) = @MES AND YEAR(PC.FECHAHASTA) = YEAR(@FECHAHASTA) " & vbCrLf
+        sql = sql & " AND PC.CODEMPRESA = @EMPRESA " & vbCrLf
         sql = sql & " " & condicionesProvision & " " & vbCrLf
         sql = sql & " AND D.CUENTASUELDO IS NOT NULL " & vbCrLf
         sql = sql & " AND D.CUENTABONIFICACION IS NOT NULL " & vbCrLf

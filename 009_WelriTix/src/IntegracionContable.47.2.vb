@@ -128,6 +128,7 @@ Partial Public Class IntegracionContable
               "  WHERE (PCR.CODTIPOMOV = (SELECT MOVI5 FROM SUELDOCONFIG WHERE CODEMPRESA = @EMPRESA) " & _
               " OR PCR.CODTIPOMOV IN(25,39))" & _
               "  AND  MONTH(PCR.FECHAHASTA) =  @MES AND YEAR(PCR.FECHAHASTA) = YEAR(@FECHAHASTA)" & _
+              "  AND PCR.CODEMPRESA = @EMPRESA" & _
               "  " & condicionesProvisionSueldo & _
               "  AND DR.CUENTASUELDO IS NOT NULL" & _
               "  AND DR.CUENTABONIFICACION IS NOT NULL" & _
@@ -152,6 +153,7 @@ Partial Public Class IntegracionContable
               "  AND PC.CODTIPOMOV <> (SELECT MOVI16 FROM SUELDOCONFIG WHERE CODEMPRESA = @EMPRESA)/*Indemnizacion*/" & _
               "  AND MS.NUMTIPOMOV NOT IN('24','25', '39') /*Aguin. Proporcional, Vacaciones Proporcionales, Causadas*/" & _
               "  AND MS.SUMARESTA = 1 AND MONTH(PC.FECHAHASTA) =  @MES AND YEAR(PC.FECHAHASTA) = YEAR(@FECHAHASTA)" & _
+              "  AND PC.CODEMPRESA = @EMPRESA" & _
               "  " & condicionesProvision & _
               "  AND D.CUENTASUELDO IS NOT NULL" & _
               "  AND D.CUENTABONIFICACION IS NOT NULL" & _
@@ -186,6 +188,7 @@ Partial Public Class IntegracionContable
               "  WHERE (PC.CODTIPOMOV = (SELECT MOVI6 FROM SUELDOCONFIG WHERE CODEMPRESA = @EMPRESA) " & _
               " OR PC.CODTIPOMOV = 24) " & _
               " AND  MONTH(PC.FECHAHASTA) =  @MES AND YEAR(PC.FECHAHASTA) = YEAR(@FECHAHASTA)" & _
+              "  AND PC.CODEMPRESA = @EMPRESA" & _
               "  " & condicionesProvision & _
               "  AND D.CUENTASUELDO IS NOT NULL" & _
               "  AND D.CUENTABONIFICACION IS NOT NULL" & _
@@ -208,6 +211,7 @@ Partial Public Class IntegracionContable
               "  WHERE (PCR.CODTIPOMOV = (SELECT MOVI5 FROM SUELDOCONFIG WHERE CODEMPRESA = @EMPRESA) " & _
               " OR PCR.CODTIPOMOV IN(25,39))" & _
               "  AND  MONTH(PCR.FECHAHASTA) =  @MES AND YEAR(PCR.FECHAHASTA) = YEAR(@FECHAHASTA)" & _
+              "  AND PCR.CODEMPRESA = @EMPRESA" & _
               "  " & condicionesProvisionSueldo & _
               "  AND DR.CUENTASUELDO IS NOT NULL" & _
               "  AND DR.CUENTABONIFICACION IS NOT NULL" & _
@@ -225,6 +229,7 @@ Partial Public Class IntegracionContable
               "  INNER JOIN DEPARTAMENTOEMPRESA D ON E.CODDEPARTAMENTO = D.CODDEPARTAMENTO" & _
               "  WHERE (PC.CODTIPOMOV = (SELECT MOVI5 FROM SUELDOCONFIG WHERE CODEMPRESA = @EMPRESA)  OR PC.CODTIPOMOV IN (25, 39))" & _
               "  AND  MONTH(PC.FECHAHASTA) =  @MES AND YEAR(PC.FECHAHASTA) = YEAR(@FECHAHASTA)" & _
+              "  AND PC.CODEMPRESA = @EMPRESA" & _
               "  " & condicionesProvision & _
               "  AND D.CUENTASUELDO IS NOT NULL" & _
               "  AND D.CUENTABONIFICACION IS NOT NULL" & _
@@ -429,6 +434,7 @@ Partial Public Class IntegracionContable
               "  INNER JOIN EMPLEADO E ON PC.CODEMPLEADO = E.CODEMPLEADO" & _
               "  INNER JOIN DEPARTAMENTOEMPRESA D ON E.CODDEPARTAMENTO = D.CODDEPARTAMENTO" & _
               "  WHERE MONTH(PC.FECHAHASTA) = @MES AND YEAR(PC.FECHAHASTA) = YEAR(@FECHAHASTA)" & _
+              "  AND PC.CODEMPRESA = @EMPRESA" & _
               "  " & condicionesProvision & _
               "  AND D.CUENTASUELDO IS NOT NULL" & _
               "  AND D.CUENTABONIFICACION IS NOT NULL" & _

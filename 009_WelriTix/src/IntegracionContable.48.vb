@@ -34,7 +34,7 @@ Partial Public Class IntegracionContable
         sql = sql + "AND CL.CODPLANCUENTA IS NOT NULL " & vbCrLf
         sql = sql + "AND V.ESTADO <> 0  AND (SELECT COUNT(CODVENTA) FROM VENTASDETALLE WHERE CODVENTA = V.CODVENTA ) = 0 " + vbCrLf
         sql = sql + "AND (SELECT COUNT(CV.CODVENTA) FROM CONVENTAS CV WHERE CV.CODVENTA = V.CODVENTA) = 0 " & " " + condicionesVentas + " " + vbCrLf
-        sql = sql + " ORDER BY FECCOMPROBANTE "
+        sql = sql + " ORDER BY V.FECHAVENTA "
 
         Try
             ser = New BD.ABD

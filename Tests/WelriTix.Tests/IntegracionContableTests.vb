@@ -373,6 +373,14 @@ Public Class IntegracionContableTests
         Assert.Equal(" Registros eliminados correctamente", integracion.EliminarIntegracionVentasClientes(1, Dia("VE.FECHAVENTA", "08/04/2026")))
         Assert.Equal(" Registros eliminados correctamente", integracion.EliminarIntegracionVentasStock(1, Dia("VE.FECHAVENTA", "08/04/2026")))
         Assert.Equal("0 0", Texto("SELECT COUNT(*), (SELECT COUNT(*) FROM MAGICIVA WHERE CODCONVENTAS IN (" & libro & ")) FROM CONVENTAS WHERE CODVENTA IN (5080, 5081)"))
+        ' Dos meses en una corrida: el libro numera las ventas por su fecha, no por el texto dd/mm/aaaa.
+        Ejecutar("INSERT INTO VENTAS(CODVENTA, CODEMPRESA, CODSUCURSAL, CODCLIENTE, CODCOMPROBANTE, NUMVENTA, FECHAVENTA, CODMONEDA, COTIZACION1, COTIZACION2, MODALIDADPAGO, ESTADO, " & _
+            "TOTALEXENTA, TOTALGRAVADA, TOTALIVA, CODUSUARIO) VALUES(@0, 1, 508, 400, 400, CONVERT(VARCHAR, @0), @1, 1, 1, 1, 1, 5, 1000, 0, 0, 1)", 5082, "05/05/2026")
+        Ejecutar("INSERT INTO VENTAS(CODVENTA, CODEMPRESA, CODSUCURSAL, CODCLIENTE, CODCOMPROBANTE, NUMVENTA, FECHAVENTA, CODMONEDA, COTIZACION1, COTIZACION2, MODALIDADPAGO, ESTADO, " & _
+            "TOTALEXENTA, TOTALGRAVADA, TOTALIVA, CODUSUARIO) VALUES(@0, 1, 508, 400, 400, CONVERT(VARCHAR, @0), @1, 1, 1, 1, 1, 5, 1000, 0, 0, 1)", 5083, "10/04/2026")
+        Assert.Equal("El proceso de integración ha culminado satisfactoriamente!", integracion.VentasClientes(1, 1, 0, "AND V.FECHAVENTA >= CAST('10/04/2026' AS DATETIME) " & _
+            "AND V.FECHAVENTA <= CAST('05/05/2026' AS DATETIME) AND S.NUMSUCURSAL BETWEEN '508' AND '508' "))
+        Assert.Equal("5083|5082", Texto("SELECT CODVENTA FROM CONVENTAS WHERE CODVENTA IN (5082, 5083) ORDER BY NUMVENTA"))
     End Sub
 
     <Fact>

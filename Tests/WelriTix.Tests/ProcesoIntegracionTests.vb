@@ -414,6 +414,13 @@ Public Class ProcesoIntegracionTests
         ' Compra: el tipo de gasto al debe sin IVA, el proveedor al haber por el total.
         Assert.Equal("5501 50000 0|2101 55000 1", Texto("SELECT D.CODPLANCUENTA, D.IMPORTENETOGRAVADO, D.TIPOMOVIMIENTO FROM CONCOMPRAS C " & _
             "INNER JOIN CONCOMPRASDETALLE D ON C.CODCONCOMPRA = D.CODCONCOMPRA WHERE C.CODCOMPRA = 4271 ORDER BY D.CONLINEA"))
+        ' Dos meses en una corrida: el libro numera las ventas por su fecha, no por el texto dd/mm/aaaa.
+        Ejecutar("INSERT INTO VENTAS(CODVENTA, CODEMPRESA, CODSUCURSAL, CODCLIENTE, CODCOMPROBANTE, NUMVENTA, FECHAVENTA, CODMONEDA, COTIZACION1, COTIZACION2, MODALIDADPAGO, ESTADO, " & _
+            "TOTALEXENTA, TOTALGRAVADA, TOTALIVA, CODUSUARIO) VALUES(@0, 1, 427, 400, 400, CONVERT(VARCHAR, @0), @1, 1, 1, 1, 1, 5, 1000, 0, 0, 1)", 4272, "05/03/2026")
+        Ejecutar("INSERT INTO VENTAS(CODVENTA, CODEMPRESA, CODSUCURSAL, CODCLIENTE, CODCOMPROBANTE, NUMVENTA, FECHAVENTA, CODMONEDA, COTIZACION1, COTIZACION2, MODALIDADPAGO, ESTADO, " & _
+            "TOTALEXENTA, TOTALGRAVADA, TOTALIVA, CODUSUARIO) VALUES(@0, 1, 427, 400, 400, CONVERT(VARCHAR, @0), @1, 1, 1, 1, 1, 5, 1000, 0, 0, 1)", 4273, "10/02/2026")
+        Assert.Equal(culminado, proceso.VentasClientes(1, 1, 0, "AND FECHA >= CAST('10/02/2026' AS DATETIME) AND FECHA <= CAST('05/03/2026' AS DATETIME) AND S.CODSUCURSAL = 427 ", 427))
+        Assert.Equal("4273|4272", Texto("SELECT CODVENTA FROM CONVENTAS WHERE CODVENTA IN (4272, 4273) ORDER BY NUMVENTA"))
     End Sub
 
     ''' <summary>El filtro de la pantalla de septiembre de 2025 a septiembre de 2026, con la sucursal de la prueba.</summary>

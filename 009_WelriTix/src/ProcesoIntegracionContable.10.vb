@@ -476,6 +476,7 @@ Partial Public Class ProcesoIntegracionContable
       & " SET @IMPORTEDEBE = @IMPORTEEXENTA + @IMPORTEGRAVADA " _
       & " SET @COMENTARIOD = 'Devoluciones del ' + CONVERT(VARCHAR(10),@FECHADEVOLUCION,103) " _
       & " SET @CODDETASIENTO = @CODDETASIENTO + 1 " _
+      & " SET @ULTDEBE = @CODDETASIENTO " _
       & " SET @SUMADEBE = @SUMADEBE + @IMPORTEDEBE " _
       & " /*MOVIASIENTODET*/ " _
       & " INSERT INTO MOVIASIENTODET(CODDETASIENTO, CODASIENTO, CODPLANCUENTA, COMENTARIO, IMPORTEDEBE, IMPORTEHABER) " _
@@ -892,6 +893,7 @@ Partial Public Class ProcesoIntegracionContable
         iResult = dr.Item("CONTADOR")
       Catch ex As Exception
         MsgBox(ex.ToString)
+        Throw
       Finally
         dr.Close()
       End Try
@@ -909,8 +911,8 @@ Partial Public Class ProcesoIntegracionContable
       MsgBox(ex.ToString)
       Try
         myTrans.Rollback("IntegracionDevolucion")
-      Catch ex2 As SqlException
-        If Not myTrans.Connection Is Nothing Then
+      Catch ex2 As Exception
+        If myTrans IsNot Nothing AndAlso Not myTrans.Connection Is Nothing Then
           Return "Ha ocurrido un error al iniciar la integración. Verifique los parametros!"
         End If
       Finally

@@ -465,6 +465,7 @@ Namespace WelriTix
                     & " SET @IMPORTEDEBE = @IMPORTEEXENTA + @IMPORTEGRAVADA " & vbCrLf _
                     & " SET @COMENTARIOD = 'Devoluciones del ' + CONVERT(VARCHAR(10),@FECHADEVOLUCION,103) " & vbCrLf _
                     & " SET @CODDETASIENTO = @CODDETASIENTO + 1 " & vbCrLf _
+                    & " SET @ULTDEBE = @CODDETASIENTO " & vbCrLf _
                     & " SET @SUMADEBE = @SUMADEBE + @IMPORTEDEBE " & vbCrLf _
                     & " /*MOVIASIENTODET*/ " & vbCrLf _
                     & " INSERT INTO MOVIASIENTODET(CODDETASIENTO, CODASIENTO, CODPLANCUENTA, COMENTARIO, IMPORTEDEBE, IMPORTEHABER) " & vbCrLf _
@@ -878,6 +879,7 @@ Namespace WelriTix
                     contador = dr("CONTADOR")
                 Catch ex As Exception
                     MsgBox(ex.ToString)
+                    Throw
                 Finally
                     dr.Close()
                 End Try
@@ -896,8 +898,8 @@ Namespace WelriTix
                 MsgBox(ex.ToString)
                 Try
                     myTrans.Rollback("IntegracionDevolucion")
-                Catch ex2 As SqlException
-                    If myTrans.Connection IsNot Nothing Then
+                Catch ex2 As Exception
+                    If myTrans IsNot Nothing AndAlso myTrans.Connection IsNot Nothing Then
                         Return "Ha ocurrido un error al iniciar la integraci" & "ó" & "n. Verifique los parametros!"
                     End If
                 Finally

@@ -124,6 +124,14 @@ Public Class ProcesoIntegracionTests
         Ejecutar("UPDATE DEVOLUCION SET CODVENTA = 4153 WHERE CODDEVOLUCION = 4153")
         Assert.Equal("Se han Integrado 1 Comprobantes...", proceso.DevolucionesDeVentas(1, 1, 14, 0, 1, 415, 0, Fecha("24/03/2026"), 2))
         Assert.Equal("1104 0 11000|1301 0 55000|1401 1200 0|1410 6000 0|4301 60000 0|5301 0 1200", PropuestaDe("CODDEVOLUCION", 4152))
+        ' Un día solo exento: dos devoluciones de 100,4 van al debe redondeadas y al haber juntas; la última línea del debe toma la diferencia.
+        For Each codigo As Integer In New Integer() {4154, 4155}
+            Ejecutar("INSERT INTO DEVOLUCION(CODDEVOLUCION, CODEMPRESA, CODSUCURSAL, CODCLIENTE, CODCOMPROBANTE, NUMDEVOLUCION, FECHADEVOLUCION, CODMONEDA, COTIZACION1, COTIZACION2, ESTADO) " & _
+                "VALUES(@0, 1, 415, 400, 400, CONVERT(VARCHAR, @0), '25/03/2026', 1, 1, 1, 0) INSERT INTO DEVOLUCIONDETALLE(CODDEVOLUCION, CODPRODUCTO, CANTIDADDEVUELTA, PRECIOBRUTO, IVA, [DESC], COSTOPROMEDIO) " & _
+                "VALUES(@0, 400, 1, 100.4, 0, 0, 100)", codigo)
+        Next
+        Assert.Equal("Se han Integrado 1 Comprobantes...", proceso.DevolucionesDeVentas(1, 1, 14, 0, 1, 415, 0, Fecha("25/03/2026"), 2))
+        Assert.Equal("1301 0 201|1401 200 0|4301 201 0|5301 0 200", PropuestaDe("CODDEVOLUCION", 4154))
     End Sub
 
     <Fact>

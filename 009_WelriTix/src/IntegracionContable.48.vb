@@ -82,7 +82,7 @@ Partial Public Class IntegracionContable
                     cuentaIva = dr1.Item("CUENTAIVA")
                 End While
             Catch ex As Exception
-
+                Throw
             Finally
                 dr1.Close()
             End Try
@@ -180,7 +180,7 @@ Partial Public Class IntegracionContable
 
                         End While
                     Catch ex As Exception
-
+                        Throw
                     Finally
                         dr1.Close()
                     End Try

@@ -67,6 +67,7 @@ Partial Public Class ProcesoIntegracionContable
                     cuentaIva = dr1("CUENTAIVA")
                 End While
             Catch ex As Exception
+                Throw
             Finally
                 dr1.Close()
             End Try
@@ -160,6 +161,7 @@ Partial Public Class ProcesoIntegracionContable
 
                         End While
                     Catch ex As Exception
+                        Throw
                     Finally
                         dr1.Close()
                     End Try

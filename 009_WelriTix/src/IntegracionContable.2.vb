@@ -35,7 +35,7 @@ Partial Public Class IntegracionContable
               "AND V.ESTADO <> 0  AND (SELECT COUNT(CODVENTA) FROM VENTASDETALLE WHERE CODVENTA = V.CODVENTA ) = 0 " & vbCrLf & _
               "AND (SELECT COUNT(CV.CODVENTA) FROM CONVENTAS CV WHERE CV.CODVENTA = V.CODVENTA) = 0 " & _
               " " & condiciones & " " & vbCrLf & _
-              " ORDER BY FECCOMPROBANTE "
+              " ORDER BY V.FECHAVENTA "
 
 
         Try

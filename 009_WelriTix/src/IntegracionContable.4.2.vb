@@ -44,7 +44,7 @@ Partial Public Class IntegracionContable
         "AND V.ESTADO <> 0  " & _
         "AND (SELECT COUNT(CODVENTA) FROM VENTASDETALLE WHERE CODVENTA = V.CODVENTA ) = 0 " & _
         "AND (SELECT COUNT(CV.CODVENTA) FROM CONVENTAS CV WHERE CV.CODVENTA = V.CODVENTA) = 0  " & condiciones & "  " & _
-        "ORDER BY FECCOMPROBANTE "
+        "ORDER BY V.FECHAVENTA "
 
         Try
             ser = New BD.ABD

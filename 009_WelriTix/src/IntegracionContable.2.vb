@@ -151,7 +151,7 @@ Partial Public Class IntegracionContable
                                 "VALUES(" & codConventa & ", " & dr.Item("CODVENTA") & ", " & codNumVenta & ", " & codUsuario & " , " & codEmpresa & ", " & vbCrLf & _
                                 "" & dr.Item("CODCOMPROBANTE") & ", " & dr.Item("CODSUCURSAL") & ",  " & dr.Item("CODMONEDA") & ",  " & vbCrLf & _
                                 "" & dr.Item("CODCLIENTE") & ", " & cuentaH & ", " & cuentaD & ", " & cuentaIva & ", '" & comentarioD & "', '" & comentarioH & "', " & vbCrLf & _
-                                "'" & numComprobante & "', '" & dr.Item("FECCOMPROBANTE") & "', " & tipoIva & ", " & vbCrLf & _
+                                "'" & numComprobante & "', '" & dr.Item("FECCOMPROBANTE") & "', " & dr.Item("TIPOIVA") & ", " & vbCrLf & _
                                 "" & importeExenta & ", " & importeRetencion & ", " & importeGravada & ", " & vbCrLf & _
                                 "" & importeIva & ", " & cotizacion1 & ", " & cotizacion2 & ", GETDATE(), " & vbCrLf & _
                                 "" & importeBaseImponible & ", " & cenCosto & ", 0, 0, " & codIva & ", " & vbCrLf & _
@@ -167,7 +167,7 @@ Partial Public Class IntegracionContable
                                 "VALUES(" & codConventa & ", " & dr.Item("CODVENTA") & ", " & codNumVenta & ", " & codUsuario & " , " & codEmpresa & ", " & vbCrLf & _
                                 "" & dr.Item("CODCOMPROBANTE") & ", " & dr.Item("CODSUCURSAL") & ",  " & dr.Item("CODMONEDA") & ",  " & vbCrLf & _
                                 "" & dr.Item("CODCLIENTE") & ", " & cuentaH & ", " & cuentaD & ", '" & comentarioD & "', '" & comentarioH & "', " & vbCrLf & _
-                                "'" & numComprobante & "', '" & dr.Item("FECCOMPROBANTE") & "', " & tipoIva & ", " & vbCrLf & _
+                                "'" & numComprobante & "', '" & dr.Item("FECCOMPROBANTE") & "', " & dr.Item("TIPOIVA") & ", " & vbCrLf & _
                                 "" & importeExenta & ", " & importeRetencion & ", " & importeGravada & ", " & vbCrLf & _
                                 "" & importeIva & ", " & cotizacion1 & ", " & cotizacion2 & ", GETDATE(), " & vbCrLf & _
                                 "" & importeBaseImponible & ", " & cenCosto & ", 0, 0, " & vbCrLf & _

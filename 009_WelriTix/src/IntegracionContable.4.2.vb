@@ -137,7 +137,7 @@ Partial Public Class IntegracionContable
                 "IMPORTEIVA, COTIZACION1, COTIZACION2, FECGRA, IMPORTEBASEIMPO, CODCENTRO, DESDETICKET, HASTATICKET, CODIVA, PORCENTAJEIVA, COHEFICIENTE, ANULADO, ACCION) " & _
                 "VALUES(" & codConVentas & ", " & dr.Item("CODVENTA") & ", " & codVentaDet & ", " & codUsuario & " , " & codEmpresa & ", " & _
                 "" & dr.Item("CODCOMPROBANTE") & ", " & dr.Item("CODSUCURSAL") & ",  " & dr.Item("CODMONEDA") & ",  " & _
-                "" & dr.Item("CODCLIENTE") & ", " & cuentaH & ", " & cuentaD & ", " & cuentaIva & ", '" & comentarioD & "', '" & comentarioH & "', " & "'" & numComprobante & "', '" & dr.Item("FECCOMPROBANTE") & "', " & tipoIva & ", " & "" & importeExenta & ", " & importeRetencion & ", " & importeGravada & ", " & "" & iva & ", " & _
+                "" & dr.Item("CODCLIENTE") & ", " & cuentaH & ", " & cuentaD & ", " & cuentaIva & ", '" & comentarioD & "', '" & comentarioH & "', " & "'" & numComprobante & "', '" & dr.Item("FECCOMPROBANTE") & "', " & dr.Item("TIPOIVA") & ", " & "" & importeExenta & ", " & importeRetencion & ", " & importeGravada & ", " & "" & iva & ", " & _
                 cotizacion1 & ", " & cotizacion2 & ", GETDATE(), " & "" & importeBaseImponible & ", " & cenCosto & ", 0, 0, " & codIva & ", " & "" & porcentajeIva & ", " & coheficienteIva & ", " & _
                 dr.Item("ANULADO") & ", 0)" & vbCrLf
                 Else
@@ -147,7 +147,7 @@ Partial Public Class IntegracionContable
                 "IMPORTEIVA, COTIZACION1, COTIZACION2, FECGRA, IMPORTEBASEIMPO, CODCENTRO, DESDETICKET, HASTATICKET, ANULADO, ACCION) " & _
                 "VALUES(" & codConVentas & ", " & dr.Item("CODVENTA") & ", " & codVentaDet & ", " & codUsuario & " , " & codEmpresa & ", " & _
                 "" & dr.Item("CODCOMPROBANTE") & ", " & dr.Item("CODSUCURSAL") & ",  " & dr.Item("CODMONEDA") & ",  " & _
-                "" & dr.Item("CODCLIENTE") & ", " & cuentaH & ", " & cuentaD & ", '" & comentarioD & "', '" & comentarioH & "', " & "'" & numComprobante & "', '" & dr.Item("FECCOMPROBANTE") & "', " & tipoIva & ", " & "" & importeExenta & ", " & importeRetencion & ", " & importeGravada & ", " & "" & iva & ", " & _
+                "" & dr.Item("CODCLIENTE") & ", " & cuentaH & ", " & cuentaD & ", '" & comentarioD & "', '" & comentarioH & "', " & "'" & numComprobante & "', '" & dr.Item("FECCOMPROBANTE") & "', " & dr.Item("TIPOIVA") & ", " & "" & importeExenta & ", " & importeRetencion & ", " & importeGravada & ", " & "" & iva & ", " & _
                 cotizacion1 & ", " & cotizacion2 & ", GETDATE(), " & "" & importeBaseImponible & ", " & cenCosto & ", 0, 0, " & "" & dr.Item("ANULADO") & ", 0)" & vbCrLf
                     sql1 = ""
                     sql1 = "SELECT CODIVA AS CODIVA, IMPORTE AS IMPORTE, IMPUESTO AS IMPUESTO " & _

@@ -289,7 +289,7 @@ Partial Public Class IntegracionContable
                 dr.Read()
                 contador = dr.Item("CONTADOR")
             Catch ex As Exception
-                MsgBox(ex.ToString)
+                Throw
             Finally
                 dr.Close()
             End Try

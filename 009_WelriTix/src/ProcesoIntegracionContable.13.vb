@@ -323,8 +323,8 @@ Partial Public Class ProcesoIntegracionContable
             MsgBox(ex.ToString)
             Try
                 myTrans.Rollback("Cheques")
-            Catch exr As SqlException
-                If (myTrans.Connection IsNot Nothing) Then
+            Catch exr As Exception
+                If (myTrans IsNot Nothing AndAlso myTrans.Connection IsNot Nothing) Then
                     Return "Ha ocurrido un error al iniciar la integración. Verifique los parametros!"
                 End If
             Finally

@@ -143,7 +143,7 @@ Partial Public Class ProcesoIntegracionContable
               " INNER JOIN PROVEEDOR PR ON P.CODPROVEEDOR = PR.CODPROVEEDOR " & vbCrLf & _
               " INNER JOIN TIPOPAGO TP ON P.CODTIPOPAGO = TP.CODTIPOPAGO " & vbCrLf & _
               " INNER JOIN SUCURSAL SU ON  P.CODSUCURSAL = SU.CODSUCURSAL " & vbCrLf & _
-              " INNER JOIN CHEQUEEMITIDO CH ON CH.CODPAGANZAS = P.CODPAGANZAS " & vbCrLf & _
+              " INNER JOIN CHEQUEEMITIDO CH ON CH.CODPAGANZAS = P.CODPAGANZAS AND P.CODTIPOPAGO = CH.CODTIPOPAGO " & vbCrLf & _
               " INNER JOIN TIPOCOMPROBANTE TC ON P.CODCOMPROBANTE = TC.CODCOMPROBANTE " & vbCrLf & _
               " WHERE PR.CODPLANCUENTA IS NOT NULL " & vbCrLf & _
               " AND PR.CODPLANCTAanticipo IS NOT NULL " & vbCrLf & _
@@ -479,7 +479,7 @@ Partial Public Class ProcesoIntegracionContable
                 dr.Read()
                 conta = dr("CONTADOR")
             Catch ex As Exception
-                MsgBox(ex.ToString)
+                Throw
             Finally
                 dr.Close()
             End Try

@@ -160,8 +160,18 @@ Public Class ProcesoIntegracionTests
     Public Sub PagosAProveedoresCajaProponenElProveedorAlDebeYLaFormaDePagoAlHaber()
         Maestros(418)
         Pago(4180, 418, "10/02/2026", 2, 7000, 10, 1)
+        ' Pagos con cheque no debitado: el de un cheque de otro tipo de pago (diferido) no se asienta solo al debe.
+        Ejecutar("INSERT INTO TIPOPAGO(CODTIPOPAGO, CODEMPRESA, NUMTIPOPAGO, DESTIPOPAGO, CODPLANCUENTA) VALUES(418, 1, 'CHE', 'CHEQUE', 1106) " & _
+            "INSERT INTO TIPOPAGO(CODTIPOPAGO, CODEMPRESA, NUMTIPOPAGO, DESTIPOPAGO, CODPLANCUENTA) VALUES(419, 1, 'CHED', 'CHEQUE DIFERIDO', 1107) " & _
+            "INSERT INTO CHEQUEEMITIDO(CODPAGANZAS, CODBANCO, NUMEROCHEQUE, NUMCUENTA, IMPORTE, CODTIPOPAGO) VALUES(4181, 418, '4181', '1', 60000, 418) " & _
+            "INSERT INTO CHEQUEEMITIDO(CODPAGANZAS, CODBANCO, NUMEROCHEQUE, NUMCUENTA, IMPORTE, CODTIPOPAGO) VALUES(4182, 418, '4182', '1', 40000, 419)")
+        Pago(4181, 418, "10/02/2026", 1, 1, 60000, 1)
+        Pago(4182, 418, "10/02/2026", 1, 1, 40000, 1)
+        Ejecutar("UPDATE PAGANZAS SET CODTIPOPAGO = 418 WHERE CODPAGANZAS IN (4181, 4182)")
         Assert.Equal("Registros Generados...", proceso.PagosAProveedoresCaja(1, 1, 19, 0, 1, 418, 0, Fecha("10/02/2026"), "", 1))
         Assert.Equal("1105 0 70000|2101 70000 0", PropuestaDe("CODPAGANZAS", 4180))
+        Assert.Equal("1106 0 60000|2101 60000 0", PropuestaDe("CODPAGANZAS", 4181))
+        Assert.Equal("", PropuestaDe("CODPAGANZAS", 4182))
     End Sub
 
     <Fact>

@@ -270,7 +270,11 @@ Public Class IntegracionContableTests
             "INSERT INTO DEBITOS(CODDEBITO, CODEMPRESA, CODBANCO, CODTIPODEBITO, NUMBOLETA, NUMCUENTA, IMPORTE) VALUES(5051, 1, 505, 505, '5051', '2', 60000)")
         Pago(5051, 505, "25/04/2026", 1, 1, 60000, 1)
         Pago(5052, 505, "25/04/2026", 1, 1, 40000, 1)
-        Ejecutar("UPDATE PAGANZAS SET CODTIPOPAGO = 505 WHERE CODPAGANZAS IN (5051, 5052)")
+        ' El pago de un cheque no debitado de otro tipo de pago (diferido) no se asienta solo al debe.
+        Ejecutar("INSERT INTO TIPOPAGO(CODTIPOPAGO, CODEMPRESA, NUMTIPOPAGO, DESTIPOPAGO, CODPLANCUENTA) VALUES(506, 1, 'CHED', 'CHEQUE DIFERIDO', 1107) " & _
+            "INSERT INTO CHEQUEEMITIDO(CODPAGANZAS, CODBANCO, NUMEROCHEQUE, NUMCUENTA, IMPORTE, CODTIPOPAGO) VALUES(5054, 505, '5054', '1', 30000, 506)")
+        Pago(5054, 505, "25/04/2026", 1, 1, 30000, 1)
+        Ejecutar("UPDATE PAGANZAS SET CODTIPOPAGO = 505 WHERE CODPAGANZAS IN (5051, 5052, 5054)")
         ' El último pago, de USD 11 con una nota de crédito de 10 más 1 de IVA a 7.350,55, redondea cada línea:
         ' la diferencia de 1 va a la última línea de su asiento.
         Pago(5053, 505, "25/04/2026", 2, 7350.55D, 11, 1)
@@ -281,6 +285,7 @@ Public Class IntegracionContableTests
         Assert.Equal("1106 0 60000|2101 60000 0", PropuestaDe("CODPAGANZAS", 5051))
         Assert.Equal("1106 0 40000|2101 40000 0", PropuestaDe("CODPAGANZAS", 5052))
         Assert.Equal("1105 0 73506|2101 80856 0|2410 1 7351", PropuestaDe("CODPAGANZAS", 5053))
+        Assert.Equal("", PropuestaDe("CODPAGANZAS", 5054))
     End Sub
 
     <Fact>

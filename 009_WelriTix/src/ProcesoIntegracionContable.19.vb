@@ -1576,8 +1576,8 @@ Partial Public Class ProcesoIntegracionContable
             MsgBox(ex.ToString)
             Try
                 myTrans.Rollback(tra1)
-            Catch ex1 As SqlException
-                If myTrans.Connection IsNot Nothing Then
+            Catch ex1 As Exception
+                If myTrans IsNot Nothing AndAlso myTrans.Connection IsNot Nothing Then
                     Return "Ha ocurrido un error al iniciar la integración. Verifique los parametros!"
                 End If
             End Try

@@ -516,7 +516,7 @@ Public Function ComprasStock(ByVal codEmpresa As Long, ByVal codUsuario As Long,
                 dr.Read()
                 contador = dr.Item("CONTADOR")
             Catch ex As Exception
-                'No hay comprobantes para la integracion
+                Throw
             Finally
                 dr.Close()
             End Try

@@ -501,7 +501,7 @@ Partial Public Class ProcesoIntegracionContable
                 dr.Read()
                 resultadoComprobantes = dr("CONTADOR") 'Guarda la cantidad de compras integradas
             Catch ex As Exception
-
+                Throw
             Finally
                 dr.Close()
             End Try

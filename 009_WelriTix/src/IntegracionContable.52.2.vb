@@ -53,6 +53,7 @@ Partial Public Class IntegracionContable
             dr = cmd.ExecuteReader
             sql = ""
             cuentaIva = CargarParametrosContables(codEmpresa, "CUENTAIVADEBE")
+            Dim cenCostoDefecto As Long = cenCosto
 
             While dr.Read
                 importeExenta = dr("IMPORTEEXENTA")
@@ -90,6 +91,8 @@ Partial Public Class IntegracionContable
                 End If
                 If Not (dr("CODCENTRO") = 0) Then
                     cenCosto = dr("CODCENTRO")
+                Else
+                    cenCosto = cenCostoDefecto
                 End If
                 'cargar los comentarios del comprobante
                 comentarioD = "Nº: " & Funcion.Cadenas.AllTrim(dr("NUMCOMPROBANTE")) & " - " & dr("PROVEEDOR")
@@ -264,6 +267,7 @@ Partial Public Class IntegracionContable
                         End While
                     Catch ex As Exception
                         MsgBox(ex.ToString)
+                        Throw
                     Finally
                         dr1.Close()
                     End Try
@@ -315,8 +319,8 @@ Partial Public Class IntegracionContable
             MsgBox(ex.ToString)
             Try
                 myTrans.Rollback("ComprasProveedores")
-            Catch exn As SqlException
-                If Not myTrans.Connection Is Nothing Then
+            Catch exn As Exception
+                If myTrans IsNot Nothing AndAlso myTrans.Connection IsNot Nothing Then
                     aux = "Ha ocurrido un error al iniciar la integración. Verifique los parametros!"
                     Return aux
                 End If

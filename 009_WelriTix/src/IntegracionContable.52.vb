@@ -149,7 +149,7 @@ Partial Public Class IntegracionContable
                 dr.Read()
                 cantcomprobantes = dr("CONTADOR")
             Catch ex As Exception
-                MsgBox(ex.ToString)
+                Throw
             Finally
                 dr.Close()
             End Try
@@ -171,8 +171,8 @@ Partial Public Class IntegracionContable
             MsgBox(ex.ToString)
             Try
                 Me.myTrans.Rollback("IntegracionCobroContado")
-            Catch ex2 As SqlException
-                If Me.myTrans.Connection IsNot Nothing Then
+            Catch ex2 As Exception
+                If Me.myTrans IsNot Nothing AndAlso Me.myTrans.Connection IsNot Nothing Then
                     Return "Ha ocurrido un error al iniciar la integración. Verifique los parametros!"
                 End If
             Finally
@@ -270,7 +270,7 @@ Partial Public Class IntegracionContable
               " INSERT INTO MOVIASIENTO(CODASIENTO, CODSUCURSAL, CODSISTEMAS, CODMODULO, CODUSUARIO, CODEMPRESA, " & vbCrLf & _
               " CODCENTRO, NUMMOVIMIENTO, FECGRA, CODMONEDA, FECHAASIENTO, COTIZACION1, COTIZACION2, TIPO) " & vbCrLf & _
               " VALUES(@CODASIENTO,@CODSUCURSAL,@CODSISTEMAS, @CODMODULO, @USUARIO,@EMPRESA, " & vbCrLf & _
-              " @CENTROCOSTO, @NUMMOVIMIENTO,GETDATE(),@MONEDAPRINCIPAL,@FECHAPROCESO,@COTIZACION1P,@COTIZACION2P, @TIPOASIENTO) " & vbCrLf & _
+              " @CENTROCOSTO, @NUMMOVIMIENTO,GETDATE(),@MONEDAPRINCIPAL,@FECHACOMPRA,@COTIZACION1P,@COTIZACION2P, @TIPOASIENTO) " & vbCrLf & _
               " END " & vbCrLf & _
               " ELSE " & vbCrLf & _
               " BEGIN " & vbCrLf & _
@@ -344,7 +344,7 @@ Partial Public Class IntegracionContable
                 dr.Read()
                 cantcomprobantes = dr("CONTADOR")
             Catch ex As Exception
-                MsgBox(ex.ToString)
+                Throw
             Finally
                 dr.Close()
             End Try
@@ -366,8 +366,8 @@ Partial Public Class IntegracionContable
             MsgBox(ex.ToString)
             Try
                 Me.myTrans.Rollback("IntegracionCompraContado")
-            Catch ex2 As SqlException
-                If Me.myTrans.Connection IsNot Nothing Then
+            Catch ex2 As Exception
+                If Me.myTrans IsNot Nothing AndAlso Me.myTrans.Connection IsNot Nothing Then
                     Return "Ha ocurrido un error al iniciar la integración. Verifique los parametros!"
                 End If
             Finally

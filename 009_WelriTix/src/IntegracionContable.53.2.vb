@@ -36,7 +36,7 @@ Partial Public Class IntegracionContable
         sql = sql & " SET @CONTADOR = 0 " & vbCrLf
         sql = sql & " SET @CODEMPRESA = " & codEmpresa & " " & vbCrLf
         sql = sql & " SET @CODUSUARIO =  " & codUsuario & " " & vbCrLf
-        sql = sql & " SET @CODCENTROCOSTO = (SELECT MAX(CODCENTRO) FROM COMPRAS WHERE ESTADO = 5 AND CODCOMPRADIF IS NOT NULL AND CODPAGODIF IS NOT NULL) " & vbCrLf
+        sql = sql & " SET @CODCENTROCOSTO = (SELECT MAX(CODCENTRO) FROM COMPRAS WHERE ESTADO = 5 AND CODCOMPRADIF IS NOT NULL AND CODPAGODIF IS NOT NULL AND CODEMPRESA = @CODEMPRESA) " & vbCrLf
         sql = sql & " SET @CANDECIMALESIMPORTE = " & candecimalesimporte & " " & vbCrLf
         sql = sql & " SET @CODMONEDAPRINCIPAL =  " & codMonedaPrincipal & " " & vbCrLf
         sql = sql & " SET @COTIZACION1P =  " & cotizacion1 & " " & vbCrLf
@@ -279,7 +279,7 @@ Partial Public Class IntegracionContable
                 dr.Read()
                 contador = dr.Item("CONTADOR")
             Catch ex As Exception
-                MsgBox(ex.ToString)
+                Throw
             Finally
                 dr.Close()
             End Try
@@ -297,8 +297,8 @@ Partial Public Class IntegracionContable
             MsgBox(ex.ToString)
             Try
                 myTrans.Rollback("IntegracionDifCambioDia")
-            Catch exa As SqlException
-                If myTrans.Connection IsNot Nothing Then
+            Catch exa As Exception
+                If myTrans IsNot Nothing AndAlso myTrans.Connection IsNot Nothing Then
                     Return "Ha ocurrido un error al iniciar la integración. Verifique los parametros!"
                 End If
             Finally

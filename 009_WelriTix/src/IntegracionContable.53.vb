@@ -186,7 +186,7 @@ Partial Public Class IntegracionContable
                 dr.Read()
                 iCantIntegrados = CType(dr("CONTADOR"), Long)
             Catch ex As Exception
-                MsgBox(ex.ToString)
+                Throw
             Finally
                 dr.Close()
             End Try
@@ -209,8 +209,8 @@ Partial Public Class IntegracionContable
 
             Try
                 myTrans.Rollback("CompraContadoGasto") ' Vuelve a Cancelar la Tranzaccion
-            Catch ex2 As SqlException
-                If myTrans.Connection IsNot Nothing Then
+            Catch ex2 As System.Exception
+                If myTrans IsNot Nothing AndAlso myTrans.Connection IsNot Nothing Then
                     PagosContadoCompraProductosGastos = "Ha ocurrido un error al iniciar la integración. Verifique los parametros!"
                     Exit Function
                 End If

@@ -54,9 +54,10 @@ Partial Public Class IntegracionContable
               " INNER JOIN FACTURACOBRAR FC ON FC.CODNUMEROCUOTA = FA.CODNUMEROCUOTA AND FC.CODVENTA = FA.CODVENTA " & vbCrLf &
               " INNER JOIN VENTAS V ON V.CODVENTA = FC.CODVENTA " & vbCrLf &
               " INNER JOIN MONEDA M ON  V.CODMONEDA = M.CODMONEDA " & vbCrLf &
-              " WHERE CO.CODEMPRESA = @EMPRESA " & vbCrLf &
+              " WHERE CO.CODEMPRESA = @EMPRESA " & condicionesCobranzas & " " & vbCrLf &
               " AND ISNULL(FA.IMPORTE,0) * CO.COTIZACION1MR <> ISNULL(FA.IMPORTE,0) * V.COTIZACION1 " & vbCrLf &
               " AND ISNULL((SELECT CUEDIFCAMCOBRO FROM CONFIGURACION WHERE CODEMPRESA = @EMPRESA),0) <> 0 " & vbCrLf &
+              " AND (ISNULL(FA.IMPORTE,0) * CO.COTIZACION1MR - ISNULL(FA.IMPORTE,0) * V.COTIZACION1 <= 0 OR ISNULL((SELECT CUEDIFCAMPAGO FROM CONFIGURACION WHERE CODEMPRESA = @EMPRESA),0) <> 0) " & vbCrLf &
               " AND CL.CODPLANCUENTA IS NOT NULL " & vbCrLf &
               " AND ISNULL((SELECT COUNT(MA.CODAFECTADA) FROM MOVIASIENTOMOVI MA WHERE MA.CODAFECTADA = FA.CODAFECTADA),0) = 0 " & vbCrLf &
               " SET @CODASIENTO = (SELECT ISNULL(MAX(CODASIENTO),0) + 1 FROM MOVIASIENTO) " & vbCrLf &
@@ -130,7 +131,7 @@ Partial Public Class IntegracionContable
                 dr.Read()
                 contador = dr.Item("CONTADOR")
             Catch ex As Exception
-                MsgBox(ex.ToString)
+                Throw
             Finally
                 dr.Close()
             End Try
@@ -149,8 +150,8 @@ Partial Public Class IntegracionContable
             MsgBox(ex.ToString)
             Try
                 myTrans.Rollback("DifCambioCobros")
-            Catch exRollback As SqlException
-                If myTrans.Connection IsNot Nothing Then
+            Catch exRollback As Exception
+                If myTrans IsNot Nothing AndAlso myTrans.Connection IsNot Nothing Then
                     Return "Ha ocurrido un error al iniciar la integración. Verifique los parametros!"
                 End If
             Finally
@@ -302,7 +303,7 @@ Partial Public Class IntegracionContable
                 dr.Read()
                 contador = dr.Item("CONTADOR")
             Catch ex As Exception
-                MsgBox(ex.ToString)
+                Throw
             Finally
                 dr.Close()
             End Try
@@ -321,8 +322,8 @@ Partial Public Class IntegracionContable
             MsgBox(ex.ToString)
             Try
                 myTrans.Rollback("DifCambioPagos")
-            Catch exRollback As SqlException
-                If myTrans.Connection IsNot Nothing Then
+            Catch exRollback As Exception
+                If myTrans IsNot Nothing AndAlso myTrans.Connection IsNot Nothing Then
                     Return "Ha ocurrido un error al iniciar la integración. Verifique los parametros!"
                 End If
             Finally

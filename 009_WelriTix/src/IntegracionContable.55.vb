@@ -33,7 +33,7 @@ Partial Public Class IntegracionContable
               " declare @Inicio char(30), @Fin char(20) " & vbCrLf & _
               " set @Inicio = (select pa.inicio from conparametro pa where codempresa = @CODEMPRESA) " & vbCrLf & _
               " set @Fin    = (select pa.fin from conparametro pa where codempresa = @CODEMPRESA)   " & vbCrLf & _
-              " SET @NUMVENTA = (SELECT ISNULL(MAX(CONVERT(NUMERIC,NUMVENTA)), 0) AS MAXIMO FROM CONVENTAS " & vbCrLf & _
+              " SET @NUMVENTA = (SELECT ISNULL(MAX(CONVERT(NUMERIC,NUMVENTA)), 0) + 1 AS MAXIMO FROM CONVENTAS " & vbCrLf & _
               " WHERE CODEMPRESA = @CODEMPRESA AND FECCOMPROBANTE BETWEEN @Inicio AND @Fin) " & vbCrLf & _
               " " & vbCrLf & _
               " DECLARE CURSORMOVIASIENTO CURSOR STATIC FOR " & vbCrLf & _
@@ -153,6 +153,7 @@ Partial Public Class IntegracionContable
                 dr.Read()
                 lSalida = CLng(dr("CONTADOR"))
             Catch ex As Exception
+                Throw
             Finally
                 dr.Close()
             End Try
@@ -173,8 +174,8 @@ Partial Public Class IntegracionContable
             MsgBox(ex.ToString)
             Try
                 myTrans.Rollback("IntegVentasClientes")
-            Catch exRoll As SqlException
-                If Not myTrans.Connection Is Nothing Then
+            Catch exRoll As Exception
+                If Not myTrans Is Nothing AndAlso Not myTrans.Connection Is Nothing Then
                     Return "Ha ocurrido un error al iniciar la integración. Verifique los parametros!"
                 End If
             Finally
@@ -224,7 +225,7 @@ Partial Public Class IntegracionContable
               " RTRIM(C.NUMCOMPRA) AS NUMCOMPRA, ISNULL(C.TOTALCOMPRA,0) AS IMPORTE, " & vbCrLf & _
               " ISNULL(C.TOTALCOMPRA,0) * C.COTIZACION1 - " & vbCrLf & _
               " (SELECT SUM(CFP.IMPORTE * CFP.COTIZACION1) FROM COMPRASFORMAPAGO CFP WHERE CFP.CODCOMPRA = C.CODCOMPRA) AS DIFCAMBIO, " & vbCrLf & _
-              " (SELECT CUEDIFCAMCOBRO FROM CONFIGURACION WHERE CODEMPRESA = @EMPRESA) AS CUENTADIFCAMBIO, " & vbCrLf & _
+              " (SELECT CUEDIFCAMPAGO FROM CONFIGURACION WHERE CODEMPRESA = @EMPRESA) AS CUENTADIFCAMBIO, " & vbCrLf & _
               " TC.CODPLANCUENTA AS CODPLANCUENTA, 0 AS TIPOASIENTO " & vbCrLf & _
               " FROM COMPRAS C " & vbCrLf & _
               " INNER JOIN PROVEEDOR PR ON  PR.CODPROVEEDOR = C.CODPROVEEDOR " & vbCrLf & _
@@ -309,7 +310,7 @@ Partial Public Class IntegracionContable
                 dr.Read()
                 lSalida = CLng(dr("CONTADOR"))
             Catch ex As Exception
-                MsgBox(ex.ToString)
+                Throw
             Finally
                 dr.Close()
             End Try
@@ -327,8 +328,8 @@ Partial Public Class IntegracionContable
             MsgBox(ex.ToString)
             Try
                 myTrans.Rollback("DifCambioPagos")
-            Catch exRoll As SqlException
-                If Not myTrans.Connection Is Nothing Then
+            Catch exRoll As Exception
+                If Not myTrans Is Nothing AndAlso Not myTrans.Connection Is Nothing Then
                     Return "Ha ocurrido un error al iniciar la integración. Verifique los parametros!"
                 End If
             Finally

@@ -70,7 +70,7 @@ Partial Public Class IntegracionContable
             & " SET @CODASIENTO = (SELECT ISNULL(MAX(CODASIENTO),0) + 1 FROM MOVIASIENTO) " & vbCrLf _
             & " SET @NUMMOVIMIENTO = (SELECT ISNULL(MAX(NUMMOVIMIENTO),0) + 1 FROM MOVIASIENTO) " & vbCrLf _
             & " SET @CODSISTEMAS = (SELECT MAX(CODSISTEMAS) FROM SISTEMAS WHERE NUMSISTEMAS = '11' AND CODEMPRESA = @EMPRESA) " & vbCrLf _
-            & " SET @CENTROCOSTO = (SELECT MAX(CODCENTRO) FROM CENTROCOSTO WHERE CODSUCURSAL = @CODSUCURSAL) " & vbCrLf _
+            & " SET @CENTROCOSTO = ISNULL((SELECT MAX(CODCENTRO) FROM CENTROCOSTO WHERE CODSUCURSAL = @SUCURSAL), @CENTROCOSTO) " & vbCrLf _
             & " SET @CODMODULO =  " & CodModulo & " " & vbCrLf _
             & " OPEN CURSORLIQUIDACION " & vbCrLf _
             & " FETCH NEXT FROM CURSORLIQUIDACION INTO @CODCIERRE, @TIPOCIERRE, @FECHADESDE, @FECHAHASTA, @CODMONEDA, @COTIZACION1, @COTIZACION2 " & vbCrLf _
@@ -80,6 +80,8 @@ Partial Public Class IntegracionContable
             & " SET @SUMADEBE = 0 " & vbCrLf _
             & " SET @SUMAHABER = 0 " & vbCrLf _
             & " SET @DIFERENCIA = 0 " & vbCrLf _
+            & " SET @ULTIMALINEADEBE = NULL " & vbCrLf _
+            & " SET @ULTIMALINEAHABER = NULL " & vbCrLf _
             & " SELECT @DECIMALES = DECIMALES FROM MONEDA WHERE CODMONEDA = @CODMONEDA AND CODEMPRESA = @EMPRESA " & vbCrLf _
             & " IF @DECIMALES = 0 " & vbCrLf _
             & " BEGIN " & vbCrLf _
@@ -127,12 +129,12 @@ Partial Public Class IntegracionContable
             & " /* Debe */ " & vbCrLf _
             & " SELECT 1 AS ORDEN, MAX(TM.CODPLANCUENTAS) AS CUENTA, " & vbCrLf _
               & " ROUND(SUM(ISNULL(PC.IMPORTEMOV,0) * PC.COTIZACION1),0) " & vbCrLf _
-              & " - ISNULL((SELECT SUM(C.IMPORTEMOV) FROM PROCESOCIERRE C " & vbCrLf _
+              & " - ISNULL((SELECT ROUND(SUM(ISNULL(C.IMPORTEMOV,0) * C.COTIZACION1),0) FROM PROCESOCIERRE C " & vbCrLf _
                 & " INNER JOIN TIPOMOVIMIENTOSUELDO MS ON MS.CODTIPOMOV = C.CODTIPOMOV " & vbCrLf _
                 & " WHERE C.CODCIERRE = @CODCIERRE " & vbCrLf _
                 & " AND C.SUMARESTA = 0 " & vbCrLf _
                 & " AND MS.CODPLANCUENTAS = TM.CODPLANCUENTAS),0) /*-AUSENCIAS - REPOSO*/ " & vbCrLf _
-              & " +  ISNULL((SELECT SUM(C.IMPORTEMOV) FROM PROCESOCIERRE C " & vbCrLf _
+              & " +  ISNULL((SELECT ROUND(SUM(ISNULL(C.IMPORTEMOV,0) * C.COTIZACION1),0) FROM PROCESOCIERRE C " & vbCrLf _
                 & " INNER JOIN TIPOMOVIMIENTOSUELDO MS ON MS.CODTIPOMOV = C.CODTIPOMOV " & vbCrLf _
                 & " WHERE C.CODCIERRE =@CODCIERRE " & vbCrLf _
                 & " AND C.SUMARESTA = 1 " & vbCrLf _
@@ -373,7 +375,7 @@ Partial Public Class IntegracionContable
                 dr.Read()
                 cantidad = dr("CONTADOR")
             Catch ex As Exception
-                MsgBox(ex.ToString)
+                Throw
             Finally
                 dr.Close()
             End Try
@@ -394,8 +396,8 @@ Partial Public Class IntegracionContable
             MsgBox(ex.ToString)
             Try
                 myTrans.Rollback("ProvisionMensual")
-            Catch excInt As SqlException
-                If myTrans.Connection IsNot Nothing Then
+            Catch excInt As Exception
+                If myTrans IsNot Nothing AndAlso myTrans.Connection IsNot Nothing Then
                     Return "Ha ocurrido un error al iniciar la integración. Verifique los parametros!"
                 End If
             Finally

@@ -98,6 +98,8 @@ Partial Public Class IntegracionContable
         sql = sql & " SET @SUMADEBE = 0 " & vbCrLf
         sql = sql & " SET @SUMAHABER = 0 " & vbCrLf
         sql = sql & " SET @DIFERENCIA = 0 " & vbCrLf
+        sql = sql & " SET @ULTIMALINEADEBE = NULL " & vbCrLf
+        sql = sql & " SET @ULTIMALINEAHABER = NULL " & vbCrLf
         sql = sql & " SELECT @DECIMALES = DECIMALES FROM MONEDA WHERE  CODMONEDA = @CODMONEDA AND CODEMPRESA = @EMPRESA " & vbCrLf
         sql = sql & " IF @DECIMALES = 0 " & vbCrLf
         sql = sql & " BEGIN " & vbCrLf
@@ -122,7 +124,7 @@ Partial Public Class IntegracionContable
         sql = sql & " /* DEBE - SUELDO */ " & vbCrLf
         sql = sql & " SELECT 1 AS ORDEN,max(E.CUENTASUELDO) AS CUENTA, " & vbCrLf
         sql = sql & " ROUND(SUM(ISNULL(PC.IMPORTEMOV,0) * PC.COTIZACION1),0) " & vbCrLf
-        sql = sql & " - ISNULL((SELECT SUM(C.IMPORTEMOV) FROM PROCESOCIERRE C  " & vbCrLf
+        sql = sql & " - ISNULL((SELECT ROUND(SUM(ISNULL(C.IMPORTEMOV,0) * C.COTIZACION1),0) FROM PROCESOCIERRE C  " & vbCrLf
         sql = sql & " INNER JOIN EMPLEADO EE ON EE.CODEMPLEADO = C.CODEMPLEADO  " & vbCrLf
         sql = sql & " WHERE C.CODCIERRE = @CODCIERRE " & vbCrLf
         sql = sql & "  AND C.SUMARESTA = 0  " & vbCrLf
@@ -150,7 +152,7 @@ Partial Public Class IntegracionContable
         sql = sql & " And EE.CUENTASUELDO = E.CUENTASUELDO " & vbCrLf
         sql = sql & " AND C.CODTIPOMOV <> (SELECT MOVI8 FROM SUELDOCONFIG WHERE CODEMPRESA = @EMPRESA) " & vbCrLf
         sql = sql & " AND C.CODTIPOMOV <> (SELECT MOVI15 FROM SUELDOCONFIG WHERE CODEMPRESA = @EMPRESA)),0) */ /* IPS */ " & vbCrLf
-        sql = sql & " +  ISNULL((SELECT SUM(C.IMPORTEMOV) FROM PROCESOCIERRE C " & vbCrLf
+        sql = sql & " +  ISNULL((SELECT ROUND(SUM(ISNULL(C.IMPORTEMOV,0) * C.COTIZACION1),0) FROM PROCESOCIERRE C " & vbCrLf
         sql = sql & " INNER JOIN EMPLEADO EE ON EE.CODEMPLEADO = C.CODEMPLEADO " & vbCrLf
         sql = sql & " WHERE C.CODCIERRE = @CODCIERRE " & vbCrLf
         sql = sql & " AND C.SUMARESTA = 1 " & vbCrLf
@@ -279,7 +281,7 @@ Partial Public Class IntegracionContable
         sql = sql & " " & vbCrLf
         sql = sql & "       SELECT 2 AS ORDEN, E.CUENTAADELANTO AS CUENTA,  " & vbCrLf
         sql = sql & " ROUND(SUM(PC.IMPORTEMOV * PC.COTIZACION1),0) " & vbCrLf
-        sql = sql & " + ISNULL((SELECT SUM(C.IMPORTEMOV) FROM PROCESOCIERRE C " & vbCrLf
+        sql = sql & " + ISNULL((SELECT ROUND(SUM(ISNULL(C.IMPORTEMOV,0) * C.COTIZACION1),0) FROM PROCESOCIERRE C " & vbCrLf
         sql = sql & " INNER JOIN EMPLEADO EE ON EE.CODEMPLEADO = C.CODEMPLEADO " & vbCrLf
         sql = sql & " WHERE C.CODCIERRE = @CODCIERRE  " & vbCrLf
         sql = sql & " AND C.SUMARESTA = 0 " & vbCrLf
@@ -402,7 +404,7 @@ Partial Public Class IntegracionContable
                 dr.Read()
                 contador = CLng(dr.Item("CONTADOR"))
             Catch ex As Exception
-                MsgBox(ex.ToString)
+                Throw
             Finally
                 dr.Close()
             End Try

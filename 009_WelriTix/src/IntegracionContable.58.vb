@@ -87,6 +87,8 @@ Partial Public Class IntegracionContable
         sql = sql & " SET @DIFERENCIA = 0 " & vbCrLf
         sql = sql & " SET @CD = 0 " & vbCrLf
         sql = sql & " SET @CH = 0 " & vbCrLf
+        sql = sql & " SET @ULTIMALINEADEBE = NULL " & vbCrLf
+        sql = sql & " SET @ULTIMALINEAHABER = NULL " & vbCrLf
         sql = sql & " SELECT @DECIMALES = DECIMALES FROM MONEDA WHERE CODMONEDA = @CODMONEDA AND CODEMPRESA = @EMPRESA " & vbCrLf
         sql = sql & " IF @DECIMALES = 0 " & vbCrLf
         sql = sql & " BEGIN " & vbCrLf
@@ -134,12 +136,12 @@ Partial Public Class IntegracionContable
         sql = sql & " /* Debe */ " & vbCrLf
         sql = sql & " SELECT 1 AS ORDEN, MAX(TM.CODPLANCUENTAS) AS CUENTA, " & vbCrLf
         sql = sql & " ROUND(SUM(ISNULL(PC.IMPORTEMOV,0) * PC.COTIZACION1),0) " & vbCrLf
-        sql = sql & " - ISNULL((SELECT SUM(C.IMPORTEMOV) FROM PROCESOCIERRE C " & vbCrLf
+        sql = sql & " - ISNULL((SELECT ROUND(SUM(ISNULL(C.IMPORTEMOV,0) * C.COTIZACION1),0) FROM PROCESOCIERRE C " & vbCrLf
         sql = sql & " INNER JOIN TIPOMOVIMIENTOSUELDO MS ON MS.CODTIPOMOV = C.CODTIPOMOV " & vbCrLf
         sql = sql & " WHERE C.CODCIERRE = @CODCIERRE " & vbCrLf
         sql = sql & " AND C.SUMARESTA = 0  AND C.CODTIPOSALARIO = 1 " & vbCrLf
         sql = sql & " AND MS.CODPLANCUENTAS = TM.CODPLANCUENTAS),0) /*-AUSENCIAS - REPOSO*/ " & vbCrLf
-        sql = sql & " +  ISNULL((SELECT SUM(C.IMPORTEMOV) FROM PROCESOCIERRE C " & vbCrLf
+        sql = sql & " +  ISNULL((SELECT ROUND(SUM(ISNULL(C.IMPORTEMOV,0) * C.COTIZACION1),0) FROM PROCESOCIERRE C " & vbCrLf
         sql = sql & " INNER JOIN TIPOMOVIMIENTOSUELDO MS ON MS.CODTIPOMOV = C.CODTIPOMOV " & vbCrLf
         sql = sql & " WHERE C.CODCIERRE = @CODCIERRE " & vbCrLf
         sql = sql & " AND C.SUMARESTA = 1  AND C.CODTIPOSALARIO = 1 " & vbCrLf
@@ -352,7 +354,7 @@ Partial Public Class IntegracionContable
                 dr.Read()
                 contador = dr.Item("CONTADOR")
             Catch ex As Exception
-                MsgBox(ex.ToString)
+                Throw
             Finally
                 dr.Close()
             End Try
@@ -371,8 +373,8 @@ Partial Public Class IntegracionContable
             MsgBox(ex.ToString)
             Try
                 myTrans.Rollback("ProvisionMensual")
-            Catch ex2 As SqlException
-                If Not myTrans.Connection Is Nothing Then
+            Catch ex2 As Exception
+                If Not myTrans Is Nothing AndAlso Not myTrans.Connection Is Nothing Then
                     Return "Ha ocurrido un error al iniciar la integración. Verifique los parametros!"
                 End If
             Finally

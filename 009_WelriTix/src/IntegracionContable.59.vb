@@ -70,7 +70,7 @@ Partial Public Class IntegracionContable
               " INNER JOIN TIPOMOVIMIENTOSUELDO TM ON TM.CODTIPOMOV = PC.CODTIPOMOV " & vbCrLf & _
               " WHERE PC.CODEMPRESA = @EMPRESA " & vbCrLf & _
               " AND TM.CUENTAPROVISION IS NOT NULL " & vbCrLf & _
-              " AND (SELECT COUNT(MA.CODCIERRESUELDO) FROM MOVIASIENTOMOVI MA WHERE MA.CODCIERRESUELDOLIQ = PC.CODCIERRE) = 0 " & vbCrLf & _
+              " AND (SELECT COUNT(MA.CODCIERRESUELDOLIQ) FROM MOVIASIENTOMOVI MA WHERE MA.CODCIERRESUELDOLIQ = PC.CODCIERRE) = 0 " & vbCrLf & _
               " AND PC.TIPOCIERRE <> 1 " & vbCrLf & _
               " " & condicionesLiquidacion & " " & vbCrLf & _
               " GROUP BY PC.CODCIERRE " & vbCrLf & _
@@ -78,7 +78,7 @@ Partial Public Class IntegracionContable
               " SET @CODASIENTO = (SELECT ISNULL(MAX(CODASIENTO),0) + 1 FROM MOVIASIENTO) " & vbCrLf & _
               " SET @NUMMOVIMIENTO = (SELECT ISNULL(MAX(NUMMOVIMIENTO),0) + 1 FROM MOVIASIENTO) " & vbCrLf & _
               " SET @CODSISTEMAS = (SELECT MAX(CODSISTEMAS) FROM SISTEMAS WHERE NUMSISTEMAS = '11' AND CODEMPRESA = @EMPRESA) " & vbCrLf & _
-              " SET @CENTROCOSTO = (SELECT MAX(CODCENTRO) FROM CENTROCOSTO WHERE CODSUCURSAL = @CODSUCURSAL) " & vbCrLf & _
+              " SET @CENTROCOSTO = ISNULL((SELECT MAX(CODCENTRO) FROM CENTROCOSTO WHERE CODSUCURSAL = @SUCURSAL), @CENTROCOSTO) " & vbCrLf & _
               " SET @CODMODULO =  " & CodModulo & " " & vbCrLf & _
               " OPEN CURSORLIQUIDACION " & vbCrLf & _
               " FETCH NEXT FROM CURSORLIQUIDACION INTO @CODCIERRE, @TIPOCIERRE, @FECHADESDE, @FECHAHASTA, @CODMONEDA, @COTIZACION1, @COTIZACION2 " & vbCrLf & _
@@ -88,6 +88,8 @@ Partial Public Class IntegracionContable
               " SET @SUMADEBE = 0 " & vbCrLf & _
               " SET @SUMAHABER = 0 " & vbCrLf & _
               " SET @DIFERENCIA = 0 " & vbCrLf & _
+              " SET @ULTIMALINEADEBE = NULL " & vbCrLf & _
+              " SET @ULTIMALINEAHABER = NULL " & vbCrLf & _
               " SELECT @DECIMALES = DECIMALES FROM MONEDA WHERE  CODMONEDA = @CODMONEDA AND CODEMPRESA = @EMPRESA " & vbCrLf & _
               " IF @DECIMALES = 0 " & vbCrLf & _
               " BEGIN " & vbCrLf & _
@@ -290,7 +292,7 @@ Partial Public Class IntegracionContable
                 dr.Read()
                 contador = dr("CONTADOR")
             Catch ex As Exception
-                MsgBox(ex.ToString)
+                Throw
             Finally
                 dr.Close()
             End Try
@@ -312,9 +314,9 @@ Partial Public Class IntegracionContable
             MsgBox(ex.ToString)
             Try
                 myTrans.Rollback("LiquiMensual")
-            Catch excepRollback As SqlException
+            Catch excepRollback As Exception
 
-                If Not myTrans.Connection Is Nothing Then
+                If Not myTrans Is Nothing AndAlso Not myTrans.Connection Is Nothing Then
                     Return "Ha ocurrido un error al iniciar la integración. Verifique los parametros!"
                 End If
 

@@ -200,9 +200,9 @@ Partial Public Class IntegracionContable
                 Loop
 
             Catch ex As Exception
-
+                Throw
             Finally
-                dr1.Close()
+                If dr1 IsNot Nothing Then dr1.Close()
             End Try
 
             If sql = "" Then
@@ -236,8 +236,8 @@ Partial Public Class IntegracionContable
             Try
                 myTrans.Rollback("IntegracionCostoVentasCostoPP")
 
-            Catch ex1 As SqlException
-                If Not myTrans.Connection Is Nothing Then
+            Catch ex1 As Exception
+                If Not myTrans Is Nothing AndAlso Not myTrans.Connection Is Nothing Then
                     MsgBox(ex1.ToString)
                     CostoVentasCostoPromedioCompras = "Ha ocurrido un error al iniciar la integración. Verifique los parametros!"
                     Exit Function
@@ -405,9 +405,9 @@ Partial Public Class IntegracionContable
                 Loop
 
             Catch ex As Exception
-
+                Throw
             Finally
-                dr1.Close()
+                If dr1 IsNot Nothing Then dr1.Close()
             End Try
 
             If sql = "" Then
@@ -440,8 +440,8 @@ Partial Public Class IntegracionContable
             Try
                 myTrans.Rollback("IntegracionContableDevolucion")
 
-            Catch ex1 As SqlException
-                If Not myTrans.Connection Is Nothing Then
+            Catch ex1 As Exception
+                If Not myTrans Is Nothing AndAlso Not myTrans.Connection Is Nothing Then
                     CostoDevolucion = "Ha ocurrido un error al iniciar la integración. Verifique los parametros!"
                     Exit Function
                 End If

@@ -82,6 +82,8 @@ Partial Public Class IntegracionContable
               " SET @SUMADEBE = 0 " & vbNewLine & _
               " SET @SUMAHABER = 0 " & vbNewLine & _
               " SET @DIFERENCIA = 0 " & vbNewLine & _
+              " SET @ULTIMALINEADEBE = NULL " & vbNewLine & _
+              " SET @ULTIMALINEAHABER = NULL " & vbNewLine & _
               " SELECT @DECIMALES = DECIMALES FROM MONEDA WHERE  CODMONEDA = @CODMONEDA AND CODEMPRESA = @EMPRESA " & vbNewLine & _
               " IF @DECIMALES = 0 " & vbNewLine & _
               " BEGIN " & vbNewLine & _
@@ -435,7 +437,7 @@ Partial Public Class IntegracionContable
                 dr.Read()
                 codigoTemp = CType(dr.Item("CONTADOR"), Int64)
             Catch ex As Exception
-                MsgBox(ex.ToString)
+                Throw
             Finally
                 dr.Close()
             End Try
@@ -455,8 +457,8 @@ Partial Public Class IntegracionContable
             MsgBox(ex.ToString)
             Try
                 myTrans.Rollback("LiquiMensual")
-            Catch ex1 As SqlException
-                If myTrans.Connection IsNot Nothing Then
+            Catch ex1 As Exception
+                If myTrans IsNot Nothing AndAlso myTrans.Connection IsNot Nothing Then
                     Return "Ha ocurrido un error al iniciar la integración. Verifique los parametros!"
                 End If
             Finally

@@ -104,8 +104,8 @@ Partial Public Class IntegracionContable
               " INNER JOIN CAJA CA ON CA.NUMCAJA = CE.NUMCAJA " & vbCrLf & _
               " INNER JOIN CAJA CAI ON CAI.NUMCAJA = CI.NUMCAJA " & vbCrLf & _
               " INNER JOIN CAJA CAE ON CAE.NUMCAJA = CE.NUMCAJA " & vbCrLf & _
-              " INNER JOIN CUENTACAJA CCI  ON CCI.NUMCAJA = CAI.NUMCAJA " & vbCrLf & _
-              " INNER JOIN CUENTACAJA CCE  ON CCE.NUMCAJA = CAE.NUMCAJA " & vbCrLf & _
+              " INNER JOIN CUENTACAJA CCI  ON CCI.NUMCAJA = CAI.NUMCAJA AND CCI.CODFORCOBRO = CE.CODFORCOBRO " & vbCrLf & _
+              " INNER JOIN CUENTACAJA CCE  ON CCE.NUMCAJA = CAE.NUMCAJA AND CCE.CODFORCOBRO = CE.CODFORCOBRO " & vbCrLf & _
               " WHERE CE.CODEGRESO = @CODEGRESO " & vbCrLf & _
               " /*AND CA.CODPLANCUENTA IS NOT NULL*/ " & vbCrLf & _
               " AND CCI.CODPLANCUENTA IS NOT NULL " & vbCrLf & _
@@ -137,8 +137,8 @@ Partial Public Class IntegracionContable
               " INNER JOIN TIPOFORMACOBRO TC ON TC.CODFORCOBRO = CE.CODFORCOBRO " & vbCrLf & _
               " INNER JOIN CAJAINGRESOS CI ON CI.CODINGRESO = CE.CODINGRESOTRANSF " & vbCrLf & _
               " INNER JOIN CAJA CA ON CA.NUMCAJA = CE.NUMCAJA " & vbCrLf & _
-              " INNER JOIN CUENTACAJA CCE  ON CCE.NUMCAJA = CE.NUMCAJA " & vbCrLf & _
-              " INNER JOIN CUENTACAJA CCI  ON CCI.NUMCAJA = CI.NUMCAJA " & vbCrLf & _
+              " INNER JOIN CUENTACAJA CCE  ON CCE.NUMCAJA = CE.NUMCAJA AND CCE.CODFORCOBRO = CE.CODFORCOBRO " & vbCrLf & _
+              " INNER JOIN CUENTACAJA CCI  ON CCI.NUMCAJA = CI.NUMCAJA AND CCI.CODFORCOBRO = CE.CODFORCOBRO " & vbCrLf & _
               " WHERE CE.CODEGRESO = @CODEGRESO " & vbCrLf & _
               " /*AND CA.CODPLANCUENTA IS NOT NULL*/ AND CCE.CODPLANCUENTA IS NOT NULL " & vbCrLf & _
               " GROUP BY CCE.CODPLANCUENTA, CE.OBSERVACION " & vbCrLf & _
@@ -178,7 +178,7 @@ Partial Public Class IntegracionContable
                 dr.Read()
                 contador = dr!CONTADOR
             Catch ex As Exception
-                MsgBox(ex.ToString)
+                Throw
             Finally
                 dr.Close()
             End Try
@@ -199,8 +199,8 @@ Partial Public Class IntegracionContable
             MsgBox(ex.ToString)
             Try
                 myTrans.Rollback("IntegracionTransfereciasCajas")
-            Catch ex1 As SqlException
-                If Not myTrans.Connection Is Nothing Then
+            Catch ex1 As Exception
+                If Not myTrans Is Nothing AndAlso Not myTrans.Connection Is Nothing Then
                     retorno = "Ha ocurrido un error al iniciar la integración. Verifique los parametros!"
                     Return retorno
                 End If

@@ -169,7 +169,7 @@ Partial Public Class IntegracionContable
                     contador = dr("CONTADOR")
 
                 Catch ex As Exception
-                    MsgBox(ex.ToString)
+                    Throw
                 End Try
             Finally
                 dr.Close()
@@ -188,8 +188,8 @@ Partial Public Class IntegracionContable
         Catch ex As Exception
             MsgBox(ex.ToString)
             Try
-                myTrans.Rollback("IntegracionIngresos")
-            Catch ex1 As SqlException
+                If myTrans IsNot Nothing Then myTrans.Rollback("IntegracionIngresos")
+            Catch ex1 As Exception
                 If myTrans.Connection IsNot Nothing Then
                     Return "Ha ocurrido un error al iniciar la integración. Verifique los parametros!"
                 End If
@@ -239,8 +239,8 @@ Partial Public Class IntegracionContable
             cmd.CommandText = sql
             cmd.Parameters.Clear()
             cmd.Parameters.AddWithValue("@NUMSISTEMAS", If(numsistemas, ""))
-            cmd.Parameters.AddWithValue("@FECDESDE", FecDesde & " 00:00:00")
-            cmd.Parameters.AddWithValue("@FECHASTA", FecHasta & " 23:59:59")
+            cmd.Parameters.AddWithValue("@FECDESDE", If(FecDesde = "NULL", CObj(DBNull.Value), CObj(FecDesde & " 00:00:00")))
+            cmd.Parameters.AddWithValue("@FECHASTA", If(FecHasta = "NULL", CObj(DBNull.Value), CObj(FecHasta & " 23:59:59")))
             cmd.Parameters.AddWithValue("@SUCDESDE", If(SucDesde = "NULL", CObj(DBNull.Value), CObj(SucDesde)))
             cmd.Parameters.AddWithValue("@SUCHASTA", If(SucHasta = "NULL", CObj(DBNull.Value), CObj(SucHasta)))
             cmd.CommandTimeout = 300000
@@ -254,7 +254,7 @@ Partial Public Class IntegracionContable
                     contador = dr("CONTADOR")
 
                 Catch ex As Exception
-                    MsgBox(ex.ToString)
+                    Throw
                 End Try
             Finally
                 dr.Close()
@@ -273,8 +273,8 @@ Partial Public Class IntegracionContable
         Catch ex As Exception
             MsgBox(ex.ToString)
             Try
-                myTrans.Rollback("IntegracionIngresos")
-            Catch ex1 As SqlException
+                If myTrans IsNot Nothing Then myTrans.Rollback("IntegracionIngresos")
+            Catch ex1 As Exception
                 If myTrans.Connection IsNot Nothing Then
                     Return "Ha ocurrido un error al iniciar la integración. Verifique los parametros!"
                 End If

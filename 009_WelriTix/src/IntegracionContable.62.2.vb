@@ -196,7 +196,7 @@ Partial Public Class IntegracionContable
                   " @CENTROCOSTO, @NUMMOVIMIENTO, GETDATE(), @CODMONEDAP, @FECHACOBRO, @COTIZACION1P, @COTIZACION2P) " & vbCrLf & _
                   " /*MOVIASIENTOMOVI*/ " & vbCrLf & _
                   " INSERT INTO MOVIASIENTOMOVI(CODAPLICACIONC, CODASIENTO, CODAFECTADA) " & vbCrLf & _
-                  " VALUES (@CODAPLICACION, @CODASIENTO, @CODAFECTADA) " & vbCrLf & _
+                  " SELECT DISTINCT CODAPLICACION, @CODASIENTO, CODAFECTADA FROM @TABLA WHERE CODAPLICACION = @CODAPLICACION " & vbCrLf & _
                   " END " & vbCrLf & _
                   " IF  @ORDEN = 1 " & vbCrLf & _
                   " BEGIN " & vbCrLf & _
@@ -370,7 +370,7 @@ Partial Public Class IntegracionContable
                   " MAX(FECHACOBRO) AS FECHACOBRO, MAX(CODSUCURSAL) AS CODSUCURSAL, CUENTACONTABLE  AS CUENTACONTABLE, " & vbCrLf & _
                   " MAX(CLIENTE) AS CLIENTE, MAX(CUENTAFORMA)  " & vbCrLf & _
                   " FROM @TABLA WHERE ORDEN = 1 " & vbCrLf & _
-                  " GROUP BY FECHACOBRO, CUENTACONTABLE " & vbCrLf & _
+                  " GROUP BY FECHACOBRO, CUENTACONTABLE, CUENTAFORMA " & vbCrLf & _
                   " UNION ALL " & vbCrLf & _
                   " SELECT MAX(ORDEN) AS ORDEN, SUM(ROUND(SUMATODO,0)) AS IMPORTEREAL, " & vbCrLf & _
                   " MAX(CODAPLICACION) AS CODAPLICACION, MAX(NUMCOMPROBANTE) AS MAXCOMPROBANTE, " & vbCrLf & _
@@ -453,7 +453,7 @@ Partial Public Class IntegracionContable
                 dr.Read()
                 CantComprobantes = dr("CONTADOR")
             Catch ex As Exception
-                MsgBox(ex.ToString)
+                Throw
             Finally
                 dr.Close()
             End Try
@@ -470,8 +470,8 @@ Partial Public Class IntegracionContable
             MsgBox(ex.ToString)
             Try
                 myTrans.Rollback("IntegracionCobros")
-            Catch err As SqlException
-                If myTrans.Connection IsNot Nothing Then
+            Catch err As Exception
+                If myTrans IsNot Nothing AndAlso myTrans.Connection IsNot Nothing Then
                     Return "Ha ocurrido un error al iniciar la integración. Verifique los parametros!"
                 End If
             Finally

@@ -153,7 +153,7 @@ Partial Public Class IntegracionContable
                 dr.Read()
                 contador = dr("CONTADOR")
             Catch ex As Exception
-                MsgBox(ex.ToString)
+                Throw
             Finally
                 dr.Close()
             End Try
@@ -171,8 +171,8 @@ Partial Public Class IntegracionContable
         Catch ex As Exception
             MsgBox(ex.ToString)
             Try
-                myTrans.Rollback("IntegracionEgresos")
-            Catch ex1 As SqlException
+                If myTrans IsNot Nothing Then myTrans.Rollback("IntegracionEgresos")
+            Catch ex1 As Exception
                 If Not myTrans.Connection Is Nothing Then
                     Return "Ha ocurrido un error al iniciar la integración. Verifique los parametros!"
                 End If
@@ -243,8 +243,8 @@ Partial Public Class IntegracionContable
             cmd.CommandText = sql
             cmd.Parameters.Clear()
             cmd.Parameters.AddWithValue("@NUMSISTEMAS", numsistemas & "")
-            cmd.Parameters.AddWithValue("@FECDESDE", FecDesde & " 00:00:00")
-            cmd.Parameters.AddWithValue("@FECHASTA", FecHasta & " 23:59:59")
+            cmd.Parameters.AddWithValue("@FECDESDE", If(FecDesde = "NULL", CObj(DBNull.Value), CObj(FecDesde & " 00:00:00")))
+            cmd.Parameters.AddWithValue("@FECHASTA", If(FecHasta = "NULL", CObj(DBNull.Value), CObj(FecHasta & " 23:59:59")))
             cmd.Parameters.AddWithValue("@SUCDESDE", sucDesdeValor)
             cmd.Parameters.AddWithValue("@SUCHASTA", sucHastaValor)
             cmd.CommandTimeout = 300000
@@ -254,7 +254,7 @@ Partial Public Class IntegracionContable
                 dr.Read()
                 contador = dr("CONTADOR")
             Catch ex As Exception
-                MsgBox(ex.ToString)
+                Throw
             Finally
                 dr.Close()
             End Try
@@ -272,8 +272,8 @@ Partial Public Class IntegracionContable
         Catch ex As Exception
             MsgBox(ex.ToString)
             Try
-                myTrans.Rollback("IntegracionEgresos")
-            Catch ex1 As SqlException
+                If myTrans IsNot Nothing Then myTrans.Rollback("IntegracionEgresos")
+            Catch ex1 As Exception
                 If Not myTrans.Connection Is Nothing Then
                     Return "Ha ocurrido un error al iniciar la integración. Verifique los parametros!"
                 End If

@@ -156,7 +156,7 @@ Partial Public Class IntegracionContable
                 dr.Read()
                 NumCantComprobantes = dr("CONTADOR")
             Catch ex As Exception
-                MsgBox(ex.ToString)
+                Throw
             Finally
                 dr.Close()
             End Try
@@ -175,8 +175,8 @@ Partial Public Class IntegracionContable
         Catch ex As Exception
             MsgBox(ex.ToString)
             Try
-                myTrans.Rollback("IntegracionEgresos")
-            Catch ex1 As SqlException
+                If myTrans IsNot Nothing Then myTrans.Rollback("IntegracionEgresos")
+            Catch ex1 As Exception
                 If myTrans.Connection IsNot Nothing Then
                     Return "Ha ocurrido un error al iniciar la integración. Verifique los parametros!"
 

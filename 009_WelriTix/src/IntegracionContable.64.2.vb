@@ -160,7 +160,7 @@ Partial Public Class IntegracionContable
               " END " & vbCrLf & _
               " FETCH NEXT FROM CURSORMOVIASIENTO INTO @ORDEN, @COLUMNA, @IMPORTE, @CUENTACONTABLE, @CODAPLICACION, " & vbCrLf & _
               " @NUMCOMPROBANTE, @FECHA, @CODSUCURSAL, @PROV, @COMENTAINFORME, @RETNRO, @CODCOMPRA, @CODPAGOAFECTADA " & vbCrLf & _
-              " IF  @CODANTERIOR <> @CODAPLICACION OR @CODCOMPRAANTERIOR <> @CODCOMPRA" & vbCrLf & _
+              " IF  @@FETCH_STATUS <> 0 OR @CODANTERIOR <> @CODAPLICACION OR @CODCOMPRAANTERIOR <> @CODCOMPRA" & vbCrLf & _
               " BEGIN " & vbCrLf & _
               " SET @DIFERENCIA = ABS(@SUMADEBE - @SUMAHABER) " & vbCrLf & _
               " IF @SUMADEBE > @SUMAHABER " & vbCrLf & _
@@ -199,7 +199,7 @@ Partial Public Class IntegracionContable
 
 
             Catch ex As Exception
-                MsgBox(ex.ToString)
+                Throw
 
             Finally
                 dr.Close()
@@ -225,8 +225,8 @@ Partial Public Class IntegracionContable
             MsgBox(ex.ToString)
             Try
                 myTrans.Rollback("AnticipoPagos")
-            Catch ex2 As SqlException
-                If myTrans.Connection IsNot Nothing Then
+            Catch ex2 As Exception
+                If myTrans IsNot Nothing AndAlso myTrans.Connection IsNot Nothing Then
                     PagosAProveedoresAplicacionUltimo = "Ha ocurrido un error al iniciar la integración. Verifique los parametros!"
                 End If
             Finally
@@ -299,7 +299,7 @@ Partial Public Class IntegracionContable
                 men = dr("mensaje")
 
             Catch ex As Exception
-                MsgBox(ex.ToString)
+                Throw
 
             Finally
                 dr.Close()
@@ -315,8 +315,8 @@ Partial Public Class IntegracionContable
             MsgBox(ex.ToString)
             Try
                 myTrans.Rollback("IntegracionContableVentas")
-            Catch ex2 As SqlException
-                If myTrans.Connection IsNot Nothing Then
+            Catch ex2 As Exception
+                If myTrans IsNot Nothing AndAlso myTrans.Connection IsNot Nothing Then
                     VentasStockFormaCobro = "Ha ocurrido un error al iniciar la integración. Verifique los parametros!"
                 End If
             Finally

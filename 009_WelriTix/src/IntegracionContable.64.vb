@@ -82,6 +82,8 @@ Partial Public Class IntegracionContable
               " SET @DIFERENCIA = 0 " & vbCrLf & _
               " SET @CD = 0 " & vbCrLf & _
               " SET @CH = 0 " & vbCrLf & _
+              " SET @ULTIMALINEADEBE = NULL " & vbCrLf & _
+              " SET @ULTIMALINEAHABER = NULL " & vbCrLf & _
               " SELECT @DECIMALES = DECIMALES FROM MONEDA WHERE CODMONEDA = @CODMONEDA AND CODEMPRESA = @EMPRESA " & vbCrLf & _
               " IF @DECIMALES = 0 " & vbCrLf & _
               " BEGIN " & vbCrLf & _
@@ -134,12 +136,12 @@ Partial Public Class IntegracionContable
               " /* Debe */ " & vbCrLf & _
               " SELECT 1 AS ORDEN, MAX(TM.CODPLANCUENTAS) AS CUENTA, " & vbCrLf & _
               " ROUND(SUM(ISNULL(PC.IMPORTEMOV,0) * PC.COTIZACION1),0) " & vbCrLf & _
-              " - ISNULL((SELECT SUM(C.IMPORTEMOV) FROM PROCESOCIERRE C " & vbCrLf & _
+              " - ISNULL((SELECT ROUND(SUM(ISNULL(C.IMPORTEMOV,0) * C.COTIZACION1),0) FROM PROCESOCIERRE C " & vbCrLf & _
               " INNER JOIN TIPOMOVIMIENTOSUELDO MS ON MS.CODTIPOMOV = C.CODTIPOMOV " & vbCrLf & _
               " WHERE C.CODCIERRE = @CODCIERRE " & vbCrLf & _
               " AND C.SUMARESTA = 0  AND C.CODTIPOSALARIO = 1 " & vbCrLf & _
               " AND MS.CODPLANCUENTAS = TM.CODPLANCUENTAS),0) /*-AUSENCIAS - REPOSO*/ " & vbCrLf & _
-              " +  ISNULL((SELECT SUM(C.IMPORTEMOV) FROM PROCESOCIERRE C " & vbCrLf & _
+              " +  ISNULL((SELECT ROUND(SUM(ISNULL(C.IMPORTEMOV,0) * C.COTIZACION1),0) FROM PROCESOCIERRE C " & vbCrLf & _
               " INNER JOIN TIPOMOVIMIENTOSUELDO MS ON MS.CODTIPOMOV = C.CODTIPOMOV " & vbCrLf & _
               " WHERE C.CODCIERRE = @CODCIERRE " & vbCrLf & _
               " AND C.SUMARESTA = 1  AND C.CODTIPOSALARIO = 1 " & vbCrLf & _
@@ -240,13 +242,13 @@ Partial Public Class IntegracionContable
               " WHERE PC.CODCIERRE = @CODCIERRE " & vbCrLf & _
               " AND TM.CUENTAPROVISION IS NOT NULL  " & vbCrLf & _
               " AND PC.SUMARESTA = 1  AND PC.CODTIPOSALARIO = 1  " & vbCrLf & _
-              " AND PC.CODTIPOMOV NOT IN (SELECT  MOVI7  FROM SUELDOCONFIG WHERE CODEMPRESA = 1) /*SUELDO */ " & vbCrLf & _
+              " AND PC.CODTIPOMOV NOT IN (SELECT  MOVI7  FROM SUELDOCONFIG WHERE CODEMPRESA = @EMPRESA) /*SUELDO */ " & vbCrLf & _
               " AND PC.CODTIPOMOV <> (SELECT ISNULL(MOVI26,0) FROM SUELDOCONFIG WHERE CODEMPRESA = @EMPRESA) /*Comisiones */ " & vbCrLf & _
               " AND PC.CODTIPOMOV <> (SELECT ISNULL(MOVI27,0) FROM SUELDOCONFIG WHERE CODEMPRESA = @EMPRESA) /*Servicios Personales */ " & vbCrLf & _
               " AND PC.CODTIPOMOV <> (SELECT ISNULL(MOVI28,0) FROM SUELDOCONFIG WHERE CODEMPRESA = @EMPRESA) /*Honorarios */ " & vbCrLf & _
               " AND PC.CODTIPOMOV <> (SELECT ISNULL(MOVI4,0) FROM SUELDOCONFIG WHERE CODEMPRESA = @EMPRESA)  /*Bonificacion Familiar */ " & vbCrLf & _
               " AND PC.CODTIPOMOV <> (SELECT ISNULL(MOVI6,0) FROM SUELDOCONFIG WHERE CODEMPRESA = @EMPRESA)   /*Aguinaldo*/ " & vbCrLf & _
-              " AND PC.CODTIPOMOV <> (SELECT ISNULL(MOVI15,0) FROM SUELDOCONFIG WHERE CODEMPRESA = 1) /*ANTICIPOS*/ " & vbCrLf & _
+              " AND PC.CODTIPOMOV <> (SELECT ISNULL(MOVI15,0) FROM SUELDOCONFIG WHERE CODEMPRESA = @EMPRESA) /*ANTICIPOS*/ " & vbCrLf & _
               " /*AND (TM.CUENTAPROVISION = (SELECT CUENTAPROVISION FROM TIPOMOVIMIENTOSUELDO WHERE CODTIPOMOV = (SELECT MOVI26 FROM SUELDOCONFIG WHERE CODEMPRESA = @EMPRESA)) " & vbCrLf & _
               " OR TM.CUENTAPROVISION = (SELECT CUENTAPROVISION FROM TIPOMOVIMIENTOSUELDO WHERE CODTIPOMOV = (SELECT MOVI27 FROM SUELDOCONFIG WHERE CODEMPRESA = @EMPRESA)) " & vbCrLf & _
               " OR TM.CUENTAPROVISION = (SELECT CUENTAPROVISION FROM TIPOMOVIMIENTOSUELDO WHERE CODTIPOMOV = (SELECT MOVI28 FROM SUELDOCONFIG WHERE CODEMPRESA = @EMPRESA)) " & vbCrLf & _
@@ -272,7 +274,7 @@ Partial Public Class IntegracionContable
               "  " & vbCrLf & _
               " select " & vbCrLf & _
               " 1 AS ORDEN, TM.CODPLANCUENTAS AS CUENTA, " & vbCrLf & _
-              " ROUND(SUM((IMPORTEMOV/0.09) * 0.165),0) AS IMPORTE " & vbCrLf & _
+              " ROUND(SUM((PC.IMPORTEMOV/0.09) * 0.165 * PC.COTIZACION1),0) AS IMPORTE " & vbCrLf & _
               " from PROCESOCIERRE  pc " & vbCrLf & _
               " inner join TIPOMOVIMIENTOSUELDO TM ON PC.CODTIPOMOV = TM.CODTIPOMOV " & vbCrLf & _
               " WHERE PC.CODCIERRE = @CODCIERRE " & vbCrLf & _
@@ -303,7 +305,7 @@ Partial Public Class IntegracionContable
               " AND PC.SUMARESTA = 0  AND PC.CODTIPOSALARIO = 1 " & vbCrLf & _
               " AND PC.CODTIPOMOV <> (SELECT MOVI15 FROM SUELDOCONFIG WHERE CODEMPRESA = @EMPRESA)  /*Adelanto de Sueldo*/ " & vbCrLf & _
               " AND PC.CODTIPOMOV <> (SELECT MOVI8 FROM SUELDOCONFIG WHERE CODEMPRESA = @EMPRESA) /*IPS*/ " & vbCrLf & _
-              " AND PC.CODTIPOMOV <> (SELECT MOVI1 FROM SUELDOCONFIG WHERE CODEMPRESA =1) /*SUSPENCION ASALARIADO*/ " & vbCrLf & _
+              " AND PC.CODTIPOMOV <> (SELECT MOVI1 FROM SUELDOCONFIG WHERE CODEMPRESA = @EMPRESA) /*SUSPENCION ASALARIADO*/ " & vbCrLf & _
               " /*AND TM.CODPLANCUENTAS  <> (SELECT CODPLANCUENTAS FROM TIPOMOVIMIENTOSUELDO WHERE CODTIPOMOV = (SELECT MOVI7 FROM SUELDOCONFIG WHERE CODEMPRESA = @EMPRESA)) /*Sueldos */ " & vbCrLf & _
               " AND PC.CODTIPOMOV <> (SELECT MOVI29 FROM SUELDOCONFIG WHERE CODEMPRESA = @EMPRESA) /*RETENCION DE IVA*/ */" & vbCrLf & _
               " GROUP BY TM.CODPLANCUENTAS " & vbCrLf & _
@@ -323,11 +325,11 @@ Partial Public Class IntegracionContable
               " /*Aporte IPS por Pagar CUANDO TIPO DE CIERRE ES IGUAL A 3 */ " & vbCrLf & _
               " select " & vbCrLf & _
               " 4 AS ORDEN, TM.CUENTAPROVISION AS CUENTA, " & vbCrLf & _
-              " ROUND((SUM((IMPORTEMOV/0.09) * 0.255)),0) AS IMPORTE  " & vbCrLf & _
+              " ROUND((SUM((PC.IMPORTEMOV/0.09) * 0.255 * PC.COTIZACION1)),0) AS IMPORTE  " & vbCrLf & _
               " from PROCESOCIERRE  pc " & vbCrLf & _
               " inner join TIPOMOVIMIENTOSUELDO TM ON PC.CODTIPOMOV = TM.CODTIPOMOV " & vbCrLf & _
               " WHERE PC.CODCIERRE = @CODCIERRE " & vbCrLf & _
-              " AND TM.CODPLANCUENTAS IS NOT NULL " & vbCrLf & _
+              " AND TM.CUENTAPROVISION IS NOT NULL " & vbCrLf & _
               " AND PC.SUMARESTA = 0 AND PC.CODTIPOSALARIO = 1 " & vbCrLf & _
               " AND PC.CODTIPOMOV = (SELECT MOVI8 FROM SUELDOCONFIG WHERE CODEMPRESA = @EMPRESA) AND PC.TIPOCIERRE = 3 " & vbCrLf & _
               " GROUP BY  TM.CUENTAPROVISION " & vbCrLf & _
@@ -458,7 +460,7 @@ Partial Public Class IntegracionContable
                 dr.Read()
                 cont = dr.Item("CONTADOR")
             Catch ex As Exception
-                MsgBox(ex.ToString)
+                Throw
             Finally
                 dr.Close()
             End Try
@@ -477,9 +479,9 @@ Partial Public Class IntegracionContable
             MsgBox(ex.ToString)
             Try
                 myTrans.Rollback("ProvisionMensual")
-            Catch ex2 As SqlException
+            Catch ex2 As Exception
 
-                If myTrans.Connection IsNot Nothing Then
+                If myTrans IsNot Nothing AndAlso myTrans.Connection IsNot Nothing Then
                     COPIAProvisionSueldoTorvelix = "Ha ocurrido un error al iniciar la integración. Verifique los parametros!"
                     Exit Function
                 End If

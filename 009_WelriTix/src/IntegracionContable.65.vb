@@ -238,6 +238,7 @@ Partial Public Class IntegracionContable
                 dr.Read()
                 cont = dr("CONTADOR")
             Catch ex As Exception
+                Throw
             Finally
                 dr.Close()
             End Try
@@ -254,8 +255,8 @@ Partial Public Class IntegracionContable
             MsgBox(ex.ToString)
             Try
                 myTrans.Rollback("IntegracionContableVentas")
-            Catch excp As SqlException
-                If myTrans.Connection IsNot Nothing Then
+            Catch excp As Exception
+                If myTrans IsNot Nothing AndAlso myTrans.Connection IsNot Nothing Then
                     Return "Ha ocurrido un error al iniciar la integración. Verifique los parametros!"
                 End If
             Finally

@@ -90,6 +90,8 @@ Partial Public Class IntegracionContable
     sql = sql & " SET @SUMADEBE = 0 " & vbNewLine
     sql = sql & " SET @SUMAHABER = 0 " & vbNewLine
     sql = sql & " SET @DIFERENCIA = 0 " & vbNewLine
+    sql = sql & " SET @ULTIMALINEADEBE = NULL " & vbNewLine
+    sql = sql & " SET @ULTIMALINEAHABER = NULL " & vbNewLine
     sql = sql & " SET @CD = 0 " & vbNewLine
     sql = sql & " SET @CH = 0 " & vbNewLine
     sql = sql & " SELECT @DECIMALES = DECIMALES FROM MONEDA WHERE CODMONEDA = @CODMONEDA AND CODEMPRESA = @EMPRESA " & vbNewLine
@@ -147,12 +149,12 @@ Partial Public Class IntegracionContable
     sql = sql & " /* D E B E */ " & vbNewLine
     sql = sql & " SELECT 1 AS ORDEN, MAX(TM.CODPLANCUENTAS) AS CUENTA, " & vbNewLine
     sql = sql & " ROUND(SUM(ISNULL(PC.IMPORTEMOV,0) * PC.COTIZACION1),0) " & vbNewLine
-    sql = sql & " - ISNULL((SELECT SUM(C.IMPORTEMOV) FROM PROCESOCIERRE C " & vbNewLine
+    sql = sql & " - ISNULL((SELECT ROUND(SUM(ISNULL(C.IMPORTEMOV,0) * C.COTIZACION1),0) FROM PROCESOCIERRE C " & vbNewLine
     sql = sql & " INNER JOIN TIPOMOVIMIENTOSUELDO MS ON MS.CODTIPOMOV = C.CODTIPOMOV " & vbNewLine
     sql = sql & " WHERE C.CODCIERRE = @CODCIERRE " & vbNewLine
     sql = sql & " AND C.SUMARESTA = 0  AND C.CODTIPOSALARIO = 1 " & vbNewLine
     sql = sql & " AND MS.CODPLANCUENTAS = TM.CODPLANCUENTAS),0) /*-AUSENCIAS - REPOSO*/ " & vbNewLine
-    sql = sql & " +  ISNULL((SELECT SUM(C.IMPORTEMOV) FROM PROCESOCIERRE C " & vbNewLine
+    sql = sql & " +  ISNULL((SELECT ROUND(SUM(ISNULL(C.IMPORTEMOV,0) * C.COTIZACION1),0) FROM PROCESOCIERRE C " & vbNewLine
     sql = sql & " INNER JOIN TIPOMOVIMIENTOSUELDO MS ON MS.CODTIPOMOV = C.CODTIPOMOV " & vbNewLine
     sql = sql & " WHERE C.CODCIERRE = @CODCIERRE " & vbNewLine
     sql = sql & " AND C.SUMARESTA = 1  AND C.CODTIPOSALARIO = 1 " & vbNewLine
@@ -220,7 +222,7 @@ Partial Public Class IntegracionContable
     sql = sql & "  " & vbNewLine
     sql = sql & " select " & vbNewLine
     sql = sql & " 1 AS ORDEN, TM.CODPLANCUENTAS AS CUENTA, " & vbNewLine
-    sql = sql & " ROUND(SUM((IMPORTEMOV/0.09) * 0.165),0) AS IMPORTE " & vbNewLine
+    sql = sql & " ROUND(SUM((IMPORTEMOV/0.09) * 0.165 * PC.COTIZACION1),0) AS IMPORTE " & vbNewLine
     sql = sql & " from PROCESOCIERRE  pc " & vbNewLine
     sql = sql & " inner join TIPOMOVIMIENTOSUELDO TM ON PC.CODTIPOMOV = TM.CODTIPOMOV " & vbNewLine
     sql = sql & " WHERE PC.CODCIERRE = @CODCIERRE " & vbNewLine
@@ -278,11 +280,11 @@ Partial Public Class IntegracionContable
     sql = sql & " /*Aporte IPS por Pagar CUANDO TIPO DE CIERRE ES IGUAL A 3 */ " & vbNewLine
     sql = sql & " select " & vbNewLine
     sql = sql & " 4 AS ORDEN, TM.CUENTAPROVISION AS CUENTA, " & vbNewLine
-    sql = sql & " ROUND((SUM((IMPORTEMOV/0.09) * 0.255)),0) AS IMPORTE  " & vbNewLine
+    sql = sql & " ROUND((SUM((IMPORTEMOV/0.09) * 0.255 * PC.COTIZACION1)),0) AS IMPORTE  " & vbNewLine
     sql = sql & " from PROCESOCIERRE  pc " & vbNewLine
     sql = sql & " inner join TIPOMOVIMIENTOSUELDO TM ON PC.CODTIPOMOV = TM.CODTIPOMOV " & vbNewLine
     sql = sql & " WHERE PC.CODCIERRE = @CODCIERRE " & vbNewLine
-    sql = sql & " AND TM.CODPLANCUENTAS IS NOT NULL " & vbNewLine
+    sql = sql & " AND TM.CUENTAPROVISION IS NOT NULL " & vbNewLine
     sql = sql & " AND PC.SUMARESTA = 0 AND PC.CODTIPOSALARIO = 1 " & vbNewLine
     sql = sql & " AND PC.CODTIPOMOV = (SELECT MOVI8 FROM SUELDOCONFIG WHERE CODEMPRESA = @EMPRESA) AND PC.TIPOCIERRE = 3 " & vbNewLine
     sql = sql & " GROUP BY  TM.CUENTAPROVISION " & vbNewLine
@@ -423,7 +425,7 @@ Partial Public Class IntegracionContable
                 dr.Read()
                 contador = dr.Item("CONTADOR")
             Catch ex As Exception
-                MsgBox(ex.ToString)
+                Throw
             End Try
         Finally
             dr.Close()
@@ -442,8 +444,8 @@ Partial Public Class IntegracionContable
         MsgBox(ex.ToString)
         Try
             myTrans.Rollback("ProvisionMensual")
-        Catch ex1 As SqlException
-            If myTrans.Connection IsNot Nothing Then
+        Catch ex1 As Exception
+            If myTrans IsNot Nothing AndAlso myTrans.Connection IsNot Nothing Then
                 Return "Ha ocurrido un error al iniciar la integración. Verifique los parametros!"
             End If
         Finally

@@ -7,7 +7,7 @@ Namespace WelriTix
 Partial Public Class IntegracionContable
 #Region "CONTABILIDAD"
     Public Function TraspasoContabilidadCajaResumen(ByVal empCodigo As Long, ByVal usuCodigo As Long, ByVal FECHADESDE As String, ByVal FECHAHASTA As String, ByVal sucursaldesde As String, ByVal sucursalhasta As String, ByVal tipo As String) As String
-        ' Empty inputs become the text "NULL". The branch and type parameters turn that text back
+        ' Empty inputs become the text "NULL". The date, branch and type parameters turn that text back
         ' into DBNull before sending.
         If (FECHADESDE = "") Then
             FECHADESDE = "NULL"
@@ -43,8 +43,8 @@ Partial Public Class IntegracionContable
             sql = sql & " @UsuCodigo, '', @Tipo  "
 
             ' Appending day-start and day-end times makes the range cover both end dates in full.
-            cmd.Parameters.AddWithValue("@FechaDesde", FECHADESDE & " 00:00:00")
-            cmd.Parameters.AddWithValue("@FechaHasta", FECHAHASTA & " 23:59:59")
+            cmd.Parameters.AddWithValue("@FechaDesde", If(FECHADESDE = "NULL", CObj(DBNull.Value), CObj(FECHADESDE & " 00:00:00")))
+            cmd.Parameters.AddWithValue("@FechaHasta", If(FECHAHASTA = "NULL", CObj(DBNull.Value), CObj(FECHAHASTA & " 23:59:59")))
             cmd.Parameters.AddWithValue("@SucursalDesde", If(sucursaldesde = "NULL", CObj(DBNull.Value), CObj(sucursaldesde)))
             cmd.Parameters.AddWithValue("@SucursalHasta", If(sucursalhasta = "NULL", CObj(DBNull.Value), CObj(sucursalhasta)))
             cmd.Parameters.AddWithValue("@EmpCodigo", empCodigo)
@@ -67,8 +67,8 @@ Partial Public Class IntegracionContable
         Catch ex As Exception
             MsgBox(ex.ToString)
             Try
-                myTrans.Rollback("IntegracionResumenAsiento")
-            Catch ex2 As SqlException
+                If myTrans IsNot Nothing Then myTrans.Rollback("IntegracionResumenAsiento")
+            Catch ex2 As Exception
                 If myTrans.Connection IsNot Nothing Then
                     MsgBox(ex2.ToString)
                     Return "Ha ocurrido un error al iniciar la integración. Verifique los parametros!"

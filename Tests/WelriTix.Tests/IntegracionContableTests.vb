@@ -629,6 +629,13 @@ Public Class IntegracionContableTests
         Assert.Equal("1", Texto("SELECT COUNT(DISTINCT CODASIENTOCONTA) FROM MOVIASIENTO WHERE CODSUCURSAL = 511"))
         Assert.Equal("1107 90000 0|1301 0 90000", Texto("SELECT D.CODPLANCUENTA, D.IMPORTED, D.IMPORTEH FROM DETASIENTO D WHERE D.CODASIENTO = " & _
             "(SELECT MAX(CODASIENTOCONTA) FROM MOVIASIENTO WHERE CODSUCURSAL = 511) ORDER BY D.CODDETASIENTO"))
+        ' Sin fechas, como las deja vacías la pantalla, el traspaso no limita el periodo.
+        Ejecutar("INSERT INTO CAJAINGRESOS(CODINGRESO, CODEMPRESA, NUMCAJA, CODFORCOBRO, FECINGRESO, IMPORTE, COTIZACION1) VALUES(5112, 1, '511', 400, '13/04/2026', 45000, 1)")
+        Cobranza(5112, 511, "13/04/2026", 1, 1, 45000, 1)
+        Ejecutar("INSERT INTO CAJAFACTURASCREDITO(CODCOBRANZA, CODINGRESO, CODFORCOBRO) VALUES(5112, 5112, 400)")
+        proceso.CobrosAClientesCaja(1, 1, 18, 0, 1, 511, 0, Fecha("13/04/2026"), 1)
+        Assert.EndsWith("ha culminado satisfactoriamente!", integracion.TraspasoContabilidadCajaResumen(1, 1, "", "", "511", "511", "18"))
+        Assert.Equal("2", Texto("SELECT COUNT(DISTINCT CODASIENTOCONTA) FROM MOVIASIENTO WHERE CODSUCURSAL = 511"))
         ' El periodo fiscal que la pantalla compara con las fechas.
         Assert.Equal(#1/1/2026#, CDate(integracion.CargarParametrosContables(1, "INICIO")))
     End Sub

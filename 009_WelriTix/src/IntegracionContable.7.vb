@@ -155,6 +155,8 @@ Partial Public Class IntegracionContable
 
             Catch ex As Exception
 
+                Throw
+
             Finally
                 dr1.Close()
             End Try
@@ -200,9 +202,9 @@ Partial Public Class IntegracionContable
 
                 myTrans.Rollback("IntegracionContableDebitos")
 
-            Catch sqlError As SqlException
+            Catch sqlError As Exception
 
-                If Not myTrans.Connection Is Nothing Then
+                If myTrans IsNot Nothing AndAlso Not myTrans.Connection Is Nothing Then
 
                     DebitosBancarios = "Ha ocurrido un error al iniciar la integración. Verifique los parametros!"
                     Exit Function
@@ -402,6 +404,9 @@ Partial Public Class IntegracionContable
                 Catch ex As Exception
 
                     MsgBox(ex.ToString)
+
+                    DebitosBancariosUnAsiento = "Ha ocurrido un error al iniciar la integración. Verifique los parametros!"
+                    Exit Function
 
                 Finally
 

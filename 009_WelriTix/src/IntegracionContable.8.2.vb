@@ -172,6 +172,7 @@ Partial Public Class IntegracionContable
                     sql = sql & "INSERT INTO MOVIASIENTOMOVI(CODVENTA, CODASIENTO) VALUES(" & dr1.Item("CODVENTA") & ", " & CodAsientoComprobante & ") " & vbCrLf
                 Loop
             Catch ex As Exception
+                Throw
             Finally
                 dr1.Close()
             End Try
@@ -199,8 +200,8 @@ Partial Public Class IntegracionContable
             MsgBox(ex.ToString)
             Try
                 myTrans.Rollback("IntegracionCostoVentasCostoPP")
-            Catch x As SqlException
-                If myTrans.Connection IsNot Nothing Then
+            Catch x As Exception
+                If myTrans IsNot Nothing AndAlso myTrans.Connection IsNot Nothing Then
                     MsgBox(x.ToString)
                     Return "Ha ocurrido un error al iniciar la integración. Verifique los parametros!"
                 End If
@@ -293,6 +294,7 @@ Partial Public Class IntegracionContable
                     sql = sql & "INSERT INTO MOVIASIENTOMOVI(CODVENTA, CODASIENTO) VALUES(" & dr1.Item("CODVENTA") & ", " & CodAsientoComprobante & ") " & vbCrLf
                 Loop
             Catch ex As Exception
+                Throw
             Finally
                 dr1.Close()
             End Try
@@ -319,8 +321,8 @@ Partial Public Class IntegracionContable
         Catch ex As Exception
             Try
                 myTrans.Rollback("IntegracionContableDevolucion")
-            Catch x As SqlException
-                If myTrans.Connection IsNot Nothing Then
+            Catch x As Exception
+                If myTrans IsNot Nothing AndAlso myTrans.Connection IsNot Nothing Then
                     Return "Ha ocurrido un error al iniciar la integración. Verifique los parametros!"
                 End If
             Finally

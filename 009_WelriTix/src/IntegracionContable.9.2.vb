@@ -139,6 +139,7 @@ Partial Public Class IntegracionContable
                     "VALUES(" & dr1.Item("CODDEBITO") & ", " & codAsiento & ") " & vbCrLf
                 End While
             Catch ex As Exception
+                Return "Ha ocurrido un error al iniciar la integración. Verifique los parametros!"
             Finally
                 dr1.Close()
             End Try
@@ -170,8 +171,8 @@ Partial Public Class IntegracionContable
 
             Try
                 myTrans.Rollback("IntegracionContableDebitos")
-            Catch ex1 As SqlException
-                If Not myTrans.Connection Is Nothing Then
+            Catch ex1 As Exception
+                If Not myTrans Is Nothing AndAlso Not myTrans.Connection Is Nothing Then
                     Return "Ha ocurrido un error al iniciar la integración. Verifique los parametros!"
                 End If
             Finally
@@ -319,6 +320,7 @@ Partial Public Class IntegracionContable
                     End While
                 Catch ex As Exception
                     MsgBox(ex.ToString)
+                    Return "Ha ocurrido un error al iniciar la integración. Verifique los parametros!"
                 Finally
                     dr1.Close()
                 End Try

@@ -231,7 +231,7 @@ Partial Public Class ProcesoIntegracionContable
                 dr.Read()
                 result = dr("CONTADOR")
             Catch ex As Exception
-                MsgBox(ex.ToString)
+                Throw
             Finally
                 dr.Close()
             End Try
@@ -256,8 +256,8 @@ Partial Public Class ProcesoIntegracionContable
             MsgBox(ex.ToString)
             Try
                 myTrans.Rollback("IntegracionDevolCompra")
-            Catch ex2 As SqlException
-                If myTrans.Connection IsNot Nothing Then
+            Catch ex2 As Exception
+                If myTrans IsNot Nothing AndAlso myTrans.Connection IsNot Nothing Then
                     Return "Ha ocurrido un error al iniciar la integración. Verifique los parametros!"
                 End If
             Finally

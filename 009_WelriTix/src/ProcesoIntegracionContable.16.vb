@@ -40,7 +40,7 @@ Partial Public Class ProcesoIntegracionContable
               " SET @CONTADOR = 0 " & vbCrLf & _
               " SET @CODEMPRESA = " & CStr(codEmpresa) & " " & vbCrLf & _
               " SET @CODUSUARIO =  " & CStr(codUsuario) & " " & vbCrLf & _
-              " SET @CODCENTROCOSTO = (SELECT MAX(CODCENTRO) FROM COMPRAS WHERE ESTADO = 5 AND CODCOMPRADIF IS NOT NULL AND CODPAGODIF IS NOT NULL) " & vbCrLf & _
+              " SET @CODCENTROCOSTO = (SELECT MAX(CODCENTRO) FROM COMPRAS WHERE ESTADO = 5 AND CODCOMPRADIF IS NOT NULL AND CODPAGODIF IS NOT NULL AND CODEMPRESA = @CODEMPRESA) " & vbCrLf & _
               " SET @CANDECIMALESIMPORTE = " & CStr(candecimalesimporte) & " " & vbCrLf & _
               " SET @CODMONEDAPRINCIPAL =  " & CStr(codMonedaPrincipal) & " " & vbCrLf & _
               " SET @COTIZACION1P =  " & cotizacion1 & " " & vbCrLf & _
@@ -275,7 +275,7 @@ Partial Public Class ProcesoIntegracionContable
 
             Catch ex As Exception
 
-                MsgBox(ex.ToString)
+                Throw
 
             Finally
 
@@ -308,8 +308,8 @@ Partial Public Class ProcesoIntegracionContable
 
                 myTrans.Rollback("IntegracionDifCambioDia")
 
-            Catch ex2 As SqlException
-                If Not myTrans.Connection Is Nothing Then
+            Catch ex2 As Exception
+                If Not myTrans Is Nothing AndAlso Not myTrans.Connection Is Nothing Then
                     Return "Ha ocurrido un error al iniciar la integración. Verifique los parametros!"
                 End If
             End Try

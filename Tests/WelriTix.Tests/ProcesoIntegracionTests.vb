@@ -214,6 +214,15 @@ Public Class ProcesoIntegracionTests
         Next
         Assert.Equal("Se han Integrado 6 Comprobantes...", proceso.DiferenciaCambioMES(1, 1, 0, 0, 1, Septiembres(661), 661))
         Assert.Equal("2101 0 200|5401 200 0", PropuestaDe("CODCOMPRA", 4206))
+        ' El asiento lleva el centro de costo de las compras de la empresa, no el de otra empresa.
+        Maestros(730)
+        Ejecutar("DELETE FROM COMPRAS WHERE CODCOMPRA IN (7300, 7301)")
+        For Each compra As Object() In New Object()() {New Object() {7300, 1, 730}, New Object() {7301, 2, 731}}
+            Ejecutar("INSERT INTO COMPRAS(CODCOMPRA, CODEMPRESA, CODSUCURSAL, CODPROVEEDOR, CODCOMPROBANTE, CODTIPOGASTODET, CODCENTRO, NUMCOMPRA, FECHACOMPRA, ESTADO, CODMONEDA, " & _
+                "COTIZACION1, TOTALEXENTA, CODCOMPRADIF, CODPAGODIF) VALUES(@0, @1, 730, 400, 401, 401, @2, CONVERT(VARCHAR, @0), '17/02/2026', 5, 1, 1, 500, 4100, 4180)", compra)
+        Next
+        Assert.Equal("Se han Integrado 2 Comprobantes...", proceso.DiferenciaCambioCompraProv(1, 1, 0, 0, 1, Fecha("17/02/2026"), 730))
+        Assert.Equal("730", Texto("SELECT CODCENTRO FROM MOVIASIENTO WHERE CODASIENTO IN (SELECT CODASIENTO FROM MOVIASIENTOMOVI WHERE CODCOMPRA = 7300)"))
     End Sub
 
     <Fact>

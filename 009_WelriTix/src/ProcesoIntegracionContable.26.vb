@@ -91,14 +91,14 @@ Partial Public Class ProcesoIntegracionContable
                   "  AND ( EXISTS(SELECT CODTRANSFERENCIA FROM PRODUCCIONPOLLODETALLE PPD WHERE PPD.CODTRANSFERENCIA = TR.CODTRANSFERENCIA)" & vbCrLf & _
                   "   OR EXISTS(SELECT CODTRANSFERENCIA FROM PRODUCCIONGALLINADETALLE PPD WHERE PPD.CODTRANSFERENCIA = TR.CODTRANSFERENCIA))" & vbCrLf & _
                   " AND (SELECT COUNT (CODCOMPROBANTE) FROM TIPOCOMPROBANTE where OTROS = 1 AND CODCOMPROBANTE = TR.CODCOMPROBANTE) = 0 " & vbCrLf & _
-                  " /*AND (SELECT COUNT(TRD.CODPRODUCTO) FROM TRANSFERENCIASDETALLE TRD INNER JOIN PRODUCTOS P ON TRD.CODPRODUCTO = P.CODPRODUCTO " & vbCrLf & _
+                  " AND (SELECT COUNT(TRD.CODPRODUCTO) FROM TRANSFERENCIASDETALLE TRD INNER JOIN PRODUCTOS P ON TRD.CODPRODUCTO = P.CODPRODUCTO " & vbCrLf & _
                   " WHERE TRD.CODTRANSFERENCIA = TR.CODTRANSFERENCIA " & vbCrLf & _
                   " AND P.CUENTAMERCADERIA IS NULL) = 0 " & vbCrLf & _
                   " AND (SELECT COUNT(M.CODTRANSFERENCIA) " & vbCrLf & _
                   " FROM MOVIASIENTOMOVI M WHERE M.CODTRANSFERENCIA = TR.CODTRANSFERENCIA) = 0 " & vbCrLf & _
                   " " & condicionesTransferencias.Replace("FECHA", "TR.FECHATRANSFERENCIA") & " " & vbCrLf & _
                   " AND S.NUMSUCURSAL NOT LIKE '06%' " & vbCrLf & _
-                  " AND ((SELECT COUNT(TRD.CODPRODUCTO) FROM TRANSFERENCIASDETALLE TRD INNER JOIN PRODUCTOS P ON TRD.CODPRODUCTO = P.CODPRODUCTO " & vbCrLf & _
+                  " /*AND ((SELECT COUNT(TRD.CODPRODUCTO) FROM TRANSFERENCIASDETALLE TRD INNER JOIN PRODUCTOS P ON TRD.CODPRODUCTO = P.CODPRODUCTO " & vbCrLf & _
                   " WHERE TRD.CODTRANSFERENCIA = TR.CODTRANSFERENCIA  AND  P.CUENTAMERCADERIA = PP.CUENTAMERCADERIA ) = 0 " & vbCrLf & _
                   " OR ( (SELECT COUNT(TRD.CODPRODUCTO) FROM TRANSFERENCIASDETALLE TRD INNER JOIN PRODUCTOS P ON TRD.CODPRODUCTO = P.CODPRODUCTO " & vbCrLf & _
                   " WHERE TRD.CODTRANSFERENCIA = TR.CODTRANSFERENCIA  AND  P.CUENTAMERCADERIA = PP.CUENTAMERCADERIA ) > 0 ))   */" & vbCrLf & _
@@ -2063,7 +2063,7 @@ Partial Public Class ProcesoIntegracionContable
                 dr.Read()
                 cant = dr.Item("CONTADOR")
             Catch ex As Exception
-                MsgBox(ex.ToString)
+                Throw
             Finally
                 dr.Close()
             End Try
@@ -2098,8 +2098,8 @@ Partial Public Class ProcesoIntegracionContable
             MsgBox(ex.ToString)
             Try
                 myTrans.Rollback("IntegracionTransferencias")
-            Catch ex2 As SqlException
-                If Not myTrans.Connection Is Nothing Then
+            Catch ex2 As Exception
+                If Not myTrans Is Nothing AndAlso Not myTrans.Connection Is Nothing Then
                     Return "Ha ocurrido un error al iniciar la integración. Verifique los parametros!"
                 End If
             Finally

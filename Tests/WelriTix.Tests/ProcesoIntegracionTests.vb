@@ -363,6 +363,9 @@ Public Class ProcesoIntegracionTests
         Assert.Equal("Registros Generados...", proceso.ProduccionPollitos(1, 1, 27, 0, 1, 424, 0, Fecha("17/02/2026"), 1, "17/02/2026"))
         Assert.Equal("Se han Integrado 1 Comprobantes...", proceso.TrProduccionPollito(1, 1, 16, 0, 1, 424, 0, Fecha("17/02/2026"), 1, "17/02/2026", _
             "AND TR.FECHATRANSFERENCIA >= CAST('17/02/2026' AS DATETIME) AND TR.FECHATRANSFERENCIA <= CAST('17/02/2026' AS DATETIME) "))
+        ' Una segunda corrida no vuelve a proponer la transferencia ya propuesta.
+        Assert.Equal("No existen comprobantes para la integración!", proceso.TrProduccionPollito(1, 1, 16, 0, 1, 424, 0, Fecha("17/02/2026"), 1, "17/02/2026", _
+            "AND TR.FECHATRANSFERENCIA >= CAST('17/02/2026' AS DATETIME) AND TR.FECHATRANSFERENCIA <= CAST('17/02/2026' AS DATETIME) "))
         ' Matadero: al pollo faenado de la configuración; grasería: a la mercadería de la familia 9; pollitos: de la cuenta extra de lo ingresado.
         Assert.Equal("1402 0 1000|1404 1000 0", PropuestaDe("CODPRODUCCIONMATADERO", 4240))
         Assert.Equal("1402 0 500|1405 500 0", PropuestaDe("CODPRODUCCIONMATADEROSUB", 4241))

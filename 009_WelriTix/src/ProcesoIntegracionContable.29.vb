@@ -158,7 +158,7 @@ Partial Public Class ProcesoIntegracionContable
                 " END " & vbCrLf & _
                 " FETCH NEXT FROM CURSORMOVIASIENTO INTO @ORDEN, @COLUMNA, @IMPORTE, @CUENTACONTABLE, @CODAPLICACION, " & vbCrLf & _
                 " @NUMCOMPROBANTE, @FECHA, @CODSUCURSAL, @PROV, @COMENTAINFORME, @RETNRO, @CODCOMPRA, @CODPAGOAFECTADA " & vbCrLf & _
-                " IF  @CODANTERIOR <> @CODAPLICACION OR @CODCOMPRAANTERIOR <> @CODCOMPRA" & vbCrLf & _
+                " IF  @@FETCH_STATUS <> 0 OR @CODANTERIOR <> @CODAPLICACION OR @CODCOMPRAANTERIOR <> @CODCOMPRA" & vbCrLf & _
                 " BEGIN " & vbCrLf & _
                 " SET @DIFERENCIA = ABS(@SUMADEBE - @SUMAHABER) " & vbCrLf & _
                 " IF @SUMADEBE > @SUMAHABER " & vbCrLf & _
@@ -192,7 +192,7 @@ Partial Public Class ProcesoIntegracionContable
                 dr.Read()
                 cantidad = dr("CONTADOR")
             Catch ex As Exception
-                MsgBox(ex.ToString)
+                Throw
             Finally
                 dr.Close()
             End Try
@@ -212,8 +212,8 @@ Partial Public Class ProcesoIntegracionContable
             MsgBox(ex.ToString)
             Try
                 myTrans.Rollback("AnticipoPagos")
-            Catch exMyTran As SqlException
-                If myTrans.Connection IsNot Nothing Then
+            Catch exMyTran As Exception
+                If myTrans IsNot Nothing AndAlso myTrans.Connection IsNot Nothing Then
                     Return "Ha ocurrido un error al iniciar la integración. Verifique los parametros!"
                 End If
             Finally

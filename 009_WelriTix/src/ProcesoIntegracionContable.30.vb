@@ -375,7 +375,7 @@ Partial Public Class ProcesoIntegracionContable
               " END " & vbNewLine & _
               " FETCH NEXT FROM CURSORMOVIASIENTO INTO @ORDEN, @COLUMNA, @IMPORTE, @CUENTACONTABLE, @CODAPLICACION, " & vbNewLine & _
               " @NUMCOMPROBANTE, @FECHA, @CODSUCURSAL, @PROV, @COMENTAINFORME, @RETNRO, @CODCOMPRA, @CODPAGOAFECTADA " & vbNewLine & _
-              " IF  @CODANTERIOR <> @CODAPLICACION  OR @CODCOMPRAANTERIOR <> @CODCOMPRA " & vbNewLine & _
+              " IF  @CODANTERIOR <> @CODAPLICACION  OR @CODCOMPRAANTERIOR <> @CODCOMPRA OR @@FETCH_STATUS <> 0 " & vbNewLine & _
               " BEGIN " & vbNewLine & _
               " SET @DIFERENCIA = ABS(@SUMADEBE - @SUMAHABER) " & vbNewLine & _
               " IF @SUMADEBE > @SUMAHABER " & vbNewLine & _
@@ -412,7 +412,7 @@ Partial Public Class ProcesoIntegracionContable
                 dr.Read()
                 cantComprobantes = dr.Item("CONTADOR")
             Catch ex As Exception
-                MsgBox(ex.ToString)
+                Throw
 
             Finally
                 dr.Close()
@@ -431,8 +431,8 @@ Partial Public Class ProcesoIntegracionContable
             Try
 
                 myTrans.Rollback("IntegracionPagos")
-            Catch ex2 As SqlException
-                If myTrans.Connection IsNot Nothing Then
+            Catch ex2 As Exception
+                If myTrans IsNot Nothing AndAlso myTrans.Connection IsNot Nothing Then
                     Return "Ha ocurrido un error al iniciar la integración. Verifique los parametros!"
                 End If
             Finally

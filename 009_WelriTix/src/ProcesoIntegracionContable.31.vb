@@ -212,7 +212,7 @@ Partial Public Class ProcesoIntegracionContable
             " @CENTROCOSTO, @NUMMOVIMIENTO, GETDATE(), @CODMONEDAP, @FECHACOBRO, @COTIZACION1P, @COTIZACION2P) " & vbCrLf & _
             " /*MOVIASIENTOMOVI*/ " & vbCrLf & _
             " INSERT INTO MOVIASIENTOMOVI(CODAPLICACIONC, CODASIENTO, CODAFECTADA) " & vbCrLf & _
-            " VALUES (@CODAPLICACION, @CODASIENTO, @CODAFECTADA) " & vbCrLf & _
+            " SELECT DISTINCT CODAPLICACION, @CODASIENTO, CODAFECTADA FROM @TABLA WHERE CODAPLICACION = @CODAPLICACION " & vbCrLf & _
             " END " & vbCrLf & _
             " IF  @ORDEN = 1 " & vbCrLf & _
             " BEGIN " & vbCrLf & _
@@ -389,7 +389,7 @@ Partial Public Class ProcesoIntegracionContable
             " MAX(FECHACOBRO) AS FECHACOBRO, MAX(CODSUCURSAL) AS CODSUCURSAL, CUENTACONTABLE  AS CUENTACONTABLE, " & vbCrLf & _
             " MAX(CLIENTE) AS CLIENTE, MAX(CUENTAFORMA)  " & vbCrLf & _
             " FROM @TABLA WHERE ORDEN = 1 " & vbCrLf & _
-            " GROUP BY FECHACOBRO, CUENTACONTABLE " & vbCrLf & _
+            " GROUP BY FECHACOBRO, CUENTACONTABLE, CUENTAFORMA " & vbCrLf & _
             " UNION ALL " & vbCrLf & _
             " SELECT MAX(ORDEN) AS ORDEN, SUM(ROUND(SUMATODO,0)) AS IMPORTEREAL, " & vbCrLf & _
             " MAX(CODAPLICACION) AS CODAPLICACION, MAX(NUMCOMPROBANTE) AS MAXCOMPROBANTE, " & vbCrLf & _
@@ -472,7 +472,7 @@ Partial Public Class ProcesoIntegracionContable
                 dr.Read()
                 b = dr("CONTADOR")
             Catch ex As Exception
-                MsgBox(ex.ToString)
+                Throw
             Finally
                 dr.Close()
             End Try
@@ -484,8 +484,8 @@ Partial Public Class ProcesoIntegracionContable
             MsgBox(ex.ToString)
             Try
                 myTrans.Rollback("IntegracionCobros")
-            Catch ex2 As SqlClient.SqlException
-                If Not myTrans.Connection Is Nothing Then
+            Catch ex2 As Exception
+                If Not myTrans Is Nothing AndAlso Not myTrans.Connection Is Nothing Then
                     Return "Ha ocurrido un error al iniciar la integración. Verifique los parametros!"
                 End If
             Finally

@@ -422,6 +422,23 @@ Public Class ProcesoIntegracionTests
         ' Pago: proveedor al debe, anticipo al proveedor (1201) al haber; cobro: anticipo del cliente (2301) al debe, cliente al haber.
         Assert.Equal("1201 0 30000|2101 30000 0", PropuestaDe("CODAPLICACION", 4260))
         Assert.Equal("1301 0 20000|2301 20000 0", PropuestaDe("CODAPLICACIONC", 4261))
+        ' Un cobro aplicado a dos facturas queda unido con las dos: otra corrida no lo vuelve a pasar.
+        Maestros(740)
+        Cobranza(7400, 740, "20/02/2026", 1, 1, 30000, 0)
+        Ejecutar("INSERT INTO APLICACIONRECIBO(CODAPLICACION, CODCOBRANZA, CODAFECTADA, FECHAAPLICACION, IMPMONCOBRO, COTIZACION1REC) VALUES(7400, 7400, 7400, '20/02/2026', 10000, 1) " & _
+            "INSERT INTO APLICACIONRECIBO(CODAPLICACION, CODCOBRANZA, CODAFECTADA, FECHAAPLICACION, IMPMONCOBRO, COTIZACION1REC) VALUES(7400, 7400, 7401, '20/02/2026', 20000, 1)")
+        proceso.CobrosAClientesAplicacion(1, 1, 0, 0, 1, 740, 0, Fecha("20/02/2026"), 1)
+        proceso.CobrosAClientesAplicacion(1, 1, 0, 0, 1, 740, 0, Fecha("20/02/2026"), 1)
+        Assert.Equal("1301 0 30000|2301 30000 0", PropuestaDe("CODAPLICACIONC", 7400))
+        ' Resumido por día: cada cliente lleva al debe su propia cuenta de anticipos.
+        Cobranza(7401, 740, "21/02/2026", 1, 1, 10000, 0)
+        Cobranza(7402, 740, "21/02/2026", 1, 1, 5000, 0)
+        Ejecutar("IF NOT EXISTS (SELECT * FROM CLIENTES WHERE CODCLIENTE = 7400) INSERT INTO CLIENTES(CODCLIENTE, CODEMPRESA, NUMCLIENTE, APELLIDO, NOMBRE, CODPLANCUENTA, " & _
+            "CODPLANCTAANTICIPO, CODTIPOCLIENTE) VALUES(7400, 1, '7400', 'CLIENTE', 'DOS', 1302, 2302, 400) UPDATE COBRANZAS SET CODCLIENTE = 7400 WHERE CODCOBRANZA = 7402 " & _
+            "INSERT INTO APLICACIONRECIBO(CODAPLICACION, CODCOBRANZA, CODAFECTADA, FECHAAPLICACION, IMPMONCOBRO, COTIZACION1REC) VALUES(7401, 7401, 7402, '21/02/2026', 10000, 1) " & _
+            "INSERT INTO APLICACIONRECIBO(CODAPLICACION, CODCOBRANZA, CODAFECTADA, FECHAAPLICACION, IMPMONCOBRO, COTIZACION1REC) VALUES(7402, 7402, 7403, '21/02/2026', 5000, 1)")
+        proceso.CobrosAClientesAplicacion(1, 1, 0, 0, 1, 740, 0, Fecha("21/02/2026"), 2)
+        Assert.Equal("1301 0 10000|1302 0 5000|2301 10000 0|2302 5000 0", PropuestaDe("CODAPLICACIONC", 7401))
     End Sub
 
     <Fact>

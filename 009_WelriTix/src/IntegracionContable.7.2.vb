@@ -142,7 +142,7 @@ Partial Public Class IntegracionContable
             Catch ex As Exception
                 Throw
             Finally
-                dr1.Close()
+                If dr1 IsNot Nothing Then dr1.Close()
             End Try
 
             If sql = "" Then
@@ -175,8 +175,8 @@ Partial Public Class IntegracionContable
         Catch ex As Exception
             Try
                 myTrans.Rollback("IntegracionCostoCompras")
-            Catch ex2 As SqlException
-                If Not myTrans.Connection Is Nothing Then
+            Catch ex2 As Exception
+                If Not myTrans Is Nothing AndAlso Not myTrans.Connection Is Nothing Then
                     Return "Ha ocurrido un error al iniciar la integración. Verifique los parametros!"
                 End If
             Finally
@@ -321,7 +321,7 @@ Partial Public Class IntegracionContable
             Catch ex As Exception
                 Throw
             Finally
-                dr1.Close()
+                If dr1 IsNot Nothing Then dr1.Close()
             End Try
 
             If sql = "" Then
@@ -355,8 +355,8 @@ Partial Public Class IntegracionContable
             MsgBox(ex.ToString)
             Try
                 myTrans.Rollback("IntegracionCostoVentas")
-            Catch ex2 As SqlException
-                If Not myTrans.Connection Is Nothing Then
+            Catch ex2 As Exception
+                If Not myTrans Is Nothing AndAlso Not myTrans.Connection Is Nothing Then
                     Return "Ha ocurrido un error al iniciar la integración. Verifique los parametros!"
                 End If
             Finally

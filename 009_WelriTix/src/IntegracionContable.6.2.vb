@@ -227,7 +227,7 @@ Partial Public Class IntegracionContable
                 Catch ex As Exception
                     Throw
                 Finally
-                    dr1.Close()
+                    If dr1 IsNot Nothing Then dr1.Close()
                 End Try
                 codigoCab += 1
                 numVenta += 1

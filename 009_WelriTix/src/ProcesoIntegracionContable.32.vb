@@ -97,13 +97,13 @@ Partial Public Class ProcesoIntegracionContable
             dr = cmd.ExecuteReader()
             Dim sw As String
             sw = 0
-            ' A failure while reading the result is shown but not rethrown, so the commit below
-            ' still runs.
+            ' A failure while reading the result goes to the rollback, so the commit below
+            ' does not run.
             Try
                 dr.Read()
                 sw = dr.Item("mensaje")
             Catch ex As Exception
-                MsgBox(ex.ToString)
+                Throw
             Finally
                 ' The reader must be closed before Commit, because an open reader blocks further
                 ' use of the connection.
@@ -123,8 +123,8 @@ Partial Public Class ProcesoIntegracionContable
             Try
                 myTrans.Rollback("IntegracionContableVentas")
 
-            Catch ex2 As SqlException
-                If myTrans.Connection IsNot Nothing Then
+            Catch ex2 As Exception
+                If myTrans IsNot Nothing AndAlso myTrans.Connection IsNot Nothing Then
                     Return "Ha ocurrido un error al iniciar la integración. Verifique los parametros!"
 
                 End If

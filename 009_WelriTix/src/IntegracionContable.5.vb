@@ -173,7 +173,7 @@ Partial Public Class IntegracionContable
             Catch ex As Exception
                 Throw
             Finally
-                dr1.Close()
+                If dr1 IsNot Nothing Then dr1.Close()
             End Try
 
             If sql = "" Then
@@ -202,8 +202,8 @@ Partial Public Class IntegracionContable
         Catch ex As Exception
             Try
                 myTrans.Rollback("IntegracionCostoCompras")
-            Catch exe As SqlException
-                If myTrans.Connection IsNot Nothing Then
+            Catch exe As Exception
+                If myTrans IsNot Nothing AndAlso myTrans.Connection IsNot Nothing Then
 
                     CostoCompras = "Ha ocurrido un error al iniciar la integración. Verifique los parametros!"
                     Exit Function
@@ -361,7 +361,7 @@ Partial Public Class IntegracionContable
             Catch ex As Exception
                 Throw
             Finally
-                dr1.Close()
+                If dr1 IsNot Nothing Then dr1.Close()
             End Try
 
             If sql = "" Then
@@ -391,8 +391,8 @@ Partial Public Class IntegracionContable
             MsgBox(ex.ToString)
             Try
                 myTrans.Rollback("IntegracionCostoVentas")
-            Catch exe As SqlException
-                If myTrans.Connection IsNot Nothing Then
+            Catch exe As Exception
+                If myTrans IsNot Nothing AndAlso myTrans.Connection IsNot Nothing Then
 
                     CostoVentas = "Ha ocurrido un error al iniciar la integración. Verifique los parametros!"
                     Exit Function

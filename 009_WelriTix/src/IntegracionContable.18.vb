@@ -253,8 +253,8 @@ Partial Public Class IntegracionContable
             MsgBox(ex.ToString)
             Try
                 myTrans.Rollback("IntegracionContableVentas")
-            Catch ex1 As SqlException
-                If Not myTrans.Connection Is Nothing Then
+            Catch ex1 As Exception
+                If Not myTrans Is Nothing AndAlso Not myTrans.Connection Is Nothing Then
                     VentasStockFormaPago = "Ha ocurrido un error al iniciar la integración. Verifique los parametros!"
                     Exit Function
                 End If
@@ -357,8 +357,8 @@ Partial Public Class IntegracionContable
             MsgBox(ex.ToString)
             Try
                 myTrans.Rollback("IntegracionContableVentas")
-            Catch ex1 As SqlException
-                If Not myTrans.Connection Is Nothing Then
+            Catch ex1 As Exception
+                If Not myTrans Is Nothing AndAlso Not myTrans.Connection Is Nothing Then
                     VentasStockFormaPagoTorvelix = "Ha ocurrido un error al iniciar la integración. Verifique los parametros!"
                     Exit Function
                 End If

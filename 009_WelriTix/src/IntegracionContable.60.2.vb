@@ -173,7 +173,7 @@ Partial Public Class IntegracionContable
 				dr.Read()
 				contador = dr("CONTADOR")
 			Catch ex As Exception
-				MsgBox(ex.ToString)
+				Throw
 			Finally
 				dr.Close()
 			End Try
@@ -193,8 +193,8 @@ Partial Public Class IntegracionContable
 			MsgBox(ex.ToString)
 			Try
 				myTrans.Rollback("IntegracionTransfereciasCajas")
-			Catch ex2 As SqlClient.SqlException
-				If Not myTrans.Connection Is Nothing Then
+			Catch ex2 As Exception
+				If myTrans IsNot Nothing AndAlso Not myTrans.Connection Is Nothing Then
 					Return "Ha ocurrido un error al iniciar la integración. Verifique los parametros!"
 				End If
 			Finally

@@ -170,7 +170,7 @@ Partial Public Class ProcesoIntegracionContable
                 dr.Read()
                 registros = dr.Item("CONTADOR")
             Catch ex As Exception
-                MsgBox(ex.ToString)
+                Throw
             Finally
                 dr.Close()
             End Try
@@ -191,8 +191,8 @@ Partial Public Class ProcesoIntegracionContable
             Try
                 myTrans.Rollback("IntegracionTransfereciasCajas")
 
-            Catch ex2 As SqlException
-                If Not myTrans.Connection Is Nothing Then
+            Catch ex2 As Exception
+                If myTrans IsNot Nothing AndAlso Not myTrans.Connection Is Nothing Then
                     Return "Ha ocurrido un error al iniciar la integración. Verifique los parametros!"
                 End If
 

@@ -312,9 +312,9 @@ Namespace WelriTix
 
                 Try
                     myTrans.Rollback("Cheques")
-                Catch exRoll As SqlException
+                Catch exRoll As Exception
 
-                    If myTrans.Connection IsNot Nothing Then
+                    If myTrans IsNot Nothing AndAlso myTrans.Connection IsNot Nothing Then
 
                         Return "Ha ocurrido un error al iniciar la integración. Verifique los parametros!"
 

@@ -207,12 +207,12 @@ Public Class IntegracionContableTests
         Assert.Equal("1301 0 55000|1401 600 0|2411 5000 0|4306 50000 0|5301 0 600", PropuestaDe("CODDEVOLUCION", 5040))
         Assert.Equal("1104 55000 0|1401 0 50000|1411 0 5000", PropuestaDe("CODDEVOLUCIONCOMPRA", 5041))
         Assert.Equal(" Registros eliminados correctamente", TraspasarYRevertir("504", Function() integracion.EliminarAsientosDevoluciones(1, 1, "", Dia("D.FECHADEVOLUCION", "04/04/2026"))))
-        ' Por día, en dólares con dos decimales: el IVA se redondea como la mercadería y el asiento cuadra.
+        ' Por día, en dólares con dos decimales, pasados a la moneda principal con la cotización de la devolución: el IVA se redondea como la mercadería y el asiento cuadra.
         Ejecutar("INSERT INTO DEVOLUCIONCOMPRA(CODDEVOLUCION, CODEMPRESA, CODSUCURSAL, CODPROVEEDOR, CODCOMPROBANTE, NUMDEVOLUCION, FECHADEVOLUCION, CODMONEDA, COTIZACION1, COTIZACION2, " & _
             "TOTALDEVOLUCION) VALUES(5042, 1, 504, 400, 400, '5042', '05/04/2026', 2, 7000, 1, 100.05) " & _
             "INSERT INTO DEVOLUCIONCOMPRADETALLE(CODDEVOLUCION, CODPRODUCTO, CANTIDADDEVUELTA, COSTOBRUTO, IVA) VALUES(5042, 400, 1, 100.05, 10)")
         Assert.Equal("Registros Generados...", integracion.DevolucionesDeCompras(1, 1, 15, 2, 1, 504, 0, Dia("D.FECHADEVOLUCION", "05/04/2026"), "", "", 2))
-        Assert.Equal("1401 0 90.95|1411 0 9.1|2101 100.05 0", PropuestaDe("CODDEVOLUCIONCOMPRA", 5042))
+        Assert.Equal("1401 0 636681.82|1411 0 63668.18|2101 700350 0", PropuestaDe("CODDEVOLUCIONCOMPRA", 5042))
     End Sub
 
     ''' <summary>El cliente 561 (cuenta 1302) y la nota de crédito 561 (cuenta 1105), para días con dos cuentas.</summary>

@@ -297,10 +297,10 @@ Partial Public Class IntegracionContable
                 " /* Cursor Detalle DEBE */ " & _
                 " DECLARE CURSORDETALLEDEBE CURSOR STATIC FOR " & _
                 " SELECT  MAX(PR.CODPLANCUENTA) AS  CUENTADEBE, " & _
-                " ISNULL((SELECT SUM(ROUND((COD.COSTOBRUTO * COD.CANTIDADDEVUELTA),@CANDECIMALES)) " & _
+                " ISNULL((SELECT SUM(ROUND((COD.COSTOBRUTO * COD.CANTIDADDEVUELTA * @COTIZACION1),@CANDECIMALES)) " & _
                 " FROM DEVOLUCIONCOMPRADETALLE COD " & _
                 " WHERE COD.CODDEVOLUCION = (DC.CODDEVOLUCION)AND COD.IVA = 0), 0) AS IMPORTEEXENTA, " & _
-                " ISNULL((SELECT SUM(ROUND(((COD.COSTOBRUTO * COD.CANTIDADDEVUELTA)), @CANDECIMALES)) " & _
+                " ISNULL((SELECT SUM(ROUND(((COD.COSTOBRUTO * COD.CANTIDADDEVUELTA * @COTIZACION1)), @CANDECIMALES)) " & _
                 " FROM DEVOLUCIONCOMPRADETALLE COD, IVA I " & _
                 " WHERE COD.CODDEVOLUCION = (DC.CODDEVOLUCION) " & _
                 " AND COD.IVA <> 0 AND COD.IVA = I.PORCENTAJEIVA AND I.CODEMPRESA =  @EMPRESA), 0) AS IMPORTEGRAVADA " & _
@@ -324,17 +324,17 @@ Partial Public Class IntegracionContable
                 " /* Cursor Detalle HABER */ " & _
                 " DECLARE CURSORDETALLE CURSOR STATIC FOR " & _
                 " SELECT 1 AS TIPO, MAX(CS.CUENTAMERCADERIA) AS CUENTAMERCADERIA, " & _
-                " ISNULL((SELECT SUM(ROUND((COD.COSTOBRUTO * COD.CANTIDADDEVUELTA),@CANDECIMALES)) " & _
+                " ISNULL((SELECT SUM(ROUND((COD.COSTOBRUTO * COD.CANTIDADDEVUELTA * @COTIZACION1),@CANDECIMALES)) " & _
                 " FROM DEVOLUCIONCOMPRADETALLE COD, PRODUCTOS CU " & _
                 " WHERE COD.CODDEVOLUCION = MAX(CD.CODDEVOLUCION) AND COD.CODPRODUCTO = CU.CODPRODUCTO " & _
                 " AND COD.IVA = 0 " & _
                 " AND CU.CUENTAMERCADERIA = MAX(CS.CUENTAMERCADERIA) ), 0) AS IMPORTEEXENTA, " & _
-                " ISNULL((SELECT SUM(ROUND(((COD.COSTOBRUTO * COD.CANTIDADDEVUELTA)), @CANDECIMALES)) " & _
+                " ISNULL((SELECT SUM(ROUND(((COD.COSTOBRUTO * COD.CANTIDADDEVUELTA * @COTIZACION1)), @CANDECIMALES)) " & _
                 " FROM DEVOLUCIONCOMPRADETALLE COD, PRODUCTOS CU, IVA I " & _
                 " WHERE COD.CODDEVOLUCION = MAX(CD.CODDEVOLUCION) AND COD.CODPRODUCTO = CU.CODPRODUCTO " & _
                 " AND COD.IVA <> 0 AND COD.IVA = I.PORCENTAJEIVA AND I.CODEMPRESA =  @EMPRESA " & _
                 " AND CU.CUENTAMERCADERIA = MAX(CS.CUENTAMERCADERIA) ), 0) - " & _
-                " ISNULL((SELECT SUM(ROUND(((COD.COSTOBRUTO * COD.CANTIDADDEVUELTA) / I.COHEFICIENTE * COD.IVA /100), @CANDECIMALES)) " & _
+                " ISNULL((SELECT SUM(ROUND(((COD.COSTOBRUTO * COD.CANTIDADDEVUELTA * @COTIZACION1) / I.COHEFICIENTE * COD.IVA /100), @CANDECIMALES)) " & _
                 " FROM DEVOLUCIONCOMPRADETALLE COD, PRODUCTOS CU, IVA I " & _
                 " WHERE COD.CODDEVOLUCION = MAX(CD.CODDEVOLUCION) AND COD.CODPRODUCTO = CU.CODPRODUCTO " & _
                 " AND COD.IVA <> 0 AND COD.IVA = I.PORCENTAJEIVA AND I.CODEMPRESA =  @EMPRESA " & _
@@ -347,7 +347,7 @@ Partial Public Class IntegracionContable
                 " SELECT 2 AS TIPO, " & _
                 " MAX(I.CUENTAHABER)  AS CUENTAMERCADERIA, " & _
                 " 0 AS IMPORTEEXENTA, " & _
-                " SUM(ROUND((((COD.COSTOBRUTO * COD.CANTIDADDEVUELTA) / I.COHEFICIENTE) * COD.IVA / 100),@CANDECIMALES)) AS IMPORTEGRAVADA " & _
+                " SUM(ROUND((((COD.COSTOBRUTO * COD.CANTIDADDEVUELTA * @COTIZACION1) / I.COHEFICIENTE) * COD.IVA / 100),@CANDECIMALES)) AS IMPORTEGRAVADA " & _
                 " FROM DEVOLUCIONCOMPRA C, DEVOLUCIONCOMPRADETALLE COD, PRODUCTOS P, IVA I " & _
                 " WHERE C.CODDEVOLUCION = COD.CODDEVOLUCION " & _
                 " AND COD.CODPRODUCTO = P.CODPRODUCTO " & _
@@ -514,7 +514,7 @@ Partial Public Class IntegracionContable
                 dr.Read()
                 ContadorLong = CLng(dr.Item("CONTADOR"))
             Catch ex As Exception
-                MsgBox(ex.ToString)
+                Throw
             Finally
                 dr.Close()
             End Try
@@ -533,8 +533,8 @@ Partial Public Class IntegracionContable
             MsgBox(ex.ToString)
             Try
                 myTrans.Rollback("IntegracionDevolCompra")
-            Catch excR As System.Data.SqlClient.SqlException
-                If Not myTrans.Connection Is Nothing Then
+            Catch excR As Exception
+                If Not myTrans Is Nothing AndAlso Not myTrans.Connection Is Nothing Then
                     Return "Ha ocurrido un error al iniciar la integración. Verifique los parametros!"
                 End If
             Finally

@@ -537,8 +537,8 @@ Public Function ComprasStock(ByVal codEmpresa As Long, ByVal codUsuario As Long,
             Try
                 myTrans.Rollback("IntegracionContableCompras")
 
-            Catch exSQL As SqlException
-                If myTrans.Connection IsNot Nothing Then
+            Catch exSQL As Exception
+                If myTrans IsNot Nothing AndAlso myTrans.Connection IsNot Nothing Then
                     Return "Ha ocurrido un error al iniciar la integración. Verifique los parametros!"
                 End If
             Finally

@@ -275,7 +275,7 @@ Partial Public Class IntegracionContable
 
         sql = sql & "  " & vbCrLf
 
-        sql = sql & "       ISNULL((SELECT ROUND( SUM(  (((COD.COSTOBRUTO*ISNULL(COD.[DESC],0))/100 )) * COD.CANTIDADCOMPRA    ) ,0)    " & vbCrLf
+        sql = sql & "       ISNULL((SELECT ROUND( SUM(  (((COD.COSTOBRUTO*ISNULL(COD.[DESC],0))/100 )) * COD.CANTIDADCOMPRA    ) ,@CANDECIMALES)    " & vbCrLf
         sql = sql & "       FROM COMPRASDETALLE COD with (NOLOCK), PRODUCTOS PR with (NOLOCK)  " & vbCrLf
         sql = sql & "       WHERE(COD.CODPRODUCTO = PR.CODPRODUCTO)    " & vbCrLf
         sql = sql & "       AND COD.IVA = 0 AND COD.CODCOMPRA IN(SELECT INCLUYE FROM @TABLA WHERE CODCOMPRA = @CODCOMPRA) " & vbCrLf
@@ -291,7 +291,7 @@ Partial Public Class IntegracionContable
         sql = sql & "           AND PR.CUENTAMERCADERIA = P.CUENTAMERCADERIA), 0) AS IMPORTEGRAVADA, " & vbCrLf
         sql = sql & "  " & vbCrLf
 
-        sql = sql & "           ISNULL((SELECT ROUND( SUM(  ((((COD.COSTOBRUTO*ISNULL(COD.[DESC],0))/100 ))* COD.CANTIDADCOMPRA)    ) ,0)  " & vbCrLf
+        sql = sql & "           ISNULL((SELECT ROUND( SUM(  ((((COD.COSTOBRUTO*ISNULL(COD.[DESC],0))/100 ))* COD.CANTIDADCOMPRA)    ) ,@CANDECIMALES)  " & vbCrLf
         sql = sql & "           FROM COMPRASDETALLE COD with (NOLOCK),  IVA I with (NOLOCK), PRODUCTOS PR  with (NOLOCK) " & vbCrLf
         sql = sql & "           WHERE COD.CODPRODUCTO = PR.CODPRODUCTO AND COD.IVA <> 0 " & vbCrLf
         sql = sql & "           AND COD.IVA = I.PORCENTAJEIVA AND I.CODEMPRESA = @EMPRESA " & vbCrLf
@@ -536,14 +536,14 @@ Partial Public Class IntegracionContable
         sql = sql & "  " & vbCrLf
 
         sql = sql & "   /*  por el descuento */ " & vbCrLf
-        sql = sql & "   IF @DESCUENTOEXENTADETALLE > 0 OR @DESCUENTOGRAVADADETALLE > 0 " & vbCrLf
+        sql = sql & "   IF @TOTALDESCUENTOEXE > 0 OR @TOTALDESCUENTOGRA > 0 " & vbCrLf
         sql = sql & "   BEGIN " & vbCrLf
-        sql = sql & "       SET @TOTALFORMACOBRO = @TOTALFORMACOBRO + @DESCUENTOEXENTADETALLE + @DESCUENTOGRAVADADETALLE " & vbCrLf
+        sql = sql & "       SET @TOTALFORMACOBRO = @TOTALFORMACOBRO + @TOTALDESCUENTOEXE + @TOTALDESCUENTOGRA " & vbCrLf
         sql = sql & "       SET @CONLINEA = @CONLINEA + 1 " & vbCrLf
         sql = sql & "       INSERT INTO CONCOMPRASDETALLE(CODCONCOMPRA, CONLINEA, CODPLANCUENTA, " & vbCrLf
         sql = sql & "       IMPORTEEXENTO,IMPORTENETOGRAVADO, TIPOMOVIMIENTO, COMENTARIO) " & vbCrLf
-        sql = sql & "       VALUES (@CODCONCOMPRA,@CONLINEA, @CUENTAHABERDESCUENTO, @DESCUENTOEXENTADETALLE, " & vbCrLf
-        sql = sql & "       @DESCUENTOGRAVADADETALLE, 1 ,@COMENTARIOH) " & vbCrLf
+        sql = sql & "       VALUES (@CODCONCOMPRA,@CONLINEA, @CUENTAHABERDESCUENTO, @TOTALDESCUENTOEXE, " & vbCrLf
+        sql = sql & "       @TOTALDESCUENTOGRA, 1 ,@COMENTARIOH) " & vbCrLf
         sql = sql & "   END " & vbCrLf
 
         sql = sql & "   SET @DIFERENCIA = @TOTALDEBE - @TOTALFORMACOBRO " & vbCrLf
@@ -619,8 +619,8 @@ Partial Public Class IntegracionContable
             MsgBox(ex.ToString)
             Try
                 myTrans.Rollback("IntegracionContableCompras")
-            Catch exro As SqlException
-                If myTrans.Connection IsNot Nothing Then
+            Catch exro As Exception
+                If myTrans IsNot Nothing AndAlso myTrans.Connection IsNot Nothing Then
                     Return "Ha ocurrido un error al iniciar la integración. Verifique los parametros!"
                 End If
             Finally

@@ -402,7 +402,7 @@ Partial Public Class ProcesoIntegracionContable
         " BEGIN " & vbCrLf & _
         " /*(Haber)  conventas detalle por la diferencia entre el costo total importado y el total de la factura de origen */ " & vbCrLf & _
         " SET @CUENTACOMPRADETALLE = (SELECT CUENTAIMPORTACION FROM CONFIGURACION WHERE CODEMPRESA = @EMPRESA) " & vbCrLf & _
-        " SET @IMPORTEGRAVADADETALLE =    @TOTALGRA +  @IMPORTEEXENTADETALLE - @TCOMPRA " & vbCrLf & _
+        " SET @IMPORTEGRAVADADETALLE =    @TOTALGRA +  @TOTALEXE - @TCOMPRA " & vbCrLf & _
         " SET @TOTALEXE = 0 " & vbCrLf & _
         " SET @CONLINEA = @CONLINEA + 1 " & vbCrLf & _
         " INSERT INTO CONCOMPRASDETALLE(CODCONCOMPRA, CONLINEA, CODPLANCUENTA, IMPORTEEXENTO, " & vbCrLf & _

@@ -410,7 +410,7 @@ Partial Public Class IntegracionContable
        & " /*(Haber)  conventas detalle por la diferencia entre el costo total importado y el total de la factura de origen */ " _
        & " SET @CUENTACOMPRADETALLE = (SELECT CUENTAIMPORTACION FROM CONFIGURACION WHERE CODEMPRESA = @EMPRESA) " _
        & " /*SET @IMPORTEGRAVADADETALLE =   @TOTALGRA +  @IMPORTEEXENTADETALLE - @TCOMPRA */" _
-       & " SET @IMPORTEGRAVADADETALLE =   @TOTALGRA +  @IMPORTEEXENTADETALLE - @TOTALHABER " _
+       & " SET @IMPORTEGRAVADADETALLE =   @TOTALGRA +  @TOTALEXE - @TOTALHABER " _
        & " SET @TOTALEXE = 0 " _
        & " SET @CONLINEA = @CONLINEA + 1 " _
        & " INSERT INTO CONCOMPRASDETALLE(CODCONCOMPRA, CONLINEA, CODPLANCUENTA, IMPORTEEXENTO, " _

@@ -314,7 +314,7 @@ Partial Public Class IntegracionContable
                 & "FROM DEBITOS D, TIPODEBITO TD " & vbNewLine _
                 & "WHERE D.CODTIPODEBITO = TD.CODTIPODEBITO " & vbNewLine _
                 & "AND TD.CODPLANCUENTA IS NULL " & vbNewLine _
-                & "AND D.CODEMPRESA = " & codEmpresa & " "
+                & "AND D.CODEMPRESA = " & codEmpresa & " " & condiciones
 
         Try
             da = New SqlDataAdapter(sql, cnn)
@@ -461,11 +461,12 @@ Partial Public Class IntegracionContable
                 While dr1.Read
                     cbremesa = dr1(parametro.ToUpper)
                 End While
-            Catch ex As Exception
+            Catch ex As InvalidCastException
             Finally
                 dr1.Close()
             End Try
         Catch ex As Exception
+            MsgBox(ex.ToString)
         End Try
         Return cbremesa
     End Function

@@ -266,7 +266,7 @@ Partial Public Class IntegracionContable
         "FROM DEBITOS D, TIPODEBITO TD " & _
         "WHERE D.CODTIPODEBITO = TD.CODTIPODEBITO " & _
         "AND TD.CODPLANCUENTA IS NULL " & _
-        "AND D.CODEMPRESA = " & codEmpresa & " "
+        "AND D.CODEMPRESA = " & codEmpresa & " " & condiciones
         Try
             da = New SqlDataAdapter(sql, cnn)
             da.Fill(dt)
@@ -426,11 +426,12 @@ Partial Public Class IntegracionContable
                 While dr1.Read
                     CargarParametrosContables = CStr(dr1.Item(parametro.ToUpper))
                 End While
-            Catch ex As Exception
+            Catch ex As InvalidCastException
             Finally
                 dr1.Close()
             End Try
         Catch exs As Exception
+            MsgBox(exs.ToString)
         End Try
 
         Return CargarParametrosContables

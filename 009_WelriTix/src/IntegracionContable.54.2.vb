@@ -50,7 +50,7 @@ Partial Public Class IntegracionContable
             " SET @CONTADOR = 0 " & vbCrLf & _
             " SET @CODEMPRESA = " & codEmpresa & " " & vbCrLf & _
             " SET @CODUSUARIO =  " & codUsuario & " " & vbCrLf & _
-            " SET @CODCENTROCOSTO = (SELECT MAX(CODCENTRO) FROM COMPRAS WHERE ESTADO = 5 AND CODCOMPRADIF IS NOT NULL AND CODPAGODIF IS NOT NULL) " & vbCrLf & _
+            " SET @CODCENTROCOSTO = (SELECT MAX(CODCENTRO) FROM COMPRAS WHERE ESTADO = 5 AND CODCOMPRADIF IS NOT NULL AND CODPAGODIF IS NOT NULL AND CODEMPRESA = @CODEMPRESA) " & vbCrLf & _
             " SET @CANDECIMALESIMPORTE = " & candecimalesimporte & " " & vbCrLf & _
             " SET @CODMONEDAPRINCIPAL =  " & codMonedaPrincipal & " " & vbCrLf & _
             " SET @COTIZACION1P =  " & cotizacion1 & " " & vbCrLf & _
@@ -284,7 +284,7 @@ Partial Public Class IntegracionContable
                 contador = CType(dr.Item("CONTADOR"), Long)
 
             Catch ex As Exception
-                MsgBox(ex.ToString)
+                Throw
             Finally
                 dr.Close()
             End Try
@@ -308,8 +308,8 @@ Partial Public Class IntegracionContable
             MsgBox(ex.ToString)
             Try
                 myTrans.Rollback("IntegracionDifCambioMes")
-            Catch exR As SqlException
-                If Not myTrans.Connection Is Nothing Then
+            Catch exR As Exception
+                If Not myTrans Is Nothing AndAlso Not myTrans.Connection Is Nothing Then
 
                     Return "Ha ocurrido un error al iniciar la integración. Verifique los parametros!"
                 End If

@@ -47,7 +47,7 @@ Partial Public Class ProcesoIntegracionContable
               " SET @CONTADOR = 0 " & vbCrLf & _
               " SET @CODEMPRESA = " & codEmpresa & " " & vbCrLf & _
               " SET @CODUSUARIO =  " & codUsuario & " " & vbCrLf & _
-              " SET @CODCENTROCOSTO = (SELECT MAX(CODCENTRO) FROM COMPRAS WHERE ESTADO = 5 AND CODCOMPRADIF IS NOT NULL AND CODPAGODIF IS NOT NULL) " & vbCrLf & _
+              " SET @CODCENTROCOSTO = (SELECT MAX(CODCENTRO) FROM COMPRAS WHERE ESTADO = 5 AND CODCOMPRADIF IS NOT NULL AND CODPAGODIF IS NOT NULL AND CODEMPRESA = @CODEMPRESA) " & vbCrLf & _
               " SET @CANDECIMALESIMPORTE = " & candecimalesimporte & " " & vbCrLf & _
               " SET @CODMONEDAPRINCIPAL =  " & codMonedaPrincipal & " " & vbCrLf & _
               " SET @COTIZACION1P =  " & cotizacion1 & " " & vbCrLf & _
@@ -282,7 +282,7 @@ Partial Public Class ProcesoIntegracionContable
                 dr.Read()
                 contador = dr("CONTADOR")
             Catch ex As Exception
-                MsgBox(ex.ToString)
+                Throw
             Finally
                 dr.Close()
             End Try
@@ -298,8 +298,8 @@ Partial Public Class ProcesoIntegracionContable
             MsgBox(ex.ToString)
             Try
                 myTrans.Rollback("IntegracionDifCambioMes")
-            Catch ex1 As SqlException
-                If Not myTrans.Connection Is Nothing Then
+            Catch ex1 As Exception
+                If Not myTrans Is Nothing AndAlso Not myTrans.Connection Is Nothing Then
                     msg = "Ha ocurrido un error al iniciar la integración. Verifique los parametros!"
                     Return msg
                 End If

@@ -225,6 +225,7 @@ Partial Public Class IntegracionContable
             " WHERE  PR.CODEMPRESA = @EMPRESA " & _
             " " & condicionesRetencion & " " & _
             " AND ISNULL((SELECT (M.CODRETENCION) FROM MOVIASIENTOMOVI M WHERE M.CODRETENCION = (PR.CODRETEN)),0) = 0 " & _
+            " AND TC.CODPLANCUENTA IS NOT NULL AND PR.ESTADO = 0 " & _
             " GROUP BY PR.FECHAEMISION, S.CODSUCURSAL " & _
             " ORDER BY FECHARETEN, NUMSUCURSAL   " & _
             " SET @CODASIENTO = (SELECT ISNULL(MAX(CODASIENTO),0) + 1 FROM MOVIASIENTO) " & _
@@ -261,6 +262,7 @@ Partial Public Class IntegracionContable
             " WHERE  PR.CODEMPRESA = @EMPRESA " & _
             " " & condicionesRetencion & " " & _
             " AND ISNULL((SELECT (M.CODRETENCION) FROM MOVIASIENTOMOVI M WHERE M.CODRETENCION = (PR.CODRETEN)),0) = 0 " & _
+            " AND TC.CODPLANCUENTA IS NOT NULL AND PR.ESTADO = 0 " & _
             " AND PR.FECHAEMISION = @FECHARETEN " & _
             " AND S.CODSUCURSAL= @CODSUCURSAL  " & _
             " OPEN CURSORMOVIASIENTOMOVI " & _
@@ -418,6 +420,7 @@ Partial Public Class IntegracionContable
             " WHERE  PR.CODEMPRESA = @EMPRESA " & _
             " " & condicionesRetencion & " " & _
             " AND ISNULL((SELECT (M.CODRETENCION) FROM MOVIASIENTOMOVI M WHERE M.CODRETENCION = (PR.CODRETEN)),0) = 0 " & _
+            " AND TC.CODPLANCUENTA IS NOT NULL AND PR.ESTADO = 0 " & _
             " GROUP BY YEAR(PR.FECHAEMISION), MONTH(PR.FECHAEMISION), S.CODSUCURSAL " & _
             " ORDER BY FECHARETEN, NUMSUCURSAL   " & _
             " SET @CODASIENTO = (SELECT ISNULL(MAX(CODASIENTO),0) + 1 FROM MOVIASIENTO) " & _
@@ -453,6 +456,7 @@ Partial Public Class IntegracionContable
             " WHERE  PR.CODEMPRESA = @EMPRESA " & _
             " " & condicionesRetencion & " " & _
             " AND ISNULL((SELECT (M.CODRETENCION) FROM MOVIASIENTOMOVI M WHERE M.CODRETENCION = (PR.CODRETEN)),0) = 0 " & _
+            " AND TC.CODPLANCUENTA IS NOT NULL AND PR.ESTADO = 0 " & _
             " AND MONTH(PR.FECHAEMISION) = @MES " & _
             " AND YEAR(PR.FECHAEMISION) = YEAR(@FECHARETEN) AND S.CODSUCURSAL = @CODSUCURSAL  " & _
             " OPEN CURSORMOVIASIENTOMOVI " & _
@@ -573,7 +577,7 @@ Partial Public Class IntegracionContable
                 dr.Read()
                 cantidad = dr.Item("CONTADOR")
             Catch ex As Exception
-                MsgBox(ex.ToString)
+                Throw
             Finally
                 dr.Close()
             End Try
@@ -593,8 +597,8 @@ Partial Public Class IntegracionContable
             MsgBox(ex.ToString)
             Try
                 myTrans.Rollback("IntegracionRetencion")
-            Catch ex2 As SqlException
-                If myTrans.Connection IsNot Nothing Then
+            Catch ex2 As Exception
+                If myTrans IsNot Nothing AndAlso myTrans.Connection IsNot Nothing Then
                     Return "Ha ocurrido un error al iniciar la integración. Verifique los parametros!"
                 End If
             Finally

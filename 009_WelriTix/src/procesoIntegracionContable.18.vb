@@ -230,6 +230,7 @@ Partial Public Class ProcesoIntegracionContable
                   " WHERE  PR.CODEMPRESA = @EMPRESA " & _
                   " " & condicionesRetencion.Replace("FECHA", "PR.FECHA") & " " & _
                   " AND ISNULL((SELECT (M.CODRETENCION) FROM MOVIASIENTOMOVI M WHERE M.CODRETENCION = (PR.CODRETEN)),0) = 0 " & _
+                  " AND TC.CODPLANCUENTA IS NOT NULL AND PR.ESTADO = 0 " & _
                   " GROUP BY PR.FECHAEMISION, S.CODSUCURSAL " & _
                   " ORDER BY FECHARETEN, NUMSUCURSAL   " & _
                   " SET @CODASIENTO = (SELECT ISNULL(MAX(CODASIENTO),0) + 1 FROM MOVIASIENTO) " & _
@@ -266,6 +267,7 @@ Partial Public Class ProcesoIntegracionContable
                   " WHERE  PR.CODEMPRESA = @EMPRESA " & _
                   " " & condicionesRetencion.Replace("FECHA", "PR.FECHA") & " " & _
                   " AND ISNULL((SELECT (M.CODRETENCION) FROM MOVIASIENTOMOVI M WHERE M.CODRETENCION = (PR.CODRETEN)),0) = 0 " & _
+                  " AND TC.CODPLANCUENTA IS NOT NULL AND PR.ESTADO = 0 " & _
                   " AND PR.FECHAEMISION = @FECHARETEN " & _
                   " AND S.CODSUCURSAL= @CODSUCURSAL   " & _
                   " OPEN CURSORMOVIASIENTOMOVI " & _
@@ -424,6 +426,7 @@ Partial Public Class ProcesoIntegracionContable
                   " WHERE  PR.CODEMPRESA = @EMPRESA " & _
                   " " & condicionesRetencion.Replace("FECHA", "PR.FECHA") & " " & _
                   " AND ISNULL((SELECT (M.CODRETENCION) FROM MOVIASIENTOMOVI M WHERE M.CODRETENCION = (PR.CODRETEN)),0) = 0 " & _
+                  " AND TC.CODPLANCUENTA IS NOT NULL AND PR.ESTADO = 0 " & _
                   " GROUP BY YEAR(PR.FECHAEMISION), MONTH(PR.FECHAEMISION), S.CODSUCURSAL " & _
                   " ORDER BY FECHARETEN, NUMSUCURSAL   " & _
                   " SET @CODASIENTO = (SELECT ISNULL(MAX(CODASIENTO),0) + 1 FROM MOVIASIENTO) " & _
@@ -459,6 +462,7 @@ Partial Public Class ProcesoIntegracionContable
                   " WHERE  PR.CODEMPRESA = @EMPRESA " & _
                   " " & condicionesRetencion.Replace("FECHA", "PR.FECHA") & " " & _
                   " AND ISNULL((SELECT (M.CODRETENCION) FROM MOVIASIENTOMOVI M WHERE M.CODRETENCION = (PR.CODRETEN)),0) = 0 " & _
+                  " AND TC.CODPLANCUENTA IS NOT NULL AND PR.ESTADO = 0 " & _
                   " AND MONTH(PR.FECHAEMISION) = @MES " & _
                   " AND YEAR(PR.FECHAEMISION) = YEAR(@FECHARETEN) AND S.CODSUCURSAL = @CODSUCURSAL   " & _
                   " OPEN CURSORMOVIASIENTOMOVI " & _
@@ -581,7 +585,7 @@ Partial Public Class ProcesoIntegracionContable
                 dr.Read()
                 cont = dr.Item("CONTADOR")
             Catch ex As Exception
-                MsgBox(ex.ToString)
+                Throw
             Finally
                 dr.Close()
             End Try
@@ -600,8 +604,8 @@ Partial Public Class ProcesoIntegracionContable
             MsgBox(ex.ToString)
             Try
                 myTrans.Rollback("IntegracionRetencion")
-            Catch exSql As SqlException
-                If myTrans.Connection IsNot Nothing Then
+            Catch exSql As Exception
+                If myTrans IsNot Nothing AndAlso myTrans.Connection IsNot Nothing Then
                     Return "Ha ocurrido un error al iniciar la integración. Verifique los parametros!"
                 End If
             Finally

@@ -251,6 +251,12 @@ Public Class ProcesoIntegracionTests
             "VALUES(6621, 1, 662, 400, 400, '6621', '14/09/2026', '14/09/2026', 1, 1, 1, 1000, 0)")
         Assert.Equal("Se han Integrado 2 Comprobantes...", proceso.Retenciones(1, 1, 0, 0, 1, 662, Septiembres(662), 3, "30/09/2026"))
         Assert.Equal("1104 3000 0|2201 0 3000", PropuestaDe("CODRETENCION", 6620))
+        ' Un mes con solo una retención anulada no da un asiento vacío.
+        Maestros(731)
+        Ejecutar("DELETE FROM PAGORETENCION WHERE CODRETEN = 7300 " & _
+            "INSERT INTO PAGORETENCION(CODRETEN, CODEMPRESA, CODSUCURSAL, CODPROVEEDOR, CODCOMPROBANTE, NUMRETEN, FECHA, FECHAEMISION, CODMONEDA, COTIZACION1, COTIZACION2, IMPORTE, ESTADO) " & _
+            "VALUES(7300, 1, 731, 400, 400, '7300', '15/09/2026', '15/09/2026', 1, 1, 1, 2000, 1)")
+        Assert.Equal("No existen comprobantes para la integración!", proceso.Retenciones(1, 1, 0, 0, 1, 731, Septiembres(731), 3, "30/09/2026"))
     End Sub
 
     <Fact>

@@ -490,8 +490,8 @@ Partial Public Class IntegracionContable
             MsgBox(ex.ToString)
             Try
                 myTrans.Rollback("IntegracionPagos")
-            Catch ex2 As SqlException
-                If Not myTrans.Connection Is Nothing Then Return "Ha ocurrido un error al iniciar la integración. Verifique los parametros!"
+            Catch ex2 As Exception
+                If Not myTrans Is Nothing AndAlso Not myTrans.Connection Is Nothing Then Return "Ha ocurrido un error al iniciar la integración. Verifique los parametros!"
             Finally
             End Try
             Return "Ha ocurrido un error al iniciar la integración. Verifique los parametros!"

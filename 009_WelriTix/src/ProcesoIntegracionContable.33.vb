@@ -502,8 +502,8 @@ Partial Public Class ProcesoIntegracionContable
             MsgBox(ex.ToString)
             Try
                 myTrans.Rollback("IntegracionPagos")
-            Catch exe As SqlException
-                If myTrans.Connection IsNot Nothing Then
+            Catch exe As Exception
+                If myTrans IsNot Nothing AndAlso myTrans.Connection IsNot Nothing Then
                     Return "Ha ocurrido un error al iniciar la integración. Verifique los parametros!"
                 End If
             Finally

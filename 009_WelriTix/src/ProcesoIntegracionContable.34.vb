@@ -616,7 +616,7 @@ Partial Public Class ProcesoIntegracionContable
                 dr.Read()
                 registros = dr("CONTADOR")
             Catch ex As Exception
-                MsgBox(ex.ToString)
+                Throw
             Finally
                 dr.Close()
             End Try
@@ -641,8 +641,8 @@ Partial Public Class ProcesoIntegracionContable
             MsgBox(ex.ToString)
             Try
                 myTrans.Rollback("IntegracionCobros")
-            Catch exc1 As SqlException
-                If myTrans.Connection Is Nothing Then
+            Catch exc1 As Exception
+                If myTrans Is Nothing OrElse myTrans.Connection Is Nothing Then
                 Else
                     Return "Ha ocurrido un error al iniciar la integración. Verifique los parametros!"
                 End If

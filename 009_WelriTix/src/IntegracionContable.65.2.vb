@@ -646,7 +646,7 @@ Partial Public Class IntegracionContable
                 dr.Read()
                 contador = dr.Item("CONTADOR")
             Catch ex As Exception
-                MsgBox(ex.ToString)
+                Throw
             Finally
                 dr.Close()
             End Try
@@ -667,8 +667,8 @@ Partial Public Class IntegracionContable
             MsgBox(ex.ToString)
             Try
                 myTrans.Rollback("IntegracionCobros")
-            Catch ex1 As SqlException
-                If Not myTrans.Connection Is Nothing Then
+            Catch ex1 As Exception
+                If Not myTrans Is Nothing AndAlso Not myTrans.Connection Is Nothing Then
                     resultado = "Ha ocurrido un error al iniciar la integración. Verifique los parametros!"
                     Return resultado
                 End If

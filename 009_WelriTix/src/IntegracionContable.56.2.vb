@@ -321,6 +321,8 @@ Partial Public Class IntegracionContable
                 " AND OP.CODSUCURSAL = @CODSUCURSALOP " & vbCrLf & _
                 " " & condicionesProduccion & " " & vbCrLf & _
                 " AND (SELECT COUNT(M.CODORDENPRODCOCINADO) FROM MOVIASIENTOMOVI M WHERE M.CODORDENPRODCOCINADO = OP.CODORDENPROD) = 0 " & vbCrLf & _
+                " AND (SELECT COUNT(MPF.CODPRODUCTO) FROM ORDENPRODCOCINADOMP MPF INNER JOIN PRODUCTOS PPF ON MPF.CODPRODUCTOMP = PPF.CODPRODUCTO " & vbCrLf & _
+                " WHERE PPF.CUENTAMERCADERIA IS NULL AND MPF.CODORDENPROD = OP.CODORDENPROD) = 0 " & vbCrLf & _
                 " OPEN CURSORMOVIASIENTOMOVI " & vbCrLf & _
                 " FETCH NEXT FROM CURSORMOVIASIENTOMOVI INTO @CODORDENPROD " & vbCrLf & _
                 " WHILE @@FETCH_STATUS = 0 " & vbCrLf & _
@@ -503,6 +505,8 @@ Partial Public Class IntegracionContable
                 " AND OP.CODSUCURSAL = @CODSUCURSALOP " & vbCrLf & _
                 " " & condicionesProduccion & " " & vbCrLf & _
                 " AND (SELECT COUNT(M.CODORDENPRODCOCINADO) FROM MOVIASIENTOMOVI M WHERE M.CODORDENPRODCOCINADO = OP.CODORDENPROD) = 0 " & vbCrLf & _
+                " AND (SELECT COUNT(MPF.CODPRODUCTO) FROM ORDENPRODCOCINADOMP MPF INNER JOIN PRODUCTOS PPF ON MPF.CODPRODUCTOMP = PPF.CODPRODUCTO " & vbCrLf & _
+                " WHERE PPF.CUENTAMERCADERIA IS NULL AND MPF.CODORDENPROD = OP.CODORDENPROD) = 0 " & vbCrLf & _
                 " OPEN CURSORMOVIASIENTOMOVI " & vbCrLf & _
                 " FETCH NEXT FROM CURSORMOVIASIENTOMOVI INTO @CODORDENPROD " & vbCrLf & _
                 " WHILE @@FETCH_STATUS = 0 " & vbCrLf & _
@@ -545,7 +549,7 @@ Partial Public Class IntegracionContable
 
                 cont = CType(dr.Item("CONTADOR"), Long)
             Catch ex As Exception
-                MsgBox(ex.ToString)
+                Throw
             Finally
                 dr.Close()
             End Try
@@ -570,8 +574,8 @@ Partial Public Class IntegracionContable
             MsgBox(ex.ToString)
             Try
                 myTrans.Rollback("IntegracionOrdenProd.")
-            Catch ex2 As System.Data.SqlClient.SqlException
-                If myTrans.Connection IsNot Nothing Then
+            Catch ex2 As Exception
+                If myTrans IsNot Nothing AndAlso myTrans.Connection IsNot Nothing Then
                     Return "Ha ocurrido un error al iniciar la integración. Verifique los parametros!"
                 End If
             Finally

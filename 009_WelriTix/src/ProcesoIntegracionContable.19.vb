@@ -1559,7 +1559,7 @@ Partial Public Class ProcesoIntegracionContable
                 dr.Read()
                 contador = dr("CONTADOR")
             Catch ex As Exception
-                MsgBox(ex.ToString)
+                Throw
             Finally
                 dr.Close()
             End Try

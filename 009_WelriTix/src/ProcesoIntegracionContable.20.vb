@@ -313,6 +313,8 @@ Partial Public Class ProcesoIntegracionContable
                   " AND OP.CODSUCURSAL = @CODSUCURSALOP " & _
                   " " & condicionesProduccion.Replace("FECHA", "OP.FECHAOP") & "" & _
                   " AND (SELECT COUNT(CODORDENPRODUCCION) FROM MOVIASIENTOMOVI WHERE CODORDENPRODUCCION = OP.CODORDENPRODUCCION) = 0 " & _
+                  " AND (SELECT COUNT(MPF.CODPRODUCTOMATERIAPRIMA) FROM ORDENPRODUCCIONMATERIAPRIMA MPF INNER JOIN PRODUCTOS PPF ON MPF.CODPRODUCTOMATERIAPRIMA = PPF.CODPRODUCTO " & _
+                  " WHERE PPF.CUENTAMERCADERIA IS NULL AND MPF.CODORDENPRODUCCION = OP.CODORDENPRODUCCION) = 0 " & _
                   " OPEN CURSORMOVIASIENTOMOVI " & _
                   " FETCH NEXT FROM CURSORMOVIASIENTOMOVI INTO @CODORDENPRODUCCION " & _
                   " WHILE @@FETCH_STATUS = 0 " & _
@@ -496,6 +498,8 @@ Partial Public Class ProcesoIntegracionContable
                   " AND OP.CODSUCURSAL = @CODSUCURSALOP " & _
                   " " & condicionesProduccion.Replace("FECHA", "OP.FECHAOP") & "" & _
                   " AND (SELECT COUNT(CODORDENPRODUCCION) FROM MOVIASIENTOMOVI WHERE CODORDENPRODUCCION = OP.CODORDENPRODUCCION) = 0 " & _
+                  " AND (SELECT COUNT(MPF.CODPRODUCTOMATERIAPRIMA) FROM ORDENPRODUCCIONMATERIAPRIMA MPF INNER JOIN PRODUCTOS PPF ON MPF.CODPRODUCTOMATERIAPRIMA = PPF.CODPRODUCTO " & _
+                  " WHERE PPF.CUENTAMERCADERIA IS NULL AND MPF.CODORDENPRODUCCION = OP.CODORDENPRODUCCION) = 0 " & _
                   " OPEN CURSORMOVIASIENTOMOVI " & _
                   " FETCH NEXT FROM CURSORMOVIASIENTOMOVI INTO @CODORDENPRODUCCION " & _
                   " WHILE @@FETCH_STATUS = 0 " & _
@@ -536,7 +540,7 @@ Partial Public Class ProcesoIntegracionContable
                 dr.Read()
                 totalVentas = dr("CONTADOR")
             Catch ex As Exception
-                MsgBox(ex.ToString)
+                Throw
             Finally
                 dr.Close()
                 If cmd.Parameters.Contains("@FECHAHASTA") Then cmd.Parameters.RemoveAt("@FECHAHASTA")
@@ -555,8 +559,8 @@ Partial Public Class ProcesoIntegracionContable
             MsgBox(ex.ToString)
             Try
                 myTrans.Rollback("IntegracionOrdenProd.")
-            Catch ex2 As SqlException
-                If myTrans.Connection IsNot Nothing Then
+            Catch ex2 As Exception
+                If myTrans IsNot Nothing AndAlso myTrans.Connection IsNot Nothing Then
                     Return "Ha ocurrido un error al iniciar la integración. Verifique los parametros!"
                 End If
             Finally

@@ -326,6 +326,8 @@ Partial Public Class ProcesoIntegracionContable
                   " AND OP.CODSUCURSAL = @CODSUCURSALOP " & _
                   " " & condicionesProduccion.Replace("FECHA", "OP.FECHAOP") & " " & _
                   " AND (SELECT COUNT(M.CODORDENPRODUCCIONDERIVADO) FROM MOVIASIENTOMOVI M WHERE M.CODORDENPRODUCCIONDERIVADO = OP.CODORDENPRODUCCION) = 0 " & _
+                  " AND (SELECT COUNT(MPF.CODPRODUCTOMATERIAPRIMA) FROM ORDENPRODUCCIONDERIVADOMATERIAPRIMA MPF INNER JOIN PRODUCTOS PPF ON MPF.CODPRODUCTOMATERIAPRIMA = PPF.CODPRODUCTO " & _
+                  " WHERE PPF.CUENTAMERCADERIA IS NULL AND MPF.CODORDENPRODUCCION = OP.CODORDENPRODUCCION) = 0 " & _
                   " OPEN CURSORMOVIASIENTOMOVI " & _
                   " FETCH NEXT FROM CURSORMOVIASIENTOMOVI INTO @CODORDENPRODUCCION " & _
                   " WHILE @@FETCH_STATUS = 0 " & _
@@ -512,6 +514,8 @@ Partial Public Class ProcesoIntegracionContable
                   " AND OP.CODSUCURSAL = @CODSUCURSALOP " & _
                   " " & condicionesProduccion.Replace("FECHA", "OP.FECHAOP") & " " & _
                   " AND (SELECT COUNT(CODORDENPRODUCCIONDERIVADO) FROM MOVIASIENTOMOVI M WHERE M.CODORDENPRODUCCIONDERIVADO = OP.CODORDENPRODUCCION) = 0 " & _
+                  " AND (SELECT COUNT(MPF.CODPRODUCTOMATERIAPRIMA) FROM ORDENPRODUCCIONDERIVADOMATERIAPRIMA MPF INNER JOIN PRODUCTOS PPF ON MPF.CODPRODUCTOMATERIAPRIMA = PPF.CODPRODUCTO " & _
+                  " WHERE PPF.CUENTAMERCADERIA IS NULL AND MPF.CODORDENPRODUCCION = OP.CODORDENPRODUCCION) = 0 " & _
                   " OPEN CURSORMOVIASIENTOMOVI " & _
                   " FETCH NEXT FROM CURSORMOVIASIENTOMOVI INTO @CODORDENPRODUCCION " & _
                   " WHILE @@FETCH_STATUS = 0 " & _
@@ -552,7 +556,6 @@ Partial Public Class ProcesoIntegracionContable
                     contador = dr("CONTADOR")
 
                 Catch ex As Exception
-                    MsgBox(ex.ToString)
                     Throw
                 Finally
                     dr.Close()
@@ -572,8 +575,8 @@ Partial Public Class ProcesoIntegracionContable
                 MsgBox(ex.ToString)
                 Try
                     myTrans.Rollback("IntegracionOrdenProd.")
-                Catch ex1 As SqlClient.SqlException
-                    If Not myTrans.Connection Is Nothing Then
+                Catch ex1 As Exception
+                    If Not myTrans Is Nothing AndAlso Not myTrans.Connection Is Nothing Then
                         Return "Ha ocurrido un error al iniciar la integración. Verifique los parametros!"
                     End If
                 Finally

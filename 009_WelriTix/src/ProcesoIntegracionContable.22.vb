@@ -537,7 +537,7 @@ Partial Public Class ProcesoIntegracionContable
                 dr.Read()
                 numero = dr("CONTADOR")
             Catch ex As Exception
-                MsgBox(ex.ToString)
+                Throw
             Finally
                 dr.Close()
             End Try

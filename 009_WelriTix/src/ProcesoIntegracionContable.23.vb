@@ -323,6 +323,8 @@ Partial Public Class ProcesoIntegracionContable
             sql = sql & " AND OP.CODSUCURSAL = @CODSUCURSALOP " & vbNewLine
             sql = sql & " " & condicionesProduccion.Replace("FECHA", "OP.FECHAOP") & " " & vbNewLine
             sql = sql & " AND (SELECT COUNT(M.CODORDENPRODCOCINADO) FROM MOVIASIENTOMOVI M WHERE M.CODORDENPRODCOCINADO = OP.CODORDENPROD) = 0 " & vbNewLine
+            sql = sql & " AND (SELECT COUNT(MPF.CODPRODUCTO) FROM ORDENPRODCOCINADOMP MPF INNER JOIN PRODUCTOS PPF ON MPF.CODPRODUCTOMP = PPF.CODPRODUCTO " & vbNewLine
+            sql = sql & " WHERE PPF.CUENTAMERCADERIA IS NULL AND MPF.CODORDENPROD = OP.CODORDENPROD) = 0 " & vbNewLine
             sql = sql & " OPEN CURSORMOVIASIENTOMOVI " & vbNewLine
             sql = sql & " FETCH NEXT FROM CURSORMOVIASIENTOMOVI INTO @CODORDENPROD " & vbNewLine
             sql = sql & " WHILE @@FETCH_STATUS = 0 " & vbNewLine
@@ -511,6 +513,8 @@ Partial Public Class ProcesoIntegracionContable
             sql = sql & " AND OP.CODSUCURSAL = @CODSUCURSALOP " & vbNewLine
             sql = sql & " " & condicionesProduccion.Replace("FECHA", "OP.FECHAOP") & " " & vbNewLine
             sql = sql & " AND (SELECT COUNT(M.CODORDENPRODCOCINADO) FROM MOVIASIENTOMOVI M WHERE M.CODORDENPRODCOCINADO = OP.CODORDENPROD) = 0 " & vbNewLine
+            sql = sql & " AND (SELECT COUNT(MPF.CODPRODUCTO) FROM ORDENPRODCOCINADOMP MPF INNER JOIN PRODUCTOS PPF ON MPF.CODPRODUCTOMP = PPF.CODPRODUCTO " & vbNewLine
+            sql = sql & " WHERE PPF.CUENTAMERCADERIA IS NULL AND MPF.CODORDENPROD = OP.CODORDENPROD) = 0 " & vbNewLine
             sql = sql & " OPEN CURSORMOVIASIENTOMOVI " & vbNewLine
             sql = sql & " FETCH NEXT FROM CURSORMOVIASIENTOMOVI INTO @CODORDENPROD " & vbNewLine
             sql = sql & " WHILE @@FETCH_STATUS = 0 " & vbNewLine
@@ -546,7 +550,7 @@ Partial Public Class ProcesoIntegracionContable
                 dr.Read()
                 cant = dr("CONTADOR")
             Catch ex As Exception
-                MsgBox(ex.ToString)
+                Throw
             Finally
                 dr.Close()
             End Try
@@ -568,8 +572,8 @@ Partial Public Class ProcesoIntegracionContable
             MsgBox(ex.ToString)
             Try
                 myTrans.Rollback("IntegracionOrdenProd.")
-            Catch ex1 As SqlException
-                If Not myTrans.Connection Is Nothing Then
+            Catch ex1 As Exception
+                If Not myTrans Is Nothing AndAlso Not myTrans.Connection Is Nothing Then
                     Return "Ha ocurrido un error al iniciar la integración. Verifique los parametros!"
                 End If
             Finally

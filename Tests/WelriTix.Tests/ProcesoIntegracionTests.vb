@@ -314,6 +314,21 @@ Public Class ProcesoIntegracionTests
         Assert.Equal("Se han Integrado 1 Comprobantes...", proceso.OrdenProduccionFabrica(1, 1, 28, 0, 1, 687, 0, Fecha("16/02/2026") & "AND OP.CODSUCURSAL = 687 ", 2, "16/02/2026"))
         Assert.Equal("1401 1700 0|1402 0 1700", PropuestaDe("CODORDENPRODUCCIONFABRICA", 4235))
         Assert.Equal("0", Texto("SELECT COUNT(*) FROM MOVIASIENTOMOVI WHERE CODORDENPRODUCCIONFABRICA = 4234"))
+        ' Lo mismo en balanceados, derivados y cocinados: la orden 7800 no se une al asiento de la 7801.
+        Maestros(780)
+        For Each tablas As String() In New String()() {New String() {"ORDENPRODUCCION", "ORDENPRODUCCIONMATERIAPRIMA", "CODORDENPRODUCCION", "CODPRODUCTOMATERIAPRIMA"}, _
+                New String() {"ORDENPRODUCCIONDERIVADO", "ORDENPRODUCCIONDERIVADOMATERIAPRIMA", "CODORDENPRODUCCION", "CODPRODUCTOMATERIAPRIMA"}, New String() {"ORDENPRODCOCINADO", "ORDENPRODCOCINADOMP", "CODORDENPROD", "CODPRODUCTOMP"}}
+            Ejecutar(String.Format("INSERT INTO {0}({2}, CODEMPRESA, CODSUCURSAL, NUMEROOP, FECHAOP, CODMONEDA, COTIZACION1, COTIZACION2) VALUES(7800, 1, 780, '7800', '16/02/2026', 1, 1, 1) " & _
+                "INSERT INTO {0}({2}, CODEMPRESA, CODSUCURSAL, NUMEROOP, FECHAOP, CODMONEDA, COTIZACION1, COTIZACION2) VALUES(7801, 1, 780, '7801', '16/02/2026', 1, 1, 1) " & _
+                "INSERT INTO {1}({2}, CODPRODUCTO, {3}, CANTIDAD, COSTO) VALUES(7800, 400, 401, 5, 190) INSERT INTO {1}({2}, CODPRODUCTO, {3}, CANTIDAD, COSTO) VALUES(7800, 400, 687, 5, 190) " & _
+                "INSERT INTO {1}({2}, CODPRODUCTO, {3}, CANTIDAD, COSTO) VALUES(7801, 400, 401, 10, 170)", tablas))
+        Next
+        Dim sucursal780 As String = Fecha("16/02/2026") & "AND OP.CODSUCURSAL = 780 "
+        Assert.Equal("Se han Integrado 1 Comprobantes...", proceso.OrdenProduccionBalanceados(1, 1, 28, 0, 1, 780, 0, sucursal780, 2, "16/02/2026"))
+        Assert.Equal("Se han Integrado 1 Comprobantes...", proceso.OrdenProduccionDerivados(1, 1, 28, 0, 1, 780, 0, sucursal780, 2, "16/02/2026"))
+        Assert.Equal("Se han Integrado 1 Comprobantes...", proceso.OrdenProduccionCocinados(1, 1, 28, 0, 1, 780, 0, sucursal780, 2, "16/02/2026"))
+        Assert.Equal("0 0 0", Texto("SELECT COUNT(CODORDENPRODUCCION), COUNT(CODORDENPRODUCCIONDERIVADO), COUNT(CODORDENPRODCOCINADO) FROM MOVIASIENTOMOVI " & _
+            "WHERE CODORDENPRODUCCION = 7800 OR CODORDENPRODUCCIONDERIVADO = 7800 OR CODORDENPRODCOCINADO = 7800"))
         ' Mensuales: septiembre de 2025 y septiembre de 2026 dan un asiento cada uno.
         Maestros(664)
         Ejecutar("DELETE FROM ORDENPRODUCCIONMATERIAPRIMA WHERE CODORDENPRODUCCION IN (6640, 6641) DELETE FROM ORDENPRODUCCION WHERE CODORDENPRODUCCION IN (6640, 6641) " & _

@@ -330,6 +330,8 @@ Partial Public Class IntegracionContable
                   & " AND OP.CODSUCURSAL = @CODSUCURSALOP " _
                   & " " & condicionesProduccion & " " _
                   & " AND (SELECT COUNT(M.CODORDENPRODUCCIONDERIVADO) FROM MOVIASIENTOMOVI M WHERE M.CODORDENPRODUCCIONDERIVADO = OP.CODORDENPRODUCCION) = 0 " _
+                  & " AND (SELECT COUNT(MPF.CODPRODUCTOMATERIAPRIMA) FROM ORDENPRODUCCIONDERIVADOMATERIAPRIMA MPF INNER JOIN PRODUCTOS PPF ON MPF.CODPRODUCTOMATERIAPRIMA = PPF.CODPRODUCTO " _
+                  & " WHERE PPF.CUENTAMERCADERIA IS NULL AND MPF.CODORDENPRODUCCION = OP.CODORDENPRODUCCION) = 0 " _
                   & " OPEN CURSORMOVIASIENTOMOVI " _
                   & " FETCH NEXT FROM CURSORMOVIASIENTOMOVI INTO @CODORDENPRODUCCION " _
                   & " WHILE @@FETCH_STATUS = 0 " _
@@ -514,6 +516,8 @@ Partial Public Class IntegracionContable
             & " AND OP.CODSUCURSAL = @CODSUCURSALOP " _
             & " " & condicionesProduccion & " " _
             & " AND (SELECT COUNT(CODORDENPRODUCCIONDERIVADO) FROM MOVIASIENTOMOVI M WHERE M.CODORDENPRODUCCIONDERIVADO = OP.CODORDENPRODUCCION) = 0 " _
+            & " AND (SELECT COUNT(MPF.CODPRODUCTOMATERIAPRIMA) FROM ORDENPRODUCCIONDERIVADOMATERIAPRIMA MPF INNER JOIN PRODUCTOS PPF ON MPF.CODPRODUCTOMATERIAPRIMA = PPF.CODPRODUCTO " _
+            & " WHERE PPF.CUENTAMERCADERIA IS NULL AND MPF.CODORDENPRODUCCION = OP.CODORDENPRODUCCION) = 0 " _
             & " OPEN CURSORMOVIASIENTOMOVI " _
             & " FETCH NEXT FROM CURSORMOVIASIENTOMOVI INTO @CODORDENPRODUCCION " _
             & " WHILE @@FETCH_STATUS = 0 " _
@@ -554,7 +558,6 @@ Partial Public Class IntegracionContable
                 dr.Read()
                 cantidadregistros = dr("CONTADOR")
             Catch ex As Exception
-                MsgBox(ex.ToString)
                 Throw
 
             Finally
@@ -578,8 +581,8 @@ Partial Public Class IntegracionContable
             MsgBox(Err.ToString)
             Try
                 myTrans.Rollback("IntegracionOrdenProd.")
-            Catch excn As SqlException
-                If Not myTrans.Connection Is Nothing Then
+            Catch excn As Exception
+                If Not myTrans Is Nothing AndAlso Not myTrans.Connection Is Nothing Then
                     Return "Ha ocurrido un error al iniciar la integración. Verifique los parametros!"
                 End If
             Finally

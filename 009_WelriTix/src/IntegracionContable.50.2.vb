@@ -550,7 +550,7 @@ Partial Public Class IntegracionContable
                 dr.Read()
                 Contador = dr("CONTADOR")
             Catch ex As Exception
-                MsgBox(ex.ToString)
+                Throw
             Finally
                 dr.Close()
             End Try

@@ -1587,7 +1587,7 @@ Partial Public Class IntegracionContable
                 dr.Read()
                 conta = dr("CONTADOR")
             Catch ex As Exception
-                MsgBox(ex.ToString)
+                Throw
             Finally
                 dr.Close()
             End Try

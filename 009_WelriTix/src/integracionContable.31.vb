@@ -620,7 +620,7 @@ Partial Public Class IntegracionContable
                 dr.Read()
                 cont = dr("CONTADOR")
             Catch ex As Exception
-                MsgBox(ex.ToString)
+                Throw
             Finally
                 dr.Close()
             End Try

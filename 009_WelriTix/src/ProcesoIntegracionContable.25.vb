@@ -440,7 +440,7 @@ Partial Public Class ProcesoIntegracionContable
                   " ISNULL((SELECT SUM(MII.CANTIDAD * MII.COSTO * MM.COTIZACION1) " & _
                   " FROM PRODUCCIONMATADEROSUBINGRESO MII " & _
                   " INNER JOIN PRODUCCIONMATADEROSUB MM ON MII.CODPRODUCCIONSUB = MM.CODPRODUCCIONSUB " & _
-                  " WHERE MONTH(MM.FECHAPRODSUB) = @MES AND YEAR(MM.FECHAPRODSUB) = YEAR(@FECHAPRODUCCION) " & _
+                  " WHERE MONTH(MM.FECHAPRODSUB) = @MES AND YEAR(MM.FECHAPRODSUB) = YEAR(@FECHAPRODUCCION) " & condicionesProduccion.Replace("FECHA", "MM.FECHAPRODSUB") & _
                   " AND MM.CODSUCURSAL = M.CODSUCURSAL " & _
                   " AND (SELECT COUNT(MO.CODPRODUCCIONMATADEROSUB) FROM MOVIASIENTOMOVI MO WHERE MO.CODPRODUCCIONMATADEROSUB = MM.CODPRODUCCIONSUB) = 0 " & _
                   " AND (SELECT COUNT(MI.CODPRODUCTO) FROM PRODUCCIONMATADEROSUBINGRESO MI INNER JOIN PRODUCTOS P " & _
@@ -457,7 +457,7 @@ Partial Public Class ProcesoIntegracionContable
                   " FROM PRODUCCIONMATADEROSUBINGRESO MII " & _
                   " INNER JOIN PRODUCCIONMATADEROSUB MM ON MII.CODPRODUCCIONSUB = MM.CODPRODUCCIONSUB " & _
                   " INNER JOIN PRODUCTOS PP ON MII.CODPRODUCTO = PP.CODPRODUCTO " & _
-                  " WHERE MONTH(MM.FECHAPRODSUB) = @MES AND YEAR(MM.FECHAPRODSUB) = YEAR(@FECHAPRODUCCION) " & _
+                  " WHERE MONTH(MM.FECHAPRODSUB) = @MES AND YEAR(MM.FECHAPRODSUB) = YEAR(@FECHAPRODUCCION) " & condicionesProduccion.Replace("FECHA", "MM.FECHAPRODSUB") & _
                   " AND MM.CODSUCURSAL = M.CODSUCURSAL " & _
                   " AND PP.CUENTAMERCADERIA = P.CUENTAMERCADERIA " & _
                   " AND (SELECT COUNT(MO.CODPRODUCCIONMATADEROSUB) FROM MOVIASIENTOMOVI MO WHERE MO.CODPRODUCCIONMATADEROSUB = MM.CODPRODUCCIONSUB) = 0 " & _
@@ -563,7 +563,7 @@ Partial Public Class ProcesoIntegracionContable
                 dr.Read()
                 contador = dr.Item("CONTADOR")
             Catch ex As Exception
-                MsgBox(ex.ToString)
+                Throw
             Finally
                 dr.Close()
             End Try
@@ -579,8 +579,8 @@ Partial Public Class ProcesoIntegracionContable
             MsgBox(ex.ToString)
             Try
                 myTrans.Rollback("IntegracionProduccionGraseria")
-            Catch ex1 As SqlException
-                If myTrans.Connection IsNot Nothing Then
+            Catch ex1 As Exception
+                If myTrans IsNot Nothing AndAlso myTrans.Connection IsNot Nothing Then
                     Return "Ha ocurrido un error al iniciar la integración. Verifique los parametros!"
                 End If
             Finally

@@ -431,6 +431,8 @@ Public Class ProcesoIntegracionTests
         Dim abril As String = "AND FECHA >= CAST('01/04/2026' AS DATETIME) AND FECHA <= CAST('10/04/2026' AS DATETIME) AND M.CODSUCURSAL = 770 "
         Assert.Equal("Registros Generados 1 ...", proceso.ProduccionMatadero(1, 1, 27, 0, 1, 770, 0, abril, 3, "10/04/2026"))
         Assert.Equal("1402 0 1000|1404 1000 0", PropuestaDe("CODPRODUCCIONMATADERO", 7702))
+        Assert.Equal("Registros Generados 1 ...", proceso.ProduccionGraseria(1, 1, 27, 0, 1, 770, 0, abril, 3, "10/04/2026"))
+        Assert.Equal("1402 0 500|1405 500 0", PropuestaDe("CODPRODUCCIONMATADEROSUB", 7702))
     End Sub
 
     <Fact>

@@ -391,7 +391,19 @@ Public Class ProcesoIntegracionTests
         Assert.Equal("Registros Generados 1 ...", proceso.ProduccionGraseria(1, 1, 27, 0, 1, 424, 0, Fecha("17/02/2026"), 1, "17/02/2026"))
         Assert.Equal("", PropuestaDe("CODPRODUCCIONMATADEROSUB", 4244))
         Ejecutar("DELETE FROM PRODUCCIONMATADEROSUBINGRESO WHERE CODPRODUCCIONSUB = 4244")
+        ' Otra producción de pollitos del día con un producto sin cuentas queda fuera ella sola; la 7701 lleva lo producido a la cuenta de cada producto.
+        Ejecutar("DELETE FROM PRODUCCIONHUEVO WHERE CODPRODUCCION IN (7700, 7701) DELETE FROM PRODUCCIONHUEVOINGRESO WHERE CODPRODUCCION IN (7700, 7701) " & _
+            "DELETE FROM PRODUCCIONHUEVOSALIDA WHERE CODPRODUCCION IN (7700, 7701) " & _
+            "INSERT INTO PRODUCCIONHUEVO(CODPRODUCCION, CODEMPRESA, CODSUCURSAL, NUMPRODUCCION, FECHAPRODFIN, CODMONEDA, COTIZACION1, COTIZACION2) VALUES(7700, 1, 424, '7700', '17/02/2026', 1, 1, 1) " & _
+            "INSERT INTO PRODUCCIONHUEVOINGRESO(CODPRODUCCION, CODPRODUCTO, CANTIDAD, COSTO) VALUES(7700, 681, 1, 100) " & _
+            "INSERT INTO PRODUCCIONHUEVO(CODPRODUCCION, CODEMPRESA, CODSUCURSAL, NUMPRODUCCION, FECHAPRODFIN, CODMONEDA, COTIZACION1, COTIZACION2) VALUES(7701, 1, 424, '7701', '17/02/2026', 1, 1, 1) " & _
+            "INSERT INTO PRODUCCIONHUEVOINGRESO(CODPRODUCCION, CODPRODUCTO, CANTIDAD, COSTO) VALUES(7701, 401, 3, 100) " & _
+            "INSERT INTO PRODUCCIONHUEVOSALIDA(CODPRODUCCION, CODPRODUCTO, CANTIDAD, COSTO) VALUES(7701, 400, 1, 100) " & _
+            "INSERT INTO PRODUCCIONHUEVOSALIDA(CODPRODUCCION, CODPRODUCTO, CANTIDAD, COSTO) VALUES(7701, 401, 2, 100)")
         Assert.Equal("Registros Generados...", proceso.ProduccionPollitos(1, 1, 27, 0, 1, 424, 0, Fecha("17/02/2026"), 1, "17/02/2026"))
+        Assert.Equal("", PropuestaDe("CODPRODUCCIONHUEVO", 7700))
+        Assert.Equal("1401 100 0|1402 200 0|1403 0 300", PropuestaDe("CODPRODUCCIONHUEVO", 7701))
+        Ejecutar("DELETE FROM PRODUCCIONHUEVOINGRESO WHERE CODPRODUCCION = 7700")
         Assert.Equal("Se han Integrado 1 Comprobantes...", proceso.TrProduccionPollito(1, 1, 16, 0, 1, 424, 0, Fecha("17/02/2026"), 1, "17/02/2026", _
             "AND TR.FECHATRANSFERENCIA >= CAST('17/02/2026' AS DATETIME) AND TR.FECHATRANSFERENCIA <= CAST('17/02/2026' AS DATETIME) "))
         ' Una segunda corrida no vuelve a proponer la transferencia ya propuesta.
@@ -433,6 +445,8 @@ Public Class ProcesoIntegracionTests
         Assert.Equal("1402 0 1000|1404 1000 0", PropuestaDe("CODPRODUCCIONMATADERO", 7702))
         Assert.Equal("Registros Generados 1 ...", proceso.ProduccionGraseria(1, 1, 27, 0, 1, 770, 0, abril, 3, "10/04/2026"))
         Assert.Equal("1402 0 500|1405 500 0", PropuestaDe("CODPRODUCCIONMATADEROSUB", 7702))
+        Assert.Equal("Registros Generados...", proceso.ProduccionPollitos(1, 1, 27, 0, 1, 770, 0, abril, 3, "10/04/2026"))
+        Assert.Equal("1401 800 0|1403 0 800", PropuestaDe("CODPRODUCCIONHUEVO", 7702))
     End Sub
 
     <Fact>

@@ -66,7 +66,7 @@ Partial Public Class IntegracionContable
                            " AND (SELECT COUNT(MO.CODPRODUCCIONHUEVO) " & _
                            " FROM MOVIASIENTOMOVI MO WHERE MO.CODPRODUCCIONHUEVO = M.CODPRODUCCION) = 0 " & _
                            " AND (SELECT COUNT(MI.CODPRODUCTO) FROM PRODUCCIONHUEVOINGRESO MI INNER JOIN PRODUCTOS P " & _
-                           " ON MI.CODPRODUCTO = P.CODPRODUCTO WHERE (P.CUENTAMERCADERIA IS NULL OR P.CUENTAEXTRA IS NULL)) = 0 " & _
+                           " ON MI.CODPRODUCTO = P.CODPRODUCTO WHERE (P.CUENTAMERCADERIA IS NULL OR P.CUENTAEXTRA IS NULL) AND MI.CODPRODUCCION = M.CODPRODUCCION) = 0 " & _
                            " ORDER BY FECHAPRODUCCION, NUMPRODUCCION " & _
                            " SET @CODASIENTO = (SELECT ISNULL(MAX(CODASIENTO),0) + 1 FROM MOVIASIENTO) " & _
                            " SET @NUMMOVIMIENTO = (SELECT ISNULL(MAX(NUMMOVIMIENTO),0) + 1 FROM MOVIASIENTO) " & _
@@ -103,7 +103,7 @@ Partial Public Class IntegracionContable
                            " ISNULL((SELECT SUM(MIS.CANTIDAD * MIS.COSTO * MM.COTIZACION1) " & _
                            " FROM PRODUCCIONHUEVOSALIDA MIS " & _
                            " INNER JOIN PRODUCCIONHUEVO MM ON MIS.CODPRODUCCION = MM.CODPRODUCCION " & _
-                           " WHERE MM.CODPRODUCCION = MI.CODPRODUCCION /*AND MIS.CODPRODUCTO = (SELECT ISNULL(CODSUBPRODUCTO,0) FROM PRODUCCIONCONFIG) */),0) AS IMPORTE " & _
+                           " WHERE MM.CODPRODUCCION = MI.CODPRODUCCION AND MIS.CODPRODUCTO IN (SELECT PS.CODPRODUCTO FROM PRODUCTOS PS WHERE PS.CUENTAMERCADERIA = P.CUENTAMERCADERIA) /*AND MIS.CODPRODUCTO = (SELECT ISNULL(CODSUBPRODUCTO,0) FROM PRODUCCIONCONFIG) */),0) AS IMPORTE " & _
                            " FROM PRODUCCIONHUEVOSALIDA MI " & _
                            " INNER JOIN PRODUCCIONHUEVO M ON MI.CODPRODUCCION = M.CODPRODUCCION " & _
                            " INNER JOIN PRODUCTOS P ON MI.CODPRODUCTO = P.CODPRODUCTO " & _
@@ -220,7 +220,7 @@ Partial Public Class IntegracionContable
                            " AND (SELECT COUNT(MO.CODPRODUCCIONHUEVO) " & _
                            " FROM MOVIASIENTOMOVI MO WHERE MO.CODPRODUCCIONHUEVO = M.CODPRODUCCION) = 0 " & _
                            " AND (SELECT COUNT(MI.CODPRODUCTO) FROM PRODUCCIONHUEVOINGRESO MI INNER JOIN PRODUCTOS P " & _
-                           " ON MI.CODPRODUCTO = P.CODPRODUCTO WHERE (P.CUENTAMERCADERIA IS NULL OR P.CUENTAEXTRA IS NULL)) = 0 " & _
+                           " ON MI.CODPRODUCTO = P.CODPRODUCTO WHERE (P.CUENTAMERCADERIA IS NULL OR P.CUENTAEXTRA IS NULL) AND MI.CODPRODUCCION = M.CODPRODUCCION) = 0 " & _
                            " GROUP BY M.FECHAPRODFIN, M.CODSUCURSAL " & _
                            " ORDER BY FECHAPRODUCCION, NUMSUCURSAL " & _
                            " SET @CODASIENTO = (SELECT ISNULL(MAX(CODASIENTO),0) + 1 FROM MOVIASIENTO) " & _
@@ -253,7 +253,7 @@ Partial Public Class IntegracionContable
                            " ISNULL((SELECT SUM(MIS.CANTIDAD * MIS.COSTO * MM.COTIZACION1)  " & _
                            " FROM PRODUCCIONHUEVOSALIDA MIS    " & _
                            " INNER JOIN PRODUCCIONHUEVO MM  ON MIS.CODPRODUCCION = MM.CODPRODUCCION   " & _
-                           " WHERE(MM.FECHAPRODFIN = M.FECHAPRODFIN)  AND MM.CODSUCURSAL = M.CODSUCURSAL  /*AND MIS.CODPRODUCTO = (SELECT ISNULL(CODSUBPRODUCTO,0) FROM PRODUCCIONCONFIG) */  AND (SELECT COUNT(MO.CODPRODUCCIONHUEVO) " & _
+                           " WHERE(MM.FECHAPRODFIN = M.FECHAPRODFIN)  AND MM.CODSUCURSAL = M.CODSUCURSAL AND MIS.CODPRODUCTO IN (SELECT PS.CODPRODUCTO FROM PRODUCTOS PS WHERE PS.CUENTAMERCADERIA = P.CUENTAMERCADERIA) /*AND MIS.CODPRODUCTO = (SELECT ISNULL(CODSUBPRODUCTO,0) FROM PRODUCCIONCONFIG) */  AND (SELECT COUNT(MO.CODPRODUCCIONHUEVO) " & _
                            " FROM MOVIASIENTOMOVI MO WHERE MO.CODPRODUCCIONHUEVO = MM.CODPRODUCCION) = 0   " & _
                            " AND (SELECT COUNT(MI.CODPRODUCTO) " & _
                            " FROM PRODUCCIONHUEVOINGRESO MI INNER JOIN PRODUCTOS P   " & _
@@ -362,7 +362,7 @@ Partial Public Class IntegracionContable
                            " AND (SELECT COUNT(MO.CODPRODUCCIONHUEVO) " & _
                            " FROM MOVIASIENTOMOVI MO WHERE MO.CODPRODUCCIONHUEVO = M.CODPRODUCCION) = 0 " & _
                            " AND (SELECT COUNT(MI.CODPRODUCTO) FROM PRODUCCIONHUEVOINGRESO MI INNER JOIN PRODUCTOS P " & _
-                           " ON MI.CODPRODUCTO = P.CODPRODUCTO WHERE (P.CUENTAMERCADERIA IS NULL OR P.CUENTAEXTRA IS NULL)) = 0 " & _
+                           " ON MI.CODPRODUCTO = P.CODPRODUCTO WHERE (P.CUENTAMERCADERIA IS NULL OR P.CUENTAEXTRA IS NULL) AND MI.CODPRODUCCION = M.CODPRODUCCION) = 0 " & _
                            " ORDER BY FECHAPRODFIN, NUMSUCURSAL " & _
                            " OPEN CURSORMOVIASIENTOMOVI " & _
                            " FETCH NEXT FROM CURSORMOVIASIENTOMOVI INTO @CODPRODUCCION " & _
@@ -426,7 +426,7 @@ Partial Public Class IntegracionContable
                            " AND (SELECT COUNT(MO.CODPRODUCCIONHUEVO) " & _
                            " FROM MOVIASIENTOMOVI MO WHERE MO.CODPRODUCCIONHUEVO = M.CODPRODUCCION) = 0 " & _
                            " AND (SELECT COUNT(MI.CODPRODUCTO) FROM PRODUCCIONHUEVOINGRESO MI INNER JOIN PRODUCTOS P " & _
-                           " ON MI.CODPRODUCTO = P.CODPRODUCTO WHERE (P.CUENTAMERCADERIA IS NULL OR P.CUENTAEXTRA IS NULL)) = 0 " & _
+                           " ON MI.CODPRODUCTO = P.CODPRODUCTO WHERE (P.CUENTAMERCADERIA IS NULL OR P.CUENTAEXTRA IS NULL) AND MI.CODPRODUCCION = M.CODPRODUCCION) = 0 " & _
                            " GROUP BY YEAR(M.FECHAPRODFIN), MONTH(M.FECHAPRODFIN), M.CODSUCURSAL " & _
                            " ORDER BY FECHAPRODUCCION, NUMSUCURSAL " & _
                            " SET @CODASIENTO = (SELECT ISNULL(MAX(CODASIENTO),0) + 1 FROM MOVIASIENTO) " & _
@@ -459,7 +459,7 @@ Partial Public Class IntegracionContable
                            " ISNULL((SELECT SUM(MII.CANTIDAD * MII.COSTO * MM.COTIZACION1)  " & _
                            " FROM PRODUCCIONHUEVOSALIDA MII " & _
                            " INNER JOIN PRODUCCIONHUEVO MM ON MII.CODPRODUCCION = MM.CODPRODUCCION    " & _
-                           " WHERE(Month(MM.FECHAPRODFIN) = @MES And Year(MM.FECHAPRODFIN) = YEAR(@FECHAPRODUCCION)) " & _
+                           " WHERE(Month(MM.FECHAPRODFIN) = @MES And Year(MM.FECHAPRODFIN) = YEAR(@FECHAPRODUCCION)) AND MII.CODPRODUCTO IN (SELECT PS.CODPRODUCTO FROM PRODUCTOS PS WHERE PS.CUENTAMERCADERIA = PR.CUENTAMERCADERIA) " & _
                            " AND MM.CODSUCURSAL = M.CODSUCURSAL    " & _
                            " AND (SELECT COUNT(MO.CODPRODUCCIONHUEVO)" & _
                            " FROM MOVIASIENTOMOVI MO WHERE MO.CODPRODUCCIONHUEVO = MM.CODPRODUCCION) = 0  " & _
@@ -569,7 +569,7 @@ Partial Public Class IntegracionContable
                            " AND (SELECT COUNT(MO.CODPRODUCCIONHUEVO) " & _
                            " FROM MOVIASIENTOMOVI MO WHERE MO.CODPRODUCCIONHUEVO = M.CODPRODUCCION) = 0 " & _
                            " AND (SELECT COUNT(MI.CODPRODUCTO) FROM PRODUCCIONHUEVOINGRESO MI INNER JOIN PRODUCTOS P " & _
-                           " ON MI.CODPRODUCTO = P.CODPRODUCTO WHERE (P.CUENTAMERCADERIA IS NULL OR P.CUENTAEXTRA IS NULL)) = 0 " & _
+                           " ON MI.CODPRODUCTO = P.CODPRODUCTO WHERE (P.CUENTAMERCADERIA IS NULL OR P.CUENTAEXTRA IS NULL) AND MI.CODPRODUCCION = M.CODPRODUCCION) = 0 " & _
                            " ORDER BY FECHAPRODFIN, NUMSUCURSAL " & _
                            " OPEN CURSORMOVIASIENTOMOVI " & _
                            " FETCH NEXT FROM CURSORMOVIASIENTOMOVI INTO @CODPRODUCCION " & _
@@ -608,7 +608,7 @@ Partial Public Class IntegracionContable
                 dr.Read()
                 filas = CType(dr("CONTADOR"), Long)
             Catch ex As Exception
-                MsgBox(ex.ToString)
+                Throw
             Finally
                 dr.Close()
             End Try
@@ -625,8 +625,8 @@ Partial Public Class IntegracionContable
             MsgBox(ex.ToString)
             Try
                 myTrans.Rollback("IntegracionProduccionMatadero")
-            Catch ex2 As SqlException
-                If myTrans.Connection IsNot Nothing Then
+            Catch ex2 As Exception
+                If myTrans IsNot Nothing AndAlso myTrans.Connection IsNot Nothing Then
                     Return "Ha ocurrido un error al iniciar la integración. Verifique los parametros!"
                 End If
             Finally

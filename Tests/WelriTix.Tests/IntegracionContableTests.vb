@@ -351,6 +351,16 @@ Public Class IntegracionContableTests
         Assert.Equal("1401 1500 0|1402 0 1500", PropuestaDe("CODORDENPRODUCCION", 5064))
         Assert.Equal("1401 0 700|1402 700 0", PropuestaDe("CODTRANSFERENCIA", 5064))
         Assert.Equal("1402 0 1000|1404 1000 0", PropuestaDe("CODPRODUCCIONMATADERO", 5064))
+        ' Mensual con el rango dentro del mes: la propuesta suma sólo lo del rango.
+        Maestros(771)
+        Ejecutar("DELETE FROM PRODUCCIONMATADERO WHERE CODPRODUCCION IN (7710, 7711) DELETE FROM PRODUCCIONMATADEROINGRESO WHERE CODPRODUCCION IN (7710, 7711)")
+        For Each produccion As Object() In New Object()() {New Object() {7710, "05/04/2026", 10}, New Object() {7711, "20/04/2026", 20}}
+            Ejecutar("INSERT INTO PRODUCCIONMATADERO(CODPRODUCCION, CODEMPRESA, CODSUCURSAL, NUMPRODUCCION, FECHAPRODUCCION, CODMONEDA, COTIZACION1, COTIZACION2) VALUES(@0, 1, 771, CONVERT(VARCHAR, @0), @1, 1, 1, 1) " & _
+                "INSERT INTO PRODUCCIONMATADEROINGRESO(CODPRODUCCION, CODPRODUCTO, CANTIDAD, PESO, COSTO) VALUES(@0, 401, @2, 20, 100)", produccion)
+        Next
+        Assert.Equal(generados, integracion.ProduccionMatadero(1, 1, 27, 0, 1, 771, 0, _
+            "AND M.FECHAPRODUCCION >= CAST('01/04/2026' AS DATETIME) AND M.FECHAPRODUCCION <= CAST('10/04/2026' AS DATETIME) AND M.CODSUCURSAL = 771 ", 3))
+        Assert.Equal("1402 0 1000|1404 1000 0", PropuestaDe("CODPRODUCCIONMATADERO", 7710))
     End Sub
 
     <Fact>

@@ -403,8 +403,8 @@ Partial Public Class IntegracionContable
             MsgBox(ex.ToString)
 
             Try
-                myTrans.Rollback("IntegracionContableDebitos")
-            Catch exRollback As SqlException
+                If myTrans IsNot Nothing Then myTrans.Rollback("IntegracionContableDebitos")
+            Catch exRollback As Exception
                 If Not myTrans.Connection Is Nothing Then
                     Return "Ha ocurrido un error al iniciar la integración. Verifique los parametros!"
                 End If

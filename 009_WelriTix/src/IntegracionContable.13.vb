@@ -267,8 +267,8 @@ Partial Public Class IntegracionContable
             myTrans.Commit()
         Catch ex As Exception
             Try
-                myTrans.Rollback("IntegracionContableVentas")
-            Catch e As SqlException
+                If myTrans IsNot Nothing Then myTrans.Rollback("IntegracionContableVentas")
+            Catch e As Exception
                 If Not myTrans.Connection Is Nothing Then
                     VentasPrecioBruto = "Ha ocurrido un error al iniciar la integración. Verifique los parametros!"
                     Exit Function

@@ -47,8 +47,8 @@ Partial Public Class IntegracionContable
             MsgBox(ex.ToString)
 
             Try
-                myTrans.Rollback("EliminarIntegComprasProv")
-            Catch exRoll As SqlException
+                If myTrans IsNot Nothing Then myTrans.Rollback("EliminarIntegComprasProv")
+            Catch exRoll As Exception
 
                 If myTrans.Connection IsNot Nothing Then
                     Return "Registros no fueron eliminados!"
@@ -110,8 +110,8 @@ Partial Public Class IntegracionContable
             MsgBox(ex.ToString)
 
             Try
-                myTrans.Rollback("EliminarIntegComprasStock")
-            Catch exRoll As SqlException
+                If myTrans IsNot Nothing Then myTrans.Rollback("EliminarIntegComprasStock")
+            Catch exRoll As Exception
 
                 If myTrans.Connection IsNot Nothing Then
                     Return "Registros no fueron eliminados!"
@@ -167,8 +167,8 @@ Partial Public Class IntegracionContable
             myTrans.Commit()
         Catch ex As Exception
             Try
-                myTrans.Rollback("EliminarIntegVentasCli")
-            Catch exRoll As SqlException
+                If myTrans IsNot Nothing Then myTrans.Rollback("EliminarIntegVentasCli")
+            Catch exRoll As Exception
 
                 If myTrans.Connection IsNot Nothing Then
                     Return "Registros no fueron eliminados!"
@@ -225,8 +225,8 @@ Partial Public Class IntegracionContable
         Catch ex As Exception
             MsgBox(ex.ToString)
             Try
-                myTrans.Rollback("EliminarIntegVentasStock")
-            Catch exRoll As SqlException
+                If myTrans IsNot Nothing Then myTrans.Rollback("EliminarIntegVentasStock")
+            Catch exRoll As Exception
 
                 If myTrans.Connection IsNot Nothing Then
                     Return "Registros no fueron eliminados!"
@@ -342,8 +342,8 @@ Partial Public Class IntegracionContable
         Catch ex As Exception
             MsgBox(ex.ToString)
             Try
-                myTrans.Rollback("EliminarAsientoDebito")
-            Catch exRoll As SqlException
+                If myTrans IsNot Nothing Then myTrans.Rollback("EliminarAsientoDebito")
+            Catch exRoll As Exception
 
                 If myTrans.Connection IsNot Nothing Then
                     Return "Registros no fueron eliminados!"
@@ -460,8 +460,8 @@ Partial Public Class IntegracionContable
         Catch ex As Exception
             MsgBox(ex.ToString)
             Try
-                myTrans.Rollback("EliminarAsientoCredito")
-            Catch exRoll As SqlException
+                If myTrans IsNot Nothing Then myTrans.Rollback("EliminarAsientoCredito")
+            Catch exRoll As Exception
 
                 If myTrans.Connection IsNot Nothing Then
                     Return "Registros no fueron eliminados!"

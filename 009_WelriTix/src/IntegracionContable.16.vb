@@ -122,8 +122,8 @@ Partial Public Class IntegracionContable
             Catch ex As Exception
                 MsgBox(ex.ToString)
                 Try
-                    myTrans.Rollback("EliminarAsientoPagos")
-                Catch ex1 As SqlException
+                    If myTrans IsNot Nothing Then myTrans.Rollback("EliminarAsientoPagos")
+                Catch ex1 As Exception
                     If Not myTrans.Connection Is Nothing Then
 
                         Return "Registros no fueron eliminados!"
@@ -261,8 +261,8 @@ Partial Public Class IntegracionContable
             Catch ex As Exception
                 MsgBox(ex.ToString)
                 Try
-                    myTrans.Rollback("EliminarAsientoCostoVentas")
-                Catch ex1 As SqlException
+                    If myTrans IsNot Nothing Then myTrans.Rollback("EliminarAsientoCostoVentas")
+                Catch ex1 As Exception
                     If Not myTrans.Connection Is Nothing Then
                         Return "Registros no fueron eliminados!"
                     End If

@@ -57,8 +57,8 @@ Partial Public Class IntegracionContable
         Catch ex As Exception
             MsgBox(ex.ToString)
             Try
-                myTrans.Rollback("EliminarIntegComprasProv")
-            Catch ex2 As SqlException
+                If myTrans IsNot Nothing Then myTrans.Rollback("EliminarIntegComprasProv")
+            Catch ex2 As Exception
                 If myTrans.Connection IsNot Nothing Then
                     Return "Registros no fueron eliminados!"
                 End If
@@ -130,8 +130,8 @@ Partial Public Class IntegracionContable
         Catch ex As Exception
             MsgBox(ex.ToString)
             Try
-                myTrans.Rollback("EliminarIntegComprasStock")
-            Catch ex2 As SqlException
+                If myTrans IsNot Nothing Then myTrans.Rollback("EliminarIntegComprasStock")
+            Catch ex2 As Exception
                 If myTrans.Connection IsNot Nothing Then
                     Return "Registros no fueron eliminados!"
                 End If
@@ -195,8 +195,8 @@ Partial Public Class IntegracionContable
 
         Catch ex As Exception
             Try
-                myTrans.Rollback("EliminarIntegVentasCli")
-            Catch ex2 As SqlException
+                If myTrans IsNot Nothing Then myTrans.Rollback("EliminarIntegVentasCli")
+            Catch ex2 As Exception
                 If myTrans.Connection IsNot Nothing Then
                     Return "Registros no fueron eliminados!"
                 End If
@@ -262,8 +262,8 @@ Partial Public Class IntegracionContable
         Catch ex As Exception
             MsgBox(ex.ToString)
             Try
-                myTrans.Rollback("EliminarIntegVentasStock")
-            Catch ex2 As SqlException
+                If myTrans IsNot Nothing Then myTrans.Rollback("EliminarIntegVentasStock")
+            Catch ex2 As Exception
                 If myTrans.Connection IsNot Nothing Then
                     Return "Registros no fueron eliminados!"
                 End If
@@ -397,8 +397,8 @@ Partial Public Class IntegracionContable
         Catch ex As Exception
             MsgBox(ex.ToString)
             Try
-                myTrans.Rollback("EliminarAsientoDebito")
-            Catch ex2 As SqlException
+                If myTrans IsNot Nothing Then myTrans.Rollback("EliminarAsientoDebito")
+            Catch ex2 As Exception
                 If myTrans.Connection IsNot Nothing Then
                     Return "Registros no fueron eliminados!"
                 End If
@@ -530,8 +530,8 @@ Partial Public Class IntegracionContable
         Catch ex As Exception
             MsgBox(ex.ToString)
             Try
-                myTrans.Rollback("EliminarAsientoCredito")
-            Catch ex2 As SqlException
+                If myTrans IsNot Nothing Then myTrans.Rollback("EliminarAsientoCredito")
+            Catch ex2 As Exception
                 If myTrans.Connection IsNot Nothing Then
                     Return "Registros no fueron eliminados!"
                 End If

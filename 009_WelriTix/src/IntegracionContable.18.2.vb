@@ -119,8 +119,8 @@ Partial Public Class IntegracionContable
         Catch ex As Exception
             MsgBox(ex.ToString)
             Try
-                myTrans.Rollback("EliminarAsientoPagos")
-            Catch ex2 As SqlException
+                If myTrans IsNot Nothing Then myTrans.Rollback("EliminarAsientoPagos")
+            Catch ex2 As Exception
                 If myTrans.Connection IsNot Nothing Then
                     retorno = ("Registros no fueron eliminados!")
                     Return retorno
@@ -253,8 +253,8 @@ Partial Public Class IntegracionContable
         Catch ex As Exception
             MsgBox(ex.ToString)
             Try
-                myTrans.Rollback("EliminarAsientoCostoVentas")
-            Catch ex2 As SqlException
+                If myTrans IsNot Nothing Then myTrans.Rollback("EliminarAsientoCostoVentas")
+            Catch ex2 As Exception
                 If myTrans.Connection IsNot Nothing Then
                     retorno = ("Registros no fueron eliminados!")
                     Return retorno

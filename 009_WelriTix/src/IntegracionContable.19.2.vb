@@ -258,8 +258,8 @@ Partial Public Class IntegracionContable
         Catch ex As System.Exception
             MsgBox(ex.ToString)
             Try
-                myTrans.Rollback("IntegracionContableVentas")
-            Catch exRoll As SqlException
+                If myTrans IsNot Nothing Then myTrans.Rollback("IntegracionContableVentas")
+            Catch exRoll As Exception
                 If Not myTrans.Connection Is Nothing Then
                     Return "Ha ocurrido un error al iniciar la integración. Verifique los parametros!"
                 End If

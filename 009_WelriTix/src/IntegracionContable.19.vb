@@ -438,8 +438,8 @@ Partial Public Class IntegracionContable
         Catch ex As Exception
             MsgBox(ex.ToString)
             Try
-                myTrans.Rollback("IntegracionContableCobranzas")
-            Catch ex2 As SqlClient.SqlException
+                If myTrans IsNot Nothing Then myTrans.Rollback("IntegracionContableCobranzas")
+            Catch ex2 As Exception
                 If myTrans.Connection IsNot Nothing Then
 
                     MsgBox(ex2.ToString)

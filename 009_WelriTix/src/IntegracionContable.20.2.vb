@@ -443,8 +443,8 @@ Partial Public Class IntegracionContable
         Catch e As Exception
             MsgBox(e.ToString)
             Try
-                myTrans.Rollback("IntegracionContableCobranzas")
-            Catch ex As SqlException
+                If myTrans IsNot Nothing Then myTrans.Rollback("IntegracionContableCobranzas")
+            Catch ex As Exception
 
                 If Not (myTrans.Connection Is Nothing) Then
                     MsgBox(ex.ToString)

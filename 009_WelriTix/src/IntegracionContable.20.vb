@@ -102,8 +102,8 @@ Partial Public Class IntegracionContable
             Catch ex As Exception
                 MsgBox(ex.ToString)
                 Try
-                    myTrans.Rollback("EliminarAsientoCobranzas")
-                Catch exp As SqlClient.SqlException
+                    If myTrans IsNot Nothing Then myTrans.Rollback("EliminarAsientoCobranzas")
+                Catch exp As Exception
                     If Not myTrans.Connection Is Nothing Then
                         resultado = "Registros no fueron eliminados!"
                         Return resultado

@@ -113,8 +113,8 @@ Partial Public Class IntegracionContable
             Catch ex As Exception
                 MsgBox(ex.ToString)
                 Try
-                    myTrans.Rollback("EliminarAsientoCobranzas")
-                Catch ex2 As SqlException
+                    If myTrans IsNot Nothing Then myTrans.Rollback("EliminarAsientoCobranzas")
+                Catch ex2 As Exception
                     If Not myTrans.Connection Is Nothing Then
                         Return "Registros no fueron eliminados!"
                     End If

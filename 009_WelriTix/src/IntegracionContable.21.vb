@@ -296,6 +296,7 @@ Partial Public Class IntegracionContable
                 dr.Read()
                 cont = dr.Item("CONTADOR")
             Catch ex As Exception
+                Throw
 
             Finally
                 dr.Close()
@@ -314,8 +315,8 @@ Partial Public Class IntegracionContable
         Catch ex As Exception
             MsgBox(ex.ToString)
             Try
-                myTrans.Rollback("IntegracionContableVentas")
-            Catch excp As SqlException
+                If myTrans IsNot Nothing Then myTrans.Rollback("IntegracionContableVentas")
+            Catch excp As Exception
                 If Not myTrans.Connection Is Nothing Then
                     MsgBox(excp.ToString)
                     Return "Ha ocurrido un error al iniciar la integración. Verifique los parametros!"

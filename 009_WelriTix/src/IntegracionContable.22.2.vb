@@ -319,6 +319,7 @@ Partial Public Class IntegracionContable
                 dr.Read()
                 cant = CLng(dr.Item("CONTADOR"))
             Catch ex As Exception
+                Throw
 
             Finally
                 dr.Close()
@@ -337,8 +338,8 @@ Partial Public Class IntegracionContable
         Catch ex As Exception
             MsgBox(ex.ToString)
             Try
-                myTrans.Rollback("IntegracionContableVentas")
-            Catch ex2 As SqlException
+                If myTrans IsNot Nothing Then myTrans.Rollback("IntegracionContableVentas")
+            Catch ex2 As Exception
                 If Not myTrans.Connection Is Nothing Then
                     MsgBox(ex2.ToString)
                     Return "Ha ocurrido un error al iniciar la integración. Verifique los parametros!"

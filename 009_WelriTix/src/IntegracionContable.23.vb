@@ -107,8 +107,8 @@ Partial Public Class IntegracionContable
         Catch ex As Exception
             MsgBox(ex.ToString)
             Try
-                myTrans.Rollback("EliminarAsientoDevolucion")
-            Catch ex1 As SqlException
+                If myTrans IsNot Nothing Then myTrans.Rollback("EliminarAsientoDevolucion")
+            Catch ex1 As Exception
                 If Not myTrans.Connection Is Nothing Then
                     Return "Registros no fueron eliminados!"
 

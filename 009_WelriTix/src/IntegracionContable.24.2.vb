@@ -106,8 +106,8 @@ Partial Public Class IntegracionContable
         Catch ex As Exception
             MsgBox(ex.ToString)
             Try
-                myTrans.Rollback("EliminarAsientoDevolucion")
-            Catch er As SqlException
+                If myTrans IsNot Nothing Then myTrans.Rollback("EliminarAsientoDevolucion")
+            Catch er As Exception
                 If Not myTrans.Connection Is Nothing Then
                     Return "Registros no fueron eliminados!"
                 End If

@@ -106,8 +106,8 @@ Partial Public Class IntegracionContable
                 Catch ex As Exception
                     MsgBox(ex.ToString)
                     Try
-                        myTrans.Rollback("IntegracionDebitoUnAsiento")
-                    Catch ex2 As SqlException
+                        If myTrans IsNot Nothing Then myTrans.Rollback("IntegracionDebitoUnAsiento")
+                    Catch ex2 As Exception
                         If Not myTrans.Connection Is Nothing Then
                             MsgBox(ex2.ToString)
                             DebitosBancariosUnAsientoPorDebito = "Ha ocurrido un error al iniciar la integración. Verifique los parametros!"
@@ -236,8 +236,8 @@ Partial Public Class IntegracionContable
                 Catch ex As Exception
                     MsgBox(ex.ToString)
                     Try
-                        myTrans.Rollback("IntegracionCreditoPorDep")
-                    Catch ex2 As SqlException
+                        If myTrans IsNot Nothing Then myTrans.Rollback("IntegracionCreditoPorDep")
+                    Catch ex2 As Exception
                         If Not myTrans.Connection Is Nothing Then
                             MsgBox(ex2.ToString)
                             CreditosBancariosUnAsientoPorDeposito = "Ha ocurrido un error al iniciar la integración. Verifique los parametros!"

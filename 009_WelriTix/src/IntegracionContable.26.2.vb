@@ -85,8 +85,8 @@ Partial Public Class IntegracionContable
 				Catch ex As Exception
 					MsgBox(ex.ToString)
 					Try
-						myTrans.Rollback("IntegracionDebitoUnAsiento")
-					Catch ex2 As SqlException
+						If myTrans IsNot Nothing Then myTrans.Rollback("IntegracionDebitoUnAsiento")
+					Catch ex2 As Exception
 						If myTrans.Connection IsNot Nothing Then
 							MsgBox(ex2.ToString)
 							Return "Ha ocurrido un error al iniciar la integración. Verifique los parametros!"
@@ -198,8 +198,8 @@ Partial Public Class IntegracionContable
 				Catch ex As Exception
 					MsgBox(ex.ToString)
 					Try
-						myTrans.Rollback("IntegracionCreditoPorDep")
-					Catch ex2 As SqlException
+						If myTrans IsNot Nothing Then myTrans.Rollback("IntegracionCreditoPorDep")
+					Catch ex2 As Exception
 						If myTrans.Connection IsNot Nothing Then
 							MsgBox(ex2.ToString)
 							Return "Ha ocurrido un error al iniciar la integración. Verifique los parametros!"

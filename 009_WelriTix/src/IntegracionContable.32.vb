@@ -593,8 +593,8 @@ Partial Public Class IntegracionContable
         Catch ex As Exception
             MsgBox(ex.ToString)
             Try
-                myTrans.Rollback("IntegracionContableCompras")
-            Catch ex2 As SqlException
+                If myTrans IsNot Nothing Then myTrans.Rollback("IntegracionContableCompras")
+            Catch ex2 As Exception
                 If Not myTrans.Connection Is Nothing Then
                     Return "Ha ocurrido un error al iniciar la integración. Verifique los parametros!"
                 End If

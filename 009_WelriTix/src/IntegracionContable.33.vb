@@ -316,9 +316,9 @@ Partial Public Class IntegracionContable
 
             MsgBox(ex.ToString)
             Try
-                myTrans.Rollback("IntegracionComprasProveedor")
+                If myTrans IsNot Nothing Then myTrans.Rollback("IntegracionComprasProveedor")
 
-            Catch ex2 As SqlClient.SqlException
+            Catch ex2 As Exception
                 If Not myTrans.Connection Is Nothing Then
                     Return "Ha ocurrido un error al iniciar la integración. Verifique los parametros!"
                 End If

@@ -368,8 +368,8 @@ Partial Public Class IntegracionContable
         Catch ex As Exception
             MsgBox(ex.ToString)
             Try
-                myTrans.Rollback("IntegracionCobros")
-            Catch exSql As SqlException
+                If myTrans IsNot Nothing Then myTrans.Rollback("IntegracionCobros")
+            Catch exSql As Exception
                 If myTrans.Connection IsNot Nothing Then
                     Return "Ha ocurrido un error al iniciar la integración. Verifique los parametros!"
                 End If

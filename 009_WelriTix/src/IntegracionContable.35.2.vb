@@ -493,8 +493,8 @@ Partial Public Class IntegracionContable
         Catch ex As Exception
             MsgBox(ex.ToString())
             Try
-                myTrans.Rollback("IntegracionPagos")
-            Catch oEx As SqlException
+                If myTrans IsNot Nothing Then myTrans.Rollback("IntegracionPagos")
+            Catch oEx As Exception
                 If Not myTrans.Connection Is Nothing Then
                     Return "Ha ocurrido un error al iniciar la integración. Verifique los parametros!"
                 End If

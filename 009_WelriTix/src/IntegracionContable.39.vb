@@ -207,7 +207,7 @@ Partial Public Class IntegracionContable
                 dr.Read()
                 CantComprobantes = dr("CONTADOR")
             Catch ex As Exception
-                MsgBox(ex.ToString)
+                Throw
             Finally
                 dr.Close()
             End Try
@@ -226,8 +226,8 @@ Partial Public Class IntegracionContable
         Catch ex As Exception
             MsgBox(ex.ToString)
             Try
-                myTrans.Rollback("IntegracionPagos")
-            Catch ex2 As SqlClient.SqlException
+                If myTrans IsNot Nothing Then myTrans.Rollback("IntegracionPagos")
+            Catch ex2 As Exception
                 If Not myTrans.Connection Is Nothing Then
                     Return "Ha ocurrido un error al iniciar la integración. Verifique los parametros!"
                 End If

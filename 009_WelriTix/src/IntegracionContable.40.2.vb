@@ -260,8 +260,8 @@ Partial Public Class IntegracionContable
         Catch ex As Exception
             MsgBox(ex.ToString)
             Try
-                myTrans.Rollback("ComprasProveedores")
-            Catch ex2 As SqlException
+                If myTrans IsNot Nothing Then myTrans.Rollback("ComprasProveedores")
+            Catch ex2 As Exception
                 If myTrans.Connection IsNot Nothing Then
                     ComprasProveedores = "Ha ocurrido un error al iniciar la integración. Verifique los parametros!"
                     Exit Function

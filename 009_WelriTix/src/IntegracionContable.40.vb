@@ -307,8 +307,8 @@ Partial Public Class IntegracionContable
         Catch ex As Exception
             MsgBox(ex.ToString)
             Try
-                myTrans.Rollback("Depositos")
-            Catch Ex2 As SqlException
+                If myTrans IsNot Nothing Then myTrans.Rollback("Depositos")
+            Catch Ex2 As Exception
                 If myTrans.Connection Is Nothing Then
                 Else
                     Return ("Ha ocurrido un error al iniciar la integración. Verifique los parametros!")

@@ -253,7 +253,7 @@ Partial Public Class IntegracionContable
                 dr.Read()
                 n = dr.Item("CONTADOR")
             Catch ex As Exception
-                MsgBox(ex.ToString)
+                Throw
             Finally
                 dr.Close()
             End Try

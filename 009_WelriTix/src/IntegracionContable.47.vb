@@ -200,8 +200,8 @@ Partial Public Class IntegracionContable
         Catch ex As Exception
             MsgBox(ex.ToString)
             Try
-                myTrans.Rollback("AcreditacionAnticipo")
-            Catch ex2 As SqlException
+                If myTrans IsNot Nothing Then myTrans.Rollback("AcreditacionAnticipo")
+            Catch ex2 As Exception
                 If myTrans.Connection IsNot Nothing Then
                     Return "Ha ocurrido un error al iniciar la integración. Verifique los parametros!"
                 End If

@@ -447,9 +447,9 @@ Partial Public Class IntegracionContable
 
                     Try
 
-                        myTrans.Rollback("IntegracionDebitos")
+                        If myTrans IsNot Nothing Then myTrans.Rollback("IntegracionDebitos")
 
-                    Catch sqlError As SqlException
+                    Catch sqlError As Exception
 
                         If Not myTrans.Connection Is Nothing Then
 

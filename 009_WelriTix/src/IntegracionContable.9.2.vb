@@ -348,8 +348,8 @@ Partial Public Class IntegracionContable
                 MsgBox(ex.ToString)
 
                 Try
-                    myTrans.Rollback("IntegracionDebitos")
-                Catch ex1 As SqlException
+                    If myTrans IsNot Nothing Then myTrans.Rollback("IntegracionDebitos")
+                Catch ex1 As Exception
                     If Not myTrans.Connection Is Nothing Then
                         MsgBox(ex1.ToString)
                         Return "Ha ocurrido un error al iniciar la integración. Verifique los parametros!"

@@ -269,8 +269,8 @@ Partial Public Class ProcesoIntegracionContable
         Catch ex As Exception
             MsgBox(ex.ToString)
             Try
-                myTrans.Rollback("ComprasProveedores")
-            Catch ex1 As SqlException
+                If myTrans IsNot Nothing Then myTrans.Rollback("ComprasProveedores")
+            Catch ex1 As Exception
                 If Not myTrans.Connection Is Nothing Then
                     ComprasProveedores = "Ha ocurrido un error al iniciar la integración. Verifique los parametros!"
                     Exit Function

@@ -278,8 +278,8 @@ Partial Public Class ProcesoIntegracionContable
             MsgBox(ex.ToString)
 
             Try
-                myTrans.Rollback("IntegracionContableVentas")
-            Catch exc As SqlClient.SqlException
+                If myTrans IsNot Nothing Then myTrans.Rollback("IntegracionContableVentas")
+            Catch exc As Exception
                 If Not myTrans.Connection Is Nothing Then
                     VentasStock = "Ha ocurrido un error al iniciar la integración. Verifique los parametros!"
                     Exit Function

@@ -247,8 +247,8 @@ Partial Public Class IntegracionContable
         Catch ex As Exception
             MsgBox(ex.ToString)
             Try
-                myTrans.Rollback("ComprasProveedores")
-            Catch ex2 As SqlClient.SqlException
+                If myTrans IsNot Nothing Then myTrans.Rollback("ComprasProveedores")
+            Catch ex2 As Exception
                 If Not myTrans.Connection Is Nothing Then
                     Return "Ha ocurrido un error al iniciar la integración. Verifique los parametros!"
                 End If

@@ -197,16 +197,17 @@ Partial Public Class Informes
                 Loop
 
             Catch
+                Throw
             Finally
-                ' Finally runs even when reading fails, so the reader and connection are closed
-                ' before the dataset is returned.
+                ' Finally runs even when reading fails, so the reader and connection are always
+                ' closed.
                 dar.Close()
                 ser.Cerrar(cnn)
                 ser.Cerrar(cnn)
             End Try
 
         Finally
-
+            ser.Cerrar(cnn)
         End Try
 
         Return ds
@@ -236,7 +237,7 @@ Partial Public Class Informes
             ' Both bounds go to the server as strings, and the appended times extend the range to
             ' the whole of the first and last day.
             Fecha_Desde = Fecha_Desde & " 00:00:00.000"
-            Fecha_Hasta = Fecha_Hasta & " 23:59:59.999"
+            Fecha_Hasta = Fecha_Hasta & " 23:59:59.997"
 
             sql = ""
             ' TOTAL is taxable plus IVA plus exempt, for example 1000 + 100 + 50 = 1150. A NULL in
@@ -299,8 +300,12 @@ Partial Public Class Informes
             ' Both header fields carry the company name.
             Reg("Campo2") = EmpDescripcion
             ds.Tables("Cabecera").Rows.Add(Reg)
+            dar.Close()
 
         Catch
+            Throw
+        Finally
+            ser.Cerrar(cnn)
         End Try
 
         Return ds
@@ -331,7 +336,7 @@ Partial Public Class Informes
         Try
 
             Fecha_Desde = Fecha_Desde & " 00:00:00.000"
-            Fecha_Hasta = Fecha_Hasta & " 23:59:59.999"
+            Fecha_Hasta = Fecha_Hasta & " 23:59:59.997"
 
             sql = ""
             sql = " SELECT COM.NUMCOMPROBANTE, COM.FECCOMPROBANTE, COM.CODCONVENTAS, COM.NUMVENTA, " & _
@@ -391,8 +396,12 @@ Partial Public Class Informes
             Reg("Campo1") = EmpDescripcion
             Reg("Campo2") = EmpDescripcion
             ds.Tables("Cabecera").Rows.Add(Reg)
+            dar.Close()
 
         Catch
+            Throw
+        Finally
+            ser.Cerrar(cnn)
         End Try
 
         Return ds
@@ -450,7 +459,7 @@ Partial Public Class Informes
 
             If Desde_Fecha_Comprobante <> "" And Hasta_Fecha_Comprobante <> "" Then
                 Dim Auxiliar_Desde As String = Desde_Fecha_Comprobante & " 00:00:00.000"
-                Dim Auxiliar_Hasta As String = Hasta_Fecha_Comprobante & " 23:59:59.999"
+                Dim Auxiliar_Hasta As String = Hasta_Fecha_Comprobante & " 23:59:59.997"
                 sql = sql & " AND COM.FECCOMPROBANTE BETWEEN @DesdeFechaComprobante AND @HastaFechaComprobante " & _
                   "     "
                 Parametros.Add(New SqlParameter("@DesdeFechaComprobante", Auxiliar_Desde))
@@ -538,9 +547,12 @@ Partial Public Class Informes
             End If
 
             ds.Tables("Cabecera").Rows.Add(Reg)
+            dar.Close()
 
         Catch
-
+            Throw
+        Finally
+            ser.Cerrar(cnn)
         End Try
 
         Return ds
@@ -559,8 +571,8 @@ Partial Public Class Informes
 
         Dim Auxiliardesde, Auxiliarhasta, Consulta As String
 
-        Auxiliardesde = 1
-        Auxiliarhasta = 2
+        Auxiliardesde = Desde
+        Auxiliarhasta = Hasta
 
         ' For i = Len To 12 appends 13 - Len characters, giving a 13-character bound to compare
         ' against the padded numbers: "1" becomes "1000000000000" and "2" becomes "2999999999999".
@@ -586,8 +598,8 @@ Partial Public Class Informes
               " @TransporteSaldoDebe decimal(13,5), @Desde datetime, @Hasta datetime, @TransporteSaldoHaber decimal(13,5),  " & _
               " @CuentaDesde varchar(25), @CuentaHasta varchar(25), @Empre  numeric(9)  " & _
               " set @Empre 		= " & EmpCodigo & _
-              "	 set @CuentaDesde	= '" & Auxiliardesde & "'  " & _
-              "	 set @CuentaHasta	= '" & Auxiliarhasta & "'  " & _
+              "	 set @CuentaDesde	= @ParamDesde  " & _
+              "	 set @CuentaHasta	= @ParamHasta  " & _
               "	      " & _
               " /*Todas las cuentas asentables de mi Plan de Cuentas*/  " & _
               " select c.codplancuenta, c.numplancuenta, rtrim(c.desplancuenta) as Desplancuenta, " & _
@@ -619,6 +631,8 @@ Partial Public Class Informes
 
         ' Instanciamos nuestro comando pasando los parametros
         cmd = New SqlCommand(Consulta, cnn)
+        cmd.Parameters.AddWithValue("@ParamDesde", Auxiliardesde)
+        cmd.Parameters.AddWithValue("@ParamHasta", Auxiliarhasta)
 
         'Creamos nuestro SqlDataReader, y ejecutamos nuestro comando
         dar = cmd.ExecuteReader()

@@ -73,7 +73,7 @@ Partial Public Class Informes
         Catch ex As Exception
             MsgBox(ex.ToString)
         Finally
-            dar.Close()
+            If dar IsNot Nothing Then dar.Close()
             ser.Cerrar(cnn)
         End Try
         Return DS
@@ -138,7 +138,7 @@ Partial Public Class Informes
         Catch ex As Exception
             MsgBox(ex.ToString)
         Finally
-            dar.Close()
+            If dar IsNot Nothing Then dar.Close()
             ser.Cerrar(cnn)
         End Try
         Return DS
@@ -216,7 +216,7 @@ Partial Public Class Informes
         Catch ex As Exception
             MsgBox(ex.ToString)
         Finally
-            dar.Close()
+            If dar IsNot Nothing Then dar.Close()
             ser.Cerrar(cnn)
         End Try
         Return DS
@@ -280,7 +280,7 @@ Partial Public Class Informes
         Catch ex As Exception
             MsgBox(ex.ToString)
         Finally
-
+            ser.Cerrar(cnn)
         End Try
         Return DS
     End Function
@@ -354,7 +354,7 @@ Partial Public Class Informes
         Catch ex As Exception
             MsgBox(ex.ToString)
         Finally
-
+            ser.Cerrar(cnn)
         End Try
         Return DS
     End Function

@@ -70,6 +70,7 @@ Partial Public Class Informes
                 ser.Cerrar(cnn)
             End Try
         Finally
+            ser.Cerrar(cnn)
         End Try
 
         Return ds
@@ -132,6 +133,7 @@ Partial Public Class Informes
                 ser.Cerrar(cnn)
             End Try
         Finally
+            ser.Cerrar(cnn)
         End Try
 
         Return ds
@@ -193,6 +195,7 @@ Partial Public Class Informes
                 ser.Cerrar(cnn)
             End Try
         Finally
+            ser.Cerrar(cnn)
         End Try
 
         Return ds
@@ -388,7 +391,7 @@ Partial Public Class Informes
                 dr("Campo12") = dar("CONTABILIZADO")
                 dr("Numero1") = dar("TOTALCOSTO")
                 ds.Tables("Detalle").Rows.Add(dr)
-                cantRegistros1 = 1
+                cantRegistros1 = cantRegistros1 + 1
             End While
             dr = ds.Tables("Cabecera").NewRow
             dr("Campo1") = empDescripcion
@@ -469,7 +472,7 @@ Partial Public Class Informes
                 dr("Campo12") = dar("CONTABILIZADO")
                 dr("Numero1") = dar("IMPORTERECIBO")
                 ds.Tables("Detalle").Rows.Add(dr)
-                cantreg = 1
+                cantreg = cantreg + 1
             End While
 
             dr = ds.Tables("Cabecera").NewRow
@@ -553,7 +556,7 @@ Partial Public Class Informes
                 dr("Campo12") = dar("CONTABILIZADO")
                 dr("Numero1") = dar("TOTALDEVOLUCION")
                 ds.Tables("Detalle").Rows.Add(dr)
-                cantReg = 1
+                cantReg = cantReg + 1
             End While
 
             dr = ds.Tables("Cabecera").NewRow

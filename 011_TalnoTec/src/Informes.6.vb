@@ -485,7 +485,7 @@ Partial Public Class Informes
         sql = sql & " INNER JOIN MONEDA M ON P.CODMONEDA = M.CODMONEDA "
         sql = sql & " WHERE P.CODEMPRESA = " & empCodigo & " "
         sql = sql & " " & condiciones & " "
-        sql = sql & " ORDER BY NUMSUCURSAL, FECHAPRODUCCION, NUMPRODUCCION "
+        sql = sql & " ORDER BY NUMSUCURSAL, FECHAPRODUCCIONORDEN, NUMPRODUCCION "
 
 
         Try

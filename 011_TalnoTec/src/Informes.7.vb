@@ -69,7 +69,7 @@ Partial Public Class Informes
         Catch ex As Exception
             MsgBox(ex.ToString)
         Finally
-            dar.Close()
+            If dar IsNot Nothing Then dar.Close()
             ser.Cerrar(cnn)
         End Try
         Return ds
@@ -147,7 +147,7 @@ Partial Public Class Informes
         Catch ex As Exception
             MsgBox(ex.ToString)
         Finally
-            dar.Close()
+            If dar IsNot Nothing Then dar.Close()
             ser.Cerrar(cnn)
         End Try
         Return ds
@@ -258,8 +258,8 @@ Partial Public Class Informes
                 dr.Item("Campo19") = dar.Item("NUMCOMPROBANTE")
 
                 If dar.Item("NUMCOMPROBANTE") = 0 Then
-                    Dim codpaganzas As String = ""
-                    Dim numerocheque As String = ""
+                    Dim codpaganzas As String = "0"
+                    Dim numerocheque As String = "0"
                     If dar.Item("CODPAGANZAS") = 0 And dar.Item("CODCOMPRA") <> 0 Then
                         'Buscamos codpaganza
                         codpaganzas = Funcion.Descripcion_Tabla("CODPAGANZAS", "FACTURAPAGOAFECTADA", "CODCOMPRA", dar.Item("CODCOMPRA"), empCodigo)
@@ -298,7 +298,7 @@ Partial Public Class Informes
         Catch ex As Exception
             MsgBox(ex.ToString)
         Finally
-            dar.Close()
+            If dar IsNot Nothing Then dar.Close()
             ser.Cerrar(cnn)
             ser.Cerrar(cnn2)
         End Try
@@ -387,7 +387,7 @@ Partial Public Class Informes
         Catch ex As Exception
             MsgBox(ex.ToString)
         Finally
-            dar.Close()
+            If dar IsNot Nothing Then dar.Close()
             ser.Cerrar(cnn)
         End Try
         Return ds

@@ -74,7 +74,7 @@ Partial Public Class Informes
         Catch ex As Exception
             MsgBox(ex.ToString)
         Finally
-            dar.Close()
+            If dar IsNot Nothing Then dar.Close()
             ser.Cerrar(cnn)
         End Try
         Return ds
@@ -152,7 +152,7 @@ Partial Public Class Informes
         Catch ex As Exception
             MsgBox(ex.ToString)
         Finally
-            dar.Close()
+            If dar IsNot Nothing Then dar.Close()
             ser.Cerrar(cnn)
         End Try
         Return ds

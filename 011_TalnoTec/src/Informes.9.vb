@@ -58,6 +58,7 @@ Partial Public Class Informes
                 ds.Tables("Cabecera").Rows.Add(drow)
 
             Catch
+                Throw
             Finally
                 dar.Close()
                 ser.Cerrar(cnn)
@@ -115,8 +116,9 @@ Partial Public Class Informes
             "from plancuentas where codempresa = " & EmpCodigo & " order by Cuenta"
         With cmd
             cmd = New SqlClient.SqlCommand(sql, cnn)
-            dar = cmd.ExecuteReader
+            dar = Nothing
             Try
+                dar = cmd.ExecuteReader
                 Cont1 = 0
                 While dar.Read = True
                     drow = ds.Tables(1).NewRow
@@ -131,8 +133,9 @@ Partial Public Class Informes
                     Cont1 = Cont1 + 1
                 End While
             Catch
+                Throw
             Finally
-                dar.Close()
+                If dar IsNot Nothing Then dar.Close()
                 ser.Cerrar(cnn)
                 ser.Cerrar(cnn)
             End Try
@@ -308,7 +311,7 @@ Partial Public Class Informes
                    " and asie.fechaasiento <= @Hasta "
             Case 3 'Fecha de Grabacion
                 sql += "  and asie.fecgra >= @Desde" & _
-                   " and asie.fecgra <= @Hasta "
+                   " and asie.fecgra < DATEADD(day, DATEDIFF(day, 0, @Hasta) + 1, 0) "
         End Select
 
         ' Sorting by date, entry number and line keeps each entry's lines together and in order.
@@ -323,8 +326,9 @@ Partial Public Class Informes
             cmd.Parameters.AddWithValue("@Hasta", If(Hasta, ""))
             cmd.Parameters.AddWithValue("@DesdeFecha", If(Desde_Fecha, ""))
             cmd.Parameters.AddWithValue("@HastaFecha", If(Hasta_Fecha, ""))
-            dar = cmd.ExecuteReader
+            dar = Nothing
             Try
+                dar = cmd.ExecuteReader
                 Cont2 = 0
                 While dar.Read = True
                     drow = ds.Tables("Detalle").NewRow
@@ -340,8 +344,9 @@ Partial Public Class Informes
                     Cont2 = Cont2 + 1
                 End While
             Catch
+                Throw
             Finally
-                dar.Close()
+                If dar IsNot Nothing Then dar.Close()
                 ser.Cerrar(cnn)
                 ser.Cerrar(cnn)
             End Try
@@ -429,8 +434,9 @@ Partial Public Class Informes
             cmd.Parameters.AddWithValue("@Hasta", If(Hasta, ""))
             cmd.Parameters.AddWithValue("@DesdeFecha", If(Desde_Fecha, ""))
             cmd.Parameters.AddWithValue("@HastaFecha", If(Hasta_Fecha, ""))
-            dar = cmd.ExecuteReader
+            dar = Nothing
             Try
+                dar = cmd.ExecuteReader
                 Cont2 = 0
                 While dar.Read = True
                     drow = ds.Tables("Detalle").NewRow
@@ -446,8 +452,9 @@ Partial Public Class Informes
                     Cont2 = Cont2 + 1
                 End While
             Catch
+                Throw
             Finally
-                dar.Close()
+                If dar IsNot Nothing Then dar.Close()
                 ser.Cerrar(cnn)
                 ser.Cerrar(cnn)
             End Try
@@ -574,8 +581,9 @@ Partial Public Class Informes
             cmd.Parameters.AddWithValue("@HastaComprobante", If(Hasta_Fecha_Comprobante, ""))
             cmd.Parameters.AddWithValue("@DesdeGrabacion", If(Desde_Fecha_Grabacion, ""))
             cmd.Parameters.AddWithValue("@HastaGrabacion", If(Hasta_Fecha_Grabacion, ""))
-            dar = cmd.ExecuteReader
+            dar = Nothing
             Try
+                dar = cmd.ExecuteReader
                 cont2 = 0
                 While dar.Read = True
                     drow = ds.Tables("Detalle").NewRow
@@ -623,8 +631,9 @@ Partial Public Class Informes
                     cont2 = cont2 + 1
                 End While
             Catch
+                Throw
             Finally
-                dar.Close()
+                If dar IsNot Nothing Then dar.Close()
                 ser.Cerrar(cnn)
                 ser.Cerrar(cnn)
             End Try

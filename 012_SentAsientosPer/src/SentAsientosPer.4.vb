@@ -15,16 +15,16 @@ Partial Public Class SentAsientosPer
         myTrans = sqlc.BeginTransaction(IsolationLevel.ReadCommitted, "CobroPrestamoPer")
         cmd.Connection = sqlc
         cmd.Transaction = myTrans
-        dt = New DataTable
-        dt = funcion.Moneda_Cotizacion(codEmpresa, codMonedaPrincipal, Now.ToShortDateString).Tables("Table")
-        Dim cotizacion1v As String = dt.Rows(0).Item("Cotizacion1venta")
-        cotizacion1v = cotizacion1v.Replace(".", "")
-        cotizacion1v = cotizacion1v.Replace(",", ".")
-        Dim cotizacion2v As String = dt.Rows(0).Item("Cotizacion2venta")
-        cotizacion2v = cotizacion2v.Replace(".", "")
-        cotizacion2v = cotizacion2v.Replace(",", ".")
         Dim CONTADOR_ As Long
         Try
+            dt = New DataTable
+            dt = funcion.Moneda_Cotizacion(codEmpresa, codMonedaPrincipal, Now.ToShortDateString).Tables("Table")
+            Dim cotizacion1v As String = dt.Rows(0).Item("Cotizacion1venta")
+            cotizacion1v = cotizacion1v.Replace(".", "")
+            cotizacion1v = cotizacion1v.Replace(",", ".")
+            Dim cotizacion2v As String = dt.Rows(0).Item("Cotizacion2venta")
+            cotizacion2v = cotizacion2v.Replace(".", "")
+            cotizacion2v = cotizacion2v.Replace(",", ".")
             sql = ""
             sql = " DECLARE @CODEMPRESA NUMERIC(9) " & vbCrLf
             sql = sql & " DECLARE @CODUSUARIO NUMERIC(9) " & vbCrLf
@@ -151,9 +151,9 @@ Partial Public Class SentAsientosPer
             sql = sql & " THEN  (I.IMPORTE  - (case PC.MORA when ABS(pc.MORA) then pc.MORA else 0 end) " & vbCrLf
             sql = sql & " - (case PC.PUNITORIO when ABS(pc.punitorio) then pc.punitorio else 0 end) ) * I.COTIZACION1" & vbCrLf
             sql = sql & " WHEN (SELECT COUNT(CODINGRESO)FROM PRESTAMOCAJAINGRESODET T WHERE T.CODINGRESO = IDE.CODINGRESO AND T.CODPRESTAMO IS NOT NULL)=1" & vbCrLf
-            sql = sql & " THEN  (SELECT (T.IMPORTE)FROM PRESTAMOCAJAINGRESODET T WHERE T.CODINGRESO = IDE.CODINGRESO AND T.CODPRESTAMO IS NOT NULL)" & vbCrLf
+            sql = sql & " THEN  ((SELECT (T.IMPORTE)FROM PRESTAMOCAJAINGRESODET T WHERE T.CODINGRESO = IDE.CODINGRESO AND T.CODPRESTAMO IS NOT NULL)" & vbCrLf
             sql = sql & " -(case PC.MORA when ABS(pc.MORA) then pc.MORA else 0 end) " & vbCrLf
-            sql = sql & " - (case PC.PUNITORIO when ABS(pc.punitorio) then pc.punitorio else 0 end)  * I.COTIZACION1" & vbCrLf
+            sql = sql & " - (case PC.PUNITORIO when ABS(pc.punitorio) then pc.punitorio else 0 end))  * I.COTIZACION1" & vbCrLf
             sql = sql & " ELSE IDE.IMPORTE END" & vbCrLf
             sql = sql & " - ISNULL(( SELECT MAX((PVD.PRECIOVENTABRUTO * PVD.CANTIDADVENTA))" & vbCrLf
             sql = sql & " FROM PRESTAMOVENTAS PV  INNER JOIN PRESTAMOVENTASDETALLE PVD ON PV.CODVENTA=PVD.CODVENTA" & vbCrLf
@@ -384,7 +384,7 @@ Partial Public Class SentAsientosPer
             sql = sql & " AND CL.CODPLANCUENTA IS NOT NULL " & vbCrLf
             sql = sql & " AND (SELECT CTAINTERESAVENCER  FROM PRESTAMOCONFIGURACION WHERE CODEMPRESA = @CODEMPRESA) IS NOT NULL " & vbCrLf
             sql = sql & " AND (SELECT CTAINTERESMORATORIO  FROM PRESTAMOCONFIGURACION WHERE CODEMPRESA = @CODEMPRESA) IS NOT NULL " & vbCrLf
-            sql = sql & " AND PC.MORA > 0" & vbCrLf
+            sql = sql & " AND PC.PUNITORIO > 0" & vbCrLf
             sql = sql & " ------------------------------------------------------------------------------------------------------------------------------- " & vbCrLf
             sql = sql & " UNION ALL" & vbCrLf
             sql = sql & " /* AJUSTE POR REDONDEO */ " & vbCrLf

@@ -23,17 +23,17 @@ Partial Public Class SentAsientosPer
         cmd.Connection = sqlc
         cmd.Transaction = myTrans
 
-        dt = New DataTable
-        dt = funcion.Moneda_Cotizacion(codEmpresa, codMonedaPrincipal, Now.ToShortDateString).Tables("Table")
-        Dim cotizacion1P As String = dt.Rows(0).Item("Cotizacion1venta")
-        cotizacion1P = cotizacion1P.Replace(".", "")
-        cotizacion1P = cotizacion1P.Replace(",", ".")
-        Dim cotizacion2P As String = dt.Rows(0).Item("Cotizacion2venta")
-        cotizacion2P = cotizacion2P.Replace(".", "")
-        cotizacion2P = cotizacion2P.Replace(",", ".")
-        Dim resultado As Long
-
         Try
+            dt = New DataTable
+            dt = funcion.Moneda_Cotizacion(codEmpresa, codMonedaPrincipal, Now.ToShortDateString).Tables("Table")
+            Dim cotizacion1P As String = dt.Rows(0).Item("Cotizacion1venta")
+            cotizacion1P = cotizacion1P.Replace(".", "")
+            cotizacion1P = cotizacion1P.Replace(",", ".")
+            Dim cotizacion2P As String = dt.Rows(0).Item("Cotizacion2venta")
+            cotizacion2P = cotizacion2P.Replace(".", "")
+            cotizacion2P = cotizacion2P.Replace(",", ".")
+            Dim resultado As Long
+
             sql = ""
             sql = " DECLARE @CODEMPRESA NUMERIC(9) " & vbCrLf & _
                   " DECLARE @CODUSUARIO NUMERIC(9) " & vbCrLf & _
@@ -372,7 +372,7 @@ Partial Public Class SentAsientosPer
                   " AND CL.CODPLANCUENTA IS NOT NULL " & vbCrLf & _
                   " AND (SELECT CTAINTERESAVENCER  FROM PRESTAMOCONFIGURACION WHERE CODEMPRESA = @CODEMPRESA) IS NOT NULL " & vbCrLf & _
                   " AND (SELECT CTAINTERESMORATORIO  FROM PRESTAMOCONFIGURACION WHERE CODEMPRESA = @CODEMPRESA) IS NOT NULL " & vbCrLf & _
-                  " AND PC.MORA > 0" & vbCrLf & _
+                  " AND PC.PUNITORIO > 0" & vbCrLf & _
                   " ------------------------------------------------------------------------------------------------------------------------------- " & vbCrLf & _
                   " UNION ALL" & vbCrLf & _
                   " /* AJUSTE POR REDONDEO */ " & vbCrLf & _

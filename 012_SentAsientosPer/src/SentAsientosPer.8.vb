@@ -50,7 +50,7 @@ Partial Public Class SentAsientosPer
         " inner JOIN SUCURSAL S ON V.CODSUCURSAL = S.CODSUCURSAL   " + vbCrLf + _
         " inner JOIN PRESTAMOCLIENTE CL ON  V.CODCLIENTE = CL.CODCLIENTE   " + vbCrLf + _
         " inner JOIN TIPOCOMPROBANTE T ON V.CODCOMPROBANTE = T.CODCOMPROBANTE   " + vbCrLf + _
-        "  WHERE(V.CODEMPRESA = 1 And V.ESTADO <> 5) " + vbCrLf + _
+        "  WHERE(V.CODEMPRESA = @EMPRESA And V.ESTADO <> 5) " + vbCrLf + _
         "  AND CL.CODPLANCUENTA IS NOT NULL   " + vbCrLf + _
         "  AND T.CODPLANCUENTA IS NOT NULL   " + vbCrLf + _
         "  AND (SELECT COUNT(VD.CODCONCEPTO) FROM PRESTAMOVENTASDETALLE VD INNER JOIN PRESTAMOCAJACONCEPTO P  " + vbCrLf + _
@@ -234,8 +234,8 @@ Partial Public Class SentAsientosPer
             MsgBox(ex.ToString)
             Try
                 myTrans.Rollback("IntegracionContableVentas")
-            Catch exRoll As SqlClient.SqlException
-                If myTrans.Connection IsNot Nothing Then
+            Catch exRoll As Exception
+                If myTrans IsNot Nothing AndAlso myTrans.Connection IsNot Nothing Then
                     Return "Ha ocurrido un error al iniciar la integración. Verifique los parametros!"
                 End If
             Finally

@@ -53,22 +53,20 @@ Public Class Configuracion
          ByVal CuentaFuturo3 As String, ByVal CuentaFuturo4 As String) As Long
         cnn = New SqlConnection
         cnn = ser.Abrir
-        ' The code passed in is never used. The row always gets the value read here, and the
-        ' method returns that value on success.
-        codConfiguracion = max.MaximoMas1("CODCONFIGURACION", "CONFIGURACION", cnn)
-        ' A result of 0 is turned into 1, so a successful insert never returns 0. That leaves 0
-        ' free to mean failure.
-        If codConfiguracion = 0 Then codConfiguracion = 1
-        ' Now is turned into text with the current culture and read back with the es-PY culture.
-        ' Both cultures must agree on day and month order for this to give today's date. It runs
-        ' before the Try, as does the code lookup above, so an exception here reaches the caller
-        ' instead of returning 0.
-        b = Date.Parse(Now, formato)
-        ' The date goes back into text. FECGRA is sent as a string, not a Date, so SQL Server
-        ' converts it using its own date settings.
-        strFecha = b
-
         Try
+            ' The code passed in is never used. The row always gets the value read here, and the
+            ' method returns that value on success.
+            codConfiguracion = max.MaximoMas1("CODCONFIGURACION", "CONFIGURACION", cnn)
+            ' A result of 0 is turned into 1, so a successful insert never returns 0. That leaves 0
+            ' free to mean failure.
+            If codConfiguracion = 0 Then codConfiguracion = 1
+            ' Now is turned into text with the current culture and read back with the es-PY culture.
+            ' Both cultures must agree on day and month order for this to give today's date. It runs
+            ' inside the Try, as does the code lookup above, so an exception here returns 0.
+            b = Date.Parse(Now, formato)
+            ' The date goes back into text. FECGRA is sent as a string, not a Date, so SQL Server
+            ' converts it using its own date settings.
+            strFecha = b
 
             ' Val returns 0 for "", "0", "00" and text that does not start with a digit, so all of
             ' these are stored as NULL. Val only tests the value: the original string, not the
@@ -691,8 +689,11 @@ Public Class Configuracion
         ds = New DataSet
         ' The result can hold more than one CODCONFIGURACION for a company, because nothing here
         ' limits it to one.
-        da.Fill(ds)
-        cnn.Close()
+        Try
+            da.Fill(ds)
+        Finally
+            cnn.Close()
+        End Try
         Return ds
     End Function
 
@@ -754,12 +755,13 @@ Public Class Configuracion
             da = New SqlDataAdapter(sql, cnn)
             ds = New DataSet
             da.Fill(ds)
-            cnn.Close()
         Catch ex As Exception
             MsgBox(ex.ToString)
+            ds = Nothing
+        Finally
+            cnn.Close()
         End Try
-        ' If opening the connection fails, this returns the ds left by an earlier call on this
-        ' instance, or Nothing if there was none. If Fill fails, it returns the new DataSet.
+        ' If opening the connection or Fill fails, this returns Nothing.
         Return ds
     End Function
 
@@ -879,14 +881,16 @@ Public Class Configuracion
             "FROM CONFIGURACION C WHERE C.CODEMPRESA = " + CStr(Codigo_Empresa) + " "
         Try
             cmd = New SqlCommand(sql, cnn)
-            ' ExecuteReader is called without CommandBehavior.CloseConnection, so closing the
-            ' reader does not close the connection. The connection is the one left in the cnn
+            ' ExecuteReader is called with CommandBehavior.CloseConnection, so closing the
+            ' reader also closes the connection. The connection is the one left in the cnn
             ' field.
-            dr = cmd.ExecuteReader()
-            ' If the command fails, the empty Catch swallows the error and the function returns
-            ' Nothing. Callers must check for Nothing before reading.
+            dr = cmd.ExecuteReader(CommandBehavior.CloseConnection)
+            ' If the command fails, the error is shown in a message box, the connection is closed
+            ' and the function returns Nothing. Callers must check for Nothing before reading.
             Return dr
-        Catch
+        Catch ex As Exception
+            MsgBox(ex.ToString)
+            cnn.Close()
         Finally
         End Try
     End Function

@@ -478,7 +478,7 @@ Partial Public Class Informes
 
             If Desde_Fecha_Grabacion <> "" And Hasta_Fecha_Grabacion <> "" Then
                 Dim Auxiliar_Desde As String = Desde_Fecha_Grabacion & " 00:00:00.000"
-                Dim Auxiliar_Hasta As String = Hasta_Fecha_Grabacion & " 23:59:59.999"
+                Dim Auxiliar_Hasta As String = Hasta_Fecha_Grabacion & " 23:59:59.997"
                 sql = sql & "  AND COM.FECGRA         BETWEEN @DesdeFechaGrabacion AND @HastaFechaGrabacion"
                 Parametros.Add(New SqlParameter("@DesdeFechaGrabacion", Auxiliar_Desde))
                 Parametros.Add(New SqlParameter("@HastaFechaGrabacion", Auxiliar_Hasta))

@@ -33,10 +33,11 @@ Partial Public Class Informes
         " RTRIM(DESEMPRESA) AS DESEMPRESA, RTRIM(DIRECCION) AS DIRECCION, RTRIM(TELEFONO) AS TELEFONO FROM EMPRESA"
         With cmd
             cmd = New SqlClient.SqlCommand(sql, cnn)
-            dar = cmd.ExecuteReader
+            dar = Nothing
             Dim drow As System.Data.DataRow
             Dim cont As Int64 = 0
             Try
+                dar = cmd.ExecuteReader
                 While dar.Read = True
                     drow = ds.Tables("Detalle").NewRow
                     drow("Campo1") = dar("CODEMPRESA")
@@ -60,7 +61,7 @@ Partial Public Class Informes
             Catch
                 Throw
             Finally
-                dar.Close()
+                If dar IsNot Nothing Then dar.Close()
                 ser.Cerrar(cnn)
             End Try
         End With
@@ -208,8 +209,9 @@ Partial Public Class Informes
         With cmd
 
             cmd = New SqlClient.SqlCommand(sql, cnn)
-            dar = cmd.ExecuteReader
+            dar = Nothing
             Try
+                dar = cmd.ExecuteReader
                 cont1 = 0
                 While dar.Read = True
                     drow = ds.Tables(1).NewRow
@@ -222,8 +224,9 @@ Partial Public Class Informes
                     cont1 = cont1 + 1
                 End While
             Catch
+                Throw
             Finally
-                dar.Close()
+                If dar IsNot Nothing Then dar.Close()
                 ser.Cerrar(cnn)
                 ser.Cerrar(cnn)
             End Try

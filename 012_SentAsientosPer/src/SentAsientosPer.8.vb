@@ -215,7 +215,7 @@ Partial Public Class SentAsientosPer
                 dr.Read()
                 contador = dr.Item("CONTADOR")
             Catch ex As Exception
-
+                Throw
             Finally
                 dr.Close()
             End Try

@@ -226,25 +226,6 @@ Partial Public Class ProcesoIntegracionContable
                 Exit Function
             End If
 
-            Dim command As SqlCommand = New SqlCommand
-
-            Try
-                cnn.Close()
-
-                ser = New BD.ABD
-                cnn = New SqlClient.SqlConnection
-                cnn = ser.Abrir
-
-                command.Connection = cnn
-            Catch ex As Exception
-                command = cmd
-            End Try
-
-            auditoria.InsertarMovimiento("INTEGRACION", sentFuncion.Descripcion_Tabla("DESSUCURSAL", "SUCURSAL", _
-                                          "CODSUCURSAL", CODSUCURSAL, codEmpresa), "INTEGRACION COMPRAS-PROVEEDORES", "", _
-                                         "", cotizacion1, cotizacion2, fechaasiento, Date.Now, fechaDesde + " - " + _
-                                         fechaHasta, "", canFilas, 1, 0, 0, codUsuario, codEmpresa, command)
-
         Catch ex As Exception
             ComprasProveedores = "Ha ocurrido un error al iniciar la integración. Verifique los parametros!"
             Exit Function
@@ -265,6 +246,11 @@ Partial Public Class ProcesoIntegracionContable
             cmd.CommandText = sql
             cmd.ExecuteNonQuery()
 
+            auditoria.InsertarMovimiento("INTEGRACION", sentFuncion.Descripcion_Tabla("DESSUCURSAL", "SUCURSAL", _
+                                          "CODSUCURSAL", CODSUCURSAL, codEmpresa), "INTEGRACION COMPRAS-PROVEEDORES", "", _
+                                         "", cotizacion1, cotizacion2, fechaasiento, Date.Now, fechaDesde + " - " + _
+                                         fechaHasta, "", canFilas, 1, 0, 0, codUsuario, codEmpresa, cmd)
+
             myTrans.Commit()
         Catch ex As Exception
             MsgBox(ex.ToString)
@@ -275,7 +261,6 @@ Partial Public Class ProcesoIntegracionContable
                     ComprasProveedores = "Ha ocurrido un error al iniciar la integración. Verifique los parametros!"
                     Exit Function
                 End If
-            Catch ex2 As Exception
             Finally
 
             End Try

@@ -212,10 +212,6 @@ Partial Public Class ProcesoIntegracionContable
                 Return "No existen comprobantes para la integración!"
             End If
 
-            auditoria.InsertarMovimiento("INTEGRACION", sentFuncion.Descripcion_Tabla("DESSUCURSAL", "SUCURSAL", "CODSUCURSAL", CODSUCURSAL, codEmpresa), _
-                                  "INTEGRACION VENTAS-CLIENTES", "", "", cotizacion1, cotizacion2, fechaasiento, Date.Now, fechaDesde & " - " & fechaHasta, "", lineaV, 1, 0, 0, _
-                                  codUsuario, codEmpresa, cmd)
-
         Catch ex As Exception
             MsgBox(ex.ToString)
             Return "Ha ocurrido un error al iniciar la integración. Verifique los parametros!"
@@ -235,6 +231,10 @@ Partial Public Class ProcesoIntegracionContable
             cmd.Transaction = myTrans
             cmd.CommandText = sql
             cmd.ExecuteNonQuery()
+
+            auditoria.InsertarMovimiento("INTEGRACION", sentFuncion.Descripcion_Tabla("DESSUCURSAL", "SUCURSAL", "CODSUCURSAL", CODSUCURSAL, codEmpresa), _
+                                  "INTEGRACION VENTAS-CLIENTES", "", "", cotizacion1, cotizacion2, fechaasiento, Date.Now, fechaDesde & " - " & fechaHasta, "", lineaV, 1, 0, 0, _
+                                  codUsuario, codEmpresa, cmd)
 
             myTrans.Commit()
 

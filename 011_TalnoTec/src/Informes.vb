@@ -985,7 +985,7 @@ Public Class Informes
         Catch ex As Exception
             MsgBox(ex.ToString)
         Finally
-            dar.Close()
+            If dar IsNot Nothing Then dar.Close()
             ser.Cerrar(cnn)
             ser.Cerrar(cnn2)
         End Try
@@ -1066,7 +1066,7 @@ Public Class Informes
         Catch ex As Exception
             MsgBox(ex.ToString)
         Finally
-            dar.Close()
+            If dar IsNot Nothing Then dar.Close()
             ser.Cerrar(cnn)
             ser.Cerrar(cnn2)
         End Try
@@ -1171,7 +1171,7 @@ Public Class Informes
         Catch ex As Exception
             MsgBox(ex.ToString)
         Finally
-            dar.Close()
+            If dar IsNot Nothing Then dar.Close()
             ser.Cerrar(cnn)
             ser.Cerrar(cnn2)
         End Try
@@ -1276,7 +1276,7 @@ Public Class Informes
         Catch ex As Exception
             MsgBox(ex.ToString)
         Finally
-            dar.Close()
+            If dar IsNot Nothing Then dar.Close()
             ser.Cerrar(cnn)
             ser.Cerrar(cnn2)
         End Try
@@ -1382,7 +1382,7 @@ Public Class Informes
         Catch ex As Exception
             MsgBox(ex.ToString)
         Finally
-            dar.Close()
+            If dar IsNot Nothing Then dar.Close()
             ser.Cerrar(cnn)
             ser.Cerrar(cnn2)
         End Try
@@ -1499,6 +1499,7 @@ Public Class Informes
         Catch ex As Exception
             MsgBox(ex.ToString)
         Finally
+            ser.Cerrar(cnn)
         End Try
         Return ds
     End Function
@@ -1547,6 +1548,7 @@ Public Class Informes
                 ser.Cerrar(cnn)
             End Try
         Finally
+            ser.Cerrar(cnn)
         End Try
         Return ds
     End Function
@@ -1590,6 +1592,7 @@ Public Class Informes
                 ser.Cerrar(cnn)
             End Try
         Finally
+            ser.Cerrar(cnn)
         End Try
         Return ds
     End Function
@@ -1634,6 +1637,7 @@ Public Class Informes
                 ser.Cerrar(cnn)
             End Try
         Finally
+            ser.Cerrar(cnn)
         End Try
         Return ds
     End Function
@@ -1800,7 +1804,7 @@ Public Class Informes
         Catch ex As Exception
             MsgBox(ex.ToString)
         Finally
-            dar.Close()
+            If dar IsNot Nothing Then dar.Close()
             ser.Cerrar(cnn)
             ser.Cerrar(cnn2)
         End Try
@@ -1862,7 +1866,7 @@ Public Class Informes
         Catch ex As Exception
             MsgBox(ex.ToString)
         Finally
-            dar.Close()
+            If dar IsNot Nothing Then dar.Close()
             ser.Cerrar(cnn)
             ser.Cerrar(cnn2)
         End Try
@@ -1927,7 +1931,7 @@ Public Class Informes
         Catch ex As Exception
             MsgBox(ex.ToString)
         Finally
-            dar.Close()
+            If dar IsNot Nothing Then dar.Close()
             ser.Cerrar(cnn)
             ser.Cerrar(cnn2)
         End Try
@@ -1991,7 +1995,7 @@ Public Class Informes
         Catch ex As Exception
             MsgBox(ex.ToString)
         Finally
-            dar.Close()
+            If dar IsNot Nothing Then dar.Close()
             ser.Cerrar(cnn)
             ser.Cerrar(cnn2)
         End Try
@@ -2111,7 +2115,7 @@ Public Class Informes
         Catch ex As Exception
             MsgBox(ex.ToString)
         Finally
-            dar.Close()
+            If dar IsNot Nothing Then dar.Close()
             ser.Cerrar(cnn)
             ser.Cerrar(cnn2)
         End Try
@@ -2226,7 +2230,7 @@ Public Class Informes
         Catch ex As Exception
             MsgBox(ex.ToString)
         Finally
-            dar.Close()
+            If dar IsNot Nothing Then dar.Close()
             ser.Cerrar(cnn)
             ser.Cerrar(cnn2)
         End Try
@@ -2347,7 +2351,7 @@ Public Class Informes
         Catch ex As Exception
             MsgBox(ex.ToString)
         Finally
-            dar.Close()
+            If dar IsNot Nothing Then dar.Close()
             ser.Cerrar(cnn)
             ser.Cerrar(cnn2)
         End Try
@@ -2413,7 +2417,7 @@ Public Class Informes
         Catch ex As Exception
             MsgBox(ex.ToString)
         Finally
-            dar.Close()
+            If dar IsNot Nothing Then dar.Close()
             ser.Cerrar(cnn)
         End Try
         Return ds

@@ -148,7 +148,7 @@ Partial Public Class Informes
         Catch E As Exception
             MsgBox(E.ToString)
         Finally
-            dar.Close()
+            If dar IsNot Nothing Then dar.Close()
             ser.Cerrar(cnn)
         End Try
         Return dts
@@ -292,7 +292,7 @@ Partial Public Class Informes
         Catch E As Exception
             MsgBox(E.ToString)
         Finally
-            dar.Close()
+            If dar IsNot Nothing Then dar.Close()
             ser.Cerrar(cnn)
         End Try
         Return dts
@@ -429,7 +429,7 @@ Partial Public Class Informes
         Catch E As Exception
             MsgBox(E.ToString)
         Finally
-            dar.Close()
+            If dar IsNot Nothing Then dar.Close()
             ser.Cerrar(cnn)
         End Try
         Return dts

@@ -394,7 +394,7 @@ Partial Public Class Informes
                 "INNER JOIN CONCEPTO C ON A.CODCONCEPTO = C.CODCONCEPTO " & _
                 "INNER JOIN MONEDA M ON A.CODMONEDA = M.CODMONEDA " & _
                 "WHERE A.CODEMPRESA = " & empCodigo & " " & condiciones & _
-                "ORDER BY NUMSUCURSAL, FECHAAJUSTE, NUMAJUSTE "
+                "ORDER BY NUMSUCURSAL, A.FECHAAJUSTE, NUMAJUSTE "
 
         Try
             Dim grupo As Long = 0

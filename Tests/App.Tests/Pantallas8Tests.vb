@@ -106,9 +106,10 @@ Public Class Pantallas8Tests
     <Fact>
     Public Sub ControlDeAjustesFiltraPorSucursalYEstadoYRechazaFechasInvertidas()
         Dim principal As MDIIntegracion = Menu()
-        ' En mayo: 9821 con asiento y 9822 sin él en T98, 9823 en T99.
+        ' En mayo: 9821 con asiento y 9822 sin él en T98, 9823 en T99; 9824 sin él en T98 el 30 de abril.
         Operacion(principal, "ControlAjuste", 9821, New Date(2038, 5, 10))
         Operacion(principal, "ControlAjuste", 9822, New Date(2038, 5, 11))
+        Operacion(principal, "ControlAjuste", 9824, New Date(2038, 4, 30))
         Fila("AJUSTE", "CODAJUSTE,NUMAJUSTE,CODCOMPROBANTE,CODSUCURSAL,CODCONCEPTO,CODMONEDA,FECHAAJUSTE,TOTALCOSTOAJUSTE,CODEMPRESA", 9823, 9823, 9801, 9802, 9801, 9801, New Date(2038, 5, 12), 250, 1)
         Fila("MOVIASIENTOMOVI", "CODAJUSTE,CODASIENTO", 9821, 9821)
         Dim pantalla As ControlAjuste = Abrir(Of ControlAjuste)(principal.AjustesToolStripMenuItem1)
@@ -120,6 +121,12 @@ Public Class Pantallas8Tests
         Assert.Equal({"9821|Si"}, Informe(pantalla.cmdMostrar, "Campo5", "Campo12"))
         pantalla.FlatComboBox1.SelectedIndex = 2
         Assert.Equal({"9822|No"}, Informe(pantalla.cmdMostrar, "Campo5", "Campo12"))
+        ' Ordenados por la fecha y no por su texto: el 30/04 antes que el 11/05.
+        pantalla.Fecha1.Text = "20/04/2038"
+        pantalla.cmdMostrar.PerformClick()
+        Dim detalle As DataTable = Ver.MyCrystalReportViewer1.Controls.OfType(Of TabControl).Single.TabPages("Detalle").Controls.OfType(Of DataGridView).Single.DataSource
+        Ver.Close()
+        Assert.Equal({"9824", "9822"}, detalle.Rows.Cast(Of DataRow).Select(Function(r) CStr(r("Campo5")).Trim).ToArray)
 
         pantalla.Fecha1.Text = "31/05/2038" : pantalla.Fecha2.Text = "01/05/2038"
         Ver = Nothing

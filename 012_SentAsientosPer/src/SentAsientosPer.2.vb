@@ -241,6 +241,7 @@ Partial Public Class SentAsientosPer
                   "    AND PCA.CODPLANCUENTA IS NOT NULL " + vbCrLf +
                   "    AND (SELECT CTAINTERESADEVENGAR  FROM PRESTAMOCONFIGURACION WHERE CODEMPRESA = @CODEMPRESA)IS NOT NULL " + vbCrLf +
                   "    AND CAST(CE.FECHAEGRESO AS DATETIME) = @FECHAEGRESO " + vbCrLf +
+                  "    AND CE.CODEGRESO = @CODEGRESO " + vbCrLf +
                   "    OPEN CURSORMOVIASIENTOMOVI " + vbCrLf +
                   "    FETCH NEXT FROM CURSORMOVIASIENTOMOVI INTO @CODEGRESO " + vbCrLf +
                   "    WHILE @@FETCH_STATUS = 0 " + vbCrLf +

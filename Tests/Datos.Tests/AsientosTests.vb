@@ -60,7 +60,11 @@ Public Class AsientosTests
     Public Sub LaEntregaDeUnPrestamoConDetalleEnLaSolicitudDaSuAsientoConLosDemas()
         Preparar()
         Prestamos()
-        For Each prestamo As Integer In New Integer() {8101, 8102}
+        ' El préstamo 8103 está eliminado; su egreso sigue en la caja del mismo día.
+        Fila("PRESTAMOSOLICITUD", "CODSOLICITUD", 8103)
+        Fila("PRESTAMOCABECERA", "CODPRESTAMO,CODCLIENTE,CODSOLICITUD,NUMPRESTAMO,CAPITAL,INTERES,GASTOADMINISTRATIVO,COTIZACION1,ELIMINADO", _
+             8103, 8101, 8103, 8103, 3000000, 600000, 150000, 1, 1)
+        For Each prestamo As Integer In New Integer() {8101, 8102, 8103}
             Fila("PRESTAMOCAJAEGRESO", "CODEGRESO,CODEMPRESA,CODSUCURSAL,CODPRESTAMOPER,CODCONCEPTO,CODMONEDA,COTIZACION1,COTIZACION2,ELIMINADO,FECHAEGRESO,IMPORTE", _
                  prestamo, 81, 8101, prestamo, 8102, 1, 1, 1, 0, New Date(2026, 3, 10), (prestamo - 8100) * 1000000)
             Ejecutar("DELETE FROM MOVIASIENTOMOVI WHERE CODEGRESO = @0", prestamo)
@@ -76,6 +80,8 @@ Public Class AsientosTests
         Assert.Equal("8131 2400000 0|8126 0 400000|8132 0 1600000|8133 0 100000|8134 0 300000", Renglones("CODEGRESO", 8102))
         Assert.Equal("Préstamo Personal Concedido Nro. 8102 - ANA PRUEBA", _
             Valor("SELECT MAX(RTRIM(D.COMENTARIO)) FROM MOVIASIENTODET D INNER JOIN MOVIASIENTOMOVI M ON M.CODASIENTO = D.CODASIENTO WHERE M.CODEGRESO = @0", 8102))
+        ' El egreso del préstamo eliminado no queda como contabilizado en el asiento de otro.
+        Assert.Equal(0, Valor("SELECT COUNT(*) FROM MOVIASIENTOMOVI WHERE CODEGRESO = @0", 8103))
     End Sub
 
     <Fact>

@@ -163,10 +163,10 @@ Partial Public Class SentAsientosPer
                         & " THEN  (I.IMPORTE  - (case PC.MORA when ABS(pc.MORA) then pc.MORA else 0 end) " & vbCrLf _
                         & " - (case PC.PUNITORIO when ABS(pc.punitorio) then pc.punitorio else 0 end) ) * I.COTIZACION1" & vbCrLf _
                         & " WHEN (SELECT COUNT(CODINGRESO)FROM PRESTAMOCAJAINGRESODET T WHERE T.CODINGRESO = IDE.CODINGRESO AND T.CODPRESTAMO IS NOT NULL)=1" & vbCrLf _
-                        & " THEN  (SELECT (T.IMPORTE)FROM PRESTAMOCAJAINGRESODET T WHERE T.CODINGRESO = IDE.CODINGRESO AND T.CODPRESTAMO IS NOT NULL)" & vbCrLf _
+                        & " THEN  ((SELECT (T.IMPORTE)FROM PRESTAMOCAJAINGRESODET T WHERE T.CODINGRESO = IDE.CODINGRESO AND T.CODPRESTAMO IS NOT NULL)" & vbCrLf _
                         & " -(case PC.MORA when ABS(pc.MORA) then pc.MORA else 0 end) " & vbCrLf _
-                        & " - (case PC.PUNITORIO when ABS(pc.punitorio) then pc.punitorio else 0 end)  * I.COTIZACION1" & vbCrLf _
-                        & " ELSE IDE.IMPORTE - (case PC.MORA when ABS(pc.MORA) then pc.MORA else 0 end) - (case PC.PUNITORIO when ABS(pc.punitorio) then pc.punitorio else 0 end)  * I.COTIZACION1 END" & vbCrLf _
+                        & " - (case PC.PUNITORIO when ABS(pc.punitorio) then pc.punitorio else 0 end) ) * I.COTIZACION1" & vbCrLf _
+                        & " ELSE (IDE.IMPORTE - (case PC.MORA when ABS(pc.MORA) then pc.MORA else 0 end) - (case PC.PUNITORIO when ABS(pc.punitorio) then pc.punitorio else 0 end) ) * I.COTIZACION1 END" & vbCrLf _
                         & " - ISNULL(( SELECT MAX((PVD.PRECIOVENTABRUTO * PVD.CANTIDADVENTA))" & vbCrLf _
                         & " FROM PRESTAMOVENTAS PV  INNER JOIN PRESTAMOVENTASDETALLE PVD ON PV.CODVENTA=PVD.CODVENTA" & vbCrLf _
                         & " WHERE PVD.CODCONCEPTO = @CONCEPTOAJUSTEREDONDEO AND PV.CODINGRESO=I.CODINGRESO),0) AS IMPORTE,  " & vbCrLf _
@@ -201,9 +201,9 @@ Partial Public Class SentAsientosPer
                         & " THEN  (I.IMPORTE  - (case PC.MORA when ABS(pc.MORA) then pc.MORA else 0 end) " & vbCrLf _
                         & " - (case PC.PUNITORIO when ABS(pc.punitorio) then pc.punitorio else 0 end) ) * I.COTIZACION1" & vbCrLf _
                         & " WHEN (SELECT COUNT(CODINGRESO)FROM PRESTAMOCAJAINGRESODET T WHERE T.CODINGRESO = IDE.CODINGRESO AND T.CODPRESTAMO IS NOT NULL)=1" & vbCrLf _
-                        & " THEN  (SELECT (T.IMPORTE)FROM PRESTAMOCAJAINGRESODET T WHERE T.CODINGRESO = IDE.CODINGRESO AND T.CODPRESTAMO IS NOT NULL)" & vbCrLf _
+                        & " THEN  ((SELECT (T.IMPORTE)FROM PRESTAMOCAJAINGRESODET T WHERE T.CODINGRESO = IDE.CODINGRESO AND T.CODPRESTAMO IS NOT NULL)" & vbCrLf _
                         & " -(case PC.MORA when ABS(pc.MORA) then pc.MORA else 0 end) " & vbCrLf _
-                        & " - (case PC.PUNITORIO when ABS(pc.punitorio) then pc.punitorio else 0 end)  * I.COTIZACION1" & vbCrLf _
+                        & " - (case PC.PUNITORIO when ABS(pc.punitorio) then pc.punitorio else 0 end) ) * I.COTIZACION1" & vbCrLf _
                         & " ELSE IDE.IMPORTE END" & vbCrLf _
                         & " - ISNULL(( SELECT MAX((PVD.PRECIOVENTABRUTO * PVD.CANTIDADVENTA))" & vbCrLf _
                         & " FROM PRESTAMOVENTAS PV  INNER JOIN PRESTAMOVENTASDETALLE PVD ON PV.CODVENTA=PVD.CODVENTA" & vbCrLf _
@@ -442,7 +442,7 @@ Partial Public Class SentAsientosPer
                         & " AND CL.CODPLANCUENTA IS NOT NULL " & vbCrLf _
                         & " AND (SELECT CTAINTERESAVENCER  FROM PRESTAMOCONFIGURACION WHERE CODEMPRESA = @CODEMPRESA) IS NOT NULL " & vbCrLf _
                         & " AND (SELECT CTAINTERESMORATORIO  FROM PRESTAMOCONFIGURACION WHERE CODEMPRESA = @CODEMPRESA) IS NOT NULL AND IDE.CODCONCEPTO = 86" & vbCrLf _
-                        & " AND PC.MORA > 0" & vbCrLf _
+                        & " AND PC.PUNITORIO > 0" & vbCrLf _
                         & " ------------------------------------------------------------------------------------------------------------------------------- " & vbCrLf _
                         & " UNION ALL" & vbCrLf _
                         & " /* AJUSTE POR REDONDEO */ " & vbCrLf _

@@ -209,6 +209,7 @@ Partial Public Class SentAsientosPer
                 myTrans.Rollback("CobroPorCancelacion")
             Catch
                 If myTrans.Connection IsNot Nothing Then
+                    MsgBox(ex.ToString)
                     bandera = 0
                     Return bandera
                 End If

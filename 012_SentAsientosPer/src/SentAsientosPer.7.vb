@@ -353,7 +353,7 @@ Partial Public Class SentAsientosPer
                 "       VALUES(@CODASIENTO, @CODSUCURSAL, @CODSISTEMAS, @CODMODULO, @CODUSUARIO, @CODEMPRESA, " & vbCrLf &
                 "       @CODCENTROCOSTO, @NUMMOVIMIENTO, GETDATE(), @CODMONEDAPRINCIPAL, @FECHACANCELACION, @COTIZACION1P, @COTIZACION2P, NULL) " & vbCrLf &
                 "       SET @CODDETASIENTO = 1 " & vbCrLf &
-                "       SET @COMENTARIOD = 'Canc. Antic.VI*/ " & vbCrLf &
+                "       SET @COMENTARIOD = 'Canc. Antic.VI*/' " & vbCrLf &
                 "       INSERT INTO MOVIASIENTOMOVI(CODCANCELACION, CODASIENTO) " & vbCrLf &
                 "       VALUES(@CODCANCELACION, @CODASIENTO) " & vbCrLf &
                 "       SET @CANCELACION = @CODCANCELACION " & vbCrLf &
@@ -417,6 +417,7 @@ Partial Public Class SentAsientosPer
 
             Catch errRollback As Exception
                 If Not myTrans.Connection Is Nothing Then
+                    MsgBox(ex.ToString & vbCrLf & errRollback.ToString)
                     resultado = ""
                     Return resultado
                 End If

@@ -169,4 +169,22 @@ Public Class AsientosTests
         Assert.Equal(New Object() {8101D, 8102D}, Consultar("SELECT CODINGRESO FROM MOVIASIENTOMOVI WHERE CODINGRESO IN (8101, 8102, 8103) ORDER BY CODINGRESO").Cast(Of DataRow).Select(Function(r) r(0)).ToArray)
     End Sub
 
+    <Fact>
+    Public Sub LaCancelacionAnticipadaSinResumenDaUnAsientoPorCancelacion()
+        Preparar()
+        Fila("PRESTAMOCLIENTE", "CODCLIENTE,CODEMPRESA,NOMBRE,APELLIDO,CODPLANCUENTA", 8101, 81, "ANA", "PRUEBA", 8131)
+        Fila("PRESTAMOCONFIGURACION", "CODEMPRESA,CTACREDITOAUTILIZAR,CTAINTERESNOCOBRADO,CTAINTERESAVENCER", 81, 8112, 8113, 8125)
+        Fila("PRESTAMOCABECERA", "CODPRESTAMO,CODCLIENTE", 8101, 8101)
+        Fila("PRESTAMOCANCELACION", "CODCANCELACION,CODEMPRESA,CODSUCURSAL,CODPRESTAMOCANCELADO,NUMEROCANCELACION,FECHACANCELACION,CAPITALCANCELADO,INTERESCANCELADO,COTIZACION1", _
+             8101, 81, 8101, 8101, "8101", New Date(2026, 3, 16), 1000000, 200000, 1)
+        Ejecutar("DELETE FROM MOVIASIENTOMOVI WHERE CODCANCELACION = @0", 8101)
+        Dim condicion As String = "AND S.NUMSUCURSAL >= '81' AND S.NUMSUCURSAL <= '81' " & _
+            " AND C.FECHACANCELACION >= CAST('16/03/2026 00:00:00 ' AS DATETIME) AND C.FECHACANCELACION <= CAST('16/03/2026 23:59:59 ' AS DATETIME) "
+
+        Dim asientos As New SentAsientosPer.SentAsientosPer
+        Assert.Equal("Registros generados", SinMensajes(Function() asientos.CancelacionAnticipadaPrestamoPer(condicion, 1, 1, 0, 8101, "0", 1, 81)))
+        ' Al debe el crédito a utilizar y el interés no cobrado; al haber el interés a vencer y la clienta.
+        Assert.Equal("8112 1000000 0|8113 200000 0|8125 0 200000|8131 0 1000000", Renglones("CODCANCELACION", 8101))
+    End Sub
+
 End Class

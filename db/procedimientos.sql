@@ -1,6 +1,6 @@
 /*
  Procedimientos y funciones de la base de la empresa que llaman las integraciones de WelriTix
- (009_WelriTix) y los asientos de préstamos personales (012_SentAsientosPer). Se cargan después de
+ (WelriTix) y los asientos de préstamos personales (SentAsientosPer). Se cargan después de
  schema.sql; cada objeto va en su propio lote (GO).
 */
 

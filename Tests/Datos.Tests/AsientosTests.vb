@@ -2,7 +2,7 @@ Imports System.Windows.Forms
 Imports Xunit
 
 ''' <summary>
-''' Asientos de préstamos de asociaciones (004) y personales (012) generados desde unas pocas filas,
+''' Asientos de préstamos de asociaciones (SentAsientosAso) y personales (SentAsientosPer) generados desde unas pocas filas,
 ''' con las condiciones que arman sus pantallas, en la sucursal 81 de la empresa 81.
 ''' </summary>
 Public Class AsientosTests

@@ -22,7 +22,7 @@ Public Class Informes
     Private OrdenNro As Long
     Private detalle As New DataTable()
     Private Acumular As New DataTable()
-#If False Then ' Repetidas: se compilan las copias de Informes.9.vb y Informes.2.vb
+#If False Then ' Repetidas: se compilan las copias de Informes.PlanDeCuentasYDiarios.vb y Informes.LibrosCompraVenta.vb
     Function InfEmpresa(ByVal Direccion As String, ByVal EmpCodigo As Long, ByVal EmpDescripcion As String, ByVal SucCodigo As Long, ByVal SucDescripcion As String) As DataSet
         Dim ds As New DataSet
         ds.ReadXml(Direccion)
@@ -1390,7 +1390,7 @@ Public Class Informes
     End Function
 
 
-#If False Then ' Repetida: se compila la copia de Informes.3.vb
+#If False Then ' Repetida: se compila la copia de Informes.Infclientesconcta.vb
     Function Infclientesconcta(ByVal Direccion As String, ByVal Cliente_desde As String, ByVal Cliente_hasta As String, ByVal Zona_desde As String, ByVal Zona_hasta As String, ByVal Fecha_desde As String, ByVal Fecha_hasta As String, ByVal EmpCodigo As Long, ByVal EmpDescripcion As String, Optional ByVal condiciones As String = "") As DataSet
         Dim ds As New DataSet
         ds.ReadXml(Direccion)
@@ -2002,7 +2002,7 @@ Public Class Informes
         Return ds
     End Function
 
-#If False Then ' Repetida: se compila la copia de Informes.5.vb
+#If False Then ' Repetida: se compila la copia de Informes.ControlChequesMataderoAjuste.vb
     Function infControlBancoCheques(ByVal direccion As String, ByVal empCodigo As Long, ByVal empDescripcion As String, ByVal desdeFecha As String, ByVal hastaFecha As String, ByVal condiciones As String) As DataSet
 
         Dim ds As New DataSet
@@ -2121,7 +2121,7 @@ Public Class Informes
         End Try
         Return ds
     End Function
-#If False Then ' Repetida: se compila la copia de Informes.5.vb
+#If False Then ' Repetida: se compila la copia de Informes.ControlChequesMataderoAjuste.vb
     Function infControlProduccionMatadero(ByVal direccion As String, ByVal empCodigo As Long, ByVal empDescripcion As String, ByVal desdeSucursal As String, ByVal hastaSucursal As String, ByVal desdeFecha As String, ByVal hastaFecha As String, ByVal desSucursal1 As String, ByVal desSucursal2 As String, ByVal condiciones As String) As DataSet
 
         Dim ds As New DataSet
@@ -2236,7 +2236,7 @@ Public Class Informes
         End Try
         Return ds
     End Function
-#If False Then ' Repetida: se compila la copia de Informes.5.vb
+#If False Then ' Repetida: se compila la copia de Informes.ControlChequesMataderoAjuste.vb
     Function infControlAjuste(ByVal direccion As String, ByVal empCodigo As Long, ByVal empDescripcion As String, ByVal desdeSucursal As String, ByVal hastaSucursal As String, ByVal desdeFecha As String, ByVal hastaFecha As String, ByVal desSucursal1 As String, ByVal desSucursal2 As String, ByVal condiciones As String) As DataSet
 
         Dim ds As New DataSet

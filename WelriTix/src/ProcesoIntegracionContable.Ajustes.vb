@@ -1539,7 +1539,6 @@ Partial Public Class ProcesoIntegracionContable
                     " DEALLOCATE CURSORAJUSTES " & vbNewLine & _
                     " SELECT @CONTADOR AS CONTADOR "
         End If
-        Dim a As String
         Dim contador As Long
 
         Dim tra1 As String = "IntegracionAjustes"
@@ -1570,8 +1569,7 @@ Partial Public Class ProcesoIntegracionContable
                 auditoria.InsertarMovimiento("INTEGRACION", sentFuncion.Descripcion_Tabla("DESSUCURSAL", "SUCURSAL", "CODSUCURSAL", CodSucursal, codEmpresa), "INTEGRACION Ajustes", "", "", cotizacion1, cotizacion2, fechaasiento, Date.Now, fechaDesde & " - " & fechaHasta, "", contador, 1, 0, 0, codUsuario, codEmpresa, cmd)
             End If
             myTrans.Commit()
-            a = mensaje
-            Return a
+            Return mensaje
         Catch ex As Exception
             MsgBox(ex.ToString)
             Try

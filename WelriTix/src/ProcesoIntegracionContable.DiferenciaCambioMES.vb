@@ -266,7 +266,6 @@ Partial Public Class ProcesoIntegracionContable
               " END" & vbCrLf & _
               " SELECT @CONTADOR AS CONTADOR "
 
-        Dim msg As String
         Try
             ser = New ABD
             cnn = New SqlConnection
@@ -300,8 +299,7 @@ Partial Public Class ProcesoIntegracionContable
                 myTrans.Rollback("IntegracionDifCambioMes")
             Catch ex1 As Exception
                 If Not myTrans Is Nothing AndAlso Not myTrans.Connection Is Nothing Then
-                    msg = "Ha ocurrido un error al iniciar la integración. Verifique los parametros!"
-                    Return msg
+                    Return "Ha ocurrido un error al iniciar la integración. Verifique los parametros!"
                 End If
             Finally
             End Try

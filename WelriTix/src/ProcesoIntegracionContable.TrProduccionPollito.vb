@@ -2046,7 +2046,6 @@ Partial Public Class ProcesoIntegracionContable
                   " DEALLOCATE CURSORTRANFERENCIA " & vbCrLf & _
                   " SELECT @CONTADOR AS CONTADOR "
         End If
-        Dim resultado As String
         Try
             Dim cant As Long
             ser = New ABD
@@ -2092,8 +2091,7 @@ Partial Public Class ProcesoIntegracionContable
                                   codEmpresa, cmd)
             End If
             myTrans.Commit()
-            resultado = mmensaje
-            Return resultado
+            Return mmensaje
         Catch ex As Exception
             MsgBox(ex.ToString)
             Try

@@ -83,10 +83,10 @@ Partial Public Class ProcesoIntegracionContable
                     & "  select @RV as mensaje " _
                     & " "
             End If
-            cmd.Parameters.AddWithValue("@FechaDesde", If(FechaDesde = "NULL", CObj(DBNull.Value), CObj(FechaDesde)))
-            cmd.Parameters.AddWithValue("@FechaHasta", If(FechaHasta = "NULL", CObj(DBNull.Value), CObj(FechaHasta)))
-            cmd.Parameters.AddWithValue("@SucursalDesde", If(SucursalDesde = "NULL", CObj(DBNull.Value), CObj(SucursalDesde)))
-            cmd.Parameters.AddWithValue("@SucursalHasta", If(SucursalHasta = "NULL", CObj(DBNull.Value), CObj(SucursalHasta)))
+            cmd.Parameters.AddWithValue("@FechaDesde", If(FechaDesde = "NULL", DBNull.Value, CObj(FechaDesde)))
+            cmd.Parameters.AddWithValue("@FechaHasta", If(FechaHasta = "NULL", DBNull.Value, CObj(FechaHasta)))
+            cmd.Parameters.AddWithValue("@SucursalDesde", If(SucursalDesde = "NULL", DBNull.Value, CObj(SucursalDesde)))
+            cmd.Parameters.AddWithValue("@SucursalHasta", If(SucursalHasta = "NULL", DBNull.Value, CObj(SucursalHasta)))
             ' A customer type of Nothing is sent as an empty string, so the parameter always
             ' carries a value.
             cmd.Parameters.AddWithValue("@NumTipoCliente", If(numTipoCliente, ""))

@@ -611,7 +611,7 @@ Partial Public Class ProcesoIntegracionContable
             cmd.CommandText = sql
             cmd.CommandTimeout = 300000
             dr = cmd.ExecuteReader
-            Dim variable As String = ""
+            Dim mensaje As String = ""
             Try
                 dr.Read()
                 registros = dr("CONTADOR")
@@ -622,12 +622,12 @@ Partial Public Class ProcesoIntegracionContable
             End Try
 
             If registros = 0 Then
-                variable = "No existen comprobantes para la integración!"
+                mensaje = "No existen comprobantes para la integración!"
             Else
                 If detalleDevolucion Then
-                    variable = "Se han Integrado " & CStr(registros) & " Comprobantes..."
+                    mensaje = "Se han Integrado " & CStr(registros) & " Comprobantes..."
                 Else
-                    variable = "Registros Generados..."
+                    mensaje = "Registros Generados..."
                 End If
             End If
 
@@ -636,7 +636,7 @@ Partial Public Class ProcesoIntegracionContable
             End If
 
             myTrans.Commit()
-            Return variable
+            Return mensaje
         Catch ex As Exception
             MsgBox(ex.ToString)
             Try

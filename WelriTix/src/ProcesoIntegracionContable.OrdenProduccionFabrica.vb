@@ -531,7 +531,7 @@ Partial Public Class ProcesoIntegracionContable
             cmd.CommandTimeout = 300000
             dr = cmd.ExecuteReader()
 
-            Dim reportea As String = ""
+            Dim mensaje As String = ""
             Dim numero As Long
             Try
                 dr.Read()
@@ -542,15 +542,15 @@ Partial Public Class ProcesoIntegracionContable
                 dr.Close()
             End Try
             If numero = 0 Then
-                reportea = "No existen comprobantes para la integración!"
+                mensaje = "No existen comprobantes para la integración!"
             Else
-                reportea = "Se han Integrado " & numero & " Comprobantes..."
+                mensaje = "Se han Integrado " & numero & " Comprobantes..."
                 auditoria.InsertarMovimiento("INTEGRACION", sentFuncion.Descripcion_Tabla("DESSUCURSAL", "SUCURSAL", "CODSUCURSAL", CodSucursal, codEmpresa), "INTEGRACION Orden de Produccion de Fabrica ", "", "", cotizacion1, cotizacion2, fechaasiento, Now, fechaDesde & " - " & FechaHasta, "", numero, 1, 0, 0, codUsuario, codEmpresa, cmd)
             End If
 
             myTrans.Commit()
 
-            Return reportea
+            Return mensaje
 
         Catch ex As Exception
             MsgBox(ex.ToString)

@@ -32,7 +32,7 @@ Public Class LibroVenta
     Dim strFecha As String
     Dim formato As New CultureInfo("es-PY", True)
     Dim fecha As Date
-    Dim b As Date
+    Dim fechaSistema As Date
 
     ''' <summary>
     ''' Returns a two-element array: slot 0 is the new CODCONVENTAS and slot 1 is the new NUMVENTA.
@@ -48,8 +48,8 @@ Public Class LibroVenta
         Dim Retorno(1) As String
         cnn = New SqlClient.SqlConnection
         cnn = ser.Abrir()
-        b = Date.Parse(Now, formato)
-        strFecha = CStr(b)
+        fechaSistema = Date.Parse(Now, formato)
+        strFecha = CStr(fechaSistema)
 
         ' A result of 0 is treated as an empty table, so the first sale gets key 1.
         CodVentas = sentFuncion.MaximoMas1("CODCONVENTAS", "CONVENTAS", cnn)
@@ -220,8 +220,8 @@ Public Class LibroVenta
         cnn = New SqlClient.SqlConnection
         cnn = ser.Abrir()
 
-        b = Date.Parse(Now, formato)
-        strFecha = CStr(b)
+        fechaSistema = Date.Parse(Now, formato)
+        strFecha = CStr(fechaSistema)
 
         Try
 
@@ -494,8 +494,8 @@ Public Class LibroVenta
         Dim cmd10 As SqlClient.SqlCommand = cnn.CreateCommand
         Dim cmd11 As SqlClient.SqlCommand = cnn.CreateCommand
 
-        b = Date.Parse(Now, formato)
-        strFecha = CStr(b)
+        fechaSistema = Date.Parse(Now, formato)
+        strFecha = CStr(fechaSistema)
 
         Dim tran As SqlClient.SqlTransaction
         tran = cnn.BeginTransaction(IsolationLevel.ReadCommitted, "AsientosContablesEliminar")

@@ -23,7 +23,7 @@ Public Class Configuracion
     ''' </summary>
     Dim formato As New System.Globalization.CultureInfo("es-PY", True)
     Dim fecha As Date
-    Dim b As Date
+    Dim fechaSistema As Date
     ''' <summary>
     ''' Shared table reused by DsRecorrerDescripcionconf. Its rows are cleared at the start of every
     ''' call.
@@ -63,10 +63,10 @@ Public Class Configuracion
             ' Now is turned into text with the current culture and read back with the es-PY culture.
             ' Both cultures must agree on day and month order for this to give today's date. It runs
             ' inside the Try, as does the code lookup above, so an exception here returns 0.
-            b = Date.Parse(Now, formato)
+            fechaSistema = Date.Parse(Now, formato)
             ' The date goes back into text. FECGRA is sent as a string, not a Date, so SQL Server
             ' converts it using its own date settings.
-            strFecha = b
+            strFecha = fechaSistema
 
             ' Val returns 0 for "", "0", "00" and text that does not start with a digit, so all of
             ' these are stored as NULL. Val only tests the value: the original string, not the
@@ -406,8 +406,8 @@ Public Class Configuracion
         cnn = ser.Abrir
         ' This runs before the Try, so an exception from the date step reaches the caller instead
         ' of returning False.
-        b = Date.Parse(Now, formato)
-        strFecha = b
+        fechaSistema = Date.Parse(Now, formato)
+        strFecha = fechaSistema
         Try
 
             ' Modificar compares with the exact text "0", while Insertar uses Val. So "00" or

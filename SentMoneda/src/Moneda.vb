@@ -20,7 +20,7 @@ Public Class Moneda
     Dim strFecha As String
     Dim formato As System.Globalization.CultureInfo = New System.Globalization.CultureInfo("es-PY", True)
     Private fecha As New DateTime
-    Dim b As New DateTime
+    Dim fechaSistema As New DateTime
 
 
     Function Insertar(ByVal codMoneda As Integer, ByVal codUsuario As Integer, ByVal codEmpresa As String, ByVal numMoneda As String, _
@@ -54,9 +54,9 @@ Public Class Moneda
 
         ' Now is turned into text by the current culture and read back with es-PY rules, so both
         ' cultures must agree on date order for the parse to succeed.
-        b = DateTime.Parse(Now, formato)
+        fechaSistema = DateTime.Parse(Now, formato)
 
-        strFecha = b
+        strFecha = fechaSistema
 
         Try
             sql = ""
@@ -116,9 +116,9 @@ Public Class Moneda
         cnn = ser.Abrir()
 
         ' convirtiendo fecha corecto para guardar en el SQL SERVER
-        b = DateTime.Parse(Now, formato)
+        fechaSistema = DateTime.Parse(Now, formato)
 
-        strFecha = b
+        strFecha = fechaSistema
 
         ' The priority reset runs even if the UPDATE below fails.
         If Prioridad = 1 Then

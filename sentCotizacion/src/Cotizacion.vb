@@ -17,7 +17,7 @@ Public Class Cotizacion
     Dim cnn As SqlClient.SqlConnection
     Dim strFecha As String
     Dim formato As New System.Globalization.CultureInfo("es-PY", True)
-    Dim fecha, b As Date
+    Dim fecha, fechaSistema As Date
 #End Region
 
 #Region "Utilidades"
@@ -32,9 +32,9 @@ Public Class Cotizacion
         'abrir conexion
         cnn = ser.Abrir
         'captura fecha del sistema
-        b = Date.Parse(Now, formato)
+        fechaSistema = Date.Parse(Now, formato)
         ' FECGRA stores the current time as text inside a quoted literal.
-        strFecha = CStr(b)
+        strFecha = CStr(fechaSistema)
         Try
             sql = ""
             sql = "INSERT INTO COTIZACION(" &
@@ -125,15 +125,15 @@ Public Class Cotizacion
                              ByVal factor_venta As Long,
                              ByVal factor_cobro As Long) As Boolean
 
-        b = Date.Parse(Now, formato)
-        strFecha = CStr(b)
+        fechaSistema = Date.Parse(Now, formato)
+        strFecha = CStr(fechaSistema)
         'Instanciar conexion
         cnn = New SqlClient.SqlConnection
         'abrir conexion
         cnn = ser.Abrir
         'captura fecha del sistema
-        b = Date.Parse(Now, formato)
-        strFecha = CStr(b)
+        fechaSistema = Date.Parse(Now, formato)
+        strFecha = CStr(fechaSistema)
         Try
             sql = ""
             sql = "UPDATE COTIZACION SET " &

@@ -19,7 +19,7 @@ Public Class Usuario
     Dim myTrans As SqlTransaction
     Dim strFecha As String
     Dim formato As New System.Globalization.CultureInfo("es-PY", True)
-    Dim fecha, b As Date
+    Dim fecha, fechaSistema As Date
 #End Region
 
 #Region "Insertar Usuario"
@@ -36,8 +36,8 @@ Public Class Usuario
         Dim sqlcommand As SqlCommand = cnn.CreateCommand
         Dim trans As SqlTransaction = Nothing
         Try
-            b = Date.Parse(CStr(Now), formato)
-            strFecha = CStr(b)
+            fechaSistema = Date.Parse(CStr(Now), formato)
+            strFecha = CStr(fechaSistema)
             ''Obtener Nuevo Código
             tempUsuario = sentFuncion.MaximoMas1("CODUSUARIO", "USUARIO", cnn)
 
@@ -103,8 +103,8 @@ Public Class Usuario
         cnn = ser.Abrir
 
         Dim sqlcommand As SqlCommand = cnn.CreateCommand
-        b = Date.Parse(CStr(Now), formato)
-        strFecha = CStr(b)
+        fechaSistema = Date.Parse(CStr(Now), formato)
+        strFecha = CStr(fechaSistema)
         'Inicia la transacción
         Dim trans As SqlTransaction = cnn.BeginTransaction(IsolationLevel.ReadCommitted, "EliminarUsuario")
         sqlcommand.Connection = cnn
@@ -155,8 +155,8 @@ Public Class Usuario
         cnn = New SqlConnection
         cnn = ser.Abrir
         Dim sqlcommand As SqlCommand = cnn.CreateCommand
-        b = Date.Parse(CStr(Now), formato)
-        strFecha = CStr(b)
+        fechaSistema = Date.Parse(CStr(Now), formato)
+        strFecha = CStr(fechaSistema)
         'Inicia la transacción
         Dim trans As SqlTransaction = cnn.BeginTransaction(IsolationLevel.ReadCommitted, "ModificarUsuario")
         sqlcommand.Connection = cnn
@@ -482,8 +482,8 @@ Public Class Usuario
         cnn = ser.Abrir
         Dim sqlcommand As SqlCommand = cnn.CreateCommand
 
-        b = Date.Parse(CStr(Now), formato)
-        strFecha = CStr(b)
+        fechaSistema = Date.Parse(CStr(Now), formato)
+        strFecha = CStr(fechaSistema)
         'Inicia la transacción
         Dim trans As SqlTransaction = cnn.BeginTransaction(IsolationLevel.ReadCommitted, "InsertarModuloUsuario")
         sqlcommand.Connection = cnn
@@ -548,8 +548,8 @@ Public Class Usuario
         cnn = New SqlConnection
         cnn = ser.Abrir
         Dim sqlcommand As SqlCommand = cnn.CreateCommand
-        b = Date.Parse(CStr(Now), formato)
-        strFecha = CStr(b)
+        fechaSistema = Date.Parse(CStr(Now), formato)
+        strFecha = CStr(fechaSistema)
         'Inicia la transacción
         Dim trans As SqlTransaction = cnn.BeginTransaction(IsolationLevel.ReadCommitted, "UpdateModuloUsuario")
         sqlcommand.Connection = cnn

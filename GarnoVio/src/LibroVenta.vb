@@ -583,14 +583,14 @@ Public Class LibroVenta
             Dim dES_C As New DataColumn("Descripcion", GetType(String))
             Dim dEBE_C As New DataColumn("Debe", GetType(String))
             Dim hABER_C As New DataColumn("Haber", GetType(String))
-            Dim cOMPROBRANTE_C As New DataColumn("Comentario", GetType(String))
+            Dim COMENTARIO_C As New DataColumn("Comentario", GetType(String))
 
             'agregamos las columnas al detalle
             dt.Columns.Add(LIN_C)
             dt.Columns.Add(dES_C)
             dt.Columns.Add(dEBE_C)
             dt.Columns.Add(hABER_C)
-            dt.Columns.Add(cOMPROBRANTE_C)
+            dt.Columns.Add(COMENTARIO_C)
             dt.Columns.Add(coCTA_C)
 
             Dim fila As DataRow

@@ -773,7 +773,6 @@ Public Class Configuracion
         ' Clears the rows but keeps the columns from the first Fill. Fill adds any missing columns
         ' and reuses the ones with matching names.
         dt.Rows.Clear()
-        Dim cantidad As Long
         Try
             cnn = New SqlConnection
             cnn = ser.Abrir
@@ -826,7 +825,6 @@ Public Class Configuracion
         Finally
             cnn.Close()
         End Try
-        cantidad = dt.Rows.Count
         Return dt
     End Function
 

@@ -49,8 +49,8 @@ Public Class Configuracion
  ByVal ConDevo As String, ByVal ConTransfer As String, ByVal ConAjuste As String, _
  ByVal ConTarje As String, ByVal ConDebito As String, ByVal ConCredito As String, _
  ByVal ConRetenPro As String, ByVal ConRetenCli As String, ByVal CueDifCamPago As String, _
-         ByVal CueDifCamCobro As String, ByVal CuentaPollosFaenados As String, ByVal CuentaVentaPollosFaenados As String, ByVal CuentaFuturo1 As String, ByVal CuentaFuturo2 As String, _
-         ByVal CuentaFuturo3 As String, ByVal CuentaFuturo4 As String) As Long
+         ByVal CueDifCamCobro As String, ByVal CuentaPollosFaenados As String, ByVal CuentaVentaPollosFaenados As String, ByVal CuentaImportacion As String, ByVal CuentaFuturo2 As String, _
+         ByVal CuentaCaja As String, ByVal CuentaFuturo4 As String) As Long
         cnn = New SqlConnection
         cnn = ser.Abrir
         Try
@@ -236,14 +236,14 @@ Public Class Configuracion
             If CuentaVentaPollosFaenados = "0" Then
                 CuentaVentaPollosFaenados = "NULL"
             End If
-            If CuentaFuturo1 = "0" Then
-                CuentaFuturo1 = "NULL"
+            If CuentaImportacion = "0" Then
+                CuentaImportacion = "NULL"
             End If
             If CuentaFuturo2 = "0" Then
                 CuentaFuturo2 = "NULL"
             End If
-            If CuentaFuturo3 = "0" Then
-                CuentaFuturo3 = "NULL"
+            If CuentaCaja = "0" Then
+                CuentaCaja = "NULL"
             End If
             If CuentaFuturo4 = "0" Then
                 CuentaFuturo4 = "NULL"
@@ -317,10 +317,8 @@ Public Class Configuracion
             cmd.Parameters.AddWithValue("@CUEDIFCAMCOBRO", ValorNumerico(CueDifCamCobro))
             cmd.Parameters.AddWithValue("@CUENTAPOLLOFAENADO", ValorNumerico(CuentaPollosFaenados))
             cmd.Parameters.AddWithValue("@CUENTAVENTAPOLLOFAENADO", ValorNumerico(CuentaVentaPollosFaenados))
-            ' CuentaFuturo1 fills CUENTAIMPORTACION and CuentaFuturo3 fills CUENTACAJA. Keep this
-            ' pairing the same in Modificar.
-            cmd.Parameters.AddWithValue("@CUENTAIMPORTACION", ValorNumerico(CuentaFuturo1))
-            cmd.Parameters.AddWithValue("@CUENTACAJA", ValorNumerico(CuentaFuturo3))
+            cmd.Parameters.AddWithValue("@CUENTAIMPORTACION", ValorNumerico(CuentaImportacion))
+            cmd.Parameters.AddWithValue("@CUENTACAJA", ValorNumerico(CuentaCaja))
             ' A failure here jumps to Catch, so the new code is returned only after a row has been
             ' written.
             cmd.ExecuteNonQuery()
@@ -400,8 +398,8 @@ Public Class Configuracion
  ByVal ConDevo As String, ByVal ConTransfer As String, ByVal ConAjuste As String, _
  ByVal ConTarje As String, ByVal ConDebito As String, ByVal ConCredito As String, _
  ByVal ConRetenPro As String, ByVal ConRetenCli As String, ByVal CueDifCamPago As String, _
-         ByVal CueDifCamCobro As String, ByVal CuentaPollosFaenados As String, ByVal CuentaVentaPollosFaenados As String, ByVal CuentaFuturo1 As String, ByVal CuentaFuturo2 As String, _
-         ByVal CuentaFuturo3 As String, ByVal CuentaFuturo4 As String) As Boolean
+         ByVal CueDifCamCobro As String, ByVal CuentaPollosFaenados As String, ByVal CuentaVentaPollosFaenados As String, ByVal CuentaImportacion As String, ByVal CuentaFuturo2 As String, _
+         ByVal CuentaCaja As String, ByVal CuentaFuturo4 As String) As Boolean
         cnn = New SqlConnection
         cnn = ser.Abrir
         ' This runs before the Try, so an exception from the date step reaches the caller instead
@@ -575,14 +573,14 @@ Public Class Configuracion
             If CuentaVentaPollosFaenados = "0" Then
                 CuentaVentaPollosFaenados = "NULL"
             End If
-            If CuentaFuturo1 = "0" Then
-                CuentaFuturo1 = "NULL"
+            If CuentaImportacion = "0" Then
+                CuentaImportacion = "NULL"
             End If
             If CuentaFuturo2 = "0" Then
                 CuentaFuturo2 = "NULL"
             End If
-            If CuentaFuturo3 = "0" Then
-                CuentaFuturo3 = "NULL"
+            If CuentaCaja = "0" Then
+                CuentaCaja = "NULL"
             End If
             If CuentaFuturo4 = "0" Then
                 CuentaFuturo4 = "NULL"
@@ -657,8 +655,8 @@ Public Class Configuracion
             cmd.Parameters.AddWithValue("@CONRETENCLI", ValorNumerico(ConRetenCli))
             cmd.Parameters.AddWithValue("@CUENTAPOLLOFAENADO", ValorNumerico(CuentaPollosFaenados))
             cmd.Parameters.AddWithValue("@CUENTAVENTAPOLLOFAENADO", ValorNumerico(CuentaVentaPollosFaenados))
-            cmd.Parameters.AddWithValue("@CUENTAIMPORTACION", ValorNumerico(CuentaFuturo1))
-            cmd.Parameters.AddWithValue("@CUENTACAJA", ValorNumerico(CuentaFuturo3))
+            cmd.Parameters.AddWithValue("@CUENTAIMPORTACION", ValorNumerico(CuentaImportacion))
+            cmd.Parameters.AddWithValue("@CUENTACAJA", ValorNumerico(CuentaCaja))
             ' SqlClient binds parameters by name. Adding the key last does not have to match its
             ' place in the UPDATE text.
             cmd.Parameters.AddWithValue("@CODCONFIGURACION", codConfiguracion)

@@ -48,9 +48,7 @@ public class CachedinfSeguimientoChequesNetel : System.ComponentModel.Component,
 	public virtual string GetCustomizedCacheKey(RequestContext request)
 	{
 		// Always null, so no customized cache key is supplied for any request.
-		string key = null;
-		
-		return key;
+		return null;
 	}
 }
 }

@@ -49,9 +49,7 @@ public class CachedinfSeguimientoChequesTransferencia : System.ComponentModel.Co
 	public virtual string GetCustomizedCacheKey(RequestContext request)
 	{
 		// A null key means no custom cache key is supplied for this request.
-		string key = null;
-		
-		return key;
+		return null;
 	}
 }
 }

@@ -6,7 +6,7 @@ Imports Integracion_Contable
 ''' Configuración, Monedas y Cotización, Usuarios y Madre, abiertas como las abre el menú. Las
 ''' monedas y la configuración se prueban en una empresa propia (910), sin filas de las otras pruebas.
 ''' </summary>
-Public Class Pantallas10Tests
+Public Class ConfiguracionMonedasYUsuariosTests
 
     Private Const EMPRESA As Long = 910
 

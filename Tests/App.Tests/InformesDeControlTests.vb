@@ -9,7 +9,7 @@ Imports Xunit
 ''' el visor. Cada prueba carga sus filas con claves 98xx, la sucursal T98 y fechas de 2038 (de 2001
 ''' las altas de proveedores).
 ''' </summary>
-Public Class Pantallas8Tests
+Public Class InformesDeControlTests
 
     ''' <summary>La ventana principal con la sesión que deja el ingreso, y las sucursales T98 y T99 con lo que piden sus operaciones.</summary>
     Private Shared Function Menu() As MDIIntegracion

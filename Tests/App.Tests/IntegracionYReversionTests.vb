@@ -7,7 +7,7 @@ Imports Xunit
 ''' sus operaciones con claves 93xx y fechas propias, abre la pantalla como el menú, la llena,
 ''' aprieta el botón contestando los diálogos y mira lo escrito o quitado en la base.
 ''' </summary>
-Public Class Pantallas9Tests
+Public Class IntegracionYReversionTests
 
     Private Shared Function Contar(ByVal sql As String, ByVal ParamArray valores() As Object) As Integer
         Return CInt(Valor(sql, valores))

@@ -9,7 +9,7 @@ Imports Xunit
 ''' opción del menú, la llena, aprieta el botón (contestando que sí a la confirmación) y mira la
 ''' base o los datos que quedaron en el visor de informes.
 ''' </summary>
-Public Class Pantallas7Tests
+Public Class PropuestasVentasYCuentasTests
     Implements IDisposable
 
     ''' <summary>Cada prueba cierra la ventana principal que abrió, para no dejarla a las que siguen.</summary>

@@ -488,7 +488,7 @@ GO
 
 /*
  Líneas del asiento de la entrega de un préstamo personal cuya solicitud tiene detalle (las lee
- SentAsientosPer.EntregaPrestamoPer, en 012), armadas como las de los préstamos sin detalle: al
+ SentAsientosPer.EntregaPrestamoPer), armadas como las de los préstamos sin detalle: al
  debe (columna 1) el cliente por capital más interés; al haber el concepto del egreso por lo
  entregado menos los gastos administrativos y los detalles de la solicitud, cada detalle en la
  cuenta de su concepto, el interés a devengar y los gastos administrativos. Sólo líneas con importe.
@@ -530,7 +530,7 @@ GO
 
 /*
  Líneas del asiento de un cobro de cuotas de un préstamo personal cuya solicitud tiene detalle (las
- lee SentAsientosPer.CobroPrestamoPer, en 012), armadas como las de los préstamos sin detalle y en
+ lee SentAsientosPer.CobroPrestamoPer), armadas como las de los préstamos sin detalle y en
  sus columnas: al debe (1) la caja (concepto 86) por lo cobrado, el interés a devengar y los gastos
  administrativos no devengados de las cuotas, si la venta del cobro los factura; al haber (2) el
  cliente por la cuota menos mora, punitorio y redondeo y los gastos judiciales (concepto 118),

@@ -47,7 +47,7 @@ Public Class ConfiguracionMonedasYUsuariosTests
             Assert.Equal("USD", pantalla.TextBox1.Text)
             pantalla.TextBox2.Text = "Dólar Americano"
             pantalla.cmdModificar.PerformClick()
-            Dim dolar As Object = Valor("SELECT CODMONEDA FROM MONEDA WHERE CODEMPRESA = 910 AND DESMONEDA = @0", "Dólar Americano")
+            Dim dolar As Object = Valor("SELECT CODMONEDA FROM MONEDA WHERE CODEMPRESA = @0 AND DESMONEDA = @1", EMPRESA, "Dólar Americano")
             Assert.NotNull(dolar)
 
             For Each cotizacion As String() In {New String() {"01/02/2025", "7000", "6900"}, New String() {"02/02/2025", "7100", "7000"}}
@@ -62,9 +62,9 @@ Public Class ConfiguracionMonedasYUsuariosTests
             Assert.Equal("01/02/2025", pantalla.Fecha1.Text)
             pantalla.TxtMoneda1.Text = "7050"
             pantalla.cmdGrabarCotizacion.PerformClick()
-            Const PRIMERA As String = "SELECT FACTORVENTA FROM COTIZACION WHERE CODEMPRESA = 910 AND FECHAMOVIMIENTO = '01/02/2025' AND CODMONEDA = @0"
-            Assert.Equal(7050D, CDec(Valor(PRIMERA, dolar)))
-            Assert.Equal(6900D, CDec(Valor(PRIMERA.Replace("FACTORVENTA", "FACTORCOBRO"), dolar)))
+            Const PRIMERA As String = "SELECT FACTORVENTA FROM COTIZACION WHERE CODEMPRESA = @1 AND FECHAMOVIMIENTO = '01/02/2025' AND CODMONEDA = @0"
+            Assert.Equal(7050D, CDec(Valor(PRIMERA, dolar, EMPRESA)))
+            Assert.Equal(6900D, CDec(Valor(PRIMERA.Replace("FACTORVENTA", "FACTORCOBRO"), dolar, EMPRESA)))
             Assert.Equal(2, CInt(Valor("SELECT COUNT(*) FROM COTIZACION WHERE CODMONEDA = @0", dolar)))
 
             pantalla.dgCotizacion.CurrentCell = New DataGridCell(0, 0)
@@ -78,7 +78,7 @@ Public Class ConfiguracionMonedasYUsuariosTests
             Responder(DialogResult.Yes)
             pantalla.cmdEliminar.PerformClick()
             Assert.Equal("USD", pantalla.TextBox1.Text)
-            Assert.Equal(1, CInt(Valor("SELECT COUNT(*) FROM MONEDA WHERE CODEMPRESA = 910")))
+            Assert.Equal(1, CInt(Valor("SELECT COUNT(*) FROM MONEDA WHERE CODEMPRESA = @0", EMPRESA)))
         End Using
     End Sub
 
@@ -89,7 +89,7 @@ Public Class ConfiguracionMonedasYUsuariosTests
             pantalla.Show()
             Agregar(pantalla, "PYG", "  ")
             Assert.Equal("Ingrese el número y la descripción de la moneda", pantalla.WinPopup1.WinPopupMensaje)
-            Assert.Equal(0, CInt(Valor("SELECT COUNT(*) FROM MONEDA WHERE CODEMPRESA = 911")))
+            Assert.Equal(0, CInt(Valor("SELECT COUNT(*) FROM MONEDA WHERE CODEMPRESA = @0", EMPRESA + 1)))
         End Using
     End Sub
 

@@ -367,7 +367,7 @@ public sealed class Session : IDisposable
         var p = new NpgsqlParameter();
         (p.NpgsqlDbType, var val) = t.Kind switch
         {
-            TK.Bit or TK.TinyInt or TK.SmallInt => (NpgsqlDbType.Smallint, Conv.IsNull(v) ? v : (object)(short)Conv.ToInteger(v)),
+            TK.Bit or TK.TinyInt or TK.SmallInt => (NpgsqlDbType.Smallint, Conv.IsNull(v) ? v : (short)Conv.ToInteger(v)),
             TK.Int or TK.Null => (NpgsqlDbType.Integer, Conv.IsNull(v) ? v : (int)Conv.ToInteger(v)),
             TK.BigInt => (NpgsqlDbType.Bigint, Conv.IsNull(v) ? v : Conv.ToInteger(v)),
             TK.Decimal or TK.Money => (NpgsqlDbType.Numeric, Conv.IsNull(v) ? v : Conv.ToDecimal(v)),

@@ -725,7 +725,7 @@ public sealed class Tr(Session s)
             try
             {
                 var v = Conv.To(s, target.IsInteger ? SqlType.BigInt : SqlType.Dec(38, 10));
-                return target.IsInteger ? Convert.ToString(v, Inv) : ((decimal)Conv.ToDecimal(s)).ToString(Inv) + "::numeric";
+                return target.IsInteger ? Convert.ToString(v, Inv) : Conv.ToDecimal(s).ToString(Inv) + "::numeric";
             }
             catch (SqlError) { }
         if (target.IsInteger) return $"tsql.toint({e.Sql})";

@@ -1,5 +1,5 @@
 /*
- Procedimientos y funciones de la base de la empresa que llaman las integraciones de WelriTix
+ Procedimientos y funciones de la base de la empresa que llaman las integraciones
  (WelriTix) y los asientos de préstamos personales (SentAsientosPer). Se cargan después de
  schema.sql; cada objeto va en su propio lote (GO).
 */

@@ -197,7 +197,7 @@ Public Class CancelacionAnticipadaPrestamoAso
     ''' defaults. Configuraciones runs last so the saved window state and colours replace the
     ''' designer values.
     ''' </summary>
-    Private Sub EntregaPrestamosAso_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
+    Private Sub CancelacionAnticipadaPrestamoAso_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
         AsignarEventos(Me)
         Texto()
         Limpiar()

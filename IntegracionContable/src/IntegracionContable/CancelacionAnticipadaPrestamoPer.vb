@@ -144,7 +144,7 @@ Public Class CancelacionAnticipadaPrestamoPer
         AddHandler Me.KeyPress, AddressOf Salir
     End Sub
 
-    Private Sub EntregaPrestamosAso_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.Load
+    Private Sub CancelacionAnticipadaPrestamoPer_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.Load
         AsignarEventos(Me)
         Texto()
         Limpiar()

@@ -180,7 +180,7 @@ Public Class CobroPorCancelacion
     ''' Order matters: Limpiar sets the field defaults, then Configuraciones applies the stored
     ''' window state and colours over the designer values.
     ''' </summary>
-    Private Sub EntregaPrestamosAso_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
+    Private Sub CobroPorCancelacion_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
         AsignarEventos(Me)
         Texto()
         Limpiar()

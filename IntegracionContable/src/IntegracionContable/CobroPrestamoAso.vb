@@ -238,7 +238,7 @@ Public Class CobroPrestamoAso
     ''' defaults and the month list, and Configuraciones applies the saved window state and colors
     ''' last.
     ''' </summary>
-    Private Sub EntregaPrestamosAso_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
+    Private Sub CobroPrestamoAso_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
         AsignarEventos(Me)
         Texto()
         Limpiar()

@@ -189,7 +189,7 @@ Public Class CobroPrestamoPer
         AddHandler KeyPress, New KeyPressEventHandler(AddressOf Salir)
     End Sub
 
-    Private Sub EntregaPrestamosAso_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
+    Private Sub CobroPrestamoPer_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
         Principal.AsignarEventos(Me)
         Texto()
         Limpiar()

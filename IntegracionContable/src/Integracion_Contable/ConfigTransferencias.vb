@@ -177,7 +177,7 @@ Public Class ConfigTransferencias
         condiciones = " AND S.INTEGRATRANSFERENCIA = 1 "
         CargarSucursal()
     End Sub
-    Private Sub frmIntegracionContable_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
+    Private Sub ConfigTransferencias_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
         Texto()
         Limpiar()
         ' Configuraciones must run before the first paint uses the colour pickers.

@@ -149,7 +149,7 @@ Public Class ReversionAsientosBancos
     ''' AsignarEventos runs last so the fonts and colors it sets are applied after the other setup
     ''' steps.
     ''' </summary>
-    Private Sub frmIntegracionContable_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
+    Private Sub ReversionAsientosBancos_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
         Texto()
         Limpiar()
         Configuraciones()

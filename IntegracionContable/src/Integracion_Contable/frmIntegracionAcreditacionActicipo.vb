@@ -201,7 +201,7 @@ Public Class frmIntegracionAcreditacionActicipo
     ''' The labels and the defaults are set first. The saved window state and colors come next, and
     ''' the fonts and Escape handlers go on last.
     ''' </summary>
-    Private Sub frmIntegracionContable_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.Load
+    Private Sub frmIntegracionAcreditacionActicipo_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.Load
         Texto()
         Limpiar()
         Configuraciones()

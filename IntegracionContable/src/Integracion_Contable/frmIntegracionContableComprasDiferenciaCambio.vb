@@ -140,7 +140,7 @@ Public Class frmIntegracionContableComprasDiferenciaCambio
         CodModulo = sentFuncion.Validar_Tabla("CODMODULO", "MODULOS", "DESMODULO", "Diferencia de Cambio", EmpCodigo)
 
     End Sub
-    Private Sub frmIntegracionContable_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
+    Private Sub frmIntegracionContableComprasDiferenciaCambio_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
         Texto()
         Limpiar()
         ' Runs after Limpiar and before AsignarEventos, so the stored colours and window state are

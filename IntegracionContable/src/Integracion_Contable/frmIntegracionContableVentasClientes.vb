@@ -178,7 +178,7 @@ Public Class frmIntegracionContableVentasClientes
 
     End Sub
 
-    Private Sub frmIntegracionContable_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
+    Private Sub frmIntegracionContableVentasClientes_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
 
         ' Configuraciones runs after Limpiar, so the stored window state and colours override the
         ' designer defaults before styling.

@@ -177,7 +177,7 @@ Public Class frmIntegracionLiquidacionActicipo
     ''' Configuraciones runs after Limpiar so saved colors win over defaults. AsignarEventos runs
     ''' last so every control already exists.
     ''' </summary>
-    Private Sub frmIntegracionContable_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.Load
+    Private Sub frmIntegracionLiquidacionActicipo_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.Load
         Texto()
         Limpiar()
         Configuraciones()

@@ -177,7 +177,7 @@ Public Class frmTraspasoContabilidadCaja
         Call CargarComboBox1()
     End Sub
 
-    Private Sub frmIntegracionContable_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.Load
+    Private Sub frmTraspasoContabilidadCaja_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.Load
         Call Texto()
         Call Limpiar()
         ' Saved window state and colours are applied after Limpiar has reset the fields.

@@ -65,7 +65,7 @@ Public Class ControlLiquidacion
         End Try
     End Sub
 
-    Private Sub VentasContabilidad_Resize(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.Resize
+    Private Sub ControlLiquidacion_Resize(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.Resize
 
         ' On resize the gradient's extent changes, so the whole background is redrawn, not just
         ' the newly exposed strip.
@@ -109,7 +109,7 @@ Public Class ControlLiquidacion
     End Sub
 
 
-    Private Sub VentasContabilidad_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
+    Private Sub ControlLiquidacion_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
         AsignarEventos(Me)
         ' Texto must run before Limpiar, because Limpiar sets SelectedIndex = 0, which needs the
         ' combo items to be there already.

@@ -52,7 +52,7 @@ Public Class ControlLiquidacion2
     ''' Without a full refresh only the newly exposed strips repaint, and their gradient would not
     ''' match the old area.
     ''' </summary>
-    Private Sub VentasContabilidad_Resize(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Resize
+    Private Sub ControlLiquidacion2_Resize(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Resize
         MyBase.Refresh()
     End Sub
     ''' <summary>
@@ -92,7 +92,7 @@ Public Class ControlLiquidacion2
     ''' needs at least one item. Configuraciones runs last so the saved size and colours override
     ''' the defaults. Texto adds items each time it is called, so it must run only once.
     ''' </summary>
-    Private Sub VentasContabilidad_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
+    Private Sub ControlLiquidacion2_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
         AsignarEventos(Me)
         Texto()
         Limpiar()

@@ -204,10 +204,10 @@ Public Class RangoCtaContableTipoDebito
     Private Sub cmdMostrar_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles cmdMostrar.Click
         If Validaciones() Then
             Call ArmarCondicion()
-            Call infRangoTipoCredito()
+            Call infRangoTipoDebito()
         End If
     End Sub
-    Private Sub infRangoTipoCredito()
+    Private Sub infRangoTipoDebito()
         Dim sistema As New Funcion.Sistema
         Dim titulo As Byte
         ' 1 repite el título en cada página; tipo 1 ordena por número.

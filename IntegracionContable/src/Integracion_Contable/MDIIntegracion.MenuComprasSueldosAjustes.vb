@@ -56,14 +56,14 @@ Partial Public Class MDIIntegracion
     End Sub
 
     Private Sub LiquidaciónDeSueldoToolStripMenuItem_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles LiquidaciónDeSueldoToolStripMenuItem.Click
-        Dim provision As New frmIntegracionLiquidacionMensual
+        Dim liquidacion As New frmIntegracionLiquidacionMensual
         ModuloCodigo = "Liquidación Mensual"
         If sentFuncion.Entrar_OpciondeMenu(UsuCodigo, ModuloCodigo, EmpCodigo, NumSistemas) = 0 Then
             MsgBox("Acceso Denegado", MsgBoxStyle.Critical, "Control de Acceso")
         Else
-            AbreForm(provision)
+            AbreForm(liquidacion)
             ' The permission is applied to cmdIntegrar here, not cmdMostrar.
-            If Not sentFuncion.Otorgarpermisos_reportes(ModuloCodigo, NumSistemas, UsuCodigo, "MODULOS", "USUARIO", "SISTEMAS", "MODULOUSUARIO", provision.cmdIntegrar, EmpCodigo) Then
+            If Not sentFuncion.Otorgarpermisos_reportes(ModuloCodigo, NumSistemas, UsuCodigo, "MODULOS", "USUARIO", "SISTEMAS", "MODULOUSUARIO", liquidacion.cmdIntegrar, EmpCodigo) Then
                 MsgBox("Usuario no tiene Permiso", MsgBoxStyle.Information, "Error")
             End If
         End If

@@ -70,54 +70,54 @@ Partial Public Class MDIIntegracion
         End If
     End Sub
     Private Sub DevolucionesDeComprasToolStripMenuItem1_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
-        Dim objProduccionMataderoImportaciones As New ProduccionMatadero
+        Dim objProduccionMatadero As New ProduccionMatadero
         ModuloCodigo = "Producción de Matadero"
         Dim habilitacion As Long
         habilitacion = sentFuncion.Entrar_OpciondeMenu(UsuCodigo, ModuloCodigo, EmpCodigo, NumSistemas)
         If (habilitacion = 0) Then
             MsgBox("Acceso Denegado", MsgBoxStyle.Critical, "Control de Acceso")
         Else
-            AbreForm(objProduccionMataderoImportaciones)
+            AbreForm(objProduccionMatadero)
         End If
     End Sub
     Private Sub TipoDeCréditoToolStripMenuItem_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles TipoDeCréditoToolStripMenuItem.Click
-        Dim objListadoVentas As New RangoCtaContableTipoCredito
+        Dim objRangoCtaContableTipoCredito As New RangoCtaContableTipoCredito
         ModuloCodigo = "Cuentas Contables de Tipos de Créditos"
         Dim habilitacion As Long
         habilitacion = sentFuncion.Entrar_OpciondeMenu(UsuCodigo, ModuloCodigo, EmpCodigo, NumSistemas)
         If (habilitacion = 0) Then
             MsgBox("Acceso Denegado", MsgBoxStyle.Critical, "Control de Acceso")
         Else
-            AbreForm(objListadoVentas)
-            If Not sentFuncion.Otorgarpermisos_reportes(ModuloCodigo, NumSistemas, UsuCodigo, "MODULOS", "USUARIO", "SISTEMAS", "MODULOUSUARIO", objListadoVentas.cmdMostrar, EmpCodigo) Then
+            AbreForm(objRangoCtaContableTipoCredito)
+            If Not sentFuncion.Otorgarpermisos_reportes(ModuloCodigo, NumSistemas, UsuCodigo, "MODULOS", "USUARIO", "SISTEMAS", "MODULOUSUARIO", objRangoCtaContableTipoCredito.cmdMostrar, EmpCodigo) Then
                 MsgBox("Usuario no tiene Permiso", MsgBoxStyle.Information, "Error")
             End If
         End If
     End Sub
 
     Private Sub TipoDeDébitoToolStripMenuItem_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles TipoDeDébitoToolStripMenuItem.Click
-        Dim objListadoVentas As New RangoCtaContableTipoDebito
+        Dim objRangoCtaContableTipoDebito As New RangoCtaContableTipoDebito
         ModuloCodigo = "Cuentas Contables de Tipos de Débitos"
         Dim habilitacion As Long
         habilitacion = sentFuncion.Entrar_OpciondeMenu(UsuCodigo, ModuloCodigo, EmpCodigo, NumSistemas)
         If (habilitacion = 0) Then
             MsgBox("Acceso Denegado", MsgBoxStyle.Critical, "Control de Acceso")
         Else
-            AbreForm(objListadoVentas)
-            If Not sentFuncion.Otorgarpermisos_reportes(ModuloCodigo, NumSistemas, UsuCodigo, "MODULOS", "USUARIO", "SISTEMAS", "MODULOUSUARIO", objListadoVentas.cmdMostrar, EmpCodigo) Then
+            AbreForm(objRangoCtaContableTipoDebito)
+            If Not sentFuncion.Otorgarpermisos_reportes(ModuloCodigo, NumSistemas, UsuCodigo, "MODULOS", "USUARIO", "SISTEMAS", "MODULOUSUARIO", objRangoCtaContableTipoDebito.cmdMostrar, EmpCodigo) Then
                 MsgBox("Usuario no tiene Permiso", MsgBoxStyle.Information, "Error")
             End If
         End If
     End Sub
     Private Sub ReversiónDeAsientosToolStripMenuItem_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles ReversiónDeAsientosToolStripMenuItem.Click
-        Dim objr As New ReversionAsientos
+        Dim objReversionAsientos As New ReversionAsientos
         ModuloCodigo = "Reversión de Asientos"
         Dim habilitacion As Long
         habilitacion = sentFuncion.Entrar_OpciondeMenu(UsuCodigo, ModuloCodigo, EmpCodigo, NumSistemas)
         If (habilitacion = 0) Then
             MsgBox("Acceso Denegado", MsgBoxStyle.Critical, "Control de Acceso")
         Else
-            AbreForm(objr)
+            AbreForm(objReversionAsientos)
         End If
     End Sub
     Private Sub SistemaToolStripMenuItem_Click_1(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles SistemaToolStripMenuItem.Click
@@ -208,14 +208,14 @@ Partial Public Class MDIIntegracion
         End If
     End Sub
     Private Sub TransferenciasToolStripMenuItem_Click_1(ByVal sender As System.Object, ByVal e As System.EventArgs)
-        Dim objTransferencias As New Ajustes
+        Dim objAjustes As New Ajustes
         ModuloCodigo = "Ajustes"
         Dim habilitacion As Long
         habilitacion = sentFuncion.Entrar_OpciondeMenu(UsuCodigo, ModuloCodigo, EmpCodigo, NumSistemas)
         If (habilitacion = 0) Then
             MsgBox("Acceso Denegado", MsgBoxStyle.Critical, "Control de Acceso")
         Else
-            AbreForm(objTransferencias)
+            AbreForm(objAjustes)
         End If
     End Sub
     Private Sub MenuItem36_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)

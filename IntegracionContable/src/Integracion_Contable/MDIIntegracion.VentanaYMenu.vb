@@ -10,7 +10,7 @@ Partial Public Class MDIIntegracion
 
         ' The version shown comes from the file version resource of the running executable, read
         ' through its path.
-        Dim fileVersion As String = Reflection.Assembly.GetExecutingAssembly().Location
+        Dim rutaEjecutable As String = Reflection.Assembly.GetExecutingAssembly().Location
         ' The window title carries the company description, so each company opened shows its own
         ' title.
         Text = "Integración Contable - " + EmpDescripcion
@@ -23,7 +23,7 @@ Partial Public Class MDIIntegracion
         lblDatosSucursal.Text = SucDescripcion.Trim + "   PC." + IpMaquina
         lblUsuario.Text = UsuDescripcion.Trim + "   "
 
-        lblVersion.Text = "Versión: " & FileVersionInfo.GetVersionInfo(fileVersion).FileVersion
+        lblVersion.Text = "Versión: " & FileVersionInfo.GetVersionInfo(rutaEjecutable).FileVersion
 
         ' Only levels 1, 2 and 3 get a role name. Any other value leaves Label2 ending in " - ".
         Select Case UsuNivel

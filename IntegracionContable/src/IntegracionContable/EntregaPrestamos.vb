@@ -376,29 +376,29 @@ Public Class EntregaPrestamos
     End Function
     Private Sub ControlCtaCte()
         Dim dato As New DataTable
-        Dim IntegracionContable As New frmConfirmaIntegracion
+        Dim frmConfirma As New frmConfirmaIntegracion
         continuarProceso = True
         ' Each returned row is a ledger account that is not set up. An empty table means the
         ' warning dialog is skipped.
         dato = SentAsientosPer.VerificaPrestamoConfiguracion(EmpCodigo)
         If dato.Rows.Count > 0 Then
-            IntegracionContable.Text = "Cuenta Contable"
-            IntegracionContable.lblAtencion.Text = "Estas cuentas contables no estan configuradas"
-            IntegracionContable.lblMensaje.Text = "Desea continuar?"
-            IntegracionContable.dgSaldo.CaptionText = "Cuenta Contable"
-            IntegracionContable.MakeStyleSaldo()
-            IntegracionContable.dgSaldo.DataSource = dato
+            frmConfirma.Text = "Cuenta Contable"
+            frmConfirma.lblAtencion.Text = "Estas cuentas contables no estan configuradas"
+            frmConfirma.lblMensaje.Text = "Desea continuar?"
+            frmConfirma.dgSaldo.CaptionText = "Cuenta Contable"
+            frmConfirma.MakeStyleSaldo()
+            frmConfirma.dgSaldo.DataSource = dato
             ' Modal, so processing waits here until the user closes the dialog.
-            IntegracionContable.ShowDialog()
+            frmConfirma.ShowDialog()
             dato.Rows.Clear()
-            If IntegracionContable.DialogResult = Windows.Forms.DialogResult.Cancel Then
+            If frmConfirma.DialogResult = Windows.Forms.DialogResult.Cancel Then
                 continuarProceso = False
-                IntegracionContable.Dispose()
+                frmConfirma.Dispose()
             Else
             End If
         Else
         End If
-        IntegracionContable.Dispose()
+        frmConfirma.Dispose()
     End Sub
     Private Sub ArmarCondicion()
         ' Rebuilt from empty on every run so filters from an earlier run do not carry over. Every

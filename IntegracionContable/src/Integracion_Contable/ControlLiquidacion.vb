@@ -469,7 +469,6 @@ Public Class ControlLiquidacion
     Private Sub infInforme()
         Dim appPath As String
         Dim Ivpos As New Funcion.Sistema
-        Dim verInform As New VerInformes
         appPath = Ivpos.AppPath(False)
         Try
             Dim chequeo As String

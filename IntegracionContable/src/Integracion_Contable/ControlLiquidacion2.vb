@@ -471,7 +471,6 @@ Public Class ControlLiquidacion2
         Dim Path As String = local.AppPath(False)
 
         Dim Base As VerInformes
-        Dim Base2 As New VerInformes
 
         Try
             ' When running from a bin folder, the last four characters ("\bin") are cut, so

@@ -61,7 +61,7 @@ Public Class Acceso
         Dim usuario As DataRow = Consulta("SELECT CODUSUARIO, RTRIM(DESUSUARIO) AS DESUSUARIO, NIVELCUENTA FROM USUARIO " & _
             "WHERE DESUSUARIO = @p0 AND PASSUSUARIO = @p1 AND CODEMPRESA = @p2 ORDER BY CODUSUARIO DESC", txtUsuario.Text.Trim, txtPassword.Text, empresa).Rows(0)
         GuardarSesion(New String(,) {{"UsuCodigo", usuario("CODUSUARIO").ToString}, {"UsuDescripcion", usuario("DESUSUARIO").ToString}, _
-            {"UsuNivel", (usuario("NIVELCUENTA") & "").ToString}, {"EmpCodigo", empresa.ToString}, {"EmpDescripcion", cboEmpresa.Text}, _
+            {"UsuNivel", usuario("NIVELCUENTA") & ""}, {"EmpCodigo", empresa.ToString}, {"EmpDescripcion", cboEmpresa.Text}, _
             {"SucCodigo", cboSucursal.SelectedValue.ToString}, {"SucDescripcion", cboSucursal.Text}, {"IpMaquina", DireccionMaquina()}})
         UsuPassword = txtPassword.Text
         Entrar = CLng(usuario("CODUSUARIO"))

@@ -8,7 +8,7 @@ Imports SentParametros
 Namespace WelriTix
 Partial Public Class IntegracionContable
     Dim cnn2 As SqlConnection
-#If False Then ' Declarados con New en IntegracionContable.70.vb
+#If False Then ' Declarados con New en IntegracionContable.VariablesYObjetos.vb
     Dim cmd3 As SqlCommand
 
     Dim garnoVio As LibroVenta

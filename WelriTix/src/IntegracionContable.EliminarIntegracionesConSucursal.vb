@@ -277,7 +277,7 @@ Partial Public Class IntegracionContable
 
     End Function
 
-#If False Then ' Copias de los métodos de IntegracionContable.15.vb
+#If False Then ' Copias de los métodos de IntegracionContable.EliminarIntegracionesYAsientosBancos.vb
     'ELIMINAR ASIENTOS BANCOS-DEBITO 
     Function EliminarAsientosBancosDebitos(ByVal empCodigo As Long, ByVal usuCodigo As Long, ByVal condiciones As String, ByVal condicionesFecha As String) As String
         Dim ContadorAsientos As Integer

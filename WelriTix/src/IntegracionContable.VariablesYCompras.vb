@@ -10,7 +10,7 @@ Partial Public Class IntegracionContable
     Private ser As ABD
     Private cnn As SqlConnection
     Private cnn1 As SqlConnection
-#If False Then ' Declarados con New en IntegracionContable.70.vb
+#If False Then ' Declarados con New en IntegracionContable.VariablesYObjetos.vb
     Private cmd As SqlCommand
     Private cmd1 As SqlCommand
 #End If
@@ -19,7 +19,7 @@ Partial Public Class IntegracionContable
     Private dr1 As SqlDataReader
     Private sql As String
     Private sql1 As String
-#If False Then ' Declarados con New en IntegracionContable.70.vb
+#If False Then ' Declarados con New en IntegracionContable.VariablesYObjetos.vb
     Private sentFuncion As Funcion.Funcion
 #End If
     Public sucursal, condiciones As String

@@ -454,12 +454,12 @@ Partial Public Class IntegracionContable
 
     Public Function CargarParametrosContables(ByVal codEmpresa As Long, ByVal parametro As String) As String
         Dim par As New SentParametros.ConParametros
-        Dim cbremesa As String
+        Dim valorParametro As String
         Try
             dr1 = par.BuscarParametro(codEmpresa)
             Try
                 While dr1.Read
-                    cbremesa = dr1(parametro.ToUpper)
+                    valorParametro = dr1(parametro.ToUpper)
                 End While
             Catch ex As InvalidCastException
             Finally
@@ -468,7 +468,7 @@ Partial Public Class IntegracionContable
         Catch ex As Exception
             MsgBox(ex.ToString)
         End Try
-        Return cbremesa
+        Return valorParametro
     End Function
 
     Public Function FechaCostoPP(ByVal codEmpresa As Long) As String

@@ -302,19 +302,19 @@ Namespace WelriTix
                 cmd.CommandTimeout = 300000
                 dr = cmd.ExecuteReader
                 Dim mensaje As String = ""
-                Dim cantVuelos As Long
+                Dim cantComprobantes As Long
                 Try
                     dr.Read()
-                    cantVuelos = CLng(dr.Item("CONTADOR"))
+                    cantComprobantes = CLng(dr.Item("CONTADOR"))
                 Catch ex As Exception
                     Throw
                 Finally
                     dr.Close()
                 End Try
-                If cantVuelos = 0 Then
+                If cantComprobantes = 0 Then
                     mensaje = "No existen comprobantes para la integración!"
                 ElseIf detalleDevolucion = True Then
-                    mensaje = "Se han Integrado " & cantVuelos & " Comprobantes..."
+                    mensaje = "Se han Integrado " & cantComprobantes & " Comprobantes..."
                 Else
                     mensaje = "Registros Generados..."
                 End If

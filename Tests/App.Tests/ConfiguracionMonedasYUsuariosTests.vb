@@ -62,9 +62,9 @@ Public Class ConfiguracionMonedasYUsuariosTests
             Assert.Equal("01/02/2025", pantalla.Fecha1.Text)
             pantalla.TxtMoneda1.Text = "7050"
             pantalla.cmdGrabarCotizacion.PerformClick()
-            Const PRIMERA As String = "SELECT FACTORVENTA FROM COTIZACION WHERE CODEMPRESA = @1 AND FECHAMOVIMIENTO = '01/02/2025' AND CODMONEDA = @0"
-            Assert.Equal(7050D, CDec(Valor(PRIMERA, dolar, EMPRESA)))
-            Assert.Equal(6900D, CDec(Valor(PRIMERA.Replace("FACTORVENTA", "FACTORCOBRO"), dolar, EMPRESA)))
+            Const PRIMERA As String = "SELECT FACTORVENTA FROM COTIZACION WHERE CODEMPRESA = @0 AND FECHAMOVIMIENTO = '01/02/2025' AND CODMONEDA = @1"
+            Assert.Equal(7050D, CDec(Valor(PRIMERA, EMPRESA, dolar)))
+            Assert.Equal(6900D, CDec(Valor(PRIMERA.Replace("FACTORVENTA", "FACTORCOBRO"), EMPRESA, dolar)))
             Assert.Equal(2, CInt(Valor("SELECT COUNT(*) FROM COTIZACION WHERE CODMONEDA = @0", dolar)))
 
             pantalla.dgCotizacion.CurrentCell = New DataGridCell(0, 0)

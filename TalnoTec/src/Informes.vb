@@ -652,7 +652,7 @@ Public Class Informes
         cnn = ser.Abrir
         Try
             Fecha_Desde = Fecha_Desde + " 00:00:00.000"
-            Fecha_Hasta = Fecha_Hasta + " 23:59:59.999"
+            Fecha_Hasta = Fecha_Hasta + " 23:59:59.997"
 
             sql = ""
             sql = " SELECT COM.NUMCOMPROBANTE, COM.FECCOMPROBANTE, COM.CODCONCOMPRA, COM.NUMCOMPRA, " & _
@@ -707,7 +707,7 @@ Public Class Informes
         cnn = ser.Abrir
         Try
             Fecha_Desde = Fecha_Desde + " 00:00:00.000"
-            Fecha_Hasta = Fecha_Hasta + " 23:59:59.999"
+            Fecha_Hasta = Fecha_Hasta + " 23:59:59.997"
             sql = ""
             sql = " SELECT COM.NUMCOMPROBANTE, COM.FECCOMPROBANTE, COM.CODCONVENTAS, COM.NUMVENTA, " & _
                     "   COM.DESDETICKET, COM.HASTATICKET, (RTRIM(CLI.APELLIDO) + ' ' + RTRIM(CLI.NOMBRE)) AS CLIENTES, RTRIM(CLI.RUC) AS RUC, " & _
@@ -797,9 +797,9 @@ Public Class Informes
             " COM.NUMCOMPROBANTE  "
             cmd = New SqlCommand(sql, cnn)
             cmd.Parameters.AddWithValue("@Desde_Fecha", Desde_Fecha_Comprobante & " 00:00:00.000")
-            cmd.Parameters.AddWithValue("@Hasta_Fecha", Hasta_Fecha_Comprobante & " 23:59:59.999")
+            cmd.Parameters.AddWithValue("@Hasta_Fecha", Hasta_Fecha_Comprobante & " 23:59:59.997")
             cmd.Parameters.AddWithValue("@Desde_Grabacion", Desde_Fecha_Grabacion & " 00:00:00.000")
-            cmd.Parameters.AddWithValue("@Hasta_Grabacion", Hasta_Fecha_Grabacion & " 23:59:59.999")
+            cmd.Parameters.AddWithValue("@Hasta_Grabacion", Hasta_Fecha_Grabacion & " 23:59:59.997")
             dar = cmd.ExecuteReader()
 
             Dim dr As DataRow
@@ -849,8 +849,8 @@ Public Class Informes
     Function Cuentas(ByVal EmpCodigo As Long, ByVal Desde As String, ByVal Hasta As String) As SqlDataReader
         cnn = ser.Abrir
         Dim sql As String
-        Dim CuentaDesde As String = 1
-        Dim CuentaHasta As String = 2
+        Dim CuentaDesde As String = Desde
+        Dim CuentaHasta As String = Hasta
         If Len(CuentaDesde) < 14 Then
             Dim j As Integer
             For j = Len(CuentaDesde) To 12
@@ -868,8 +868,8 @@ Public Class Informes
         " @TransporteSaldoDebe decimal(13,5), @Desde datetime, @Hasta datetime, @TransporteSaldoHaber decimal(13,5),  " & _
         " @CuentaDesde varchar(25), @CuentaHasta varchar(25), @Empre  numeric(9)  " & _
         " set @Empre " & vbTab & vbTab & "= " & EmpCodigo & vbTab & _
-        " set @CuentaDesde" & vbTab & "= '" & CuentaDesde & "' " & _
-        " " & vbTab & " set @CuentaHasta" & vbTab & "= '" & CuentaHasta & "' " & _
+        " set @CuentaDesde" & vbTab & "= @ParamDesde " & _
+        " " & vbTab & " set @CuentaHasta" & vbTab & "= @ParamHasta " & _
         " " & vbTab & "       /*Todas las cuentas asentables de mi Plan de Cuentas*/  " & _
         " select c.codplancuenta, c.numplancuenta, rtrim(c.desplancuenta) as Desplancuenta, " & _
         " c.NivelCuenta,  " & _
@@ -900,6 +900,8 @@ Public Class Informes
         " Order by Cuenta "
 
         cmd = New SqlCommand(sql, cnn)
+        cmd.Parameters.AddWithValue("@ParamDesde", CuentaDesde)
+        cmd.Parameters.AddWithValue("@ParamHasta", CuentaHasta)
         dar = cmd.ExecuteReader()
         Cuentas = dar
     End Function

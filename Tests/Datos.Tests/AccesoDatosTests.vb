@@ -112,6 +112,18 @@ Public Class AccesoDatosTests
         Assert.Equal(New Object() {1D, 1D}, Consultar("SELECT INTEGRATRANSFERENCIA FROM SUCURSAL WHERE CODSUCURSAL IN (8101, 8102) ORDER BY CODSUCURSAL").Cast(Of DataRow).Select(Function(r) r(0)).ToArray)
     End Sub
 
+    <Fact>
+    Public Sub LaVerificacionDeProduccionDePollitosMuestraLaMateriaPrimaSinCuentaExtraordinaria()
+        Fila("SUCURSAL", "CODSUCURSAL,CODEMPRESA,NUMSUCURSAL,DESSUCURSAL", 8101, 81, "81", "SUCURSAL PRUEBA")
+        Fila("PRODUCTOS", "CODPRODUCTO,CODEMPRESA,CODIGOBARRA,DESPRODUCTO,CUENTAMERCADERIA,CUENTAEXTRA", 32501, 81, "32501", "POLLITOS BB", 8101, Nothing)
+        Fila("PRODUCCIONHUEVO", "CODPRODUCCION,CODEMPRESA,CODSUCURSAL,NUMPRODUCCION", 32501, 81, 8101, "32501")
+        Fila("PRODUCCIONHUEVOINGRESO", "CODPRODUCCION,CODPRODUCTO,CANTIDAD,COSTO", 32501, 32501, 10, 100)
+        Dim verifica As New sentVerificaCuentasContables.VerificaCuentasContables
+        ' Con cuenta de mercadería y sin cuenta extraordinaria: solo la segunda verificación lo muestra.
+        Assert.Empty(verifica.VerificaCuentaMercaderiaProductosProduccionPollitos(81, "").Select("NUMERO = '32501'"))
+        Assert.Single(verifica.VerificaCuentaMercaderiaProductosProduccionPollitosMateriaPrima(81, "").Select("NUMERO = '32501'"))
+    End Sub
+
     Private Shared Function Grabar(ByVal configuracion As SentConfiguracion.Configuracion, ByVal codigo As Long, ByVal color As String, ByVal tamano As String) As Object
         Dim valores() As String = {"0", "2", "1", "0", "CODIGO", "BARRA", "NUMERO", "1", "0", "0", "1", "0", _
             color, color, color, color, color, color, color, color, color, color, "8", "8", "8", tamano, "10", "12", "dd/MM/yyyy", _

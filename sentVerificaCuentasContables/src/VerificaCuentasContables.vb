@@ -1299,7 +1299,7 @@ Public Class VerificaCuentasContables
               " INNER JOIN SUCURSAL S ON M.CODSUCURSAL = S.CODSUCURSAL " & _
               " INNER JOIN PRODUCTOS P ON MI.CODPRODUCTO = P.CODPRODUCTO " & _
               " WHERE  M.CODEMPRESA =  " & codEmpresa & " " & _
-              " AND P.CUENTAMERCADERIA IS NULL " & condiciones
+              " AND P.CUENTAEXTRA IS NULL " & condiciones
 
         Try
             da = New SqlDataAdapter(sql, cnn)

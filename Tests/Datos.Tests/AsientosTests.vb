@@ -121,6 +121,24 @@ Public Class AsientosTests
     End Sub
 
     <Fact>
+    Public Sub ElCobroAnteriorA2022DeUnIngresoConDosPrestamosDebitaLaCajaUnaSolaVez()
+        Preparar()
+        Prestamos()
+        ' Un ingreso de 300.000 paga la cuota 2 (sin gastos administrativos) de los dos préstamos, un renglón cada uno.
+        Fila("PRESTAMOCAJAINGRESOCAB", "CODINGRESO,CODEMPRESA,CODSUCURSAL,CODMONEDA,COTIZACION1,ELIMINADO,FECHAINGRESO,IMPORTE", 32501, 81, 8101, 1, 1, 0, New Date(2026, 3, 27), 300000)
+        Ejecutar("DELETE FROM PRESTAMOCAJAINGRESODET WHERE CODINGRESO = @0; DELETE FROM PRESTAMOCOBRO WHERE CODINGRESO = @0; DELETE FROM MOVIASIENTOMOVI WHERE CODINGRESO = @0; " & _
+                 "INSERT INTO PRESTAMOCAJAINGRESODET (CODINGRESO, CODINGRESODET, CODCONCEPTO, CODPRESTAMO, IMPORTE) VALUES (@0, 1, 86, 8101, 100000), (@0, 2, 86, 8102, 200000); " & _
+                 "INSERT INTO PRESTAMOCOBRO (CODINGRESO, CODPRESTAMO, NUMCUOTA, INTERES, MORA, PUNITORIO) VALUES (@0, 8101, '2', 0, 0, 0), (@0, 8102, '2', 0, 0, 0)", 32501)
+        Dim condicion As String = "AND S.NUMSUCURSAL >= '81' AND S.NUMSUCURSAL <= '81' " & _
+            " AND I.FECHAINGRESO >= CAST('27/03/2026 00:00:00 ' AS DATETIME) AND I.FECHAINGRESO <= CAST('27/03/2026 23:59:59 ' AS DATETIME) "
+
+        Dim asientos As New SentAsientosPer.SentAsientosPer
+        SinMensajes(Function() asientos.CobroPrestamoPerANTES2022(condicion, 1, 1, 8101, "0", 1, 81))
+        ' La caja por el ingreso, una vez; la clienta por el renglón de cada préstamo.
+        Assert.Equal(New Object() {New Date(2026, 3, 27), 3, 300000D, 300000D}, AsientosGenerados()(0).ItemArray)
+    End Sub
+
+    <Fact>
     Public Sub ElDevengadoDePlanillaDeUnaAsociacionDaUnAsientoBalanceadoUnaSolaVez()
         Preparar()
         Fila("ASOCIACION", "CODASOCIACION,CODEMPRESA,NUMASOCIACION,DESCRIPCION,CTACLIENTE,CTAINTERESAVENCER,CTADEUDORESVARIOS,CTABONIFIPAGADA,CTAINTERESCOBRADO,CTAINTDOCADEVENGAR", _

@@ -202,6 +202,25 @@ Public Class PropuestasVentasYCuentasTests
         Dim creditos As Integracion_Contable.RangoCtaContableTipoCredito = Abrir(Of Integracion_Contable.RangoCtaContableTipoCredito)(principal.TipoDeCréditoToolStripMenuItem)
         creditos.TextBox1.Text = "K9761" : creditos.TextBox2.Text = "K9762"
         Assert.Equal({"K9762"}, Informe(creditos.cmdMostrar, "Campo1"))
+        ' La otra pantalla de tipos de crédito describe y busca tipos de crédito, no conceptos de caja.
+        Dim miembro As Reflection.BindingFlags = Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance
+        Dim otra As New IntegracionContable.RangoCtaContableTipoCredito
+        otra.Show()
+        otra.TextBox1.Text = "K9761"
+        GetType(Control).GetMethod("OnValidated", miembro).Invoke(otra.TextBox1, {EventArgs.Empty})
+        Assert.Equal("Crédito con cuenta", otra.Label2.Text)
+        Contestar(Function()
+                      Dim buscador As BuscadoresGrilla = Abierta(Of BuscadoresGrilla)()
+                      If buscador Is Nothing Then Return False
+                      buscador.txtBuscar.Text = "K9762"
+                      If buscador.dgBuscar.RowCount = 0 Then buscador.DialogResult = DialogResult.Cancel : Return True
+                      buscador.dgBuscar.CurrentCell = buscador.dgBuscar.Rows(0).Cells("NUMERO")
+                      buscador.cmdAceptar.PerformClick()
+                      Return True
+                  End Function)
+        GetType(Control).GetMethod("OnKeyPress", miembro).Invoke(otra.TextBox2, {New KeyPressEventArgs("*"c)})
+        Assert.Equal("K9762 Crédito sin cuenta", otra.TextBox2.Text & " " & otra.Label4.Text)
+        otra.Close()
 
         Dim debitos As RangoCtaContableTipoDebito = Abrir(Of RangoCtaContableTipoDebito)(principal.TipoDeDébitoToolStripMenuItem)
         debitos.TextBox1.Text = "D9761" : debitos.TextBox2.Text = "D9761"

@@ -179,7 +179,7 @@ Public Class RangoCtaContableTipoCredito
         ' disallowed keys were already zeroed.
         If KeyAscii = 42 Then
             '-------------------------BUSCAR CONSTANTE------------------------  
-            Buscar_Tabla("PRESTAMOCAJACONCEPTO", "DESCONCEPTO", "CODCONCEPTO", "NUMCONCEPTO", "Buscar Concepto de Caja", "", "", "", "", "", "", "", "", "", "", "", "")
+            Buscar_Tabla("TIPOCREDITO", "DESTIPOCREDITO", "CODTIPOCREDITO", "NUMTIPOCREDITO", "Buscar Tipos de Créditos", "", "", "", "", "", "", "", "", "", "", "", "")
             '------------------------------------------------------------------------           
             If Campo_clave_tablas <> 0 Then
                 ' A key of zero means the lookup was cancelled, and the box keeps its current
@@ -207,7 +207,7 @@ Public Class RangoCtaContableTipoCredito
         End If
         If KeyAscii = 42 Then
             '-------------------------BUSCAR CONSTANTE------------------------  
-            Buscar_Tabla("PRESTAMOCAJACONCEPTO", "DESCONCEPTO", "CODCONCEPTO", "NUMCONCEPTO", "Buscar Concepto de Caja", "", "", "", "", "", "", "", "", "", "", "", "")
+            Buscar_Tabla("TIPOCREDITO", "DESTIPOCREDITO", "CODTIPOCREDITO", "NUMTIPOCREDITO", "Buscar Tipos de Créditos", "", "", "", "", "", "", "", "", "", "", "", "")
             '------------------------------------------------------------------------           
             If Campo_clave_tablas <> 0 Then
                 TextBox2.Tag = Campo_clave_tablas
@@ -246,10 +246,10 @@ Public Class RangoCtaContableTipoCredito
     Private Sub TextBox1_Validated(ByVal sender As Object, ByVal e As System.EventArgs) Handles TextBox1.Validated
         ' Validated fills the description label next to the code. Any message returned is shown to
         ' the user.
-        Mensaje(funcion.descripcion_rango(TextBox1, Label2, "NUMCONCEPTO", "PRESTAMOCAJACONCEPTO", "DESCONCEPTO", EmpCodigo))
+        Mensaje(funcion.descripcion_rango(TextBox1, Label2, "NUMTIPOCREDITO", "TIPOCREDITO", "DESTIPOCREDITO", EmpCodigo))
     End Sub
     Private Sub TextBox2_Validated(ByVal sender As Object, ByVal e As System.EventArgs) Handles TextBox2.Validated
-        Mensaje(funcion.descripcion_rango(TextBox2, Label4, "NUMCONCEPTO", "PRESTAMOCAJACONCEPTO", "DESCONCEPTO", EmpCodigo))
+        Mensaje(funcion.descripcion_rango(TextBox2, Label4, "NUMTIPOCREDITO", "TIPOCREDITO", "DESTIPOCREDITO", EmpCodigo))
     End Sub
     Public Function Validaciones() As Boolean
         ' If either bound is empty the range is open on that side, and nothing needs checking.

@@ -229,6 +229,20 @@ Public Class PropuestasVentasYCuentasTests
     End Sub
 
     <Fact>
+    Public Sub ElTraspasoDeCajaComparaLosNumerosDeMovimientoComoNumeros()
+        Menu()
+        Dim pantalla As New frmTraspasoContabilidadCaja
+        pantalla.Show()
+        ' Una sucursal sin propuestas y sin fechas: el traspaso corre sin asentar nada.
+        pantalla.TextBox2.Text = "T324" : pantalla.TextBox3.Text = "T324" : pantalla.Fecha2.Text = ""
+        pantalla.TextBox5.Text = "9" : pantalla.TextBox8.Text = "10"
+        Integracion.WinPopup1.WinPopupMensaje = ""
+        Assert.Equal("Generación de Asientos;", Apretar(pantalla.cmdTraspasar, DialogResult.OK))
+        Assert.Equal("", Integracion.WinPopup1.WinPopupMensaje)
+        pantalla.Close()
+    End Sub
+
+    <Fact>
     Public Sub VentasStockClientesYCostosIntegranLasVentasDeSuOpcion()
         Dim principal As MDIIntegracion = Menu()
         Fila("ZONA", "CODZONA,NUMZONA,DESZONA", 9701, "Z97", "Zona 97")

@@ -541,7 +541,7 @@ Public Class frmTraspasoContabilidadCaja
             End If
         End If
         If Me.TextBox5.Text.Trim.Length <> 0 And Me.TextBox8.Text.Trim.Length <> 0 Then
-            If Me.TextBox5.Text.Trim > Me.TextBox8.Text.Trim Then
+            If Val(Me.TextBox5.Text.Trim) > Val(Me.TextBox8.Text.Trim) Then
                 Call Mensaje("El Hasta no puede ser menor al desde. Favor Verifique....")
                 Me.TextBox8.Focus()
                 Return False

@@ -77,10 +77,11 @@ Public Class WelriTixTests
         Assert.Equal("No existen registros para eliminar", welriTix.EliminaPropuestaAsiento(rango, 1))
     End Sub
 
-    ''' <summary>La cuenta del banco 405 (cuenta contable 1102), con un tipo de crédito (4102) y uno de débito (5102).</summary>
+    ''' <summary>Las cuentas 405-1 y 32201 del banco 405 (cuenta contable 1102), con un tipo de crédito (4102) y uno de débito (5102).</summary>
     Private Sub Banco()
         Ejecutar("IF NOT EXISTS (SELECT * FROM TIPOCREDITO WHERE CODTIPOCREDITO = 405) BEGIN " & _
             "INSERT INTO CUENTABANCARIA(CODBANCO, NUMCUENTA, CODMONEDA, CODPLANCUENTA) VALUES(405, '405-1', 1, 1102) " & _
+            "INSERT INTO CUENTABANCARIA(CODBANCO, NUMCUENTA, CODMONEDA, CODPLANCUENTA) VALUES(405, '32201', 1, 1102) " & _
             "INSERT INTO TIPOCREDITO(CODTIPOCREDITO, CODEMPRESA, CODPLANCUENTA, DESTIPOCREDITO) VALUES(405, 1, 4102, 'INTERESES') " & _
             "INSERT INTO TIPODEBITO(CODTIPODEBITO, CODEMPRESA, CODPLANCUENTA, DESTIPODEBITO) VALUES(405, 1, 5102, 'COMISION') END")
     End Sub
@@ -89,12 +90,15 @@ Public Class WelriTixTests
     Public Sub CreditosBancariosProponenBancoAlDebeYTipoDeCreditoAlHaber()
         Banco()
         Ejecutar("INSERT INTO CREDITOS(CODCREDITO, CODEMPRESA, CODBANCO, NUMCUENTA, CODTIPOCREDITO, FECHA, IMPORTE, EFECTIVO, COTIZACION1) VALUES(4501, 1, 405, '405-1', 405, '16/03/2026', 100000, 0, 1) " & _
-            "INSERT INTO CREDITOS(CODCREDITO, CODEMPRESA, CODBANCO, NUMCUENTA, CODTIPOCREDITO, FECHA, IMPORTE, EFECTIVO, COTIZACION1) VALUES(4502, 1, 405, '405-1', 405, '16/03/2026', 10, 0, 7000)")
-        Dim fecha As String = " AND C.FECHA >= CAST('16/03/2026 00:00:00 ' AS DATETIME) AND C.FECHA <= CAST('16/03/2026 23:59:59 ' AS DATETIME) "
+            "INSERT INTO CREDITOS(CODCREDITO, CODEMPRESA, CODBANCO, NUMCUENTA, CODTIPOCREDITO, FECHA, IMPORTE, EFECTIVO, COTIZACION1) VALUES(4502, 1, 405, '405-1', 405, '16/03/2026', 10, 0, 7000) " & _
+            "INSERT INTO CREDITOS(CODCREDITO, CODEMPRESA, CODBANCO, NUMCUENTA, CODTIPOCREDITO, FECHA, IMPORTE, EFECTIVO, COTIZACION1) VALUES(32201, 1, 405, '32201', 405, '16/03/2026', 500, 0, 1)")
+        Dim fecha As String = " AND C.FECHA >= CAST('16/03/2026 00:00:00 ' AS DATETIME) AND C.FECHA <= CAST('16/03/2026 23:59:59 ' AS DATETIME) AND C.NUMCUENTA = '405-1' "
         Dim welriTix As New WelriTix.welriTix
         Assert.Equal(2L, welriTix.CreditosBancarios(fecha, 1, 1, 405, "0", 1, 1))
         Assert.Equal("1102 170000 0|4102 0 170000", Propuesta(405))
         Assert.Equal("2", Texto("SELECT COUNT(*) FROM MOVIASIENTOMOVI WHERE CODCREDITO IN (4501, 4502)"))
+        ' El crédito de la otra cuenta, fuera del filtro, queda sin integrar.
+        Assert.Equal("0", Texto("SELECT COUNT(*) FROM MOVIASIENTOMOVI WHERE CODCREDITO = 32201"))
         Assert.Equal(0L, welriTix.CreditosBancarios(fecha, 1, 1, 405, "0", 1, 1))
     End Sub
 
@@ -102,12 +106,14 @@ Public Class WelriTixTests
     Public Sub DebitosBancariosProponenTipoDeDebitoAlDebeYBancoAlHaber()
         Banco()
         Ejecutar("INSERT INTO DEBITOS(CODDEBITO, CODEMPRESA, CODBANCO, NUMCUENTA, CODTIPODEBITO, FECHA, FECHAVENCIMIENTO, IMPORTE, COTIZACION1, ANULADO) VALUES(4601, 1, 405, '405-1', 405, '17/03/2026', '17/03/2026', 25000, 1, 0) " & _
-            "INSERT INTO DEBITOS(CODDEBITO, CODEMPRESA, CODBANCO, NUMCUENTA, CODTIPODEBITO, FECHA, FECHAVENCIMIENTO, IMPORTE, COTIZACION1, ANULADO) VALUES(4602, 1, 405, '405-1', 405, '17/03/2026', '17/03/2026', 99000, 1, 1)")
-        Dim fecha As String = " AND D.FECHAVENCIMIENTO >= CAST('17/03/2026 00:00:00 ' AS DATETIME) AND D.FECHAVENCIMIENTO <= CAST('17/03/2026 23:59:59 ' AS DATETIME) "
+            "INSERT INTO DEBITOS(CODDEBITO, CODEMPRESA, CODBANCO, NUMCUENTA, CODTIPODEBITO, FECHA, FECHAVENCIMIENTO, IMPORTE, COTIZACION1, ANULADO) VALUES(4602, 1, 405, '405-1', 405, '17/03/2026', '17/03/2026', 99000, 1, 1) " & _
+            "INSERT INTO DEBITOS(CODDEBITO, CODEMPRESA, CODBANCO, NUMCUENTA, CODTIPODEBITO, FECHA, FECHAVENCIMIENTO, IMPORTE, COTIZACION1, ANULADO) VALUES(32201, 1, 405, '32201', 405, '17/03/2026', '17/03/2026', 700, 1, 0)")
+        Dim fecha As String = " AND D.FECHAVENCIMIENTO >= CAST('17/03/2026 00:00:00 ' AS DATETIME) AND D.FECHAVENCIMIENTO <= CAST('17/03/2026 23:59:59 ' AS DATETIME) AND D.NUMCUENTA = '405-1' "
         Dim welriTix As New WelriTix.welriTix
         Assert.Equal(2L, welriTix.DebitosBancarios(fecha, 1, 1, 406, "0", 1, 1))
-        ' El débito anulado queda afuera.
+        ' El débito anulado queda afuera, y el de la otra cuenta, fuera del filtro, sin integrar.
         Assert.Equal("1102 0 25000|5102 25000 0", Propuesta(406))
+        Assert.Equal("0", Texto("SELECT COUNT(*) FROM MOVIASIENTOMOVI WHERE CODDEBITO = 32201"))
     End Sub
 
     <Fact>

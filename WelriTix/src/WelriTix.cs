@@ -1027,7 +1027,7 @@ namespace WelriTix
                 sql += " WHERE CB.CODPLANCUENTA IS NOT NULL \r\n";
                 sql += " AND TD.CODPLANCUENTA IS NOT NULL \r\n";
                 sql += " AND D.CODEMPRESA =  @CODEMPRESA \r\n";
-                sql += " AND (SELECT COUNT(M.CODDEBITO) FROM MOVIASIENTOMOVI M WHERE M.CODDEBITO = D.CODDEBITO) = 0  \r\n";
+                sql += " AND (SELECT COUNT(M.CODDEBITO) FROM MOVIASIENTOMOVI M WHERE M.CODDEBITO = D.CODDEBITO) = 0  " + condiciones + " \r\n";
                 sql += " AND D.ANULADO = 0 \r\n";
                 sql += " AND CAST(D.FECHAVENCIMIENTO AS DATETIME) = @FECHAVENCIMIENTO \r\n";
                 sql += " OPEN CURSORMOVIASIENTOMOVI \r\n";
@@ -1070,7 +1070,7 @@ namespace WelriTix
                 sql += " WHERE CB.CODPLANCUENTA IS NOT NULL \r\n";
                 sql += " AND TD.CODPLANCUENTA IS NOT NULL \r\n";
                 sql += " AND D.CODEMPRESA =  @CODEMPRESA \r\n";
-                sql += " AND (SELECT COUNT(M.CODDEBITO) FROM MOVIASIENTOMOVI M WHERE M.CODDEBITO = D.CODDEBITO) = 0  \r\n";
+                sql += " AND (SELECT COUNT(M.CODDEBITO) FROM MOVIASIENTOMOVI M WHERE M.CODDEBITO = D.CODDEBITO) = 0  " + condiciones + " \r\n";
                 sql += " AND D.ANULADO = 0 \r\n";
                 sql += " AND CAST(D.FECHAVENCIMIENTO AS DATETIME) = @FECHAVENCIMIENTO \r\n";
                 sql += " OPEN CURSORMOVIASIENTOMOVI \r\n";
@@ -1243,7 +1243,7 @@ namespace WelriTix
                 sql += " WHERE CB.CODPLANCUENTA IS NOT NULL \r\n";
                 sql += " AND TC.CODPLANCUENTA IS NOT NULL \r\n";
                 sql += " AND C.CODEMPRESA =  @CODEMPRESA \r\n";
-                sql += " AND (SELECT COUNT(M.CODCREDITO) FROM MOVIASIENTOMOVI M WHERE M.CODCREDITO = C.CODCREDITO) = 0 \r\n";
+                sql += " AND (SELECT COUNT(M.CODCREDITO) FROM MOVIASIENTOMOVI M WHERE M.CODCREDITO = C.CODCREDITO) = 0 " + condiciones + " \r\n";
                 sql += " AND CAST(C.FECHA AS DATETIME) = @FECHACREDITO \r\n";
                 sql += " OPEN CURSORMOVIASIENTOMOVI \r\n";
                 sql += " FETCH NEXT FROM CURSORMOVIASIENTOMOVI INTO @CODCREDITO \r\n";
@@ -1285,7 +1285,7 @@ namespace WelriTix
                 sql += " WHERE CB.CODPLANCUENTA IS NOT NULL \r\n";
                 sql += " AND TC.CODPLANCUENTA IS NOT NULL \r\n";
                 sql += " AND C.CODEMPRESA = @CODEMPRESA \r\n";
-                sql += " AND (SELECT COUNT(M.CODCREDITO) FROM MOVIASIENTOMOVI M WHERE M.CODCREDITO = C.CODCREDITO) = 0 \r\n";
+                sql += " AND (SELECT COUNT(M.CODCREDITO) FROM MOVIASIENTOMOVI M WHERE M.CODCREDITO = C.CODCREDITO) = 0 " + condiciones + " \r\n";
                 sql += " AND CAST(C.FECHA AS DATETIME) = @FECHACREDITO \r\n";
                 sql += " OPEN CURSORMOVIASIENTOMOVI \r\n";
                 sql += " FETCH NEXT FROM CURSORMOVIASIENTOMOVI INTO @CODCREDITO \r\n";

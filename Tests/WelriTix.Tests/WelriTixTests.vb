@@ -24,9 +24,12 @@ Public Class WelriTixTests
     <Fact>
     Public Sub IngresosVariosProponeCajaAlDebeYConceptoAlHaberEnMonedaPrincipal()
         IngresoVario(4101, 401, "10/03/2026", 10)
+        ' Otro ingreso del día con dos renglones (4 y 6 de sus 10 dólares): cuenta una vez.
+        IngresoVario(32201, 401, "10/03/2026", 10)
+        Ejecutar("UPDATE PRESTAMOCAJAINGRESODET SET IMPORTE = 4 WHERE CODINGRESO = 32201 INSERT INTO PRESTAMOCAJAINGRESODET(CODINGRESO, CODINGRESODET, CODCONCEPTO, IMPORTE) VALUES(32201, 2, 402, 6)")
         Dim welriTix As New WelriTix.welriTix
         Assert.Equal(2L, welriTix.IngresosVarios(Sucursal("401"), 1, 1, 401, "0", 1, 1))
-        Assert.Equal("1101 70000 0|4201 0 70000", Propuesta(401))
+        Assert.Equal("1101 140000 0|4201 0 140000", Propuesta(401))
         ' Ya integrado: una segunda corrida no encuentra nada.
         Assert.Equal(0L, welriTix.IngresosVarios(Sucursal("401"), 1, 1, 401, "0", 1, 1))
     End Sub

@@ -300,7 +300,7 @@ namespace WelriTix
                 sql += " SET @COTIZACION2P = " + cotizacion2 + " \r\n";
                 sql += " DECLARE INGRESOSVARIOS CURSOR STATIC FOR \r\n";
                 sql += " SELECT 1 AS COLUMNA, I.FECHAINGRESO AS FECHAINGRESO, \r\n";
-                sql += " SUM( I.IMPORTE * I.COTIZACION1) AS IMPORTE, \r\n";
+                sql += " SUM( IDE.IMPORTE * I.COTIZACION1) AS IMPORTE, \r\n";
                 sql += " (SELECT CTACAJA FROM PRESTAMOCONFIGURACION WHERE CODEMPRESA = @CODEMPRESA) AS CODPLANCUENTA \r\n";
                 sql += " FROM PRESTAMOCAJAINGRESOCAB I \r\n";
                 sql += " INNER JOIN PRESTAMOCAJAINGRESODET IDE ON I.CODINGRESO = IDE.CODINGRESO \r\n";
@@ -315,7 +315,7 @@ namespace WelriTix
                 sql += " GROUP BY I.FECHAINGRESO \r\n";
                 sql += " UNION ALL \r\n";
                 sql += " SELECT 2 AS COLUMNA, I.FECHAINGRESO AS FECHAINGRESO, \r\n";
-                sql += " SUM( I.IMPORTE * I.COTIZACION1) AS IMPORTE, \r\n";
+                sql += " SUM( IDE.IMPORTE * I.COTIZACION1) AS IMPORTE, \r\n";
                 sql += " CO.CODPLANCUENTA AS CODPLANCUENTA \r\n";
                 sql += " FROM PRESTAMOCAJAINGRESOCAB I \r\n";
                 sql += " INNER JOIN PRESTAMOCAJAINGRESODET IDE ON I.CODINGRESO = IDE.CODINGRESO \r\n";

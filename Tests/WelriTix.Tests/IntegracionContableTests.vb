@@ -215,6 +215,31 @@ Public Class IntegracionContableTests
         Assert.Equal("1401 0 636681.82|1411 0 63668.18|2101 700350 0", PropuestaDe("CODDEVOLUCIONCOMPRA", 5042))
     End Sub
 
+    <Fact>
+    Public Sub CostoDevolucionAsientaElCostoDeLoDevueltoYUneSoloLasVentasDevueltas()
+        Maestros(32100)
+        ' El producto 32100 en dólares (costo promedio 0,5 a 7.000); dos ventas sin integrar, de la primera se devuelven 2 de 3.
+        Ejecutar("DELETE FROM MOVIASIENTOMOVI WHERE CODVENTA IN (32100, 32101) DELETE FROM VENTAS WHERE CODVENTA IN (32100, 32101) " & _
+            "DELETE FROM VENTASDETALLE WHERE CODVENTA IN (32100, 32101) DELETE FROM DEVOLUCION WHERE CODDEVOLUCION = 32100 " & _
+            "DELETE FROM DEVOLUCIONDETALLE WHERE CODDEVOLUCION = 32100 DELETE FROM PRODUCTOS WHERE CODPRODUCTO = 32100 " & _
+            "INSERT INTO PRODUCTOS(CODPRODUCTO, CODEMPRESA, DESPRODUCTO, CODIVA, CODMONEDA, CUENTAMERCADERIA, CUENTACOSTO, COSTOPP, FECHAPP) VALUES(32100, 1, 'PRODUCTO', 410, 2, 1401, 5301, 0.5, '01/01/2026')")
+        For Each codVenta As Integer In New Integer() {32100, 32101}
+            Ejecutar("INSERT INTO VENTAS(CODVENTA, CODEMPRESA, CODSUCURSAL, CODCLIENTE, CODCOMPROBANTE, NUMVENTA, FECHAVENTA, CODMONEDA, COTIZACION1, COTIZACION2, ESTADO) " & _
+                "VALUES(@0, 1, 32100, 400, 400, CONVERT(VARCHAR, @0), '10/12/2026', 1, 1, 1, 0) " & _
+                "INSERT INTO VENTASDETALLE(CODVENTA, CODPRODUCTO, CANTIDADVENTA, PRECIOVENTABRUTO, IVA, [DESC], COSTOPROMEDIO) VALUES(@0, 32100, 3, 5500, 10, 0, 3500)", codVenta)
+        Next
+        Ejecutar("INSERT INTO DEVOLUCION(CODDEVOLUCION, CODEMPRESA, CODSUCURSAL, CODCLIENTE, CODCOMPROBANTE, NUMDEVOLUCION, FECHADEVOLUCION, CODMONEDA, COTIZACION1, COTIZACION2, ESTADO, CODVENTA) " & _
+            "VALUES(32100, 1, 32100, 400, 400, '32100', '11/12/2026', 1, 1, 1, 0, 32100) " & _
+            "INSERT INTO DEVOLUCIONDETALLE(CODDEVOLUCION, CODPRODUCTO, CANTIDADDEVUELTA, PRECIOBRUTO, IVA, [DESC], COSTOPROMEDIO) VALUES(32100, 32100, 2, 5500, 10, 0, 3500)")
+        integracion.sucursal = "BETWEEN '32100' AND '32100'"
+        integracion.condiciones = Dia("D.FECHADEVOLUCION", "11/12/2026")
+        integracion.cenCosto = 32100
+        Assert.Equal("El proceso de integración ha culminado satisfactoriamente!", integracion.CostoDevolucion(1, 32100, 1, 1))
+        ' Lo devuelto, 2 x 0,5 x 7.000, al debe y al haber; la venta sin devolución queda para su costo de venta.
+        Assert.Equal("1401 0 7000|5301 7000 0", PropuestaDe("CODVENTA", 32100))
+        Assert.Equal("0", Texto("SELECT COUNT(*) FROM MOVIASIENTOMOVI WHERE CODVENTA = 32101"))
+    End Sub
+
     ''' <summary>El cliente 561 (cuenta 1302) y la nota de crédito 561 (cuenta 1105), para días con dos cuentas.</summary>
     Private Sub OtraCuenta()
         Maestros(561)

@@ -268,8 +268,8 @@ Partial Public Class IntegracionContable
         sql = ""
         sql = "SELECT SUM(P.COSTOPP * DD.CANTIDADDEVUELTA * CM.FACTORVENTA) AS IMPORTEDEBE, " & vbCrLf & _
                "MAX(P.CUENTACOSTO) AS CUENTADEBE " & vbCrLf & _
-               "FROM VENTAS V, SUCURSAL S, VENTASDETALLE VD, PRODUCTOS P, MONEDA M, COTIZACION CM " & vbCrLf & _
-               "WHERE V.CODVENTA = VD.CODVENTA " & vbCrLf & _
+               "FROM VENTAS V, SUCURSAL S, VENTASDETALLE VD, PRODUCTOS P, MONEDA M, COTIZACION CM, DEVOLUCION D, DEVOLUCIONDETALLE DD " & vbCrLf & _
+               "WHERE V.CODVENTA = VD.CODVENTA AND V.CODVENTA = D.CODVENTA AND D.CODDEVOLUCION = DD.CODDEVOLUCION AND DD.CODPRODUCTO = VD.CODPRODUCTO " & vbCrLf & _
                "AND V.CODSUCURSAL = S.CODSUCURSAL " & vbCrLf & _
                "AND VD.CODPRODUCTO = P.CODPRODUCTO " & vbCrLf & _
                "AND P.CODMONEDA = M.CODMONEDA " & vbCrLf & _
@@ -343,10 +343,10 @@ Partial Public Class IntegracionContable
             dr.Close()
 
             sql1 = ""
-            sql1 = "SELECT SUM(P.COSTOPP * VD.CANTIDADVENTA * CM.FACTORVENTA) AS IMPORTEHABER, " & vbCrLf & _
+            sql1 = "SELECT SUM(P.COSTOPP * DD.CANTIDADDEVUELTA * CM.FACTORVENTA) AS IMPORTEHABER, " & vbCrLf & _
                     "MAX(P.CUENTAMERCADERIA) AS CUENTAHABER " & vbCrLf & _
-                    "FROM VENTAS V, SUCURSAL S, VENTASDETALLE VD, PRODUCTOS P, MONEDA M, COTIZACION CM " & vbCrLf & _
-                    "WHERE V.CODVENTA = VD.CODVENTA " & vbCrLf & _
+                    "FROM VENTAS V, SUCURSAL S, VENTASDETALLE VD, PRODUCTOS P, MONEDA M, COTIZACION CM, DEVOLUCION D, DEVOLUCIONDETALLE DD " & vbCrLf & _
+                    "WHERE V.CODVENTA = VD.CODVENTA AND V.CODVENTA = D.CODVENTA AND D.CODDEVOLUCION = DD.CODDEVOLUCION AND DD.CODPRODUCTO = VD.CODPRODUCTO " & vbCrLf & _
                     "AND V.CODSUCURSAL = S.CODSUCURSAL " & vbCrLf & _
                     "AND VD.CODPRODUCTO = P.CODPRODUCTO " & vbCrLf & _
                     "AND P.CODMONEDA = M.CODMONEDA " & vbCrLf & _
@@ -383,8 +383,8 @@ Partial Public Class IntegracionContable
 
             sql1 = ""
             sql1 = "SELECT DISTINCT V.CODVENTA AS CODVENTA " & vbCrLf & _
-                "FROM VENTAS V, SUCURSAL S, VENTASDETALLE VD, PRODUCTOS P " & vbCrLf & _
-                "WHERE V.CODVENTA = VD.CODVENTA " & vbCrLf & _
+                "FROM VENTAS V, SUCURSAL S, VENTASDETALLE VD, PRODUCTOS P, DEVOLUCION D, DEVOLUCIONDETALLE DD " & vbCrLf & _
+                "WHERE V.CODVENTA = VD.CODVENTA AND V.CODVENTA = D.CODVENTA AND D.CODDEVOLUCION = DD.CODDEVOLUCION AND DD.CODPRODUCTO = VD.CODPRODUCTO " & vbCrLf & _
                 "AND V.CODSUCURSAL = S.CODSUCURSAL " & vbCrLf & _
                 "AND VD.CODPRODUCTO = P.CODPRODUCTO " & vbCrLf & _
                 "AND P.CUENTACOSTO IS NOT NULL " & vbCrLf & _

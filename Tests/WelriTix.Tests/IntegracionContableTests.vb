@@ -216,7 +216,7 @@ Public Class IntegracionContableTests
     End Sub
 
     <Fact>
-    Public Sub CostoDevolucionAsientaElCostoDeLoDevueltoYUneSoloLasVentasDevueltas()
+    Public Sub CostoDevolucionDevuelveAMercaderiasElCostoDeLoDevueltoYUneSoloLasVentasDevueltas()
         Maestros(32100)
         ' El producto 32100 en dólares (costo promedio 0,5 a 7.000); dos ventas sin integrar, de la primera se devuelven 2 de 3.
         Ejecutar("DELETE FROM MOVIASIENTOMOVI WHERE CODVENTA IN (32100, 32101) DELETE FROM VENTAS WHERE CODVENTA IN (32100, 32101) " & _
@@ -235,8 +235,8 @@ Public Class IntegracionContableTests
         integracion.condiciones = Dia("D.FECHADEVOLUCION", "11/12/2026")
         integracion.cenCosto = 32100
         Assert.Equal("El proceso de integración ha culminado satisfactoriamente!", integracion.CostoDevolucion(1, 32100, 1, 1))
-        ' Lo devuelto, 2 x 0,5 x 7.000, al debe y al haber; la venta sin devolución queda para su costo de venta.
-        Assert.Equal("1401 0 7000|5301 7000 0", PropuestaDe("CODVENTA", 32100))
+        ' Lo devuelto, 2 x 0,5 x 7.000, vuelve a mercaderías y sale del costo, como en DevolucionesDeVentas; la venta sin devolución queda para su costo de venta.
+        Assert.Equal("1401 7000 0|5301 0 7000", PropuestaDe("CODVENTA", 32100))
         Assert.Equal("0", Texto("SELECT COUNT(*) FROM MOVIASIENTOMOVI WHERE CODVENTA = 32101"))
     End Sub
 

@@ -267,7 +267,7 @@ Partial Public Class IntegracionContable
 
         sql = ""
         sql = "SELECT SUM(P.COSTOPP * DD.CANTIDADDEVUELTA * CM.FACTORVENTA) AS IMPORTEDEBE, " & vbCrLf & _
-               "MAX(P.CUENTACOSTO) AS CUENTADEBE " & vbCrLf & _
+               "MAX(P.CUENTAMERCADERIA) AS CUENTADEBE " & vbCrLf & _
                "FROM VENTAS V, SUCURSAL S, VENTASDETALLE VD, PRODUCTOS P, MONEDA M, COTIZACION CM, DEVOLUCION D, DEVOLUCIONDETALLE DD " & vbCrLf & _
                "WHERE V.CODVENTA = VD.CODVENTA AND V.CODVENTA = D.CODVENTA AND D.CODDEVOLUCION = DD.CODDEVOLUCION AND DD.CODPRODUCTO = VD.CODPRODUCTO " & vbCrLf & _
                "AND V.CODSUCURSAL = S.CODSUCURSAL " & vbCrLf & _
@@ -284,7 +284,7 @@ Partial Public Class IntegracionContable
                "AND V.CODEMPRESA = " & codEmpresa & " " & vbCrLf & _
                "AND S.NUMSUCURSAL " & sucursal & " " & vbCrLf & _
                "AND V.ESTADO = 0 " & vbCrLf & _
-               "AND (SELECT COUNT(M.CODVENTA) FROM MOVIASIENTOMOVI M WHERE M.CODVENTA = V.CODVENTA) = 0 " & condiciones & "GROUP BY P.CUENTACOSTO "
+               "AND (SELECT COUNT(M.CODVENTA) FROM MOVIASIENTOMOVI M WHERE M.CODVENTA = V.CODVENTA) = 0 " & condiciones & "GROUP BY P.CUENTAMERCADERIA "
 
         Try
             ser = New BD.ABD
@@ -344,7 +344,7 @@ Partial Public Class IntegracionContable
 
             sql1 = ""
             sql1 = "SELECT SUM(P.COSTOPP * DD.CANTIDADDEVUELTA * CM.FACTORVENTA) AS IMPORTEHABER, " & vbCrLf & _
-                    "MAX(P.CUENTAMERCADERIA) AS CUENTAHABER " & vbCrLf & _
+                    "MAX(P.CUENTACOSTO) AS CUENTAHABER " & vbCrLf & _
                     "FROM VENTAS V, SUCURSAL S, VENTASDETALLE VD, PRODUCTOS P, MONEDA M, COTIZACION CM, DEVOLUCION D, DEVOLUCIONDETALLE DD " & vbCrLf & _
                     "WHERE V.CODVENTA = VD.CODVENTA AND V.CODVENTA = D.CODVENTA AND D.CODDEVOLUCION = DD.CODDEVOLUCION AND DD.CODPRODUCTO = VD.CODPRODUCTO " & vbCrLf & _
                     "AND V.CODSUCURSAL = S.CODSUCURSAL " & vbCrLf & _
@@ -361,7 +361,7 @@ Partial Public Class IntegracionContable
                     "AND V.CODEMPRESA = " & codEmpresa & " " & vbCrLf & _
                     "AND S.NUMSUCURSAL " & sucursal & " " & vbCrLf & _
                     "AND V.ESTADO = 0 " & vbCrLf & _
-                    "AND (SELECT COUNT(M.CODVENTA) FROM MOVIASIENTOMOVI M WHERE M.CODVENTA = V.CODVENTA) = 0 " & condiciones & "GROUP BY P.CUENTAMERCADERIA "
+                    "AND (SELECT COUNT(M.CODVENTA) FROM MOVIASIENTOMOVI M WHERE M.CODVENTA = V.CODVENTA) = 0 " & condiciones & "GROUP BY P.CUENTACOSTO "
 
             cmd.Connection = cnn
             cmd.CommandText = sql1

@@ -314,6 +314,22 @@ Public Class IntegracionContableTests
     End Sub
 
     <Fact>
+    Public Sub PagosAProveedoresAplicacionConNotaDeCreditoAcreditaElAnticipoUnaVezYElIvaASuCuenta()
+        Maestros(32110)
+        ' Un pago de 33.000 con una nota de crédito de 30.000 más 3.000 de IVA, aplicado a una factura.
+        Ejecutar("DELETE FROM PAGANZAS WHERE CODPAGANZAS = 32110 DELETE FROM PAGONOTACREDITO WHERE CODPAGANZAS = 32110 DELETE FROM MAGICIVA WHERE CODNCREDITO = 32110 " & _
+            "DELETE FROM COMPRAS WHERE CODCOMPRA = 32110 DELETE FROM APLICACIONRECIBOPAGO WHERE CODAPLICACION = 32110")
+        Pago(32110, 32110, "22/12/2026", 1, 1, 33000, 1)
+        Ejecutar("INSERT INTO PAGONOTACREDITO(CODNCREDITO, CODPAGANZAS, COTIZACION1, FECHACOMPROBANTE, TOTALDESCUENTO, TOTALEXENTA, TOTALGRAVADA) VALUES(32110, 32110, 1, '22/12/2026', 0, 0, 30000) " & _
+            "INSERT INTO MAGICIVA(CODNCREDITO, CODIVA, IMPORTE, IMPUESTO) VALUES(32110, 410, 33000, 3000) " & _
+            "INSERT INTO COMPRAS(CODCOMPRA, CODEMPRESA, CODSUCURSAL, CODPROVEEDOR, NUMCOMPRA, FECHACOMPRA) VALUES(32110, 1, 32110, 400, '32110', '01/02/2026') " & _
+            "INSERT INTO APLICACIONRECIBOPAGO(CODAPLICACION, CODPAGANZAS, CODCOMPRA, CODPAGOAFECTADA, FECHAAPLICACION, IMPMONPAGO) VALUES(32110, 32110, 32110, 32110, '22/12/2026', 33000)")
+        Assert.Equal("Registros Generados...", integracion.PagosAProveedoresAplicacion(1, 1, 0, 0, 1, 32110, 0, "AND P.CODSUCURSAL = 32110", "", 1))
+        ' El anticipo (1201) al haber una sola vez; el IVA de la nota (2410) al haber, y al debe la diferencia que cuadra el asiento.
+        Assert.Equal("1201 0 33000|2101 33000 0|2410 3000 3000", PropuestaDe("CODAPLICACION", 32110))
+    End Sub
+
+    <Fact>
     Public Sub PagosConDosChequesCuadraElProveedorConLosCheques()
         Maestros(522)
         Ejecutar("INSERT INTO TIPOPAGO(CODTIPOPAGO, CODEMPRESA, NUMTIPOPAGO, DESTIPOPAGO, CODPLANCUENTA) VALUES(522, 1, 'CHE', 'CHEQUE', 1106) " & _

@@ -332,8 +332,8 @@ Partial Public Class IntegracionContable
               " GROUP BY ARP.CODAPLICACION, ARP.CODCOMPRA, TP.CODPLANCUENTA " & vbCrLf & _
               " UNION ALL " & vbCrLf & _
               " /*HABER - Desglose de IVA de Nota de Credito */ " & vbCrLf & _
-              " SELECT 2 AS ORDEN, 5 AS COLUMNA, SUM(ARP.IMPMONPAGO * p.cotizacion1mr) AS IMPORTEHABER, " & vbCrLf & _
-              " MAX(PR.CODPLANCTAANTICIPO) AS CUENTAHABER, ARP.CODAPLICACION AS CODAPLICACION, " & vbCrLf & _
+              " SELECT 2 AS ORDEN, 5 AS COLUMNA, SUM(MI.IMPUESTO * P.COTIZACION1) AS IMPORTEHABER, " & vbCrLf & _
+              " MAX(I.CUENTAHABER) AS CUENTAHABER, ARP.CODAPLICACION AS CODAPLICACION, " & vbCrLf & _
               " MAX(P.NUMCOMPROBANTE) AS NUMCOMPROBANTE, MAX(ARP.FECHAAPLICACION) AS FECHAPAGO, " & vbCrLf & _
               " MAX(P.CODSUCURSAL) AS CODSUCURSAL,  RTRIM(MAX(PR.APELLIDO)) + ' - ' + RTRIM(MAX(PR.NOMBRE)) AS PROVEEDOR, " & vbCrLf & _
               " 'Rec.Nº:' +  RTRIM(LTRIM(STR(MAX(P.NUMCOMPROBANTE)))) + '- ' + 'Fac.Nro: ' + (select rtrim(numcompra) from compras where codcompra=arp.codcompra) + '- ' + RTRIM( RTRIM(MAX(PR.APELLIDO))) + ' ' + RTRIM(LTRIM(MAX(PR.NOMBRE))) AS COMENTAINFORME, " & vbCrLf & _

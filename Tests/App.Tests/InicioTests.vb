@@ -162,7 +162,7 @@ Public Class InicioTests
     <Fact>
     Public Sub LaBusquedaDevuelveLaFilaElegida()
         EmpCodigo = 1
-        Dim descripcion As String = Valor("SELECT MAX(DESSUCURSAL) FROM SUCURSAL WHERE CODEMPRESA = 1")
+        Dim descripcion As String = Valor("SELECT MAX(RTRIM(DESSUCURSAL)) FROM SUCURSAL WHERE CODEMPRESA = 1")
         Contestar(Function()
                       Dim buscador As BuscadoresGrilla = Abierta(Of BuscadoresGrilla)()
                       If buscador Is Nothing Then Return False
@@ -175,8 +175,8 @@ Public Class InicioTests
         MdBuscador.Buscar_Tabla("SUCURSAL", "DESSUCURSAL", "CODSUCURSAL", "NUMSUCURSAL", "Buscar Sucursal", "", "", "", "", "", "", "", "", "", "", "", "")
 
         Assert.Equal(descripcion, MdBuscador.Campo_descripcion_tablas)
-        Assert.Equal(CStr(Valor("SELECT MAX(CODSUCURSAL) FROM SUCURSAL WHERE CODEMPRESA = 1 AND DESSUCURSAL = @0", descripcion)), MdBuscador.Campo_clave_tablas)
-        Assert.Equal(CStr(Valor("SELECT MAX(NUMSUCURSAL) FROM SUCURSAL WHERE CODEMPRESA = 1 AND DESSUCURSAL = @0", descripcion)), MdBuscador.Campo_numero_tablas)
+        Assert.Equal(CStr(Valor("SELECT MAX(CODSUCURSAL) FROM SUCURSAL WHERE CODEMPRESA = 1 AND RTRIM(DESSUCURSAL) = @0", descripcion)), MdBuscador.Campo_clave_tablas)
+        Assert.Equal(CStr(Valor("SELECT MAX(NUMSUCURSAL) FROM SUCURSAL WHERE CODEMPRESA = 1 AND RTRIM(DESSUCURSAL) = @0", descripcion)), MdBuscador.Campo_numero_tablas)
     End Sub
 
 End Class

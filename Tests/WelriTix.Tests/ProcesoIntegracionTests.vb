@@ -396,8 +396,12 @@ Public Class ProcesoIntegracionTests
             "INSERT INTO PRODUCCIONHUEVOINGRESO(CODPRODUCCION, CODPRODUCTO, CANTIDAD, COSTO) VALUES(7701, 401, 3, 100) " & _
             "INSERT INTO PRODUCCIONHUEVOSALIDA(CODPRODUCCION, CODPRODUCTO, CANTIDAD, COSTO) VALUES(7701, 400, 1, 100) " & _
             "INSERT INTO PRODUCCIONHUEVOSALIDA(CODPRODUCCION, CODPRODUCTO, CANTIDAD, COSTO) VALUES(7701, 401, 2, 100)")
+        ' Una producción con salida y sin ingresos queda fuera: no daría con qué cuadrar el asiento.
+        Ejecutar("INSERT INTO PRODUCCIONHUEVO(CODPRODUCCION, CODEMPRESA, CODSUCURSAL, NUMPRODUCCION, FECHAPRODFIN, CODMONEDA, COTIZACION1, COTIZACION2) VALUES(7699, 1, 424, '7699', '17/02/2026', 1, 1, 1) " & _
+            "INSERT INTO PRODUCCIONHUEVOSALIDA(CODPRODUCCION, CODPRODUCTO, CANTIDAD, COSTO) VALUES(7699, 400, 1, 100)")
         Assert.Equal("Registros Generados...", proceso.ProduccionPollitos(1, 1, 27, 0, 1, 424, 0, Fecha("17/02/2026"), 1, "17/02/2026"))
         Assert.Equal("", PropuestaDe("CODPRODUCCIONHUEVO", 7700))
+        Assert.Equal("", PropuestaDe("CODPRODUCCIONHUEVO", 7699))
         Assert.Equal("1401 100 0|1402 200 0|1403 0 300", PropuestaDe("CODPRODUCCIONHUEVO", 7701))
         Ejecutar("DELETE FROM PRODUCCIONHUEVOINGRESO WHERE CODPRODUCCION = 7700")
         Assert.Equal("Se han Integrado 1 Comprobantes...", proceso.TrProduccionPollito(1, 1, 16, 0, 1, 424, 0, Fecha("17/02/2026"), 1, "17/02/2026", _
